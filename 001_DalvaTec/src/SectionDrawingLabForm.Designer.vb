@@ -1,0 +1,20 @@
+Partial Class SectionDrawingLabForm
+    Inherits Form
+
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            _renderer.Dispose()
+            _modernStyle.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private ReadOnly _preview As New CubeSectionPreviewControl()
+    Private ReadOnly _axis As New ComboBox()
+    Private ReadOnly _coordinateMm As New NumericUpDown()
+    Private ReadOnly _direction As New ComboBox()
+    Private ReadOnly _mode As New ComboBox()
+    Private ReadOnly _elements As New DataGridView()
+    Private ReadOnly _styleName As New Label()
+    Private ReadOnly _status As New Label()
+End Class
