@@ -1,7 +1,6 @@
 Imports Topomatic.Cad.Foundation
 
 Partial Public NotInheritable Class BridgeConeDesignBuilder
-    Private Const OmittedCoreVolumeThreshold As Double = 1.0E-12R
 
     Private Shared Function CreateFacetShell(
             ByVal cell As BridgeConeTerrainConformingCell,

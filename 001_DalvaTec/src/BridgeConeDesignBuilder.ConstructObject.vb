@@ -9,7 +9,6 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
     ''' Compared against a squared distance in SamePoint, so points closer than about 1e-6 apart
     ''' count as one point.
     ''' </summary>
-    Private Const OmittedCoreVolumeThreshold As Double = 0.000000000001
 
     Private Shared Function CreatePolyline(points As IEnumerable(Of Vector3D), closed As Boolean) As DwgPolyline3D
         Dim originalPoints As New List(Of Vector3D)()

@@ -525,7 +525,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         Me.SchedulePreview()
     End Sub
 
-    Private Sub ReopenStairDesigner()
+    Private Sub ReopenStairDesignerNow()
         ' BeginInvoke defers the reopen until the current message has been handled. The cone is
         ' found by Id with ordinal comparison and selected first, so the designer opens for that
         ' cone. The reopen fields are cleared even when the cone no longer exists, so each request
@@ -542,7 +542,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
                                          End Sub))
     End Sub
 
-    Private Sub ReopenRoadTransitionEditor()
+    Private Sub ReopenRoadTransitionEditorNow()
         ' Deferred and cleared the same way as the stair reopen. The cone is found by Id and
         ' selected before the road-transition editor opens.
         Me.BeginInvoke(New MethodInvoker(Sub()

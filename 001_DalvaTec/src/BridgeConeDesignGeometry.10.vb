@@ -5,9 +5,6 @@ Imports System.Globalization
 
 '''<summary>Вычисляемая геометрия конусного откоса и элементов укрепления.</summary>
 Partial Public NotInheritable Class BridgeConeDesignGeometry
-    Private Const StandardMaximumGridNodes As Long = 1000000
-    Private Const StandardTiny As Double = 1.0E-12
-    Private Const MinimumLength As Double = 0.001
 
     ''' <summary>
     ''' In ConstantElevation mode the fixed elevation is returned without touching terrain, so

@@ -3,8 +3,6 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     ''' <summary>
     ''' An absolute threshold, compared here with doubled triangle areas.
     ''' </summary>
-    Private Const StandardTiny As Double = 0.000000000001
-    Private Const MinimumLength As Double = 0.001
 
     Private Shared Sub ValidateStripGeometry(top As List(Of List(Of BridgeConeDesignPoint)), bottom As List(Of List(Of BridgeConeDesignPoint)), caption As String)
         If top.Count < 2 OrElse bottom.Count <> top.Count OrElse

@@ -1,7 +1,6 @@
 Imports System.IO
 
 Partial Public NotInheritable Class BridgeConeDesignGeometry
-    Private Const MinimumLength As Double = 0.001
 
     Public Shared Function BuildAttached(
         parameters As BridgeConeEndDesignParameters,

@@ -3,9 +3,7 @@ Imports System.IO
 
 Partial Public NotInheritable Class BridgeConeDesignGeometry
     '''<summary>Малая величина, допустимая для численной погрешности без изменения заданной геометрии.</summary>
-    Private Const StandardTiny As Double = 0.000000000001
     '''<summary>Минимальная значимая длина рассчитанного среза трапецоида в метрах.</summary>
-    Private Const MinimumLength As Double = 0.001
 
 
     ''' <summary>Проверяет, чтобы все полки одной насыпи не складывались и не пересекались.</summary>
@@ -447,6 +445,5 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         End Function
     End Class
     Partial Private NotInheritable Class StandardDaylightContact
-        Private _TierIndex As Integer : Private _Depth As Double : Private _SegmentOrdinal As Integer : Private _GroundElevation As Double : Private _ContactPoint As BridgeConeDesignPoint : Private _IncomingPatch As StandardIncomingPatchKind
     End Class
 End Class

@@ -6,7 +6,6 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     ''' Absolute tolerance in model units, used for plan lengths, depths, theta and profile
     ''' distances.
     ''' </summary>
-    Private Const StandardTiny As Double = 0.000000000001
 
 #Region "Standard analytical layout"
 

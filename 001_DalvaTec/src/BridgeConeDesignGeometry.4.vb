@@ -5,7 +5,6 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     ''' <summary>
     ''' Threshold below which 1 + a·b in the miter blend counts as zero.
     ''' </summary>
-    Private Const StandardTiny As Double = 0.000000000001
 
     Friend Shared Function StandardEvaluateMiterKernel(calculation As BridgeConeStandardCalculationResult,
                                        role As BridgeConeDesignSectionRole,

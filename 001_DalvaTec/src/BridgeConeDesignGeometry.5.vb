@@ -5,7 +5,6 @@ Imports System.Numerics
 Imports Topomatic.Dwg
 
 Partial Public NotInheritable Class BridgeConeDesignGeometry
-    Private Const StandardTiny As Double = 1.0E-12
 
     ''' <summary>
     ''' Packs a point with its two surface derivatives. All three are checked even when the surface

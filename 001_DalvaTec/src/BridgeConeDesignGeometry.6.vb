@@ -1,5 +1,4 @@
 Partial Public NotInheritable Class BridgeConeDesignGeometry
-    Private Const StandardTiny As Double = 0.000000000001
 
     Private Shared Function StandardAttachedInsertPhaseRows(rows As List(Of StandardBoundaryRow),
                                                             phaseRows As Dictionary(Of StandardBoundaryRow, Integer),

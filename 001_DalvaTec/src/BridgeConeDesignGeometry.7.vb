@@ -10,7 +10,6 @@ Imports Topomatic.FoundationClasses
 Imports Topomatic.Sites.Core
 
 Partial Public NotInheritable Class BridgeConeDesignGeometry
-    Private Const StandardTiny As Double = 1.0E-12
 
     ''' <summary>
     ''' Appends one piece of a slope ray to segments and returns True once the ray has touched

@@ -1,6 +1,4 @@
 Partial Public NotInheritable Class BridgeConeDesignGeometry
-    Private Const StandardTiny As Double = 0.000000000001
-    Private Const MinimumLength As Double = 0.001
 
     Private Shared Function RequireCrestElevation(
         sampler As BridgeConeTerrainSampler,

@@ -6,7 +6,7 @@ Imports DalvaTec.DrawingCore
 ''' Owns the sheets it is given: Dispose disposes every page along with the renderer and style, so
 ''' callers must not use the pages after the dialog is disposed.
 ''' </summary>
-Public NotInheritable Class BridgeConeDetailDialog
+Public NotInheritable Partial Class BridgeConeDetailDialog
     Inherits Form
 
     Private ReadOnly modernStyle As New BridgeModernDialogStyle()

@@ -4,7 +4,7 @@ Imports System.IO
 ''' Panel that edits a list of supports. supportsValue holds the published list, and the
 ''' controls hold one draft that the host collects through ReadSupports.
 ''' </summary>
-Friend NotInheritable Class BridgeConeStairDesignedSupportEditor
+Friend NotInheritable Partial Class BridgeConeStairDesignedSupportEditor
 
     Private Const Prefix As String = "BridgeConeStairDesignedSupport"
 

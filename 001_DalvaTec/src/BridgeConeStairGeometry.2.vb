@@ -7,7 +7,6 @@ Imports Topomatic.Dwg.Smt
 Imports Topomatic.FoundationClasses
 
 Partial Public NotInheritable Class BridgeConeStairGeometry
-    Private Const ClearanceCoordinateTolerance As Double = 1.0E-09
 
     ''' <summary>
     ''' Finds how far the whole walking profile must be lifted so that every landing and every tread

@@ -6,7 +6,6 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
     ''' <summary>
     ''' The same limit caps body faces and rail posts.
     ''' </summary>
-    Private Const MaximumFreeRailPosts As Long = 20000
 
     Private Shared Function BuildDesignedMonolithic(
         stair As BridgeConeStairDesignParameters,

@@ -7,7 +7,6 @@ Imports NetTopologySuite.Operation.OverlayNG
 Imports NetTopologySuite.Triangulate.Polygon
 
 Partial Public NotInheritable Class BridgeDeckBuilder
-    Private Const GeometryTolerance As Double = 0.000001R
 
     Private Shared Function CreateLevelingSolidFromTriangles(
             name As String,

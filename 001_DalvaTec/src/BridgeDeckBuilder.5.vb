@@ -9,7 +9,6 @@ Imports NetTopologySuite.Index.Strtree
 
 Partial Public NotInheritable Class BridgeDeckBuilder
 
-    Const ExtensionSectorTolerance As Double = 0.000000001
 
     Private Shared Function CreateExtensionFacetSectors(
     triangles As IEnumerable(Of BeamTopTriangle),

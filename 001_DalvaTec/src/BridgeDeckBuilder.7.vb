@@ -6,7 +6,6 @@ Imports Topomatic.Cad.Foundation
 
 Partial Public NotInheritable Class BridgeDeckBuilder
 
-    Private Const GeometryTolerance As Double = 1.0E-06
 
     Private Shared Function HasSingleConnectedPlanFootprint(triangles As IEnumerable(Of BeamTopTriangle)) As Boolean
 

@@ -16,7 +16,6 @@ Partial Public NotInheritable Class BridgeDeckBuilder
     ''' outlines with shared edges resolved. Candidate pairs above this cap raise an error instead
     ''' of running unbounded.
     ''' </summary>
-    Private Const MaximumLevelingCandidatePairs As Long = 5000000
 
     Private Shared Function GetOverallEnvelope(triangles As IEnumerable(Of BeamTopTriangle)) As Envelope
         Dim result As New Envelope()

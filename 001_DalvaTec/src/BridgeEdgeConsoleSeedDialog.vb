@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Windows.Forms
 Imports System.Drawing
 
-Friend Class BridgeEdgeConsoleSeedDialog
+Friend Partial Class BridgeEdgeConsoleSeedDialog
 
     Private ReadOnly style As New BridgeModernDialogStyle()
     Private ReadOnly referenceMode As Boolean

@@ -7,7 +7,7 @@ Imports Topomatic.Arrangements
 ''' the selection changes, an action runs or a 3D preview is built. Input that does not parse stops
 ''' those steps and is reported in the status line.
 ''' </summary>
-Public NotInheritable Class BridgeFenceDialog
+Public NotInheritable Partial Class BridgeFenceDialog
 
     Private ReadOnly modernStyle As New BridgeModernDialogStyle()
     Private ReadOnly ownerModel As ArrangementModel

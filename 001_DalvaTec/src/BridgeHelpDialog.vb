@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Topomatic.ApplicationPlatform
 
-Public NotInheritable Class BridgeHelpDialog
+Public NotInheritable Partial Class BridgeHelpDialog
 
     Private ReadOnly _topics As List(Of BridgeHelpTopic)
     Private ReadOnly _treeImages As ImageList

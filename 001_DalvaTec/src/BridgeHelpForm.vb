@@ -1,6 +1,6 @@
 Option Compare Text
 
-Public NotInheritable Class BridgeHelpForm
+Public NotInheritable Partial Class BridgeHelpForm
     Inherits System.Windows.Forms.Form
 
     Private ReadOnly _roots As List(Of BridgeHelpTopic)

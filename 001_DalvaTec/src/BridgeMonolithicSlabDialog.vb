@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.Windows.Forms
 
-Public Class BridgeMonolithicSlabDialog
+Public Partial Class BridgeMonolithicSlabDialog
     Inherits Form
 
     Private ReadOnly deck As BridgeDeckParameters

@@ -11,7 +11,7 @@ Imports System.Windows.Forms
 ''' the accepted Parameters, or with Retry and a Request plus draft copies for the caller to act
 ''' on.
 ''' </summary>
-Public Class BridgeRoadPavementDialog
+Public Partial Class BridgeRoadPavementDialog
 
     Private ReadOnly modernStyle As New BridgeModernDialogStyle()
     Private ReadOnly beamThicknessRows As New List(Of BridgeBeamThicknessRow)()

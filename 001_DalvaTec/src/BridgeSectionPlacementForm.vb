@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-Friend NotInheritable Class BridgeSectionPlacementForm
+Friend NotInheritable Partial Class BridgeSectionPlacementForm
 
     Friend Sub New(presets As IEnumerable(Of BridgeSectionPreset), defaultHalfWidth As Double)
         MirobexWindowIcon.Apply(Me)

@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.Windows.Forms
 
-Friend NotInheritable Class BridgeSectionStyleDialog
+Friend NotInheritable Partial Class BridgeSectionStyleDialog
 
     Private ReadOnly _sourceStyle As BridgeSectionAnnotationStyle
 

@@ -1,6 +1,6 @@
 Imports System.Globalization
 
-Public Class BridgeStructureParametersDialog
+Public Partial Class BridgeStructureParametersDialog
 
     ''' <summary>
     ''' Set only when the dialog is accepted.

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Threading
 Imports System.Windows.Forms
 
-Friend NotInheritable Class BridgeVoiceSetupDialog
+Friend NotInheritable Partial Class BridgeVoiceSetupDialog
 
     Private ReadOnly _manager As BridgeVoiceRuntimeManager
     Private _operationCancellation As CancellationTokenSource

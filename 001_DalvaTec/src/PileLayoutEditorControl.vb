@@ -6,7 +6,7 @@ Imports System.Windows.Forms
 ''' <summary>
 ''' Вкладка QAT "Сваи" будущей формы расстановки свай по плану.
 ''' </summary>
-Friend Class PileLayoutEditorControl
+Friend Partial Class PileLayoutEditorControl
 
     Private implicitLegacy As Boolean = True
     Private loadingDefinition As Boolean

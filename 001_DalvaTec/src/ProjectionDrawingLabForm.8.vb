@@ -700,9 +700,5 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
 
         Private disposedValue As Boolean
 
-        Friend ReadOnly Property OwnerHost As LabAnnotationWorkspaceHost
-        Friend ReadOnly Property Basis As LabAnnotationBasis
-        Friend ReadOnly Property Session As DrawingCore.ProjectionDrawingSession
-        Friend ReadOnly Property Result As DrawingCore.ProjectionSheetBuildResult
     End Class
 End Class

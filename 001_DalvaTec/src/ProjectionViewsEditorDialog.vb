@@ -2,7 +2,7 @@
 ''' Edits a sheet's projection views, reconciles linked views when links change, polls the source
 ''' frame while open, and hands the draft views to the apply action.
 ''' </summary>
-Friend NotInheritable Class ProjectionViewsEditorDialog
+Friend NotInheritable Partial Class ProjectionViewsEditorDialog
 
     Private ReadOnly modernStyle As BridgeModernDialogStyle = New BridgeModernDialogStyle()
     Private ReadOnly applyAction As Action(Of IReadOnlyList(Of DrawingCore.ProjectionViewSettings))

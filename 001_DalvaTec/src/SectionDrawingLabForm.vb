@@ -4,7 +4,7 @@ Imports DalvaTec.DrawingCore
 ''' Исследовательская форма для проверки ортогональной плоскости, выбора элементов
 ''' и безопасного рассечения до выпуска листа чертежа.
 ''' </summary>
-Public NotInheritable Class SectionDrawingLabForm
+Public NotInheritable Partial Class SectionDrawingLabForm
 
     ''' <summary>
     ''' This is a combo item that pairs the text shown to the user with the enum value sent to the

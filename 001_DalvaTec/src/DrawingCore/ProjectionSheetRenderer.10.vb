@@ -7,7 +7,6 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
     ''' <summary>
     ''' Also the upper bound of the top-boundary matching tolerance.
     ''' </summary>
-    Private Const AutomaticTextPackingToleranceMm As Double = 0.001
 
     ''' <summary>
     ''' Moves the boundary to the frame origin and projects it on the frame axes by dot products.

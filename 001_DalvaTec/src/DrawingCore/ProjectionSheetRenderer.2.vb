@@ -8,7 +8,6 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
     ''' A cut coordinate must lie more than this distance from every vertex coordinate of an element
     ''' on both sides, so a slice never passes exactly through a vertex.
     ''' </summary>
-    Private Const SectionCoordinateClearance As Double = 0.00000001
 
     ''' <summary>
     ''' Copies the settings with every view origin and the sheet origin reset to zero. The active

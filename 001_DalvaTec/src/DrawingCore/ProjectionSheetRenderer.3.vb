@@ -7,7 +7,6 @@ Namespace DrawingCore
 Partial Public NotInheritable Class ProjectionSheetRenderer
     Implements IDisposable
 
-    Private Const MaximumSupportedSheetSideMm As Double = 5000.0
 
 
     ''' <summary>

@@ -3,7 +3,6 @@ Namespace DrawingCore
     Partial Public NotInheritable Class ProjectionSheetRenderer
         Implements IDisposable
 
-        Private Const SectionCoordinateClearance As Double = 0.00000001
 
 #Region "Completion of the orthographic view family"
 

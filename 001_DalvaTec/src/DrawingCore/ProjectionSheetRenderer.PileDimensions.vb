@@ -12,7 +12,6 @@ Namespace DrawingCore
         ''' Used both as the minimum stroke width and as the inflation of region scans in curve
         ''' tests.
         ''' </summary>
-        Private Const AutomaticTextPackingToleranceMm As Double = 0.001
 
         ' ------------------------------------------------------------------
         ' Dimension lane selection
