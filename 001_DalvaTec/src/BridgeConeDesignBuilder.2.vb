@@ -323,7 +323,7 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
                 .NetVolume = netVolume,
                 .RemovedVolume = removedVolume
             }
-            For Each shell In subtractedShells
+            For Each shell As Brep.Shell In subtractedShells
                 geometryPart.FaceTriangles.AddRange(TriangulateShell(shell, triangulationBudget))
             Next
             world.Local.SupportSubtractedParts.Add(geometryPart)

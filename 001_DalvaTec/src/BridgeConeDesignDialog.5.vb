@@ -173,7 +173,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         Next
         AddHandler sectionNavigation.AfterSelect, New TreeViewEventHandler(AddressOf SectionNavigationChanged)
         AddHandler tabs.SelectedIndexChanged, AddressOf SelectedTabChanged
-        AddHandler tabs.SizeChanged, AddressOf TabsSizeChanged
+        AddHandler tabs.SizeChanged, AddressOf FitTabPages
         ' The first node is selected only after AfterSelect and SelectedIndexChanged are attached,
         ' so the handlers run for the initial page as well.
         sectionNavigation.SelectedNode = sectionNavigation.Nodes(0)
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
             .Width = 105,
             .Height = 30}
         modernStyle.ConfigureButton(resetButton, False)
-        AddHandler resetButton.Click, Sub() ResetPreviewMode()
+        AddHandler resetButton.Click, Sub() ResetPreviewView()
         actionsPanel.Controls.Add(resetButton)
         previewControlsTable.Controls.Add(modeButtonsPanel, 0, 0)
         previewControlsTable.Controls.Add(actionsPanel, 0, 1)
@@ -278,7 +278,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         statusLabel.Padding = New Padding(4, 6, 4, 0)
         statusLabel.TextAlign = ContentAlignment.TopLeft
         previewTable.Controls.Add(statusLabel, 0, 2)
-        AddHandler statusLabel.TextChanged, AddressOf StatusLabelTextChanged
+        AddHandler statusLabel.TextChanged, AddressOf UpdateStatusToolTip
         previewCard.Controls.Add(previewTable)
 
         Dim contentTable As New TableLayoutPanel With {
@@ -303,13 +303,13 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         ' they never see a half-built form.
         AddHandler coneCombo.SelectedIndexChanged, New EventHandler(AddressOf ConeChanged)
         AddHandler subobjectCombo.SelectedIndexChanged, Sub()
-            ReloadStructureSectorsForSelectedSubobject()
+            RequestSwitchSubobject()
         End Sub
         AddHandler structureCombo.SelectedIndexChanged, Sub()
-            LoadSelectedCone()
+            RequestSwitchStructure()
         End Sub
         AddHandler previewTimer.Tick, New EventHandler(AddressOf PreviewTimerTick)
-        AddHandler sectionRole.SelectedIndexChanged, AddressOf SectionRoleChanged
+        AddHandler sectionRole.SelectedIndexChanged, AddressOf ApplySectionRole
         AddHandler Shown, New EventHandler(AddressOf DialogShown)
         AddHandler FormClosed, New FormClosedEventHandler(AddressOf DialogFormClosed)
 

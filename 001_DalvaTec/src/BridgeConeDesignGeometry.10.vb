@@ -148,6 +148,16 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     End Function
 
     ''' <summary>
+    ''' Horizontal distance from the boundary to the outer edge of the berm after tier tierIndex:
+    ''' the foot of that tier plus its berm width.
+    ''' </summary>
+    Private Shared Function TierBermEndDistance(parameters As BridgeConeEndDesignParameters,
+                                                sample As BoundarySample,
+                                                tierIndex As Integer) As Double
+        Return TierSlopeEndDistance(parameters, sample, tierIndex) + TierBermWidth(parameters, tierIndex)
+    End Function
+
+    ''' <summary>
     ''' Fills the quadrilateral NearLeft-FarLeft-NearRight-FarRight with a bilinear grid. Rows
     ''' run Near to Far and columns run left to right. The top elevation comes from the road
     ''' surface sampler or from bilinear crest Z. Ground must stay more than tolerance below the

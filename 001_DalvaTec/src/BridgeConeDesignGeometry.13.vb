@@ -12,7 +12,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         ' and touching there is not counted as a crossing.
         For first = 0 To samples.Count - 1
             Dim sample = samples(first)
-            For second = first + 1 To samples.Count - 1
+            For second As Integer = first + 1 To samples.Count - 1
                 Dim [next] = samples(second)
                 If Distance2D(sample.FinishedInner, [next].FinishedInner) <= MinimumLength Then
                     Continue For
@@ -26,7 +26,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         ' The second index starts two segments on, so neighbouring outer-edge segments that
         ' share a vertex are never tested against each other.
         For first = 0 To samples.Count - 2
-            For second = first + 2 To samples.Count - 2
+            For second As Integer = first + 2 To samples.Count - 2
                 If SegmentsCross(samples(first).FinishedOuter.X, samples(first).FinishedOuter.Y, samples(first + 1).FinishedOuter.X, samples(first + 1).FinishedOuter.Y,
                     samples(second).FinishedOuter.X, samples(second).FinishedOuter.Y, samples(second + 1).FinishedOuter.X, samples(second + 1).FinishedOuter.Y) Then
                     Throw New InvalidOperationException("Внешняя кромка полки насадки самопересекается.")
@@ -80,7 +80,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         If nativeProfile Is Nothing Then Throw New BridgeConeTerrainCoverageException(BridgeConeTerrainCoverageReason.ProfileMissing, "ЦМР не содержит профиль по лучу откоса.")
 
         Dim pointsList = New List(Of BridgeConeTerrainProfilePoint)()
-        For Each profilePoint In nativeProfile.OrderBy(Function(item) item.Distance)
+        For Each profilePoint As BridgeConeTerrainProfilePoint In nativeProfile.OrderBy(Function(item) item.Distance)
             If Not IsFinite(profilePoint.Distance) OrElse Not IsFinite(profilePoint.Elevation) Then Throw New InvalidDataException("Профиль ЦМР содержит недопустимые значения.")
             ' Points outside [-tolerance, maximum+tolerance] are ignored. The rest are clamped
             ' into [0, maximum].

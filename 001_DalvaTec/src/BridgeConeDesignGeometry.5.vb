@@ -393,7 +393,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         ComputeQuantities(result)
         ' Toe and riprap are built only when a toe mode is set or side treatments exist. Otherwise
         ' their volumes keep the values ComputeQuantities left.
-        If parameters.ToeMode <> BridgeConeToeCoordinationMode.None OrElse
+        If parameters.ToeMode <> BridgeConeDesignToeMode.None OrElse
            parameters.ToeSideTreatments.Count > 0 Then
             Dim toeSamples As List(Of BoundarySample) =
                 StandardBuildToeSamples(result.Daylight, result.Crest, rows)

@@ -131,7 +131,7 @@ Public NotInheritable Class BridgeConeStairDesignParameters
 ''' </summary>
 <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.Ignore)>
 <System.ComponentModel.DefaultValue(0)>
-Public Property PlacementMode As BridgeConeStairPlacementMode = BridgeConeStairPlacementMode.OutwardOffset
+Public Property PlacementMode As BridgeConeStairPlacementMode = BridgeConeStairPlacementMode.LegacyCrest
 ''' <summary>
 ''' With no DefaultValue attribute, the compared default is 0.0. A zero anchor is therefore dropped
 ''' and reads back as zero.
@@ -144,7 +144,7 @@ Public Property LocalAnchorY As Double
 Public Property PlanRunLength As Double
 <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.Ignore)>
 <System.ComponentModel.DefaultValue(0)>
-Public Property VerticalMode As BridgeConeStairVerticalMode = BridgeConeStairVerticalMode.SectionGeometry
+Public Property VerticalMode As BridgeConeStairVerticalMode = BridgeConeStairVerticalMode.LegacyConeSurface
 <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.Ignore)>
 Public Property ProfileUpperElevation As Double
 <Newtonsoft.Json.JsonProperty(DefaultValueHandling:=Newtonsoft.Json.DefaultValueHandling.Ignore)>

@@ -16,4 +16,8 @@ Public Structure BridgeConeDesignPoint
 
     Public ReadOnly Property Z As Double
 
+    Public Function DistanceTo(other As BridgeConeDesignPoint) As Double
+        Return Math.Sqrt((X - other.X) * (X - other.X) + (Y - other.Y) * (Y - other.Y) + (Z - other.Z) * (Z - other.Z))
+    End Function
+
 End Structure

@@ -454,7 +454,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
                     Math.Sqrt(
                         (point.X - origin.X) ^ 2 +
                         (point.Y - origin.Y) ^ 2),
-                    point.Z)
+                    point.Z, 0.0)
             End Function).ToList()
     End Function
 

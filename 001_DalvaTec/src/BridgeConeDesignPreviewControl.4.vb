@@ -60,7 +60,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
                 Next
             End If
         End If
-        For Each stairGeometry In PreviewStairs()
+        For Each stairGeometry As BridgeConeStairGeometryResult In PreviewStairs()
             For Each component In stairGeometry.Components
                 Dim stairColor = If(component.Material = "Steel", Color.FromArgb(30, 41, 59), Color.FromArgb(220, 38, 38))
                 For Each solid In component.Solids

@@ -189,10 +189,10 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
         ' node list.
         Dim previousSegmentOk As Boolean =
             nodeIndex - 1 < compiled.Segments.Count AndAlso
-            compiled.Segments(nodeIndex - 1).Kind = BridgeConeStairFlightKind.Flight
+            compiled.Segments(nodeIndex - 1).Kind = BridgeConeStairDesignedSegmentKind.Flight
         Dim nextSegmentOk As Boolean =
             nodeIndex < compiled.Segments.Count AndAlso
-            compiled.Segments(nodeIndex).Kind = BridgeConeStairFlightKind.Flight
+            compiled.Segments(nodeIndex).Kind = BridgeConeStairDesignedSegmentKind.Flight
 
         If previousSegmentOk Then
             AddStairProfileContextCommand("BridgeConeStairInsertLandingBeforeMenuItem",
@@ -611,8 +611,8 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
                                                       ByVal directionX As Double,
                                                       ByVal directionY As Double) As List(Of BridgeConeDesignPoint)
         Return points.Select(Function(point)
-                                 Dim relativeX As Double = point.X - stair.Origin.X
-                                 Dim relativeY As Double = point.Y - stair.Origin.Y
+                                 Dim relativeX As Double = point.X - stair.Anchor.X
+                                 Dim relativeY As Double = point.Y - stair.Anchor.Y
                                  ' Station is the plan offset from the stair origin, dotted with
                                  ' the normalized axis direction. The perpendicular offset is
                                  ' dropped and Z becomes elevation. Example: direction (0.6, 0.8),
@@ -620,6 +620,20 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
                                  Dim station As Double = relativeX * directionX + relativeY * directionY
                                  Return New BridgeConeDesignPoint(station, point.Z, 0.0)
                              End Function).ToList()
+    End Function
+
+    ''' <summary>
+    ''' One point of a generated stair profile as (station along the stair axis, elevation, 0),
+    ''' like ProjectStairProfilePoints. The caller has checked that the axis direction is usable.
+    ''' </summary>
+    Private Shared Function GeneratedStairProfilePoint(ByVal point As BridgeConeDesignPoint,
+                                                       ByVal stair As BridgeConeStairGeometryResult) As BridgeConeDesignPoint
+        Dim directionX As Double
+        Dim directionY As Double
+        If Not TryNormalizeStairAxisDirection(stair, directionX, directionY) Then
+            Throw New InvalidOperationException("Направление оси лестницы не задано.")
+        End If
+        Return ProjectStairProfilePoints({point}, stair, directionX, directionY)(0)
     End Function
 
     Private Shared Function MapStairProfilePoint(ByVal station As Double,

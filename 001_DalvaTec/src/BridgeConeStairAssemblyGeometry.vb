@@ -1456,7 +1456,7 @@ Public NotInheritable Class BridgeConeStairAssemblyGeometry
         If face Is Nothing OrElse face.Length < 3 Then Return False
         For first = 0 To face.Length - 3
             Dim firstPoint = solid.Vertices(face(first))
-            For second = first + 1 To face.Length - 2
+            For second As Integer = first + 1 To face.Length - 2
                 Dim secondPoint = solid.Vertices(face(second))
                 For third = second + 1 To face.Length - 1
                     Dim thirdPoint = solid.Vertices(face(third))

@@ -578,7 +578,7 @@ Friend NotInheritable Class BridgeConeStairDesignedSupportGeometry
         ' Corners are compared exactly, so only a collapse caused by rounding is reported, not a
         ' merely small footprint.
         For first = 0 To corners.Length - 2
-            For second = first + 1 To corners.Length - 1
+            For second As Integer = first + 1 To corners.Length - 1
                 If SamePoint(corners(first), corners(second)) Then
                     Throw New System.IO.InvalidDataException(caption + " вырождена в мировых координатах.")
                 End If
@@ -779,7 +779,7 @@ Friend NotInheritable Class BridgeConeStairDesignedSupportGeometry
         Dim stringerPrefix As String
         Dim framePrefix As String
 
-        If segment.Kind = BridgeConeStairCompiledSegmentKind.Stringer Then
+        If segment.Kind = BridgeConeStairDesignedSegmentKind.Flight Then
             platformId = Nothing
             stringerPrefix = "stringer:" + index.ToString(CultureInfo.InvariantCulture) + ":"
             framePrefix = Nothing
@@ -1064,7 +1064,7 @@ Friend NotInheritable Class BridgeConeStairDesignedSupportGeometry
         Next
 
         For first = 0 To edges.Count - 2
-            For second = first + 1 To edges.Count - 1
+            For second As Integer = first + 1 To edges.Count - 1
                 Dim intersectionX As Double
 
                 If TryIntersectionX(edges(first), edges(second), intersectionX) Then AddUnionEvent(xEvents, intersectionX)

@@ -256,6 +256,19 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         modernStyle.ConfigureButton(previewThreeDimensionalButton, effectiveMode = 2)
     End Sub
 
+    ''' <summary>
+    ''' The auto-sized status label wraps at the width of the preview column, so a long message
+    ''' makes its row taller instead of widening the column.
+    ''' </summary>
+    Private Sub SpacePreviewControls(sender As Object, e As EventArgs)
+        If statusLabel.Parent Is Nothing Then Return
+        statusLabel.MaximumSize = New Size(Math.Max(1, statusLabel.Parent.ClientSize.Width - statusLabel.Margin.Horizontal), 0)
+    End Sub
+
+    Private Sub ShowSectionCurrentTab()
+        SetPreviewMode(1)
+    End Sub
+
     Private Sub FocusSelectedStair(sender As Object, e As EventArgs)
         ' The selected stair is focused in plan view, so the plan view is switched to first.
         SetPreviewMode(0)

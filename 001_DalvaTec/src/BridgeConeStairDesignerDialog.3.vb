@@ -171,7 +171,7 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         CancelPlanPlacement()
         ' Switching from crest offset to free plan carries over the stair as actually built. If
         ' there is no valid build, the switch is reverted to crest offset.
-        If placementModeCombo.SelectedIndex = 1 AndAlso currentIndex >= 0 AndAlso currentIndex < working.Stairs.Count AndAlso working.Stairs(currentIndex).PlacementMode = BridgeConeStairPlacementMode.CrestOffset Then
+        If placementModeCombo.SelectedIndex = 1 AndAlso currentIndex >= 0 AndAlso currentIndex < working.Stairs.Count AndAlso working.Stairs(currentIndex).PlacementMode = BridgeConeStairPlacementMode.LegacyCrest Then
             If Not SeedFreePlanFromCurrentGeometry() Then
                 loading = True
                 placementModeCombo.SelectedIndex = 0
@@ -270,7 +270,7 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
             pendingFreePlanStart = Nothing
             planPlacementActive = True
             UpdatePlacementControls()
-            SetPreviewMode(BridgeConeDesignPreviewMode.Plan)
+            SetPreviewMode(BridgeConeDesignPreviewViewMode.Plan)
             preview.Cursor = Cursors.Cross
             statusLabel.Text = If(designedAnchorModeCombo.SelectedIndex = 0, "Укажите новое положение начала на плане. Esc — отмена.", "Укажите начальную и конечную точки лестницы. Esc — отмена.")
             Return
@@ -284,7 +284,7 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         pendingFreePlanStart = Nothing
         planPlacementActive = True
         UpdatePlacementControls()
-        SetPreviewMode(BridgeConeDesignPreviewMode.Plan)
+        SetPreviewMode(BridgeConeDesignPreviewViewMode.Plan)
         preview.Cursor = Cursors.Cross
         statusLabel.Text = "Укажите на плане начальную и конечную точки лестницы. Esc — отмена."
     End Sub
@@ -489,6 +489,29 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
             If profileDragActive Then Return
             QueuePendingPreview(True)
         End If
+    End Sub
+
+    ''' <summary>
+    ''' The vertical mode decides which elevation fields are enabled, so they are updated before
+    ''' the preview is queued.
+    ''' </summary>
+    Private Sub VerticalModeChanged(ByVal sender As Object, ByVal e As EventArgs)
+        CancelDesignedProfileSectionDrag()
+        UpdatePlacementControls()
+        PreviewTextChanged(sender, e)
+    End Sub
+
+    Private Sub AssemblyEditorChanged(ByVal sender As Object, ByVal e As EventArgs)
+        PreviewTextChanged(sender, e)
+    End Sub
+
+    ''' <summary>
+    ''' Like the designed text boxes: dependent control state first, then the preview request.
+    ''' </summary>
+    Private Sub PreviewComboChanged(ByVal sender As Object, ByVal e As EventArgs)
+        If loading Then Return
+        UpdateDesignedControlState()
+        PreviewTextChanged(sender, e)
     End Sub
 
     Private Sub PendingPreviewTimerTick(ByVal sender As Object, ByVal e As EventArgs)

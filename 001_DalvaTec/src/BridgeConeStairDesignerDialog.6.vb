@@ -11,7 +11,7 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         Dim current = ReadControls(working.Stairs(currentIndex).Id, False, Nothing)
         ' An interior-node anchor needs only one picked point, so the second point argument is
         ' Nothing and no pending start is used.
-        If current.DesignedProfile.AnchorMode = BridgeConeStairDesignedProfileAnchorMode.InteriorNode Then
+        If current.DesignedProfile.AnchorMode = BridgeConeStairAnchorMode.FinishedCrest Then
             Dim inserted = BridgeConeStairCadPlacement.Apply(current, baseGeometry, point, Nothing)
             ' The stair is stored in working.Stairs only after RequirePreview returns, so if
             ' RequirePreview raises, the list keeps the previous stair.
@@ -461,10 +461,10 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         Dim precision = DesignedDisplayPrecision()
         For index As Integer = 0 To layout.Segments.Count - 1
             Dim segment = layout.Segments(index)
-            Dim kind = If(segment.Kind = BridgeConeStairDesignedLayoutSegmentKind.Flight, "Марш", "Площадка")
+            Dim kind = If(segment.Kind = BridgeConeStairDesignedSegmentKind.Flight, "Марш", "Площадка")
             Dim span = DisplayNumber(stations(index), precision) & "–" & DisplayNumber(stations(index + 1), precision)
             Dim summary As String
-            If segment.Kind = BridgeConeStairDesignedLayoutSegmentKind.Flight Then
+            If segment.Kind = BridgeConeStairDesignedSegmentKind.Flight Then
                 summary = "N=" & segment.StepCount.ToString(Globalization.CultureInfo.InvariantCulture) &
                     "; t=" & DisplayNumber(segment.Thickness, precision) & " м"
             Else
@@ -527,9 +527,9 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
                 ' their old values.
                 If index < 0 OrElse index + 1 >= stations.Count Then Continue For
                 Dim segment = layout.Segments(index)
-                row.Cells(0).Value = If(segment.Kind = BridgeConeStairDesignedLayoutSegmentKind.Flight, "Марш", "Площадка")
+                row.Cells(0).Value = If(segment.Kind = BridgeConeStairDesignedSegmentKind.Flight, "Марш", "Площадка")
                 row.Cells(1).Value = DisplayNumber(stations(index), precision) & "–" & DisplayNumber(stations(index + 1), precision)
-                row.Cells(2).Value = If(segment.Kind = BridgeConeStairDesignedLayoutSegmentKind.Flight,
+                row.Cells(2).Value = If(segment.Kind = BridgeConeStairDesignedSegmentKind.Flight,
                     "N=" & segment.StepCount.ToString(Globalization.CultureInfo.InvariantCulture) &
                     "; t=" & DisplayNumber(segment.Thickness, precision) & " м",
                     "t=" & DisplayNumber(segment.Thickness, precision) & " м")
@@ -566,10 +566,10 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
                         designedSegmentGrid.Rows.Clear()
                         Exit For
                     End If
-                    Dim kind = If(segment.Kind = BridgeConeStairDesignedLayoutSegmentKind.Flight, "Марш", "Площадка")
+                    Dim kind = If(segment.Kind = BridgeConeStairDesignedSegmentKind.Flight, "Марш", "Площадка")
                     Dim span = DisplayNumber(compiled.Nodes(startIndex).Station, precision) &
                         "–" & DisplayNumber(compiled.Nodes(endIndex).Station, precision)
-                    Dim summary = If(segment.Kind = BridgeConeStairDesignedLayoutSegmentKind.Flight,
+                    Dim summary = If(segment.Kind = BridgeConeStairDesignedSegmentKind.Flight,
                         "N=" & segment.StepCount.ToString(Globalization.CultureInfo.InvariantCulture) &
                         "; t=" & DisplayNumber(segment.Thickness, precision) & " м",
                         "t=" & DisplayNumber(segment.Thickness, precision) & " м")

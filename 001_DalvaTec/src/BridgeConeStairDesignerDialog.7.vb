@@ -118,6 +118,19 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         End If
     End Sub
 
+    ''' <summary>
+    ''' Puts back the row of a refused selection change. The selection handler is kept out, so
+    ''' the unapplied field edits stay as they are.
+    ''' </summary>
+    Private Sub RestoreDesignedSegmentSelection(id As String)
+        designedProfileLoading = True
+        Try
+            SelectDesignedSegment(id)
+        Finally
+            designedProfileLoading = False
+        End Try
+    End Sub
+
     Private Sub DesignedProfileSegmentSelectionChanged(sender As Object, e As EventArgs)
         If designedProfileLoading Then
             Return

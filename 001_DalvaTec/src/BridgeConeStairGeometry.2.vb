@@ -597,7 +597,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
             Return
         End If
 
-        If stair.PlacementMode = BridgeConeStairPlacementMode.CrestMarginal Then
+        If stair.PlacementMode = BridgeConeStairPlacementMode.LegacyCrest Then
             If Not [Enum].IsDefined(GetType(BridgeConeDesignSectionRole), stair.CrestSide) Then
                 Throw New InvalidDataException("Сторона бровки лестницы не задана.")
             End If
@@ -622,7 +622,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
             Return
         End If
         If stair.PlacementMode = BridgeConeStairPlacementMode.FreePlan Then
-            If stair.VerticalMode = BridgeConeStairVerticalMode.None Then
+            If stair.VerticalMode = BridgeConeStairVerticalMode.LegacyConeSurface Then
                 Throw New InvalidDataException("Для свободной монолитной лестницы выберите явный профиль или поверхность земли.")
             End If
             If stair.VerticalMode = BridgeConeStairVerticalMode.ExplicitStraightProfile Then

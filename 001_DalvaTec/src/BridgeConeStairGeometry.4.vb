@@ -398,7 +398,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         For index As Integer = 0 To compiled.Segments.Count - 1
             Dim segment As BridgeConeStairCompiledProfileSegment = compiled.Segments(index)
             Dim start As BridgeConeStairCompiledProfileNode = compiled.Nodes(segment.StartNodeIndex)
-            If segment.Kind = BridgeConeStairCompiledSegmentKind.Flight Then
+            If segment.Kind = BridgeConeStairDesignedSegmentKind.Flight Then
                 assemblyParameters.Flights.Add(New BridgeConeStairAssemblyFlightParameters With {
                     .StartStation = start.Station,
                     .StepCount = segment.StepCount,
@@ -438,7 +438,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         ' three 12-step flights and two landings count 72 + 4 = 76.
         Dim beamCount As Long = 0L
         For Each segment As BridgeConeStairCompiledProfileSegment In compiled.Segments
-            beamCount += If(segment.Kind = BridgeConeStairCompiledSegmentKind.Flight,
+            beamCount += If(segment.Kind = BridgeConeStairDesignedSegmentKind.Flight,
                 2L * segment.StepCount, 2L)
             If beamCount > MaximumFreeRailPosts Then
                 Throw New InvalidDataException(
@@ -464,7 +464,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         For Each segment As BridgeConeStairCompiledProfileSegment In compiled.Segments
             Dim start As BridgeConeStairCompiledProfileNode = compiled.Nodes(segment.StartNodeIndex)
             Dim finish As BridgeConeStairCompiledProfileNode = compiled.Nodes(segment.EndNodeIndex)
-            If segment.Kind = BridgeConeStairCompiledSegmentKind.Flight Then
+            If segment.Kind = BridgeConeStairDesignedSegmentKind.Flight Then
                 Dim flight As New BridgeConeStairFlightGeometry With {
                     .FlightIndex = flightIndex,
                     .RiserCount = segment.StepCount,

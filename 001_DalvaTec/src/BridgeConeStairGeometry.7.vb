@@ -362,4 +362,8 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         Next current
     End Sub
 
+    Private Shared Function Same(first As Double, second As Double, tolerance As Double) As Boolean
+        Return Math.Abs(first - second) <= tolerance
+    End Function
+
 End Class

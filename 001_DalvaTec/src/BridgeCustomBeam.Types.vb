@@ -40,4 +40,6 @@ Public Interface IBridgeCustomBeamPreview
     ReadOnly Property View As System.Windows.Forms.Control
     Sub SetMesh(mesh As BridgeCustomBeamMesh)
     Sub Fit()
+    Property Wireframe As Boolean
+    Sub ResetView()
 End Interface

@@ -229,6 +229,30 @@ Partial Public NotInheritable Class BridgeDeckBuilder
 	End Function
 
 	''' <summary>
+	'''   Scale of the fixed precision model the zone overlays run in: one micrometre, as the other
+	'''   overlays of the deck builder.
+	''' </summary>
+	Private Const FixedPrecisionScale As Double = 1000000.0R
+
+	''' <summary>
+	'''   Offsets closer than one grid step of the fixed precision model count as equal.
+	''' </summary>
+	Private Const FixedAssemblyExtensionTolerance As Double = 1.0R / FixedPrecisionScale
+
+	Private Shared Function ToPolygon(triangle As BeamTopTriangle) As Polygon
+		Return CreateTrianglePolygon(New GeometryFactory(), triangle)
+	End Function
+
+	''' <summary>
+	'''   The gap between |value| and the next larger Double, so tolerances grow with the size of
+	'''   the coordinates.
+	''' </summary>
+	Private Shared Function CoordinateUlp(value As Double) As Double
+		Dim magnitude As Double = Abs(value)
+		Return BitConverter.Int64BitsToDouble(BitConverter.DoubleToInt64Bits(magnitude) + 1L) - magnitude
+	End Function
+
+	''' <summary>
 	'''   Разворачивает результат NTS в полигоны.
 	''' </summary>
 	''' <param name="geometry">Геометрия NTS.</param>

@@ -439,9 +439,9 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                                             ByVal source As IEnumerable(Of BeamTopTriangle),
                                             ByVal deltaZ As Double) As List(Of BeamTopTriangle)
         Return source.Select(Function(triangle) New BeamTopTriangle(
-                                                    New Vector3D(triangle.First.X, triangle.First.Y, triangle.First.Z + deltaZ),
-                                                    New Vector3D(triangle.Second.X, triangle.Second.Y, triangle.Second.Z + deltaZ),
-                                                    New Vector3D(triangle.Third.X, triangle.Third.Y, triangle.Third.Z + deltaZ))).ToList()
+                                                    New Vector3D(triangle.A.X, triangle.A.Y, triangle.A.Z + deltaZ),
+                                                    New Vector3D(triangle.B.X, triangle.B.Y, triangle.B.Z + deltaZ),
+                                                    New Vector3D(triangle.C.X, triangle.C.Y, triangle.C.Z + deltaZ))).ToList()
     End Function
 
     Private Shared Function CreateLayerPlanEntity(

@@ -283,14 +283,14 @@ Friend NotInheritable Class BridgeEdgeConsoleSourceAdapter
         Dim customSources As New HashSet(Of String)(StringComparer.Ordinal)
         Dim axes As List(Of StructureElement) = Nothing
         If objects.TryGetValue(StructureElement.typeObject.axisBeam, axes) Then
-            For Each data In axes
+            For Each data As StructureElement In axes
                 If JsonConvert.DeserializeObject(Of BeamI)(data.KeyParameter).CustomGeometry IsNot Nothing Then customSources.Add(SourceKey(data))
             Next
         End If
         For Each objectType In {StructureElement.typeObject.axisBeam, StructureElement.typeObject.counterTopBeam, StructureElement.typeObject.modelBeam}
             Dim values As List(Of StructureElement) = Nothing
             If objects.TryGetValue(objectType, values) Then
-                For Each data In values
+                For Each data As StructureElement In values
                     If objectType = StructureElement.typeObject.modelBeam Then
                         ' Model meshes are hashed only for beams with custom geometry. Other
                         ' models are left out of the fingerprint.

@@ -154,7 +154,7 @@ Public NotInheritable Class BridgeHelpService
     Public Sub OpenHelp()
 
         Initialize()
-        Dim owner As IntPtr = Runtime.HostProcess.Instance.Handle
+        Dim owner As IntPtr = HostProcess.Instance.Handle
 
         ' Each call opens a new modeless form that shares this same _roots list.
         Dim hostForm As New BridgeHelpForm(_roots)

@@ -229,13 +229,13 @@ Friend NotInheritable Class BridgeProjectionSourceAdapter
         Dim deckPlanGraph As BridgeDeckPlanOwnerGraph = Nothing
         ' The deck owner graph is read from the main axis and is needed only by the plan geometry
         ' producer below.
-        If (kind = ProjectionDrawingKind.Plan) Then deckPlanGraph = LoadDeckPlanOwnerGraph(bridgeAxis.Entity)
+        If (kind = ProjectionDrawingKind.BridgePlan) Then deckPlanGraph = LoadDeckPlanOwnerGraph(bridgeAxis.Entity)
         Dim frame = CreateBridgeFrame(TryCast(bridgeAxis.Entity, DwgPolyline))
         ' Подпись плана использует ту же рамку, что и геометрия.
         Dim annotations As BridgePlanAnnotationSnapshot = Nothing
         ' Annotations are measured in the whole-bridge frame. This is only done for plan drawings,
         ' which never replace the frame.
-        If (kind = ProjectionDrawingKind.Plan) Then annotations = BuildPlanAnnotations(scope, bridgeAxis, tagged, frame)
+        If (kind = ProjectionDrawingKind.BridgePlan) Then annotations = BuildPlanAnnotations(scope, bridgeAxis, tagged, frame)
         If (kind = ProjectionDrawingKind.ElementOrthographic) Then
             ' A plan may be captured with no selection, but a single-part drawing needs at least
             ' one reference.
@@ -281,7 +281,7 @@ Friend NotInheritable Class BridgeProjectionSourceAdapter
         End If
         ' Drawings other than plans and beam-only selections carry the empty plan geometry.
         Dim annotatedGeometry As ProjectionPlanGeometrySnapshot = ProjectionPlanGeometrySnapshot.Empty
-        If (kind = ProjectionDrawingKind.Plan) Then
+        If (kind = ProjectionDrawingKind.BridgePlan) Then
             annotatedGeometry = BridgePlanGeometryProducer.CaptureWithDeckOwners(
                 scope, snapshots, planElements, deckPlanGraph, 1R)
         ElseIf (kind = ProjectionDrawingKind.ElementOrthographic) Then

@@ -22,7 +22,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         If requestValue Is Nothing Then Throw New ArgumentNullException(NameOf(requestValue))
         If session Is Nothing OrElse result Is Nothing OrElse result.IsDisposed _
             OrElse sourceUpdating OrElse pendingSelection OrElse pendingSettings _
-            OrElse session.Freshness <> ProjectionDrawingSessionFreshness.Fresh _
+            OrElse session.Freshness <> AssociationFreshness.Current _
             OrElse Not result.IsIntact(session, result.RenderSpec) Then
             Throw New InvalidOperationException("Дополнительное сечение недоступно: сначала обновите и примените лист.")
         End If
@@ -370,7 +370,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
                                                              DirectCast(bridgeCombo.Items(index), SupportDrawingSelection)))
             ' Index 1 is used only for Crossbeam and Selected. Every other value maps to index
             ' 0.
-            kindCombo.SelectedIndex = If(settings.Kind = ProjectionComponentKind.Crossbeam, 1, 0)
+            kindCombo.SelectedIndex = If(settings.Kind = ProjectionDrawingKind.ElementOrthographic, 1, 0)
             modeCombo.SelectedIndex = If(settings.SelectionMode = ProjectionSelectionMode.Selected, 1, 0)
             choices = loadedChoices
             elementTree.Nodes.Clear()
@@ -386,7 +386,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
                 For Each child As TreeNode In groupNode.Nodes
                     Dim childChoice = DirectCast(child.Tag, ProjectionElementChoice)
                     child.Checked = settings.References.Any(
-                        Function(reference) ProjectionElementChoiceEqualityComparer.Instance.Equals(childChoice, reference))
+                        Function(reference) childChoice.MatchesReference(reference))
                 Next
                 ' A group is checked only when it has children and all of them are checked. An
                 ' empty group stays unchecked.
@@ -402,7 +402,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         viewsEditor.LoadDraftById(settings.Kind,
                                   settings.Views,
                                   ProjectionViewsEditorControl.EffectiveElementChoices(settings, loadedChoices),
-                                  If(sourceUpdating OrElse session.Freshness <> ProjectionDrawingSessionFreshness.Fresh,
+                                  If(sourceUpdating OrElse session.Freshness <> AssociationFreshness.Current,
                                      Nothing,
                                      session.SourceCapture.Frame),
                                   settings.ScaleDenominator,

@@ -10,6 +10,13 @@ End Interface
 ''' the host's latest one.
 ''' </summary>
 Friend Interface IProjectionAnnotationCanvasHost
+    ReadOnly Property PickStage As ProjectionElementPickStage
+    ReadOnly Property SelectedAnnotationViewId As String
+    ReadOnly Property AnnotationViewSwitchVisible As Boolean
+    ReadOnly Property FirstProjectionPickCandidate As ProjectionPickCandidate
+    ReadOnly Property LeaderPickAnchor As ProjectionLeaderPickAnchor
+    Property CurrentAnnotationId As String
+    Event CanvasInvalidated As EventHandler
     Function CanActivateAnnotationView(viewId As String) As Boolean
     Function TryActivateAnnotationView(viewId As String) As Boolean
     ''' <summary>

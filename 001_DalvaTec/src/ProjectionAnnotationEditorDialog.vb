@@ -204,6 +204,8 @@ Partial Friend NotInheritable Class ProjectionAnnotationEditorDialog
         End Get
     End Property
 
+    Friend Event CanvasInvalidated As EventHandler Implements IProjectionAnnotationCanvasHost.CanvasInvalidated
+
     Friend ReadOnly Property PickStage() As ProjectionElementPickStage _
         Implements IProjectionAnnotationCanvasHost.PickStage
         Get
@@ -803,6 +805,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationEditorDialog
     Private Sub PropertiesCanvasInvalidated(sender As Object, e As EventArgs)
         preview.Invalidate()
         UpdateAnnotationPaletteState()
+        RaiseEvent CanvasInvalidated(Me, EventArgs.Empty)
     End Sub
 
     Private Sub PropertiesProjectionPickCancelled(sender As Object, e As EventArgs)

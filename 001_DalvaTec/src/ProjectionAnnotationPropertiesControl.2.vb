@@ -188,19 +188,19 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
 
 #Region "Palette and canvas projection"
 
-    Friend ReadOnly Property PickStage As ProjectionElementPickStage
+    Friend ReadOnly Property PickStage As ProjectionElementPickStage Implements IProjectionAnnotationCanvasHost.PickStage
         Get
             Return workspace.PickStage
         End Get
     End Property
 
-    Friend ReadOnly Property SelectedAnnotationViewId As String
+    Friend ReadOnly Property SelectedAnnotationViewId As String Implements IProjectionAnnotationCanvasHost.SelectedAnnotationViewId
         Get
             Return SelectedPaletteViewId
         End Get
     End Property
 
-    Friend ReadOnly Property AnnotationViewSwitchVisible As Boolean
+    Friend ReadOnly Property AnnotationViewSwitchVisible As Boolean Implements IProjectionAnnotationCanvasHost.AnnotationViewSwitchVisible
         Get
             ' The view switch is hidden during drags, repicks, unapplied input and free-text
             ' placement, because each of these is tied to the current view.
@@ -298,19 +298,19 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         Return TryActivateAnnotationView(viewId)
     End Function
 
-    Friend ReadOnly Property FirstProjectionPickCandidate As DalvaTec.DrawingCore.ProjectionPickCandidate
+    Friend ReadOnly Property FirstProjectionPickCandidate As DalvaTec.DrawingCore.ProjectionPickCandidate Implements IProjectionAnnotationCanvasHost.FirstProjectionPickCandidate
         Get
             Return workspace.FirstProjectionPickCandidate
         End Get
     End Property
 
-    Friend ReadOnly Property LeaderPickAnchor As ProjectionLeaderPickAnchor
+    Friend ReadOnly Property LeaderPickAnchor As ProjectionLeaderPickAnchor Implements IProjectionAnnotationCanvasHost.LeaderPickAnchor
         Get
             Return workspace.LeaderPickAnchor
         End Get
     End Property
 
-    Friend Property CurrentAnnotationId As String
+    Friend Property CurrentAnnotationId As String Implements IProjectionAnnotationCanvasHost.CurrentAnnotationId
         Get
             Return workspace.CurrentAnnotationId
         End Get

@@ -395,7 +395,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
     Friend Function ProjectionPickCaption(candidate As ProjectionPickCandidate) As String _
         Implements IProjectionAnnotationCanvasHost.ProjectionPickCaption
         If candidate Is Nothing Then Throw New ArgumentNullException(NameOf(candidate))
-        Dim choice = workspace.Basis.Choices.FirstOrDefault(Function(item) item.Matches(candidate.Reference))
+        Dim choice = workspace.Basis.Choices.FirstOrDefault(Function(item) item.MatchesReference(candidate.Reference))
         Dim caption As String
         ' Plan geometry always shows its logical kind, even when a basis choice matches.
         If candidate.Reference.Representation = SourceRepresentation.PlanGeometry Then

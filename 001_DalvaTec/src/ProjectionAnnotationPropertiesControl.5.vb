@@ -249,7 +249,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         For Each item In workspace.Basis.Settings.Views
             ' Facade sheets offer only top views. All other views on such a sheet are left out of
             ' the view list.
-            If workspace.Basis.Settings.Kind = SheetKind.FacadeSheet AndAlso item.View <> ProjectionKind.Top Then Continue For
+            If workspace.Basis.Settings.Kind = ProjectionDrawingKind.BridgePlan AndAlso item.View <> ProjectionKind.Top Then Continue For
             ' Canonical views get occurrence 0. Each non-canonical view is numbered 1, 2, … per
             ' projection kind, in settings order. For example, a canonical top view followed by
             ' two extra top views gives 0, 1, 2.
@@ -363,7 +363,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         Dim context = activeExistingRepick
         If Not acceptingExistingRepick OrElse
            context Is Nothing OrElse
-           workspace.PickStage <> ProjectionPickStage.None OrElse
+           workspace.PickStage <> ProjectionElementPickStage.None OrElse
            Not String.Equals(workspace.CurrentAnnotationId, context.AnnotationId, StringComparison.Ordinal) OrElse
            Not ExistingRepickMatchesCurrentDraft(context) Then
             Return False
@@ -465,7 +465,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
                                                 originalKeys As EditorInputKey,
                                                 ByRef restoredKeys As EditorInputKey)
         If Not context.DimensionTerminal.HasValue Then Return
-        If context.DimensionTerminal.Value = LinearDimensionTerminal.First Then
+        If context.DimensionTerminal.Value = ProjectionDimensionTerminal.First Then
             If dimensionValue.SecondWitness Is Nothing Then
                 RestoreDimensionSemanticInput(secondReferenceInput, snapshot.SecondReference, EditorInputKey.SecondReference, originalKeys, restoredKeys)
                 RestoreDimensionSemanticInput(secondExtremumInput, snapshot.SecondExtremum, EditorInputKey.SecondExtremum, originalKeys, restoredKeys)

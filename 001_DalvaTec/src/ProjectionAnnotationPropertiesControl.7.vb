@@ -20,7 +20,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         Dim selectedTextTarget = selectedText IsNot Nothing
         Dim selectedExistingAnnotation = selectedDimensionTarget OrElse selectedLeaderTarget OrElse selectedLevelTarget OrElse selectedTextTarget
         Dim creationModeActive = creationMode
-        Dim pickingActive = workspace.PickStage <> ProjectionAnnotationPickStage.None
+        Dim pickingActive = workspace.PickStage <> ProjectionElementPickStage.None
         ' kindInput indices 0..3 map to the four creation kinds. Index 1 also drives the leader
         ' anchor buttons.
         Dim kindCanBePickedByReferences = creationModeActive AndAlso kindInput.SelectedIndex = 0
@@ -240,7 +240,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
 
     Private Sub RestorePickControlsIfWorkspaceCancelled()
         ' Controls are restored only once the workspace has left every pick stage.
-        If workspace.PickStage = ProjectionAnnotationPickStage.None Then RestoreProjectionPickControls()
+        If workspace.PickStage = ProjectionElementPickStage.None Then RestoreProjectionPickControls()
     End Sub
 
     Private Sub RestoreProjectionPickControls()

@@ -418,7 +418,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
     ''' </summary>
     Private Sub ValidateView(view As DalvaTec.DrawingCore.ProjectionKind)
         Dim kind = Basis.Settings.Kind
-        If kind = DalvaTec.DrawingCore.ProjectionDrawingKind.Plan AndAlso
+        If kind = DalvaTec.DrawingCore.ProjectionDrawingKind.BridgePlan AndAlso
            view <> DalvaTec.DrawingCore.ProjectionKind.Top Then
             Throw New ArgumentException(
                 "Для плана доступен только вид сверху.",

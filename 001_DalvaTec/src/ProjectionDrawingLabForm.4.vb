@@ -39,7 +39,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         If Not reopenViaPalette Then
             ' A projection pick in progress, or pending input the control refuses to replace,
             ' blocks the command without opening anything.
-            If annotationProperties.PickStage <> ProjectionAnnotationPickStage.Inactive OrElse
+            If annotationProperties.PickStage <> ProjectionElementPickStage.None OrElse
                Not annotationProperties.TryAllowPaletteCommandStateReplacement(command) Then
                 UpdateAnnotationPaletteState()
                 Return False
@@ -216,7 +216,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
             automaticDimensionsEnabled = session.Annotations.ShowAutomaticDimensions
         End If
 
-        For Each command In [Enum].GetValues(GetType(ProjectionAnnotationPaletteCommand)) _
+        For Each command As ProjectionAnnotationPaletteCommand In [Enum].GetValues(GetType(ProjectionAnnotationPaletteCommand)) _
         .Cast(Of ProjectionAnnotationPaletteCommand)()
             Dim enabled As Boolean
             If command = ProjectionAnnotationPaletteCommand.SelectTool Then

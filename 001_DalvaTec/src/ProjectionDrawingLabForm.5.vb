@@ -408,8 +408,8 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
                                   String.Equals(retainedView.ViewId, SheetViewIdentity.CanonicalId(retainedView.View), StringComparison.Ordinal),
                                   retainedView.PaperOffset,
                                   New PaperPoint2(0R, 0R))
-                           Dim retainedHiddenMode As ProjectionHiddenMode = retainedView.HiddenMode
-                           Dim retainedHatch As ProjectionSectionHatchStyle = retainedView.SectionHatch
+                           Dim retainedHiddenMode As ProjectionHiddenLineMode = retainedView.HiddenMode
+                           Dim retainedHatch As SupportHatchSettings = retainedView.SectionHatch
                            Dim retainedScaleOverride As Double? = retainedView.ScaleDenominatorOverride
                            Dim retainedLinkedToFront As Boolean = retainedView.LinkedToFront
                            Dim retainedSectionDesignation As String = retainedView.SectionDesignation

@@ -69,7 +69,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         If session Is Nothing Then
             Return New ProjectionBeamRowAvailability(Array.Empty(Of Integer)(), "Сначала примените выбор моделей.")
         End If
-        If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Fresh Then
+        If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Current Then
             Return New ProjectionBeamRowAvailability(Array.Empty(Of Integer)(), "Источник изменён. Сначала обновите лист.")
         End If
         If pendingSelection Then
@@ -210,7 +210,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         Try
             If session Is Nothing _
                 Then Throw New InvalidOperationException("Сначала примените выбор.")
-            If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Fresh _
+            If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Current _
                 Then Throw New InvalidOperationException("Источник изменён. Сначала обновите лист.")
             If pendingSelection Then Throw New InvalidOperationException("Сначала примените ожидающие изменения выбора.")
             Dim revision = sourceRevision
@@ -294,7 +294,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         Try
             If session Is Nothing _
                 Then Throw New InvalidOperationException("Сначала примените выбор.")
-            If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Fresh _
+            If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Current _
                 Then Throw New InvalidOperationException("Источник изменён. Сначала обновите лист.")
             If pendingSelection Then Throw New InvalidOperationException("Сначала примените ожидающие изменения выбора.")
             Dim revision = sourceRevision
@@ -363,7 +363,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
                 Then Throw New InvalidOperationException("Сначала примените ожидающие изменения выбора.")
             If pendingSettings _
                 Then Throw New InvalidOperationException("Сначала примените изменения видов или листа.")
-            If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Fresh _
+            If sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Current _
                 Then Throw New InvalidOperationException("Источник изменён. Сначала обновите лист.")
             Dim revision = sourceRevision
             Dim settings = DrawingCore.ProjectionViewLinkPolicy.CreateDragPlanById(
@@ -405,7 +405,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         ElseIf pendingSettings Then
             e.Cancel = True
             SetStatus("Сначала примените изменения видов или листа.", True)
-        ElseIf sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Fresh Then
+        ElseIf sourceUpdating OrElse session.Freshness <> DrawingCore.AssociationFreshness.Current Then
             e.Cancel = True
             SetStatus("Источник изменён. Сначала обновите лист.", True)
         End If

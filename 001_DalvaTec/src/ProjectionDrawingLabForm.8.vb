@@ -301,7 +301,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         ' While input is pending or a pick is in progress, Delete is consumed without deleting
         ' anything.
         If annotationProperties.HasPendingAnnotationInput OrElse
-           annotationProperties.PickStage <> DrawingCore.ProjectionAnnotationPickStage.None Then Return True
+           annotationProperties.PickStage <> ProjectionElementPickStage.None Then Return True
         Try
             annotationCanvas.CancelActiveAnnotationDrag()
             annotationProperties.DeleteAnnotation(selectedId)
@@ -434,7 +434,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
             Throw New InvalidOperationException("Лист ещё не сформирован.")
         End If
         If sourceUpdating OrElse pendingSelection OrElse pendingSettings OrElse
-           session.Freshness <> DrawingCore.ProjectionDrawingFreshness.Fresh OrElse
+           session.Freshness <> DrawingCore.AssociationFreshness.Current OrElse
            Not result.IsIntact(session, result.RenderSpec) Then
             Throw New InvalidOperationException(
                 "Перед редактированием аннотаций обновите и примените лист.")
@@ -459,7 +459,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
            Not ReferenceEquals(session, basis.Session) OrElse
            Not ReferenceEquals(result, basis.Result) OrElse
            sourceRevision <> basis.SourceRevision OrElse
-           session.Freshness <> DrawingCore.ProjectionDrawingFreshness.Fresh OrElse
+           session.Freshness <> DrawingCore.AssociationFreshness.Current OrElse
            result.IsDisposed OrElse
            Not result.IsIntact(session, basis.RenderSpec) OrElse
            Not AnnotationDefinitionMatches(basis) Then

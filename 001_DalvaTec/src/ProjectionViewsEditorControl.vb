@@ -449,7 +449,7 @@ Friend NotInheritable Class ProjectionViewsEditorControl
             Next
 
             ' Plan drawings open on the top view and all others on the front view.
-            activeViewIdValue = If(kind = ProjectionDrawingKind.PlanOrthographic, "top", "front")
+            activeViewIdValue = If(kind = ProjectionDrawingKind.BridgePlan, "top", "front")
             RebuildViewSelector()
             SelectComboViewId(activeViewIdValue)
             ' Availability is refreshed before LoadActiveView because the mode list built there
@@ -2414,7 +2414,7 @@ Friend NotInheritable Class ProjectionViewsEditorControl
         End If
 
         Dim view = draft(activeViewIdValue)
-        Dim canToggleActive = drawingKind <> ProjectionDrawingKind.PlanOrthographic OrElse
+        Dim canToggleActive = drawingKind <> ProjectionDrawingKind.BridgePlan OrElse
                               view.View = ProjectionKind.Top
         enabledValue.Enabled = canToggleActive
         linkedToFrontValue.Enabled = view.Enabled AndAlso

@@ -615,7 +615,7 @@ Friend NotInheritable Class SupportDrawingSourceAdapter
         RaiseEvent UpdateFinished(Me, EventArgs.Empty)
     End Sub
 
-    Public Sub Dispose()
+    Public Sub Dispose() Implements IDisposable.Dispose
         ' Repeated calls do nothing.
         If disposedValue Then Return
         disposedValue = True

@@ -153,7 +153,7 @@ Friend NotInheritable Class BridgeConeDetailPageValidator
             hasAnyGeometry = True
         Next
 
-        For Each text In page.TextPaths
+        For Each text As SheetGlyphPath In page.TextPaths
             If text Is Nothing OrElse text.Path Is Nothing Then
                 Throw New InvalidDataException("Текст листа содержит некорректный контур.")
             End If

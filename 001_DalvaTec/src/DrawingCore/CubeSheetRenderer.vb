@@ -79,7 +79,7 @@ Namespace DrawingCore
                     New PaperPoint2(point.X, point.Y)).ToArray(),
                     polygon.DimensionId))
                 Next
-                For Each text In source.TextPaths
+                For Each text As SheetGlyphPath In source.TextPaths
                     Dim clonedPath As GraphicsPath = Nothing
                     Try
                         clonedPath = CType(text.Path.Clone(), GraphicsPath)
@@ -2485,7 +2485,7 @@ Namespace DrawingCore
             ' Setting the flag first makes the overlay draws refuse this renderer. A second call
             ' finds the cache empty.
             disposedValue = True
-            For Each resources In _fontCache.Values
+            For Each resources As FontResources In _fontCache.Values
                 resources.Dispose()
             Next
             _fontCache.Clear()

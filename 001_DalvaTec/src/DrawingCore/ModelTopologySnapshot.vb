@@ -45,9 +45,9 @@ Public NotInheritable Class ModelTopologySnapshot
         Dim interiorEdgeList As New List(Of ModelTopologyEdge)()
         For Each edge In interiorEdges
             If edge Is Nothing Then Throw New ArgumentException("Коллекция содержит пустое внутреннее ребро топологии.", NameOf(interiorEdges))
-            ' Interior edges must carry exactly ModelBRepEdgeFlags.None; any flag makes the whole
+            ' Interior edges must carry exactly ModelTopologyEdgeFlags.None; any flag makes the whole
             ' snapshot invalid.
-            If edge.Flags <> ModelBRepEdgeFlags.[None] Then
+            If edge.Flags <> ModelTopologyEdgeFlags.[None] Then
                 Throw New ArgumentException("Внутреннее ребро грани не может содержать флаги BRep.", NameOf(interiorEdges))
             End If
             interiorEdgeList.Add(edge)

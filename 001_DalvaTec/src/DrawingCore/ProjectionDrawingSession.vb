@@ -420,7 +420,7 @@ Public NotInheritable Class ProjectionDrawingSession
     Private Function AvailableViews() As IEnumerable(Of ProjectionKind)
         ' WallPlan drawings only offer the top view. Views of other kinds are left out of the id
         ' map used for annotation resolution.
-        If Kind = ProjectionDrawingKind.WallPlan Then Return New ProjectionKind() {ProjectionKind.Top}
+        If Kind = ProjectionDrawingKind.BridgePlan Then Return New ProjectionKind() {ProjectionKind.Top}
         Return New ProjectionKind() {ProjectionKind.Front, ProjectionKind.Top, ProjectionKind.Left}
     End Function
 

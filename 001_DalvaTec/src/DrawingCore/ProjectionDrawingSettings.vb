@@ -413,7 +413,7 @@ Any(Function(item) item.View <> ProjectionKind.Left OrElse
         ' The remaining checks need only Any, so they read the unsorted list.
         If Not normalized.Any(Function(item) item.Enabled) Then Throw New ArgumentException("Должен быть включен хотя бы один вид.", parameterName)
         ' On a RingShellPlan, front and left views may exist but must be disabled.
-        If kind = ProjectionDrawingKind.RingShellPlan AndAlso normalized.Any(Function(item) item.Enabled AndAlso item.View <> ProjectionKind.Top) Then
+        If kind = ProjectionDrawingKind.BridgePlan AndAlso normalized.Any(Function(item) item.Enabled AndAlso item.View <> ProjectionKind.Top) Then
             Throw New ArgumentException("Для плана моста доступен только вид сверху.", parameterName)
         End If
         If kind <> ProjectionDrawingKind.ElementOrthographic AndAlso

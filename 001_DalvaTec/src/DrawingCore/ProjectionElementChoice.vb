@@ -18,5 +18,9 @@ Public NotInheritable Class ProjectionElementChoice
     Public ReadOnly Property GroupKey As String
     Public ReadOnly Property GroupCaption As String
     Public ReadOnly Property Caption As String
+
+    Friend Function MatchesReference(reference As SourceElementReference) As Boolean
+        Return ProjectionDrawingSettings.StableReferenceEquals(Me.Reference, reference)
+    End Function
 End Class
 End Namespace

@@ -90,7 +90,7 @@ Friend NotInheritable Class ProjectionPresentationState
         ' Outside Plan nothing is hidden, so any available axis counts as visible.
         Dim hasVisibleFallbackAxisInk =
             (availableAxisBridge OrElse availableAxisPillar)
-        If kind = ProjectionDrawingKind.Plan Then
+        If kind = ProjectionDrawingKind.BridgePlan Then
             visibleModelItems = selectedModels.Where(Function(item) _
                 Not hiddenKeys.Contains(ProjectionPlanCategoryClassifier.ModelCategoryKey(item.Reference)))
             ' A feature is hidden if any one of its keys is hidden. A feature with no keys always
@@ -146,7 +146,7 @@ Friend NotInheritable Class ProjectionPresentationState
     ''' </summary>
     Friend ReadOnly Property IsIntentionallyAllHidden As Boolean
         Get
-            Return Me.Kind = ProjectionDrawingKind.Plan AndAlso Me.HasSelectedSourceInk AndAlso
+            Return Me.Kind = ProjectionDrawingKind.BridgePlan AndAlso Me.HasSelectedSourceInk AndAlso
                    Not Me.HasVisibleSourceInk
         End Get
     End Property
@@ -158,7 +158,7 @@ Friend NotInheritable Class ProjectionPresentationState
         If String.IsNullOrWhiteSpace(categoryKey) Then
             Throw New ArgumentException("Ключ категории не задан.", NameOf(categoryKey))
         End If
-        Return Me.Kind <> ProjectionDrawingKind.Plan OrElse Not Me.hiddenCategoryKeysValue.Contains(categoryKey)
+        Return Me.Kind <> ProjectionDrawingKind.BridgePlan OrElse Not Me.hiddenCategoryKeysValue.Contains(categoryKey)
     End Function
 End Class
 End Namespace

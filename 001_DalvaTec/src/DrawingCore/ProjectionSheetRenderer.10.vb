@@ -285,7 +285,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
 
     Private Function AddPlanAnnotations(document As SheetDocument, capture As SourceCapture, settings As ProjectionDrawingSettings, layout As ProjectionLayout, qualityNotes As List(Of String), renderedAxisKeys As ISet(Of String), fallbackAxes As IReadOnlyList(Of ProjectionFallbackAxisGeometry), captionContext As PlanCaptionPlacementContext, constrainCaptionPlacement As Boolean, ByRef captionPlacementFailed As Boolean) As Double
         Dim options As ProjectionPlanAnnotationOptions = settings.PlanAnnotationOptions
-        Dim annotations As BridgePlanAnnotationModel = capture.BridgePlanAnnotations
+        Dim annotations As BridgePlanAnnotationSnapshot = capture.BridgePlanAnnotations
         Dim styles As IReadOnlyDictionary(Of String, ProjectionPlanCategoryStyle) = CreatePlanStyleLookup(settings)
         Dim enabledGroups As New List(Of BridgePlanAnnotationGroup)()
         If options.ShowBridgeAxis Then enabledGroups.Add(BridgePlanAnnotationGroup.BridgeAxis)

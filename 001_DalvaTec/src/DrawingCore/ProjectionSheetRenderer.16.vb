@@ -331,7 +331,7 @@ Namespace DrawingCore
             ' which is raised to 24.
             Dim spacing = Math.Max(24.0, settings.Style.HorizontalDimensionOffsetMm + settings.Style.DimensionTextHeightMm + settings.Style.TextGapMm * 2.0)
 
-            If settings.Kind = ProjectionDrawingKind.SectionElevation Then
+            If settings.Kind = ProjectionDrawingKind.BridgePlan Then
                 layout.TopOrigin = settings.Origin
             ElseIf UsesPlanAndSectionsLayout(settings) Then
                 SetPlanAndSectionsOrigins(layout, settings, bounds, viewGeometry, showAutomaticDimensions, renderSpec)

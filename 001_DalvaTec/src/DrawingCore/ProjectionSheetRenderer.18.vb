@@ -87,7 +87,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' once per annotation glyph. Each unordered pair of views is compared once.
         Dim contentViewBounds = viewBounds.ToArray()
         For first = 0 To contentViewBounds.Length - 1
-            For second = first + 1 To contentViewBounds.Length - 1
+            For second As Integer = first + 1 To contentViewBounds.Length - 1
                 If contentViewBounds(first).Bounds.IntersectsWith(contentViewBounds(second).Bounds) Then
                     AddWarning(document, $"Виды «{ProjectionName(contentViewBounds(first).ViewKind)}» и «{ProjectionName(contentViewBounds(second).ViewKind)}» перекрываются.")
                 End If
@@ -139,7 +139,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
 
         For first = 0 To document.TextPaths.Count - 1
             If Not IsCollisionCheckedGlyph(document.TextPaths(first)) Then Continue For
-            For second = first + 1 To document.TextPaths.Count - 1
+            For second As Integer = first + 1 To document.TextPaths.Count - 1
                 If Not IsCollisionCheckedGlyph(document.TextPaths(second)) Then Continue For
                 If document.TextPaths(first).Bounds.IntersectsWith(document.TextPaths(second).Bounds) Then _
                     AddWarning(document, $"Надписи «{document.TextPaths(first).Text}» и «{document.TextPaths(second).Text}» перекрываются.")

@@ -297,7 +297,7 @@ Namespace DrawingCore
             Next
             ' Text is added as ink only, not geometry. The clone gives the catalog its own path,
             ' separate from the one held by the text.
-            For Each text In source.TextPaths
+            For Each text As SheetGlyphPath In source.TextPaths
                 If Not IsPileDimensionInk(text.DimensionId) Then _
                     AddObstaclePath(result, DirectCast(text.Path.Clone(), GraphicsPath), False)
             Next

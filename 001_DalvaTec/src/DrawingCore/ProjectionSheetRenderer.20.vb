@@ -639,7 +639,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' List sheets get only the two overall plan dimensions from the top view. Other kinds get
         ' the part dimensions below.
         If showAutomaticDimensions AndAlso
-           settings.Kind = ProjectionDrawing.ProjectionDrawingKind.List AndAlso
+           settings.Kind = ProjectionDrawingKind.BridgePlan AndAlso
            ViewRendersNormal(settings, ProjectionKind.Top) AndAlso
            layout.TopHasBounds Then
 
@@ -692,7 +692,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                     AutomaticDimensionOffset(automaticOffsets, "gabarit-plan-y"))
             End If
         ElseIf showAutomaticDimensions AndAlso
-               settings.Kind <> ProjectionDrawing.ProjectionDrawingKind.List Then
+               settings.Kind <> ProjectionDrawingKind.BridgePlan Then
             If ViewRendersNormal(settings, ProjectionKind.Front) AndAlso
                layout.FrontHasBounds Then
                 Dim horizontalMinimum As Double

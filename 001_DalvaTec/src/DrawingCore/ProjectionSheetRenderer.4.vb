@@ -303,7 +303,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         If disposedValue OrElse result Is Nothing OrElse
                 result.IsDisposed OrElse session Is Nothing OrElse
                 renderSpec Is Nothing OrElse
-                session.Freshness <> ProjectionDrawingStateFreshness.Current OrElse
+                session.Freshness <> AssociationFreshness.Current OrElse
                 Not ReferenceEquals(session.SourceCapture, result.SourceCapture) OrElse
                 Not result.Settings.SemanticallyEquals(session.CaptureSettings()) OrElse
                 Not result.Annotations.SemanticallyEquals(session.Annotations) OrElse
@@ -394,7 +394,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                                     String.Equals(item.Reference.LogicalKind, "modelSiteMonolitBeams", StringComparison.Ordinal))
                            End Function)
             If view.View = ProjectionKind.Top AndAlso
-                    ((settings.Kind = ProjectionDrawingKind.ElementPlan AndAlso
+                    ((settings.Kind = ProjectionDrawingKind.BridgePlan AndAlso
                       (projectionPlanGeometry.Features.Count > 0 OrElse
                        HasRequestedVisibleFallbackAxes(
                            capture,
@@ -443,7 +443,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                 ' Stroke outset stays zero except for the top view of an element plan that had no
                 ' plan features or fallback axes.
                 Dim explicitStrokeOutsetMm As Double = 0.0
-                If settings.Kind = ProjectionDrawingKind.ElementPlan AndAlso
+                If settings.Kind = ProjectionDrawingKind.BridgePlan AndAlso
                         view.View = ProjectionKind.Top Then
                     explicitStrokeOutsetMm = CalculateExplicitStrokeOutsetMm(
                         capture,

@@ -394,7 +394,7 @@ Namespace DrawingCore
             ' Category styles apply only to Top views, and only for plan-location sheets or views
             ' with a plan composition.
             Dim useSourceTopPlanCategories = view = ProjectionKind.Top AndAlso
-                (settings.Kind = ProjectionDrawingKind.PlanLocation OrElse
+                (settings.Kind = ProjectionDrawingKind.BridgePlan OrElse
                  geometry.PlanComposition IsNot Nothing)
             Dim topCategoryStyles As IReadOnlyDictionary(Of String, ProjectionPlanCategoryStyle) = Nothing
             Dim hlrCategoryStyleKeys As IReadOnlyDictionary(Of String, String) = Nothing

@@ -173,7 +173,7 @@ Public NotInheritable Class SectionSheetRenderer
                 Throw New InvalidOperationException("Экспорт SVG отменён: " & String.Join(" ", sheet.Warnings))
             End If
 
-            Dim svg = New Text.StringBuilder()
+            Dim svg = New System.Text.StringBuilder()
             svg.AppendLine("<?xml version=""1.0"" encoding=""utf-8""?>")
             ' The viewBox matches the physical size, so one user unit equals one paper millimetre.
             svg.AppendLine("<svg xmlns=""http://www.w3.org/2000/svg"" width=""320mm"" height=""200mm"" viewBox=""0 0 320 200"">")
@@ -196,7 +196,7 @@ Public NotInheritable Class SectionSheetRenderer
             svg.AppendLine("  </g>")
             svg.AppendLine("</svg>")
             ' UTF-8 without a byte order mark, matching the encoding declared in the XML prolog.
-            IO.File.WriteAllText(path, svg.ToString(), New Text.UTF8Encoding(False))
+            IO.File.WriteAllText(path, svg.ToString(), New System.Text.UTF8Encoding(False))
         End Using
     End Sub
 
@@ -302,7 +302,7 @@ Public NotInheritable Class SectionSheetRenderer
     ''' Defaults are the beyond-plane style. Only CutSurface and ShownUncut override them, so any
     ''' other role is exported as beyond-plane.
     ''' </summary>
-    Private Shared Sub AppendSvgRegion(ByVal builder As Text.StringBuilder, ByVal region As SectionSheetRegion, ByVal style As CubeDrawingStyle)
+    Private Shared Sub AppendSvgRegion(ByVal builder As System.Text.StringBuilder, ByVal region As SectionSheetRegion, ByVal style As CubeDrawingStyle)
         Dim fill = "none"
         Dim stroke = "#5d6d85"
         Dim strokeWidth = style.ThinLineWidthMm
@@ -336,7 +336,7 @@ Public NotInheritable Class SectionSheetRenderer
         End If
     End Sub
 
-    Private Shared Sub AppendSvgLegend(ByVal builder As Text.StringBuilder, ByVal style As CubeDrawingStyle)
+    Private Shared Sub AppendSvgLegend(ByVal builder As System.Text.StringBuilder, ByVal style As CubeDrawingStyle)
         builder.Append("    <rect x=""252"" y=""128"" width=""8"" height=""5"" fill=""#dbe8ff"" stroke=""#2563eb"" stroke-width=""").Append(Number(style.VisibleLineWidthMm)).AppendLine("""/>")
         AppendSvgHatch(builder, New RectangleF(252.0F, 128.0F, 8.0F, 5.0F), style)
         builder.Append("    <rect x=""252"" y=""110"" width=""8"" height=""5"" fill=""none"" stroke=""#5d6d85"" stroke-width=""").Append(Number(style.ThinLineWidthMm)).AppendLine("""/>")
@@ -352,7 +352,7 @@ Public NotInheritable Class SectionSheetRenderer
         End Using
     End Sub
 
-    Private Shared Sub AppendSvgHatch(ByVal builder As Text.StringBuilder, ByVal bounds As RectangleF, ByVal style As CubeDrawingStyle)
+    Private Shared Sub AppendSvgHatch(ByVal builder As System.Text.StringBuilder, ByVal bounds As RectangleF, ByVal style As CubeDrawingStyle)
         For Each segment In CreateHatchLines(bounds)
             builder.Append("    <path d=""M ").Append(Number(segment.A.X)).Append(" ").Append(Number(segment.A.Y)).
                 Append(" L ").Append(Number(segment.B.X)).Append(" ").Append(Number(segment.B.Y)).
@@ -429,7 +429,7 @@ Public NotInheritable Class SectionSheetRenderer
     ''' </summary>
     Private Shared Function ToSvgPathData(ByVal path As Drawing2D.GraphicsPath) As String
         Dim data = path.PathData
-        Dim result = New Text.StringBuilder()
+        Dim result = New System.Text.StringBuilder()
         Dim index = 0
 
         While index < data.Points.Length

@@ -186,7 +186,7 @@ Namespace DrawingCore
         ''' is reset too, so no stale value stays behind the cleared flag.
         ''' </summary>
         Friend Sub ClearViewInteractionBounds()
-            For Each layout In layoutEntriesInOrder
+            For Each layout As LayoutEntry In layoutEntriesInOrder
                 layout.HasInteractionBounds = False
                 layout.InteractionBounds = System.Drawing.RectangleF.Empty
             Next
@@ -708,7 +708,7 @@ Namespace DrawingCore
         ''' </summary>
         Private Iterator Function ExactPairs(Of TValue)(
             kind As LayoutValueKind) As IEnumerable(Of KeyValuePair(Of String, TValue))
-            For Each layout In layoutEntriesInOrder
+            For Each layout As LayoutEntry In layoutEntriesInOrder
                 If EntryHasValue(layout, kind) Then
                     Yield New KeyValuePair(Of String, TValue)(layout.ViewId, EntryValue(Of TValue)(layout, kind))
                 End If
@@ -723,7 +723,7 @@ Namespace DrawingCore
         ''' </summary>
         Private Iterator Function CanonicalPairs(Of TValue)(
             kind As LayoutValueKind) As IEnumerable(Of KeyValuePair(Of ProjectionKind, TValue))
-            For Each layout In layoutEntriesInOrder
+            For Each layout As LayoutEntry In layoutEntriesInOrder
                 Dim viewId As String = Nothing
                 If TryCanonicalId(layout.View, viewId) AndAlso
                     String.Equals(layout.ViewId, viewId, StringComparison.Ordinal) AndAlso

@@ -436,7 +436,7 @@ Public NotInheritable Class SourceElementSnapshot
                                              bucket) Then
                         Continue For
                     End If
-                    For Each reference In bucket
+                    For Each reference As TopologyVertexReference In bucket
                         Dim dx = point.X - reference.Point.X
                         Dim dy = point.Y - reference.Point.Y
                         Dim dz = point.Z - reference.Point.Z

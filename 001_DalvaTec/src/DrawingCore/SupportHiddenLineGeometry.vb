@@ -1089,7 +1089,7 @@ Namespace DrawingCore
             End If
 
             For first = 0 To adjacency.Faces.Count - 2
-                For second = first + 1 To adjacency.Faces.Count - 1
+                For second As Integer = first + 1 To adjacency.Faces.Count - 1
                     If Not AreCoplanar(adjacency.Faces(first), adjacency.Faces(second)) Then
                         Return True
                     End If

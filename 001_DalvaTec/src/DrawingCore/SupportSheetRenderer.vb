@@ -263,7 +263,7 @@ Public NotInheritable Class SupportSheetRenderer
         End If
 
         ' Публикация допускается только согласованному текущему листу.
-        If study.Freshness <> DrawingArrangementFreshness.Current OrElse
+        If study.Freshness <> AssociationFreshness.Current OrElse
            Not ReferenceEquals(study.Document.LastKnownCapture, result.SourceCapture) OrElse
            Not result.Settings.SemanticallyEquals(study.CaptureSettings()) OrElse
            Not result.Document.IsValid OrElse

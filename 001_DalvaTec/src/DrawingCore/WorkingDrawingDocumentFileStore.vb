@@ -299,7 +299,7 @@ Public NotInheritable Class WorkingDrawingDocumentFileStore
         Return result
     End Function
 
-    Private Shared Function CreateAnnotationsElement(document As ProjectionAnnotationDocument) As XElement
+    Friend Shared Function CreateAnnotationsElement(document As ProjectionAnnotationDocument) As XElement
         Dim bindings = New XElement("Bindings")
         For Each binding In document.Bindings
             Dim reference = binding.Reference

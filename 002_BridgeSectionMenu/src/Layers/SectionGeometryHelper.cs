@@ -1,4 +1,4 @@
-using SectionModel;
+using static BridgeSectionMenu.Layers.SectionModel;
 using System;
 using System.Collections.Generic;
 using System.Diagnostics;
@@ -81,7 +81,11 @@ namespace BridgeSectionMenu.Layers
                     {
                         for (int eleNum = 0; eleNum < ShellsForIntersecting.Count; eleNum++)
                         {
-                            var shell = ShellsForIntersecting[eleNum];
+                            // The shell lies in the element's own frame; a copy of it is placed in the
+                            // drawing by the entity's matrix, where the cutters are.
+                            var shell = new Topomatic.Cad.Foundation.Brep.Shell();
+                            Tools.Copy(ShellsForIntersecting[eleNum], shell);
+                            Tools.Multmatrix(entity.Matrix, shell);
                             var element = referenceList[eleNum];
 
                             // The cut face extends 1 unit beyond the entity's depth bounds so it

@@ -18,7 +18,7 @@ namespace BridgeSectionMenu.Layers
     /// Holds the cutting line, the entities to cut, the two surfaces and a per-model contour cache
     /// keyed by ObjectID.
     /// </summary>
-    public class SectionModel
+    public partial class SectionModel
     {
         private IEnumerable<DwgModel3DElement> m_ManualEntities = null;
         private DwgLine m_SectionLine = null;

@@ -1,5 +1,5 @@
 using BridgeSectionMenu.Messaging;
-using SectionModel;
+using static BridgeSectionMenu.Layers.SectionModel;
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -109,7 +109,7 @@ namespace BridgeSectionMenu.Layers
 
         public override IEnumerable<IGrip> GetObjectGrips(object obj)
         {
-            yield break;
+            if (obj is SectionContourInfo contour) yield return new MyGrip(_layer, contour);
         }
 
         public override void GetObjectsByFrame(FrameSelectType mode, RectangleD rect, Predicate<object> match, Action<object> action)

@@ -2,7 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using BridgeSectionMenu.Controls;
-using BridgeSectionMenu.DwgModels;
+using BridgeSectionMenu.Layers;
 using BridgeSectionMenu.Messaging;
 using Topomatic.ApplicationPlatform;
 using Topomatic.Cad.View;

@@ -1,0 +1,1 @@
+Public Delegate Function BridgeConeDesignPreviewBuilder(parameters As BridgeConeDesignParameters) As List(Of BridgeConeDesignGeometryResult)

@@ -1,0 +1,1 @@
+Public Delegate Function BridgeConeRoadTransitionTerrainSamplerFactory(parameters As BridgeConeDesignParameters, cone As BridgeConeEndDesignParameters) As BridgeConeTerrainSampler

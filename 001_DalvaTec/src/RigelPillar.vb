@@ -1,0 +1,17 @@
+''' <summary>
+''' Cross-beam of an intermediate support (ригель), stored as the KeyParameter of the axisRigel
+''' record. Number is the sub-support it belongs to.
+''' </summary>
+<Serializable()>
+Public Class RigelPillar
+    Inherits PillarElement
+
+    Public Property Width As Double
+    ''' <summary>Offset of the rigel from the support axis, metres.</summary>
+    Public Property AxisOffset As Double
+    Public Property BeamFrom As Integer
+    Public Property BeamTo As Integer
+    Public Property BeamRows As List(Of Integer)
+    Public Property OffsetLeftRack As Double
+    Public Property OffsetRightRack As Double
+End Class

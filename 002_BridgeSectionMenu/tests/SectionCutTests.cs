@@ -1,0 +1,78 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using BridgeSectionMenu.Layers;
+using BridgeSectionMenuVer;
+using Topomatic.Cad.Foundation;
+using Topomatic.Sfc;
+using Xunit;
+
+namespace BridgeSectionMenu.Tests
+{
+    /// <summary>
+    /// The cut of a placed model by the section line and the section of a surface.
+    /// </summary>
+    public class SectionCutTests
+    {
+        private static Polyline3D Polyline(params double[] xy)
+        {
+            var polyline = new Polyline3D();
+            for (int i = 0; i + 1 < xy.Length; i += 2)
+                polyline.Add(new BugleVector3D(new Vector2D(xy[i], xy[i + 1]), 0.0f));
+            return polyline;
+        }
+
+        /// <summary>
+        /// The box stands at x = 30 on a line whose first leg (5 long) lies before it; turned a
+        /// quarter, its 4 by 2 plan shows 2 wide instead of 4.
+        /// </summary>
+        [Theory]
+        [InlineData(0.0, 4.0)]
+        [InlineData(Math.PI / 2, 2.0)]
+        public void ModelIsCutWhereItsEntityPlacesIt(double rotation, double width)
+        {
+            var model = TestHost.Box(new Vector3D(30, 7, 50), 2, 1, 3, rotation);
+            var contours = SectionGeometryHelper.CreateSection(model, Polyline(-5, 7, 0, 7, 60, 7), out _);
+            var e = TestHost.Extents(Assert.Single(contours));
+            Assert.Equal(35 - width / 2, e[0], 3);
+            Assert.Equal(50, e[1], 3);
+            Assert.Equal(35 + width / 2, e[2], 3);
+            Assert.Equal(53, e[3], 3);
+        }
+
+        [Fact]
+        public void LinePastTheModelGivesNoContourAndAOnePointLineNoSection()
+        {
+            var model = TestHost.Box(new Vector3D(30, 7, 50), 2, 1, 3);
+            Assert.Empty(SectionGeometryHelper.CreateSection(model, Polyline(0, 20, 60, 20), out _));
+            Assert.Null(SectionGeometryHelper.CreateSection(model, Polyline(0, 7), out _));
+        }
+
+        /// <summary>
+        /// A plane rising 0.1 per unit of x from z = 100 at x = 0; the line enters it 10 units
+        /// after its start, so the profile is shifted to begin at 0 and the pivot keeps the entry.
+        /// </summary>
+        [Fact]
+        public void SurfaceProfileStartsAtZeroWhereTheLineEntersTheSurface()
+        {
+            var surface = Surface.FromPoints(new[] { new Vector3D(0, -10, 100), new Vector3D(50, -10, 105), new Vector3D(50, 10, 105), new Vector3D(0, 10, 100) });
+            var contours = SurfaceSectionHelper.CreateSection(surface, new List<Vector2D> { new Vector2D(-10, 0), new Vector2D(30, 0) }, out var pivot);
+            var profile = Assert.Single(contours);
+            Assert.Equal(0, profile.First().X, 4);
+            Assert.Equal(100, profile.First().Y, 4);
+            Assert.Equal(30, profile.Last().X, 4);
+            Assert.Equal(103, profile.Last().Y, 4);
+            Assert.Equal(10, pivot.X, 6);
+            Assert.Equal(100, pivot.Y, 6);
+        }
+
+        [Fact]
+        public void SurfaceProfileWithoutSurfaceOrWithAOnePointLineIsEmpty()
+        {
+            var surface = TestHost.Flat(100);
+            Assert.Empty(SurfaceSectionHelper.CreateSection(null, new List<Vector2D> { new Vector2D(0, 0), new Vector2D(10, 0) }, out var pivot));
+            Assert.Equal(Vector2D.Empty, pivot);
+            Assert.Empty(SurfaceSectionHelper.CreateSection(surface, new List<Vector2D> { new Vector2D(0, 0) }, out _));
+        }
+    }
+}

@@ -1,0 +1,37 @@
+// Stand-in of the CAD host's document windows for project models: the plan window and one window per opened model.
+using System.Linq;
+using Topomatic.ApplicationPlatform;
+
+namespace HostRunner
+{
+    internal static class ModelWindows
+    {
+        /// <summary>The plan window (UID Consts.PlanWindow) showing the whole project.</summary>
+        public static DocumentWindow OpenPlan(Project project)
+        {
+            var window = (DocumentWindow)project.AddDocumentWindow(Consts.PlanWindow, "План", false);
+            window.CloseButton = false;
+            var frame = window.AddCadViewFrame(Consts.ModelFrame, "План");
+            frame.CadView.AddLayer(new PlanLayer(ProjectLoader.Current));
+            frame.CadView.SolveLimits(true);
+            return window;
+        }
+
+        /// <summary>"activate": a frame showing the model alone.</summary>
+        public static bool Fill(ProjectModel model, DocumentWindow window)
+        {
+            var loaded = ProjectLoader.Current;
+            var item = loaded?.Items.FirstOrDefault(i => ReferenceEquals(i.Model, model));
+            if (item == null && model.Model is Topomatic.Dwg.Drawing drawing)
+            {
+                item = new LoadedItem { Model = model, Drawing = drawing };
+                loaded?.Items.Add(item);
+            }
+            if (item == null) return false;
+            var frame = window.AddCadViewFrame(Consts.ModelFrame, model.Name);
+            frame.CadView.AddLayer(new PlanLayer(loaded, i => ReferenceEquals(i, item)));
+            frame.CadView.SolveLimits(true);
+            return true;
+        }
+    }
+}
