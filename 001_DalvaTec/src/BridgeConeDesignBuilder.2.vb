@@ -147,7 +147,7 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
         ' One query session is created and reused by every call of the returned sampler.
         Dim session As New BridgeConeTerrainQuerySession(terrainSurface)
         ' Local x and y are mapped to world at z 0 before the ground query.
-        Return New BridgeConeTerrainSampler(Function(x, y) session.FindGroundZ(frame.WorldPoint(x, y, 0R), 0R))
+        Return New BridgeConeTerrainSampler(Function(x As Double, y As Double, ByRef z As Double) session.TryGetElevation(frame.ToWorld(x, y, 0R).Pos, z))
     End Function
 
     Friend Shared Function BuildConeTerrainGeometry(parameters As BridgeConeDesignParameters, cone As BridgeConeEndDesignParameters, frame As BridgeConeWorldFrame, terrainSurface As Surface, attachment As BridgeConeNasadkaAttachment, boundary As BridgeConeDesignCrestBoundary, crestElevationSampler As BridgeConeTerrainSampler) As BridgeConeDesignGeometryResult
@@ -162,24 +162,23 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
             If(terrainSurface Is Nothing, Nothing, New BridgeConeTerrainQuerySession(terrainSurface))
         Dim terrainSampler As BridgeConeTerrainSampler =
             If(terrainSession Is Nothing, Nothing,
-               New BridgeConeTerrainSampler(Function(x, y) terrainSession.FindGroundZ(frame.WorldPoint(x, y, 0R), 0R)))
+               New BridgeConeTerrainSampler(Function(x As Double, y As Double, ByRef z As Double) terrainSession.TryGetElevation(frame.ToWorld(x, y, 0R).Pos, z)))
 
         Dim profileSampler As BridgeConeTerrainProfileSampler = Nothing
         If cone.GroundMode = BridgeConeDesignGroundMode.TerrainSurface Then
             Dim session As BridgeConeTerrainQuerySession = terrainSession
-            profileSampler = Function(xStart, yStart, xEnd, yEnd, localHeights)
-                                 Return session.SampleProfileGroundZ(frame.WorldPoint(xStart, yStart, 0R),
-                                                                     frame.WorldPoint(xEnd, yEnd, 0R),
-                                                                     frame.LocalDirectionToWorld(-1R, 0R, 0R),
-                                                                     localHeights,
-                                                                     "ЦМР для строгого режима конуса")
+            profileSampler = Function(xStart, yStart, directionX, directionY, maximumLength)
+                                 Return BridgeConeTerrainSurfaceAdapter.CreateProfile(terrainSurface,
+                                                                     frame.ToWorld(xStart, yStart, 0R).Pos,
+                                                                     frame.ToWorld(xStart + directionX * maximumLength, yStart + directionY * maximumLength, 0R).Pos,
+                                                                     maximumLength)
                              End Function
         End If
 
         ' Geometry is built from the candidate the fallback supplies, not from cone directly. The
         ' boundary and samplers are shared across attempts.
         Return BridgeConeTerrainFallback.Run(cone,
-            Function(candidate) BridgeConeDesignGeometry.Create(parameters, candidate, boundary, crestElevationSampler, terrainSampler, profileSampler))
+            Function(candidate) BuildLocalGeometry(parameters, candidate, attachment, terrainSampler, profileSampler, boundary, crestElevationSampler))
     End Function
 
     ''' <summary>
@@ -288,7 +287,7 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
         ' Every subject shell may meet every obstacle shell, so their product measures the work.
         Dim subjectShellCount As Long = subjects.Sum(Function(item) CLng(item.Shells.Count))
         Dim obstacleShells As List(Of Topomatic.Cad.Foundation.Brep.Shell) =
-            obstacles.Select(Function(item) item.SourceShell).ToList()
+            obstacles.Select(Function(item) item.Shell).ToList()
         ' Long keeps the product from overflowing. The limit caps subject-shell by obstacle pairs;
         ' for example, 200 shells times 5001 obstacles gives 1,000,200 and throws before any
         ' boolean work starts.
@@ -306,7 +305,7 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
             Dim netVolume As Double = 0R
             For Each originalShell In subject.Shells
                 Dim subtracted As BridgeConeSolidSubtractionResult =
-                    BridgeConeSolidSubtraction.Apply(originalShell, obstacleShells.Where(Function(item) BridgeConeSolidSubtraction.HaveAabbContact(originalShell, item)).ToList())
+                    BridgeConeSolidSubtraction.Apply(originalShell, obstacleShells.Where(Function(item) BridgeConeSolidSubtraction.HasPositiveBoundsOverlap(originalShell, item)).ToList())
                 grossVolume += subtracted.GrossVolume
                 netVolume += subtracted.NetVolume
                 If subtracted.RemainingShell IsNot Nothing Then
@@ -353,10 +352,10 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
         ' bottom corners. (0) is safe because CreateGridShells always returns one shell.
         If mode = BridgeConeToeTerrainConformanceMode.ExactTinFacets Then
             shells = facets.Select(Function(facet) CreateGridShells(New List(Of List(Of BridgeConeDesignPoint)) From {
-                                                                   New List(Of BridgeConeDesignPoint) From {facet.TopA, facet.TopB, facet.TopC, facet.TopD}
+                                                                   New List(Of BridgeConeDesignPoint) From {facet.TopTriangle(0), facet.TopTriangle(1)}, New List(Of BridgeConeDesignPoint) From {facet.TopTriangle(2), facet.TopTriangle(2)}
                                                                },
                                                                New List(Of List(Of BridgeConeDesignPoint)) From {
-                                                                   New List(Of BridgeConeDesignPoint) From {facet.BottomA, facet.BottomB, facet.BottomC, facet.BottomD}
+                                                                   New List(Of BridgeConeDesignPoint) From {facet.BottomTriangle(0), facet.BottomTriangle(1)}, New List(Of BridgeConeDesignPoint) From {facet.BottomTriangle(2), facet.BottomTriangle(2)}
                                                                },
                                                                name)(0)).ToList()
         Else

@@ -26,7 +26,8 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
                     "Не удалось построить базовую геометрию для редактора сопряжения.")
             End If
 
-            Dim roadTransitionPreview As New BridgeConeStandardRoadTransitionPreviewBuilder(context.StandardRoadTransitionCalculator)
+            Dim previewSource As New RoadTransitionPreviewBuilder With {.Cone = currentStandardCone, .ConeIndex = coneIndex, .Owner = Me}
+            Dim roadTransitionPreview As New BridgeConeStandardRoadTransitionPreviewBuilder(AddressOf previewSource.Build)
             Dim terrainSampler As BridgeConeTerrainSampler = Nothing
             If context.RoadTransitionTerrainSamplerFactory IsNot Nothing Then
                 ' Without a factory the sampler stays Nothing and the editor gets no terrain.
@@ -132,7 +133,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
             If baseResults.Count <> 1 Then Throw New InvalidOperationException("Не удалось подготовить базовую геометрию выбранного типового конуса.")
             ' The stair preview rebuilds its candidate through this callback, so each preview
             ' reflects the current editor text.
-            Dim stairPreviewBuilder As New BridgeConeStairPreviewBuilder(AddressOf Me.CreateStandardPreviewCandidate)
+            Dim stairPreviewBuilder As New BridgeConeStairPreviewBuilder(Function(draft) context.PreviewBuilder.Invoke(CreateStandardPreviewCandidate(coneIndex).WithDraftStairs(coneIndex, draft))(0).StairGeometries.FirstOrDefault())
             Dim selectedCone = standardCandidate.Cones(coneIndex)
             ' The designer gets JSON copies of the working stairs, so its edits reach working only
             ' on OK or Retry.

@@ -183,7 +183,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
             ' Each stair preview rebuilds from the single-cone, stairless clone with the draft
             ' stairs put back on the selected cone. Other cones and the existing stairs never
             ' enter the stair preview.
-            Dim stairPreviewBuilder As New BridgeConeStairPreviewBuilder(Function(draftParameters) context.PreviewBuilder(stairParameters.WithDraftStairs(selectedConeIndex, draftParameters)))
+            Dim stairPreviewBuilder As New BridgeConeStairPreviewBuilder(Function(draftParameters) context.PreviewBuilder(stairParameters.WithDraftStairs(selectedConeIndex, draftParameters))(0).StairGeometries.FirstOrDefault())
             ' The stair designer gets the live cone from working, not the clone, so it sees the
             ' cone's current stairs. The flag passed is the inverse of IsStandalone.
             Using stairDialog As New BridgeConeStairDesignerDialog(working.Cones(currentConeIndex), baseResults(0), Not context.IsStandalone, stairPreviewBuilder)

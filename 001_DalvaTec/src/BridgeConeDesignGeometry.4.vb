@@ -108,7 +108,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         If Not [Enum].IsDefined(GetType(BridgeConeStandardPatchKind), descriptor.Kind) Then
             Throw New InvalidDataException("Тип участка типового конуса недопустим.")
         End If
-        If descriptor.Kind = BridgeConeStandardPatchKind.IncomingTier Then
+        If descriptor.Kind = BridgeConeStandardPatchKind.Slope Then
             If descriptor.TierIndex < 0 OrElse descriptor.TierIndex >= calculation.Tiers.Count Then
                 Throw New InvalidDataException("Номер яруса участка типового конуса недопустим.")
             End If
@@ -120,8 +120,8 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     Private Shared Function StandardPatchValue(row As StandardBoundaryRow,
                                    descriptor As BridgeConeStandardPatchDescriptor,
                                    calculation As BridgeConeStandardCalculationResult) As BridgeConeDesignPoint
-        Dim incomingKind = If(descriptor.Kind = BridgeConeStandardPatchKind.IncomingTier,
-                              StandardIncomingPatchKind.IncomingTier,
+        Dim incomingKind = If(descriptor.Kind = BridgeConeStandardPatchKind.Slope,
+                              StandardIncomingPatchKind.Slope,
                               StandardIncomingPatchKind.HorizontalWedge)
         ' Math.Max maps the −1 index of a horizontal wedge to 0 for the column position, and the
         ' unmodified index is passed as well.

@@ -370,12 +370,12 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         For tier As Integer = 0 To calculation.Tiers.Count - 3
             StandardAttachedPopulateReachedBreakline(result.TierBreaklines, builtRows,
                                                      Function(row As StandardAttachedBuiltRow) _
-                                                        If(row.UpperInnerReachedCount > tier,
-                                                           New Nullable(Of BridgeConeDesignPoint)(row.UpperInner(tier)),
+                                                        If(row.TierOuterReached(tier),
+                                                           New Nullable(Of BridgeConeDesignPoint)(row.TierOuters(tier)),
                                                            New Nullable(Of BridgeConeDesignPoint)()),
                                                      Function(row As StandardAttachedBuiltRow) _
                                                         StandardAttachedContainsInternalPoint(row.Points,
-                                                                                              row.UpperInner(tier)))
+                                                                                              row.TierOuters(tier)))
         Next
         StandardAttachedPopulateReachedBreakline(result.BermBreaklines, builtRows,
                                                  Function(row As StandardAttachedBuiltRow) _

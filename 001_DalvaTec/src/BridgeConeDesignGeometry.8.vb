@@ -245,7 +245,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     Private Shared Sub ValidateProtectionLayers(cone As BridgeConeEndDesignParameters)
         If cone.ProtectionLayers Is Nothing Then Throw New InvalidDataException("Слои укрепления отсутствуют.")
         Dim ids As New HashSet(Of String)(StringComparer.Ordinal)
-        For Each layer In cone.ProtectionLayers
+        For Each layer As BridgeConeProtectionLayerParameters In cone.ProtectionLayers
             ' The same message covers a missing layer, a blank or duplicate id, and a blank
             ' material.
             If layer Is Nothing OrElse String.IsNullOrWhiteSpace(layer.Id) OrElse Not ids.Add(layer.Id) OrElse String.IsNullOrWhiteSpace(layer.Material) Then Throw New InvalidDataException("Материал слоя укрепления не задан.")

@@ -182,7 +182,10 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
             ' flat sampler at GroundElevation instead.
             If parameters.GroundMode =
                 BridgeConeDesignGroundMode.ConstantElevation Then
-                transitionTerrain = New BridgeConeTerrainSampler(parameters.GroundElevation)
+                transitionTerrain = New BridgeConeTerrainSampler(Function(x As Double, y As Double, ByRef z As Double) As Boolean
+                                                                        z = parameters.GroundElevation
+                                                                        Return True
+                                                                    End Function)
             End If
             result.RoadTransition = BridgeConeRoadTransitionGeometry.Build(
                 CreateStandardRoadTransitionRequest(

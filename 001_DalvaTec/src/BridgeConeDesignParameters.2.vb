@@ -373,6 +373,15 @@ Public NotInheritable Class BridgeConeDesignParameters
     End Function
 
     ''' <summary>
+    ''' A copy whose cone at coneIndex carries only the draft stair; this instance stays unchanged.
+    ''' </summary>
+    Friend Function WithDraftStairs(coneIndex As Integer, draft As BridgeConeStairDesignParameters) As BridgeConeDesignParameters
+        Dim result = Clone(Me)
+        result.Cones(coneIndex).Stairs = New List(Of BridgeConeStairDesignParameters) From {draft}
+        Return result
+    End Function
+
+    ''' <summary>
     ''' Friend so that only this assembly parses payloads. Json.NET rejects a Nothing payload and
     ''' throws on malformed JSON. The literal payload "null" returns Nothing.
     ''' </summary>

@@ -164,7 +164,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
     ''' </summary>
     Private Shared Function ClosedSolidFace(solid As BridgeConeStairSolidGeometry, face() As Integer) As List(Of BridgeConeDesignPoint)
         Dim result As List(Of BridgeConeDesignPoint) =
-            face.Select(Function(index) solid.Points(index)).ToList()
+            face.Select(Function(index) solid.Vertices(index)).ToList()
 
         If result.Count > 0 Then
             result.Add(result(0))

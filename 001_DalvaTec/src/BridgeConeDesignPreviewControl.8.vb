@@ -131,7 +131,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
             If handle IsNot Nothing Then
                 ' A hit on a handle takes priority over a flight hit. Handles other than
                 ' NodeLanding give no menu and do not fall back to the flight underneath.
-                If handle.Kind <> BridgeConeStairProfileHandleKind.NodeLanding Then
+                If handle.Kind <> BridgeConeStairProfileHandleKind.LandingChain Then
                     Return False
                 End If
 
@@ -156,7 +156,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
             AddStairProfileContextCommand("BridgeConeStairInsertNodeMenuItem",
                                           "Вставить узел",
                                           "Разделить выбранный марш в указанной точке.",
-                                          Sub() RaiseEvent SectionInsertNodeRequested(flightHit.SourceSegmentId,
+                                          Sub() RaiseEvent SectionInsertNodeRequested(flightHit.FlightId,
                                                                                        flightHit.Station,
                                                                                        flightHit.Elevation))
         End If
@@ -198,13 +198,13 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
             AddStairProfileContextCommand("BridgeConeStairInsertLandingBeforeMenuItem",
                                           "Вставить площадку перед узлом",
                                           "Укоротить предыдущий марш и вставить площадку.",
-                                          Sub() RaiseEvent SectionInsertLandingRequested(nodeId))
+                                          Sub() RaiseEvent SectionInsertLandingRequested(nodeId, BridgeConeStairLandingInsertionSide.Before))
         End If
         If nextSegmentOk Then
             AddStairProfileContextCommand("BridgeConeStairInsertLandingAfterMenuItem",
                                           "Вставить площадку после узла",
                                           "Укоротить следующий марш и вставить площадку.",
-                                          Sub() RaiseEvent SectionInsertLandingRequested(nodeId))
+                                          Sub() RaiseEvent SectionInsertLandingRequested(nodeId, BridgeConeStairLandingInsertionSide.After))
         End If
     End Sub
 

@@ -254,7 +254,7 @@ Friend NotInheritable Class BridgeConeSolidSubtraction
         End If
     End Sub
 
-    Private Shared Function HasPositiveBoundsOverlap(
+    Friend Shared Function HasPositiveBoundsOverlap(
                                                         ByVal first As Shell,
                                                         ByVal second As Shell) As Boolean
 

@@ -318,7 +318,7 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
                 Throw New InvalidDataException("Выберите площадку проектного профиля.")
             End If
             Dim compiledSegment = geometry.DesignedCompiledProfile.Segments.FirstOrDefault(
-                Function(item) String.Equals(item.SegmentId, selectedSegmentId, StringComparison.Ordinal))
+                Function(item) String.Equals(item.Id, selectedSegmentId, StringComparison.Ordinal))
             If compiledSegment Is Nothing Then
                 Throw New InvalidDataException("Расчётная длина площадки недоступна.")
             End If

@@ -303,7 +303,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
             BridgeConeStairDesignedSupportGeometry.Resolve(
                 result, resolvedProfile, compiledProfile, coneGeometry).Where(
                 Function(item) String.Equals(
-                    item.Support.Id, supportId, StringComparison.Ordinal)).ToList()
+                    item.Source.Id, supportId, StringComparison.Ordinal)).ToList()
         ' The resolved record is matched on the same ordinal id and must be unique too.
         If records.Count <> 1 Then
             Throw New InvalidDataException(
@@ -336,7 +336,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         ' fit.
         If fittedSupports.Count <> 1 OrElse
            fittedSupports(0).ContactStatus <>
-               BridgeConeStairDesignedSupportContactStatus.Contact OrElse
+               BridgeConeStairDesignedSupportContactStatus.PositiveAreaContact OrElse
            fittedSupports(0).ContactArea <= 0.0R OrElse
            fittedSupports(0).MaximumPenetration > 0.00000001R Then
             Throw New InvalidDataException(
@@ -478,7 +478,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
                     .Thickness = segment.Thickness
                 }
                 Dim slope As Double = segment.Height
-                Dim terrain As New BridgeConeTerrainSampler(Nothing)
+                Dim terrain As BridgeConeTerrainSampler = Nothing
                 For stepIndex As Integer = 0 To segment.StepCount - 1
                     Dim treadStart As Double = start.Station + stepIndex * segment.TreadDepth
                     Dim treadEnd As Double = treadStart + segment.TreadDepth
@@ -544,7 +544,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
                     .Mark = segment.Mark,
                     .Thickness = segment.Thickness
                 }
-                Dim terrain As New BridgeConeTerrainSampler(Nothing)
+                Dim terrain As BridgeConeTerrainSampler = Nothing
                 Dim footprint As List(Of BridgeConeDesignPoint) =
                     RectangleFootprint(
                         profile.Anchor, profile.DirectionX, profile.DirectionY,

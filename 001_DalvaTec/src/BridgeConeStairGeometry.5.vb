@@ -64,7 +64,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
             .StartDistance = 0.0,
             .EndDistance = profile.RunLength
         }
-        Dim terrainSampler As New BridgeConeTerrainSampler(Nothing)
+        Dim terrainSampler As BridgeConeTerrainSampler = Nothing
 
         For stepIndex As Integer = 0 To stepCount - 1
             Dim startRun = stepIndex * treadDepth

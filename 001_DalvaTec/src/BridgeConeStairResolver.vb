@@ -113,7 +113,7 @@ Friend NotInheritable Class BridgeConeStairResolver
             ' ElevationAboveConeFoot branch below reads it through .Value.
             coneFoot = footHit
 
-            If profile.EndMode = BridgeConeStairEndMode.ConeFoot Then
+            If profile.EndMode = BridgeConeStairEndMode.AutoConeFoot Then
                 runLength = coneFootDistance
                 ' In ConeFoot mode, the design grid must cover the whole run without a gap.
                 ' Near the anchor it may start later only by the crest-to-collar allowance.
@@ -293,7 +293,7 @@ Friend NotInheritable Class BridgeConeStairResolver
             ' A rise above the foot needs the crest map and daylight, which only a crest
             ' anchor provides.
             If profile.AnchorMode <> BridgeConeStairAnchorMode.FinishedCrest OrElse
-               profile.EndElevationMode <> BridgeConeStairEndElevationMode.HeightAboveDesignSurface Then
+               profile.EndElevationMode <> BridgeConeStairEndElevationMode.GroundPlusClearance Then
                 Throw New InvalidDataException(
                     "Окончание выше подошвы доступно только для начала на бровке и отметки от поверхности.")
             End If

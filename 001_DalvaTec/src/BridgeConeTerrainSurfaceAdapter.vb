@@ -158,7 +158,7 @@ Friend NotInheritable Class BridgeConeTerrainSurfaceAdapter
                     ' gap, an earlier one an overlap.
                     If firstInFragment Then
                         If Not ProfileValuesCompatible(worldDistance, previousWorldDistance) Then
-                            SetProfileDiagnostic(profile, If(worldDistance > previousWorldDistance, BridgeConeTerrainProfileDiagnosticKind.IntermediateGap, BridgeConeTerrainProfileDiagnosticKind.OverlappingDiscontinuity), "Фрагменты профиля ЦМР не образуют непрерывный префикс.")
+                            SetProfileDiagnostic(profile, If(worldDistance > previousWorldDistance, BridgeConeTerrainProfileDiagnosticKind.DisconnectedGap, BridgeConeTerrainProfileDiagnosticKind.InvalidNativeData), "Фрагменты профиля ЦМР не образуют непрерывный префикс.")
                             Return profile
                         End If
                         If Not ProfileValuesCompatible(elevation, previousElevation) Then

@@ -744,7 +744,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
                 indices(1) = indices(2)
                 indices(2) = swap
             End If
-            AddTriangle(mesh, indices(0), indices(1), indices(2), If(isEnd, BridgeCustomBeamTriangleKind.EndCap, BridgeCustomBeamTriangleKind.StartCap), surfacePatchIdentity)
+            AddTriangle(mesh, indices(0), indices(1), indices(2), If(isEnd, BridgeCustomBeamTriangleKind.CapEnd, BridgeCustomBeamTriangleKind.CapStart), surfacePatchIdentity)
         Next
     End Sub
 

@@ -169,7 +169,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
             ' This flag is true only for a beam-supported zone with no leveling layer. It is the
             ' one case where an empty footprint is tolerated, both in the beam check and in the
             ' support-surface check.
-            Dim beamLevelingSource As Boolean = zone.Support = BridgeDeckLayerSupport.Beams AndAlso Not hasLeveling
+            Dim beamLevelingSource As Boolean = zone.Support = BridgeDeckLayerSupport.BeamTop AndAlso Not hasLeveling
             Dim allLayersAreLeveling As Boolean = zone.Layers.All(Function(layer) layer.IsLeveling)
             ' In beam-top geometry, the stations are not trimmed to the zone range, and the
             ' all-leveling flag is always passed as False.
@@ -182,7 +182,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 Dim beamLevelingGeometry As List(Of BeamTopTriangle) = triangles
                 footprintTriangles = triangles
                 clippedSupportSurface = supportSurface
-                If zone.Support = BridgeDeckLayerSupport.Beams Then
+                If zone.Support = BridgeDeckLayerSupport.BeamTop Then
                     triangles = ClipToBeamLateralEnvelope(
                         triangles,
                         alignment,
@@ -207,7 +207,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 ' Leveling geometry is clipped to the deck contour only, never to a slab skew
                 ' contour.
                 levelingGeometry = ClipSuperstructureTriangles(levelingGeometry, deck.ClipContour, Nothing)
-                If zone.Support = BridgeDeckLayerSupport.Beams Then
+                If zone.Support = BridgeDeckLayerSupport.BeamTop Then
                     clippedSupportSurface = ExtendSupportToZoneSurface(alignment, supportSurface, levelingGeometry, zone.Name)
                 Else
                     clippedSupportSurface = ClipSupportToZoneSurface(supportSurface, levelingGeometry, zone.Name, True)
@@ -251,7 +251,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
             For Each layer As BridgeDeckLayer In zone.Layers
                 Dim layerGeometry As List(Of BeamTopTriangle) = If(layer.IsLeveling, footprintTriangles, triangles)
                 Dim moved As List(Of BeamTopTriangle) = OffsetTriangles(layerGeometry, -layerTopDepth)
-                If zone.Support = BridgeDeckLayerSupport.Beams Then
+                If zone.Support = BridgeDeckLayerSupport.BeamTop Then
                     ValidateBeamTopLayerSlabClearance(zone, layer, moved, If(layer.IsLeveling, clippedSupportSurface, supportSurface), parameters, slabTrianglesById)
                 End If
                 Dim model As DwgModel3DElement

@@ -606,7 +606,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         End If
 
         ' Profile break stations matter only when elevations come from the design profile.
-        If parameters.ElevationSource = BridgeDeckElevationSource.DesignProfile Then
+        If parameters.ElevationSource = BridgeDeckElevationSource.LongitudinalProfile Then
             For Each transition As Transition In alignment.Transitions
                 Dim profile As ProjectProfile = transition.RedProfile
                 If profile IsNot Nothing Then

@@ -22,7 +22,7 @@ Friend NotInheritable Class BridgeDeckPlanOwnerLookup
     ''' </summary>
     Friend Shared Function Available(ownerRawIds As IEnumerable(Of String)) As BridgeDeckPlanOwnerLookup
         Dim values As String() = ownerRawIds.ToArray()
-        Dim status = If(values.Length = 0, BridgeDeckPlanOwnerLookupKind.Unmapped, BridgeDeckPlanOwnerLookupKind.Available)
+        Dim status = If(values.Length = 0, BridgeDeckPlanOwnerLookupKind.KnownEmpty, BridgeDeckPlanOwnerLookupKind.Mapped)
         Return New BridgeDeckPlanOwnerLookup(status, values, Nothing)
     End Function
 

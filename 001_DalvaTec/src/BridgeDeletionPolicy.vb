@@ -128,7 +128,7 @@ Friend Module BridgeDeletionPolicy
             End If
             ' Returns on the first zone that has layers and rests on beams. A zone resting on
             ' beams with no layers does not block.
-            If zone.Layers.Count > 0 AndAlso zone.Support = BridgeDeckLayerSupport.Beam Then Return True
+            If zone.Layers.Count > 0 AndAlso zone.Support = BridgeDeckLayerSupport.BeamTop Then Return True
         Next
         Return False
     End Function

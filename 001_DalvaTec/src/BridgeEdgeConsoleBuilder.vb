@@ -127,7 +127,7 @@ Friend NotInheritable Class BridgeEdgeConsoleBuilder
         If String.IsNullOrEmpty(item.SeriesPresetId) Then Exit Sub
         Dim valid = False
         Dim match = Regex.Match(item.SeriesPresetId, "^УМК([0-9]+)\.([0-9]+)$")
-        If match.Success AndAlso item.ShapeMode = BridgeEdgeConsoleShapeMode.Rectangular Then
+        If match.Success AndAlso item.ShapeMode = BridgeEdgeConsoleShapeMode.Parametric Then
             Try
                 Dim preset = BridgeEdgeConsoleProfileFactory.CreateSeriesUmk(
                     Integer.Parse(match.Groups(2).Value) * 10, Integer.Parse(match.Groups(1).Value))

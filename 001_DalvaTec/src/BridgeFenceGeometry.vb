@@ -147,7 +147,7 @@ Public NotInheritable Class BridgeFenceGeometry
         If String.IsNullOrWhiteSpace(item.ProductModel) OrElse String.IsNullOrWhiteSpace(item.Manufacturer) OrElse String.IsNullOrWhiteSpace(item.TestProtocol) Then
             result.Add("ГОСТ Р 52289-2019, п. 8.1.1: укажите изделие, изготовителя и протокол испытаний; геометрия сама по себе не подтверждает соответствие.")
         End If
-        If item.WalkwayContext = BridgeFenceWalkwayContext.Without AndAlso item.Kind = BridgeFenceKind.Barrier Then
+        If item.WalkwayContext = BridgeFenceWalkwayContext.None AndAlso item.Kind = BridgeFenceKind.Barrier Then
             If item.ClaimedD.HasValue AndAlso Math.Abs(item.ClaimedD.Value) > 1.0 Then result.Add("ГОСТ Р 52289-2019, п. 8.1.14: без тротуара заявленное D должно быть не более 1,0 м.")
             If item.PlateEdgeToPost < 0.4 Then result.Add("ГОСТ Р 52289-2019, п. 8.1.14: расстояние от края плиты до тыльной грани стойки принято менее 0,4 м.")
         End If
@@ -583,7 +583,7 @@ Public NotInheritable Class BridgeFenceGeometry
     ''' </summary>
     Private Shared Sub AppendBarrierPost(mesh As BridgeCustomBeamMesh, frame As FenceFrame, supportDirection As Vector3D, centerSupport As Double, bottom As Double, top As Double, item As BridgeFenceElementParameters)
         Dim center As Vector3D = frame.Base + supportDirection * centerSupport
-        If item.PostSectionKind = BridgeFencePostSectionKind.Rectangle Then
+        If item.PostSectionKind = BridgeFencePostSectionKind.SolidRectangle Then
             ' bottom is −PostEmbedment, so the box reaches below the base point by the embedment.
             AppendBox(mesh, center + New Vector3D(0.0, 0.0, (bottom + top) / 2.0), frame.Tangent, frame.Outward, item.PostDepth, item.PostWidth, top - bottom)
             Return
@@ -689,7 +689,7 @@ Public NotInheritable Class BridgeFenceGeometry
             AppendTrapezoidPlate(fittingMesh, center + frame.Tangent * nearLateral + outward * nearCross - New Vector3D(0.0, 0.0, 0.0525), center + frame.Tangent * farLateral + outward * farCross - New Vector3D(0.0, 0.0, 0.0305), center + frame.Tangent * farLateral + outward * farCross + New Vector3D(0.0, 0.0, 0.0305), center + frame.Tangent * nearLateral + outward * nearCross + New Vector3D(0.0, 0.0, 0.0525), plateNormal, 0.003, BridgeCustomBeamTriangleKind.Outer)
             ' The two reflector films get different triangle kinds: Inner on the negative side,
             ' Outer on the positive side.
-            Dim reflectorKind As BridgeCustomBeamTriangleKind = If(side < 0, BridgeCustomBeamTriangleKind.Inner, BridgeCustomBeamTriangleKind.Outer)
+            Dim reflectorKind As BridgeCustomBeamTriangleKind = If(side < 0, BridgeCustomBeamTriangleKind.Hole, BridgeCustomBeamTriangleKind.Outer)
             Dim nearReflector As Double = lateral * 0.01
             Dim farReflector As Double = lateral * 0.077
             ' The film covers lateral 0.01–0.077 of the plate's 0.004–0.084 span. Parameters 0.075
@@ -737,7 +737,7 @@ Public NotInheritable Class BridgeFenceGeometry
             crossOffsets = postOffsets
         End If
         Dim centerHeights As New List(Of Double)()
-        If item.RailingStyle = BridgeFenceRailingStyle.Horizontal Then
+        If item.RailingStyle = BridgeFenceRailingStyle.HorizontalRails Then
             ' Example: RailingHeight 1.1, bar 0.05 and three rails give centres 0.025, 0.55 and
             ' 1.075. A single rail sits only at the top.
             For index = 1 To item.RailingRailCount
@@ -1391,7 +1391,7 @@ Public NotInheritable Class BridgeFenceGeometry
                 ' The horizontal style allows 1 to 20 rails.
                 If item.RailingHeight <= Tolerance OrElse item.RailingBarSize <= Tolerance OrElse item.RailingBarSize >= item.RailingHeight OrElse
                    (item.RailingStyle = BridgeFenceRailingStyle.VerticalBars AndAlso item.RailingBarSpacing <= Tolerance) OrElse
-                   (item.RailingStyle = BridgeFenceRailingStyle.Horizontal AndAlso (item.RailingRailCount < 1 OrElse item.RailingRailCount > 20)) Then
+                   (item.RailingStyle = BridgeFenceRailingStyle.HorizontalRails AndAlso (item.RailingRailCount < 1 OrElse item.RailingRailCount > 20)) Then
                     Throw New ArgumentException(caption & ": размеры перильного ограждения должны быть положительными и согласованными.")
                 End If
             End If
@@ -1423,13 +1423,13 @@ Public NotInheritable Class BridgeFenceGeometry
                 triangleEstimate += sections * railSegments * 2L
                 If item.SecondaryRailEnabled Then triangleEstimate += sections * railSegments * 2L
                 If item.RailingEnabled Then
-                    Dim rails As Integer = If(item.RailingStyle = BridgeFenceRailingStyle.Horizontal, item.RailingRailCount, 2)
+                    Dim rails As Integer = If(item.RailingStyle = BridgeFenceRailingStyle.HorizontalRails, item.RailingRailCount, 2)
                     ' A square rail has four sides of two triangles each, per rail and per
                     ' section.
                     triangleEstimate += railingPanels * 4L * rails * 2L
                 End If
             ElseIf item.Kind = BridgeFenceKind.Railing Then
-                Dim rails As Integer = If(item.RailingStyle = BridgeFenceRailingStyle.Horizontal, item.RailingRailCount, 2)
+                Dim rails As Integer = If(item.RailingStyle = BridgeFenceRailingStyle.HorizontalRails, item.RailingRailCount, 2)
                 triangleEstimate += railingPanels * 4L * rails * 2L
             Else
                 triangleEstimate += sections * Math.Max(3, EffectiveProfile(item).Count) * 2L

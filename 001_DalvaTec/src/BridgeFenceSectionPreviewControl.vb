@@ -55,7 +55,7 @@ Public NotInheritable Class BridgeFenceSectionPreviewControl
                 railingShift = HorizontalProfileRange(source, mainCenter).Item2 - offsetY + _item.ConsoleLength
             End If
             Dim heights As New List(Of Double)()
-            If _item.RailingStyle = BridgeFenceRailingStyle.HorizontalBars Then
+            If _item.RailingStyle = BridgeFenceRailingStyle.HorizontalRails Then
                 For i = 1 To _item.RailingRailCount
                     ' A single rail goes at the top. This case also avoids dividing by zero in the
                     ' spacing formula below. A count below 1 adds no bars.

@@ -213,7 +213,7 @@ Public NotInheritable Class BridgeModernDialogStyle
         Return footer
     End Function
 
-    Public Sub ConfigureButton(button As Button, primary As Boolean)
+    Public Sub ConfigureButton(button As Button, Optional primary As Boolean = False)
         button.FlatStyle = FlatStyle.Flat
         button.Cursor = Cursors.Hand
         ' Must be False, or the custom BackColor is ignored under visual styles.

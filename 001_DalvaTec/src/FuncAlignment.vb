@@ -7,8 +7,8 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>
-''' Finds alignments by name among the project's road models (.roadx) and traces them. The name
-''' of an alignment is its road model's file name, with or without the extension.
+''' Finds alignments by name among the project's models (road models .roadx, or alignments) and
+''' traces them.
 ''' </summary>
 Public NotInheritable Class FuncAlignment
 
@@ -21,23 +21,25 @@ Public NotInheritable Class FuncAlignment
 
     ''' <summary>Sets alignment to the named alignment; False (alignment untouched) when there is none.</summary>
     Public Shared Function getAlignmentByName(name As String, ByRef alignment As Alignment) As Boolean
-        Dim road As RoadModel = FindRoadModel(name)
-        If road Is Nothing OrElse road.Alignment Is Nothing Then Return False
-        alignment = road.Alignment
+        Dim found As Alignment = Nothing
+        Dim road As RoadModel = Nothing
+        If Not FindAlignment(name, found, road) Then Return False
+        alignment = found
         Return True
     End Function
 
     ''' <summary>The project (red) surface of the named alignment's road model, or Nothing.</summary>
     Public Shared Function getSurfaceToAlignment(name As String) As Topomatic.Sfc.Surface
-        Dim road As RoadModel = FindRoadModel(name)
-        If road Is Nothing Then Return Nothing
+        Dim found As Alignment = Nothing
+        Dim road As RoadModel = Nothing
+        If Not FindAlignment(name, found, road) OrElse road Is Nothing Then Return Nothing
         Return TryCast(road.Surface, Topomatic.Sfc.Surface)
     End Function
 
     ''' <summary>
-    ''' Plan polyline parallel to the alignment at the signed offset (positive to the left, as
-    ''' StaOffsetToPos takes it), sampled every metre from the start to the end station, ends
-    ''' included. Nothing when the alignment has no plan or the trace has fewer than two points.
+    ''' Plan polyline parallel to the alignment at the signed offset (as StaOffsetToPos takes it),
+    ''' sampled every metre from the start to the end station, ends included. Nothing when the
+    ''' alignment has no plan or the trace has fewer than two points.
     ''' </summary>
     Public Shared Function getPolylineOffsetByAlignment(alignment As Alignment, offset As Double) As DwgPolyline
         If alignment Is Nothing OrElse alignment.Plan Is Nothing OrElse alignment.Plan.CompoundLine Is Nothing Then Return Nothing
@@ -64,28 +66,42 @@ Public NotInheritable Class FuncAlignment
         Return result
     End Function
 
-    Private Shared Function FindRoadModel(name As String) As RoadModel
+    ''' <summary>
+    ''' Looks through the project's models holding a road model or an alignment. A model matches
+    ''' by its file name, with or without the extension, or by its alignment's name.
+    ''' </summary>
+    Private Shared Function FindAlignment(name As String, ByRef alignment As Alignment, ByRef road As RoadModel) As Boolean
         Dim value As String = If(name, String.Empty).Trim()
-        If value.Length = 0 Then Return Nothing
+        If value.Length = 0 Then Return False
         Dim fileName As String = Path.GetFileName(value)
-        Dim found As RoadModel = Nothing
+        Dim foundAlignment As Alignment = Nothing
+        Dim foundRoad As RoadModel = Nothing
         PluginCoreOps.FilterModels(
             Function(child As IProjectModel) As Boolean
-                If found IsNot Nothing OrElse child Is Nothing OrElse child.Uri Is Nothing Then Return False
-                Dim last As String = child.Uri.LastPathComponent
-                If Not String.Equals(Path.GetExtension(last), RoadExtension, StringComparison.OrdinalIgnoreCase) Then Return False
-                If Not String.Equals(last, fileName, StringComparison.OrdinalIgnoreCase) AndAlso
-                   Not String.Equals(Path.GetFileNameWithoutExtension(last), fileName, StringComparison.OrdinalIgnoreCase) Then Return False
+                If foundAlignment IsNot Nothing OrElse child Is Nothing OrElse child.Uri Is Nothing Then Return False
                 Try
-                    Dim road = TryCast(child.Model, RoadModel)
-                    If road Is Nothing Then road = PluginCoreOps.LockReadContainer(Of RoadModel)(child)
-                    found = road
+                    Dim last As String = child.Uri.LastPathComponent
+                    Dim candidateRoad = TryCast(child.Model, RoadModel)
+                    If candidateRoad Is Nothing AndAlso String.Equals(Path.GetExtension(last), RoadExtension, StringComparison.OrdinalIgnoreCase) Then
+                        candidateRoad = PluginCoreOps.LockReadContainer(Of RoadModel)(child)
+                    End If
+                    Dim candidate As Alignment = If(candidateRoad IsNot Nothing, candidateRoad.Alignment, TryCast(child.Model, Alignment))
+                    If candidate Is Nothing Then Return False
+                    If String.Equals(last, fileName, StringComparison.OrdinalIgnoreCase) OrElse
+                       String.Equals(Path.GetFileNameWithoutExtension(last), fileName, StringComparison.OrdinalIgnoreCase) OrElse
+                       String.Equals(candidate.Name, value, StringComparison.OrdinalIgnoreCase) Then
+                        foundAlignment = candidate
+                        foundRoad = candidateRoad
+                    End If
                 Catch ex As Exception
                     ' An unreadable model counts as absent.
                 End Try
                 Return False
             End Function)
-        Return found
+        If foundAlignment Is Nothing Then Return False
+        alignment = foundAlignment
+        road = foundRoad
+        Return True
     End Function
 
 End Class

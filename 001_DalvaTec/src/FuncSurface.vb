@@ -14,6 +14,7 @@ Imports Topomatic.Sfc
 Public NotInheritable Class FuncSurface
 
     Private Const TerrainExtension As String = ".dtm"
+    Private Const TerrainModelType As String = "dtm"
     Private Const QueryTolerance As Double = 0.000001
 
     Private Sub New()
@@ -152,11 +153,10 @@ Public NotInheritable Class FuncSurface
         Dim result As New List(Of BridgeConeRoadModelChoice)()
         For Each child In TerrainModels()
             Try
-                Dim terrain = ReadTerrain(child)
-                If terrain Is Nothing Then Continue For
+                If ReadSurface(child) Is Nothing Then Continue For
                 Dim reference As String = Nothing
-                If ownerModel IsNot Nothing AndAlso ownerModel.ModelFinder IsNot Nothing Then
-                    reference = ownerModel.ModelFinder.FindRelativePath(terrain)
+                If ownerModel IsNot Nothing AndAlso ownerModel.ModelFinder IsNot Nothing AndAlso child.Model IsNot Nothing Then
+                    reference = ownerModel.ModelFinder.FindRelativePath(child.Model)
                 End If
                 If String.IsNullOrWhiteSpace(reference) Then reference = child.Uri.LastPathComponent
                 If result.Any(Function(item) String.Equals(item.RelativePath, reference, StringComparison.OrdinalIgnoreCase)) Then Continue For
@@ -175,19 +175,21 @@ Public NotInheritable Class FuncSurface
             Dim last As String = child.Uri.LastPathComponent
             If String.Equals(last, fileName, StringComparison.OrdinalIgnoreCase) OrElse
                String.Equals(Path.GetFileNameWithoutExtension(last), fileName, StringComparison.OrdinalIgnoreCase) Then
-                Dim terrain = ReadTerrain(child)
-                If terrain IsNot Nothing AndAlso terrain.Surface IsNot Nothing Then Return terrain.Surface
+                Dim surface As Surface = ReadSurface(child)
+                If surface IsNot Nothing Then Return surface
             End If
         Next
         Return Nothing
     End Function
 
+    ''' <summary>Project models of terrain type or with the .dtm extension.</summary>
     Private Shared Function TerrainModels() As List(Of IProjectModel)
         Dim result As New List(Of IProjectModel)()
         PluginCoreOps.FilterModels(
             Function(child As IProjectModel) As Boolean
                 If child IsNot Nothing AndAlso child.Uri IsNot Nothing AndAlso
-                   String.Equals(Path.GetExtension(child.Uri.LastPathComponent), TerrainExtension, StringComparison.OrdinalIgnoreCase) Then
+                   (String.Equals(Path.GetExtension(child.Uri.LastPathComponent), TerrainExtension, StringComparison.OrdinalIgnoreCase) OrElse
+                    String.Equals(child.ModelType, TerrainModelType, StringComparison.OrdinalIgnoreCase)) Then
                     result.Add(child)
                 End If
                 Return False
@@ -195,10 +197,14 @@ Public NotInheritable Class FuncSurface
         Return result
     End Function
 
-    Private Shared Function ReadTerrain(child As IProjectModel) As Topomatic.Dtm.TerrainModel
-        Dim terrain = TryCast(child.Model, Topomatic.Dtm.TerrainModel)
+    ''' <summary>The surface of the terrain model (or the bare surface) the project model holds.</summary>
+    Private Shared Function ReadSurface(child As IProjectModel) As Surface
+        Dim model As Object = child.Model
+        Dim surface = TryCast(model, Surface)
+        If surface IsNot Nothing Then Return surface
+        Dim terrain = TryCast(model, Topomatic.Dtm.TerrainModel)
         If terrain Is Nothing Then terrain = PluginCoreOps.LockReadContainer(Of Topomatic.Dtm.TerrainModel)(child)
-        Return terrain
+        Return If(terrain Is Nothing, Nothing, terrain.Surface)
     End Function
 
 End Class

@@ -255,7 +255,7 @@ Public NotInheritable Class PileLayoutCalculator
         If axis Is Nothing Then Throw New InvalidOperationException("Не задана схема по " & axisName & " оси.")
         ' Single mode uses the shared parser; only grouped diagrams are parsed here.
         If axis.Mode = PileLayoutAxisMode.Single Then Return PileLayoutDiagramParser.Parse(axis)
-        If axis.Mode <> PileLayoutAxisMode.ByGroupsAtSpacing Then Throw New InvalidOperationException("Неизвестный режим схемы по " & axisName & " оси.")
+        If axis.Mode <> PileLayoutAxisMode.Intervals Then Throw New InvalidOperationException("Неизвестный режим схемы по " & axisName & " оси.")
 
         ' Whitespace is removed. The diagram has the form start+N*step+...+end in millimetres.
         Dim diagram = String.Concat((If(axis.DiagramMm, String.Empty)).Where(Function(character) Not Char.IsWhiteSpace(character)))

@@ -33,7 +33,7 @@ Public NotInheritable Class PileLayoutDiagramParser
             }
         End If
 
-        If axis.Mode <> PileLayoutAxisMode.Diagram Then
+        If axis.Mode <> PileLayoutAxisMode.Intervals Then
             Throw New InvalidOperationException("Неизвестный режим разметки свай по оси.")
         End If
 

@@ -219,7 +219,7 @@ Friend Partial Class PileLayoutEditorControl
     Friend Function CaptureDefinition() As PileLayoutDefinition
         ' An untouched legacy editor stays without a stored definition rather than gaining a
         ' default one.
-        If implicitLegacy AndAlso modeCombo.SelectedIndex = CInt(PileLayoutMode.None) Then Return Nothing
+        If implicitLegacy AndAlso modeCombo.SelectedIndex = CInt(PileLayoutMode.Legacy) Then Return Nothing
         Dim value As New PileLayoutDefinition() With {
             .Version = 1,
             .Mode = SelectedMode(),
@@ -266,7 +266,7 @@ Friend Partial Class PileLayoutEditorControl
                 Return True
             End If
             If definition.Version <> 1 Then Throw New InvalidOperationException("Версия схемы свай не поддерживается.")
-            If definition.Mode = PileLayoutMode.None Then
+            If definition.Mode = PileLayoutMode.Legacy Then
                 ' Legacy mode is refused with pile-in-rack only when the user chose a
                 ' reference explicitly.
                 If definition.ExplicitPlanReference.HasValue AndAlso pileInRack Then
@@ -314,7 +314,7 @@ Friend Partial Class PileLayoutEditorControl
                                                singleOffset As TextBox,
                                                axisCaption As String)
         ' Axes in intervals mode are validated by the diagram parser instead.
-        If mode.SelectedIndex <> CInt(PileLayoutAxisMode.SingleOffset) Then Return
+        If mode.SelectedIndex <> CInt(PileLayoutAxisMode.Single) Then Return
         Dim value As Double
         ' Zero is accepted; negative, empty or non-numeric text is not.
         If Not TryParsePlainNumber(singleOffset.Text, value) OrElse value < 0 Then
@@ -389,12 +389,12 @@ Friend Partial Class PileLayoutEditorControl
         underRacksHint.Visible = mode = PileLayoutMode.UnderRacks
         modeHint.Visible = mode <> PileLayoutMode.UnderRacks
         ' Under-racks leaves the text as it was, but that hint is hidden in this mode.
-        If mode = PileLayoutMode.None Then
+        If mode = PileLayoutMode.Legacy Then
             modeHint.Text = "Пример: 500+5*800+500 — 5 свай от первого края."
         ElseIf mode = PileLayoutMode.ByIntervals Then
             modeHint.Text = "Пример: 500+4*1000+500 — 5 свай от края; последний отступ — не меньше 500 мм."
         End If
-        applyButton.Visible = mode <> PileLayoutMode.None
+        applyButton.Visible = mode <> PileLayoutMode.Legacy
         ' With a grillage the elevation is not editable, matching validation, which does not
         ' require it then.
         fixedTopText.Enabled = Not hasGrillageContext
@@ -417,7 +417,7 @@ Friend Partial Class PileLayoutEditorControl
                                        diagram As TextBox,
                                        singleOffset As TextBox,
                                        summary As Label)
-        Dim [single] = mode.SelectedIndex = CInt(PileLayoutAxisMode.SingleOffset)
+        Dim [single] = mode.SelectedIndex = CInt(PileLayoutAxisMode.Single)
         diagram.Enabled = Not [single]
         singleOffset.Enabled = [single]
         If [single] Then

@@ -108,7 +108,7 @@ Friend NotInheritable Class PileLayoutGridAdapter
 
     ' A missing or manual layout is not an error: False comes back with errorText set to Nothing,
     ' and the table is left untouched.
-    If layout Is Nothing OrElse layout.Mode = PileLayoutMode.Manual Then
+    If layout Is Nothing OrElse layout.Mode = PileLayoutMode.Legacy Then
       errorText = Nothing
       Return False
     End If

@@ -96,7 +96,7 @@ Friend NotInheritable Class PilePlanDimensionTopology
             If hasNominalGrid Then
                 nominalStations = columns.Select(Function(column) lookup(Key(rows(0), column)).OffsetXMillimetres.Value).ToArray()
             End If
-            result.Add(CreateChain(PilePlanDimensionDirection.AlongColumns, stations, columnDirection, OutwardNormal(stations, input.Heads.Select(Function(item) item.Position), columnDirection), nominalStations, boundary))
+            result.Add(CreateChain(PilePlanDimensionDirection.Columns, stations, columnDirection, OutwardNormal(stations, input.Heads.Select(Function(item) item.Position), columnDirection), nominalStations, boundary))
         End If
 
         If rows.Length > 1 Then
@@ -106,7 +106,7 @@ Friend NotInheritable Class PilePlanDimensionTopology
                 nominalStations = rows.Select(Function(row) lookup(Key(row, columns(columns.Length - 1))).OffsetYMillimetres.Value).ToArray()
             End If
 
-            result.Add(CreateChain(PilePlanDimensionDirection.AlongRows, stations, rowDirection, OutwardNormal(stations, input.Heads.Select(Function(item) item.Position), rowDirection), nominalStations, boundary))
+            result.Add(CreateChain(PilePlanDimensionDirection.Rows, stations, rowDirection, OutwardNormal(stations, input.Heads.Select(Function(item) item.Position), rowDirection), nominalStations, boundary))
         End If
         ' A chain is dropped when grouping yields no groups, so the result may hold zero, one or
         ' two chains.

@@ -66,7 +66,7 @@ Friend NotInheritable Class PileTemplateResolver
                                    ByVal templateDirectory As String,
                                    ByVal original As ConstructionDocument) As ConstructionDocument
         ' A null or disabled layout keeps the original document, with no contract check.
-        If layout Is Nothing OrElse layout.Mode = PileLayoutMode.Disabled Then Return original
+        If layout Is Nothing OrElse layout.Mode = PileLayoutMode.Legacy Then Return original
         If Not IsActiveV1(layout) Then Throw New InvalidOperationException("Версия или режим схемы свай не поддерживается.")
 
         Dim selected As String = Path.GetFileName(If(selectedName, String.Empty))

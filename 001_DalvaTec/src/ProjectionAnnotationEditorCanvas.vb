@@ -2191,7 +2191,7 @@ Friend NotInheritable Class ProjectionAnnotationEditorCanvas
 
         Dim feedback As ProjectionSnapFeedbackDescriptor = ProjectionSnapFeedback.Describe(candidate)
         Using fill As New SolidBrush(Color.FromArgb(55, color)), drawPen As New Pen(color, 2.0F)
-            If feedback.GlyphKind = ProjectionSnapGlyphKind.Endpoint Then
+            If feedback.GlyphKind = ProjectionSnapGlyphKind.CirclePlus Then
                 Dim circle As New RectangleF(point.X - radius, point.Y - radius, radius * 2.0F, radius * 2.0F)
                 graphics.FillEllipse(fill, circle)
                 graphics.DrawEllipse(drawPen, circle)

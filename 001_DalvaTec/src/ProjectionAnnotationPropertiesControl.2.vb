@@ -9,7 +9,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
     Friend Function TryExecutePaletteCommand(command As ProjectionAnnotationPaletteCommand) As Boolean
         ' None always succeeds. It clears the active command, and the cancel and redraw events are
         ' raised only when a pick was running.
-        If command = ProjectionAnnotationPaletteCommand.None Then
+        If command = ProjectionAnnotationPaletteCommand.SelectTool Then
             activePaletteCreationCommand = Nothing
             If workspace.PickStage <> ProjectionElementPickStage.None Then
                 CancelProjectionPick()
@@ -397,8 +397,8 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             annotationId,
             levelMark.Intent.ViewId,
             If(levelMark.Intent.View = ProjectionKind.Top,
-               ProjectionAnnotationAnchorGripKind.LevelTop,
-               ProjectionAnnotationAnchorGripKind.LevelSection),
+               ProjectionAnnotationAnchorGripKind.TopLevel,
+               ProjectionAnnotationAnchorGripKind.SideLevel),
             levelAnchorPoint)
         Return True
     End Function
@@ -609,7 +609,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
 
     Friend Sub SetLayoutMode(mode As ProjectionAnnotationPropertiesLayoutMode)
         ' Only the two known modes are accepted; any other value throws.
-        If mode <> ProjectionAnnotationPropertiesLayoutMode.Wide AndAlso
+        If mode <> ProjectionAnnotationPropertiesLayoutMode.BookWide AndAlso
            mode <> ProjectionAnnotationPropertiesLayoutMode.LabCompact Then
             Throw New ArgumentOutOfRangeException(NameOf(mode))
         End If
@@ -624,7 +624,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             layoutRoot.Controls.Remove(editorSurfaceHost)
             layoutRoot.ColumnStyles.Clear()
             layoutRoot.RowStyles.Clear()
-            If mode = ProjectionAnnotationPropertiesLayoutMode.Wide Then
+            If mode = ProjectionAnnotationPropertiesLayoutMode.BookWide Then
                 layoutRoot.ColumnCount = 2
                 layoutRoot.RowCount = 1
                 ' In the wide layout the list column has a fixed width and the editor takes the

@@ -463,7 +463,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
                 Dim datumElevation As Double
                 ' For RelativeZero the elevation field is ignored and 0.0 is sent, so an
                 ' invalid value left in that field cannot block the save.
-                If datumMode = ProjectionLevelDatumMode.RelativeZero Then
+                If datumMode = ProjectionLevelDatumMode.Absolute Then
                     datumElevation = 0.0R
                 Else
                     ' CaptureExactValue can throw. The Catch below turns that into an error

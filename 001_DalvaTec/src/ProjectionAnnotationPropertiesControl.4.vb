@@ -61,7 +61,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             CaptureProjectionPickControls(EditorPickControls)
             ' In RelativeCanonical mode the datum is 0 and the elevation input is never read, so
             ' invalid text there cannot block the pick.
-            workspace.BeginExactLevelMarkPickById(SelectedViewId(), SelectedView(), New PaperPoint2(12, -8), datumMode, If(datumMode = ProjectionLevelDatumMode.RelativeCanonical, 0, ExactNumeric(LevelDatumElevationInput).CaptureExactValue("Отметка условного нуля")))
+            workspace.BeginExactLevelMarkPickById(SelectedViewId(), SelectedView(), New PaperPoint2(12, -8), datumMode, If(datumMode = ProjectionLevelDatumMode.Absolute, 0, ExactNumeric(LevelDatumElevationInput).CaptureExactValue("Отметка условного нуля")))
             RunSynchronized(Sub()
                                 ' Index 2 is the level mark kind, the same index
                                 ' RearmPaletteCreationIfNeeded passes for LevelMark.

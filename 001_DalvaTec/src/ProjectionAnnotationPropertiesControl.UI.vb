@@ -390,7 +390,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
     Private Sub ContextInputChanged(sender As Object, e As EventArgs)
         If IsSynchronizing Then Return
         ' A change of kindInput counts as Kind. Any other context input counts as Anchor.
-        MarkPendingInput(If(ReferenceEquals(sender, kindInput), EditorInputKey.Kind, EditorInputKey.Anchor))
+        MarkPendingInput(If(ReferenceEquals(sender, kindInput), EditorInputKey.Kind, EditorInputKey.TextMode))
         UpdateContextualUi()
         If ReferenceEquals(sender, kindInput) Then
             ResetEditorScroll()

@@ -178,7 +178,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         mode As ProjectionAnnotationPropertiesLayoutMode)
         ' Only the palette and compact lab layouts are accepted. The mode is validated before
         ' the null checks, so a bad mode is reported even when other arguments are also null.
-        If mode <> ProjectionAnnotationPropertiesLayoutMode.PalettePanel AndAlso
+        If mode <> ProjectionAnnotationPropertiesLayoutMode.BookWide AndAlso
            mode <> ProjectionAnnotationPropertiesLayoutMode.LabCompact Then
             Throw New ArgumentOutOfRangeException(NameOf(mode))
         End If

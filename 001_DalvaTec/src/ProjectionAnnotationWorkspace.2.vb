@@ -281,7 +281,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
         ContractValidation.Finite(spacingMm, NameOf(spacingMm))
         ' A linear group needs a spacing of exactly zero, and a stair needs a positive spacing.
         ' Other modes only need a finite value.
-        If mode = ProjectionDimensionGroupMode.Linear AndAlso spacingMm <> 0.0 Then Throw New ArgumentException("Линейная группа размеров должна иметь нулевой шаг.", NameOf(spacingMm))
+        If mode = ProjectionDimensionGroupMode.Line AndAlso spacingMm <> 0.0 Then Throw New ArgumentException("Линейная группа размеров должна иметь нулевой шаг.", NameOf(spacingMm))
         If mode = ProjectionDimensionGroupMode.Stair AndAlso spacingMm <= 0.0 Then Throw New ArgumentException("Шаг размерной лесенки должен быть положительным.", NameOf(spacingMm))
         If orderedKeys Is Nothing Then Throw New ArgumentNullException(NameOf(orderedKeys))
         ' At most one key past the limit is read, so a long or lazy sequence is never fully

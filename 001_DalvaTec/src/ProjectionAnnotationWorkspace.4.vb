@@ -759,7 +759,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
         ' A semantic pick by Id requires a full projection view, so any section mode is
         ' rejected.
         If Me.Basis.Settings.ViewSettings(viewId).SectionMode <>
-           ProjectionSectionMode.FullProjection Then
+           ProjectionSectionMode.None Then
             Throw New InvalidOperationException(
                 "Секционный вид требует точный якорь контура сечения.")
         End If

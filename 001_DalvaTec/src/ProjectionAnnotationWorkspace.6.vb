@@ -132,8 +132,8 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
         ' A mostly horizontal pick measures Depth in the Left view and Station in other views.
         ' A mostly vertical pick measures Depth in the Top view and Elevation in other views.
         Return If(dx > dy,
-            If(view = ProjectionKind.Left, SemanticAxis.Depth, SemanticAxis.Station),
-            If(view = ProjectionKind.Top, SemanticAxis.Depth, SemanticAxis.Elevation))
+            If(view = ProjectionKind.Left, SemanticAxis.Y, SemanticAxis.X),
+            If(view = ProjectionKind.Top, SemanticAxis.Y, SemanticAxis.Z))
     End Function
 
     Private Function AcceptLevelAnchor(candidate As ProjectionPickCandidate) As ProjectionAnnotationPickAcceptance
@@ -445,7 +445,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
         Dim text = intent.Text
         Dim resolvedAnchorRepick = anchorRepickPlacementValue
         If resolvedAnchorRepick IsNot Nothing Then
-            If resolvedAnchorRepick.Kind <> ProjectionAnnotationAnchorRepickKind.HorizontalLeader OrElse
+            If resolvedAnchorRepick.Kind <> ProjectionAnnotationAnchorRepickKind.Leader OrElse
                Not String.Equals(resolvedAnchorRepick.AnnotationId, id, StringComparison.Ordinal) OrElse
                Not String.Equals(resolvedAnchorRepick.ViewId, viewId, StringComparison.Ordinal) Then
                 Throw New InvalidOperationException("Положение выноски устарело во время выбора.")

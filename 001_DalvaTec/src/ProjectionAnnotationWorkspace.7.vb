@@ -89,7 +89,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
            candidate.AnchorWitness.Kind = DalvaTec.DrawingCore.ProjectionAnchorKind.ProjectedIntersection Then
             If Basis.Settings _
                     .ViewSettings(pickViewId) _
-                    .SectionMode <> DalvaTec.DrawingCore.ProjectionSectionMode.Normal OrElse
+                    .SectionMode <> DalvaTec.DrawingCore.ProjectionSectionMode.None OrElse
                 Not pickMapValue.ValidateProjectedIntersectionAnchor(pickViewId,
                                                                      pickView,
                                                                      candidate.Reference,
@@ -173,7 +173,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
             Throw New InvalidOperationException("Выбранный вид отключён.")
         End If
         If settings.SectionMode <>
-           DalvaTec.DrawingCore.ProjectionSectionMode.Normal Then
+           DalvaTec.DrawingCore.ProjectionSectionMode.None Then
             Throw New InvalidOperationException("Секционный вид требует точный якорь контура сечения.")
         End If
     End Sub

@@ -188,7 +188,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         Function(candidate As ProjectionViewSettings) candidate IsNot Nothing AndAlso
                 String.Equals(candidate.ViewId, viewId, StringComparison.Ordinal))
         Return view IsNot Nothing AndAlso view.Enabled AndAlso
-            (view.SectionMode = ProjectionSectionMode.Off OrElse
+            (view.SectionMode = ProjectionSectionMode.None OrElse
              view.SectionMode = ProjectionSectionMode.SectionOnly)
     End Function
 

@@ -492,7 +492,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
 
                        ' The left view takes the preset's elements, filtered to the current
                        ' capture, and carries no beam row.
-                       If view.ViewId = "left" AndAlso view.SectionMode = ProjectionSectionMode.BeamSpaceSectionOnly Then
+                       If view.ViewId = "left" AndAlso view.SectionMode = ProjectionSectionMode.SectionOnly Then
                            Return New ProjectionViewSettings(view.ViewId,
                                                              view.View,
                                                              view.Enabled,

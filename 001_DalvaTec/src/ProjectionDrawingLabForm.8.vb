@@ -209,7 +209,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
     ''' is ignored.
     ''' </summary>
     Private Function SelectedReferences(mode As DrawingCore.ProjectionSelectionMode) As IReadOnlyList(Of DrawingCore.SourceElementReference)
-        If mode = DrawingCore.ProjectionSelectionMode.AllSupport Then Return Array.Empty(Of DrawingCore.SourceElementReference)()
+        If mode = DrawingCore.ProjectionSelectionMode.All Then Return Array.Empty(Of DrawingCore.SourceElementReference)()
         Dim references = New List(Of DrawingCore.SourceElementReference)()
         For Each supportNode As TreeNode In elementTree.Nodes
             For Each elementNode As TreeNode In supportNode.Nodes

@@ -87,7 +87,7 @@ Friend NotInheritable Class ProjectionSnapFeedback
                 ' Physical intersections get the cross-in-square and "Пересечение"; every
                 ' other intersection gets the apparent-intersection glyph and caption.
                 Return New ProjectionSnapFeedbackDescriptor(
-                    If(isPhysical, ProjectionSnapGlyphKind.CrossInSquare, ProjectionSnapGlyphKind.ApparentIntersection),
+                    If(isPhysical, ProjectionSnapGlyphKind.BoxedCross, ProjectionSnapGlyphKind.Cross),
                     If(isPhysical, "Пересечение", "Кажущееся пересечение"))
             Case Else
                 Throw New ArgumentOutOfRangeException(NameOf(candidate))

@@ -27,7 +27,7 @@ Friend NotInheritable Class SupportBearingInputGeometry
     ''' </summary>
     Friend Shared Function ToEdgeHeight(ByVal displayed As Double, ByVal drain As Double, ByVal basis As SupportBearingHeightBasis) As Double
         Height(displayed, drain, basis)
-        Dim edge = If(basis = SupportBearingHeightBasis.EdgeTop, displayed, displayed + drain)
+        Dim edge = If(basis = SupportBearingHeightBasis.Edge, displayed, displayed + drain)
         ' The sum of two finite values can still overflow to infinity, so it is checked again.
         Finite(edge)
         Return edge
@@ -39,7 +39,7 @@ Friend NotInheritable Class SupportBearingInputGeometry
     ''' </summary>
     Friend Shared Function DisplayedHeight(ByVal edge As Double, ByVal drain As Double, ByVal basis As SupportBearingHeightBasis) As Double
         Height(edge, drain, basis)
-        Return If(basis = SupportBearingHeightBasis.EdgeTop, edge, edge - drain)
+        Return If(basis = SupportBearingHeightBasis.Edge, edge, edge - drain)
     End Function
 
     Private Shared Function Unit(ByVal value As Vector2D) As Vector2D

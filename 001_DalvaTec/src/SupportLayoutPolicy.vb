@@ -8,7 +8,7 @@ Public NotInheritable Class SupportLayoutPolicy
     ''' </summary>
     Public Shared Function CreateInitialDefinitions(rows As IEnumerable(Of Integer), mode As SupportLayoutMode) As List(Of SupportInstanceDefinition)
         Dim orderedRows As List(Of Integer) = If(rows, Enumerable.Empty(Of Integer)()).Distinct().OrderBy(Function(value) value).ToList()
-        If mode = SupportLayoutMode.SingleFull Then
+        If mode = SupportLayoutMode.SingleFullWidth Then
             Return New List(Of SupportInstanceDefinition) From {New SupportInstanceDefinition With {.Number = 1, .BeamFrom = 0, .BeamTo = 0}}
         ElseIf orderedRows.Count < 2 Then
             Throw New InvalidOperationException("Для двух независимых опор нужны как минимум два ряда балок.")

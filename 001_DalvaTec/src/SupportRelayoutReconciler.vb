@@ -236,7 +236,7 @@ Friend NotInheritable Class SupportRelayoutReconciler
             Select Case layout.Mode
                 ' Disabled without an explicit plan reference has no Return. It leaves the Select
                 ' and falls through to the grillage-diagram and pile-in-rack check below.
-                Case PileLayoutMode.Disabled
+                Case PileLayoutMode.Legacy
                     If layout.ExplicitPlanReference.HasValue Then
                         ' An active layout with no piles throws; an empty array would otherwise
                         ' pass with nothing required.

@@ -246,7 +246,7 @@ Friend NotInheritable Class SupportSectionDimensions
         ' On the left the span runs from the cap or grillage edge to the rack face, and on the
         ' right from the rack face to that edge. It is negative when the rack sticks out beyond
         ' it.
-        Dim first = If(left, t.First().MinimumM, rackValues.Last().MaximumM), last = If(left, rackValues.First().MinimumM, t.Last().MaximumM), kind = If(cap, If(left, SupportSectionMeasureKind.CapToFaceLeft, SupportSectionMeasureKind.CapToFaceRight), If(left, SupportSectionMeasureKind.GrillageToFaceLeft, SupportSectionMeasureKind.GrillageToFaceRight))
+        Dim first = If(left, t.First().MinimumM, rackValues.Last().MaximumM), last = If(left, rackValues.First().MinimumM, t.Last().MaximumM), kind = If(cap, If(left, SupportSectionMeasureKind.CapLeft, SupportSectionMeasureKind.CapRight), If(left, SupportSectionMeasureKind.GrillageLeft, SupportSectionMeasureKind.GrillageRight))
         measures.Add(New SupportSectionMeasure(kind, rack.Owner, rack.Station.Number, Nothing, level.Value, first, last)) : If last < first - Tolerance Then diagnostics.Add("Отрицательный отступ стойки №" & rack.Station.Number & " до " & target & ".")
     End Sub
 End Class

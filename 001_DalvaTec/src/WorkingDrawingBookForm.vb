@@ -113,11 +113,11 @@ Partial Friend NotInheritable Class WorkingDrawingBookForm
         ' Plan pages start under SPDS and others under ESKD. ESKD on a physical A4 landscape falls
         ' back to Legacy.
         Dim format = If(pageFormat, SheetPageFormat.LegacyA3Landscape)
-        Dim profile = If(settings.Kind = ProjectionKind.Plan,
+        Dim profile = If(settings.Kind = ProjectionDrawingKind.BridgePlan,
                          SheetTitleProfile.Spds,
                          SheetTitleProfile.Eskd)
         If profile = SheetTitleProfile.Eskd AndAlso format.IsPhysicalA4Landscape Then profile = SheetTitleProfile.Legacy
-        Dim name = If(settings.Kind = ProjectionKind.Plan, "План моста", "Ортогональные виды детали")
+        Dim name = If(settings.Kind = ProjectionDrawingKind.BridgePlan, "План моста", "Ортогональные виды детали")
         Return New WorkingDrawingBookDefinition({
             New WorkingDrawingPageDefinition(
                 Guid.NewGuid().ToString("N"),
@@ -860,10 +860,10 @@ Partial Friend NotInheritable Class WorkingDrawingBookForm
             ' The new page copies the first page's settings, not the selected page's. It always
             ' starts as Legacy A3 landscape with empty metadata, and it skips the A4 check used in
             ' CreateSeedDefinition.
-            Dim profile = If(seedSettings.Kind = ProjectionKind.Plan, SheetTitleProfile.Spds, SheetTitleProfile.Eskd)
+            Dim profile = If(seedSettings.Kind = ProjectionDrawingKind.BridgePlan, SheetTitleProfile.Spds, SheetTitleProfile.Eskd)
             Dim page = New WorkingDrawingPageDefinition(
                 Guid.NewGuid().ToString("N"),
-                If(seedSettings.Kind = ProjectionKind.Plan, "План моста", "Ортогональные виды детали"),
+                If(seedSettings.Kind = ProjectionDrawingKind.BridgePlan, "План моста", "Ортогональные виды детали"),
                 seedSettings,
                 SheetPageFormat.LegacyA3Landscape,
                 profile,

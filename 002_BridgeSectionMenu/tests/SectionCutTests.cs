@@ -3,7 +3,9 @@ using System.Collections.Generic;
 using System.Linq;
 using BridgeSectionMenu.Layers;
 using BridgeSectionMenuVer;
+using Topomatic.ApplicationPlatform;
 using Topomatic.Cad.Foundation;
+using Topomatic.Dtm;
 using Topomatic.Sfc;
 using Xunit;
 
@@ -40,6 +42,27 @@ namespace BridgeSectionMenu.Tests
             Assert.Equal(53, e[3], 3);
         }
 
+        /// <summary>
+        /// Without a B-rep the model is cut from its triangles: the pieces over each cutter are
+        /// joined and measured by their station on the line; the pivot is the first piece's start.
+        /// </summary>
+        [Fact]
+        public void MeshModelIsCutFromItsTriangles()
+        {
+            var model = TestHost.MeshBox(new Vector3D(130, 57, 20), 2, 1, 3);
+            var contours = SectionGeometryHelper.CreateSection(model, Polyline(95, 57, 100, 57, 160, 57), out var pivot);
+            var contour = Assert.Single(contours);
+            var e = TestHost.Extents(contour);
+            Assert.Equal(new double[] { 33, 20, 37, 23 }, e.Select(v => Math.Round(v, 3)));
+            // The pieces cover the 4 by 3 outline once: none missing, none twice.
+            double length = 0;
+            for (int i = 0; i + 1 < contour.Count; i += 2)
+                length += Math.Sqrt(Math.Pow(contour[i + 1].X - contour[i].X, 2) + Math.Pow(contour[i + 1].Y - contour[i].Y, 2));
+            Assert.Equal(14, length, 3);
+            Assert.Equal(contour[0].X, pivot.X, 3);
+            Assert.Equal(contour[0].Y, pivot.Y, 3);
+        }
+
         [Fact]
         public void LinePastTheModelGivesNoContourAndAOnePointLineNoSection()
         {
@@ -64,6 +87,19 @@ namespace BridgeSectionMenu.Tests
             Assert.Equal(103, profile.Last().Y, 4);
             Assert.Equal(10, pivot.X, 6);
             Assert.Equal(100, pivot.Y, 6);
+        }
+
+        [Fact]
+        public void SurfaceIsFoundByTheFileNameOfItsTerrainModel()
+        {
+            var project = TestHost.NewProject();
+            var ground = TestHost.Flat(95);
+            project.Root.Add(new ProjectModel(project, "Ground.dtm", "dtm", new TerrainModel(ground)));
+            project.Root.Add(new ProjectModel(project, "Notes.dtm", "dtm", "not a terrain"));
+            Assert.Same(ground, SurfaceSectionHelper.FindSurfaceByFileName("ground.DTM"));
+            Assert.Null(SurfaceSectionHelper.FindSurfaceByFileName("Notes.dtm"));
+            Assert.Null(SurfaceSectionHelper.FindSurfaceByFileName("Road.dtm"));
+            Assert.Null(SurfaceSectionHelper.FindSurfaceByFileName(" "));
         }
 
         [Fact]

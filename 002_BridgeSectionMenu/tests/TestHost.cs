@@ -67,6 +67,24 @@ namespace BridgeSectionMenu.Tests
             return new DwgModel3DElement { Element = element, Position = position, Rotation = rotation };
         }
 
+        /// <summary>The same box given as a triangle mesh, without a B-rep.</summary>
+        public static DwgModel3DElement MeshBox(Vector3D position, double dx, double dy, double dz)
+        {
+            var mesh = new Topomatic.Visualization.Geometry.MeshGeometry3D();
+            foreach (var z in new[] { 0.0, dz })
+                foreach (var p in new[] { new[] { -dx, -dy }, new[] { dx, -dy }, new[] { dx, dy }, new[] { -dx, dy } })
+                    mesh.Positions.Add(new Vector3F((float)p[0], (float)p[1], (float)z));
+            foreach (var q in new[] { new[] { 3, 2, 1, 0 }, new[] { 4, 5, 6, 7 }, new[] { 0, 1, 5, 4 }, new[] { 1, 2, 6, 5 }, new[] { 2, 3, 7, 6 }, new[] { 3, 0, 4, 7 } })
+            {
+                mesh.TriangleIndices.Add(new Topomatic.Visualization.Geometry.Face(q[0], q[1], q[2]));
+                mesh.TriangleIndices.Add(new Topomatic.Visualization.Geometry.Face(q[0], q[2], q[3]));
+            }
+            var model = new Topomatic.Visualization.Geometry.GeometryModel3D();
+            model.Meshes.Add("box", mesh);
+            var element = new Static3DElement("box", "SmdxElement", new ImProperties(), model, new ImDocuments());
+            return new DwgModel3DElement { Element = element, Position = position };
+        }
+
         /// <summary>A flat surface at the given elevation over x -50..250, y -50..50.</summary>
         public static Surface Flat(double z)
         {

@@ -1358,7 +1358,7 @@ Namespace DrawingCore
             Dim spec = document.RenderSpec
             ' The standard profile reuses the fixed form with the page format's bounds and
             ' caption, and adds no inventory field. The SPDS and ESKD forms both add one.
-            If spec.TitleProfile = SheetTitleProfile.Standard Then
+            If spec.TitleProfile = SheetTitleProfile.Legacy Then
                 AddTitleBlock(
                     document, drawingName, scaleText, boundVariableFields,
                     spec.PageFormat.TitleBlockBounds, spec.SheetNumber,

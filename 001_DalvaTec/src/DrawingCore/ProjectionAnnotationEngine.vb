@@ -683,7 +683,7 @@ Public NotInheritable Class ProjectionAnnotationEngine
         ' Plan sources, any explicit witness and section views all take the exact path. Only a
         ' model source with no witness on a model-only view is snapped to the element's extrema.
         If binding.Reference.Representation = SourceRepresentation.PlanGeometry OrElse
-           witness IsNot Nothing OrElse (currentView IsNot Nothing AndAlso currentView.SectionMode <> ProjectionSectionMode.ModelOnly) Then
+           witness IsNot Nothing OrElse (currentView IsNot Nothing AndAlso currentView.SectionMode <> ProjectionSectionMode.None) Then
             ' Dimensions and leaders need only the local point, so the world point is discarded.
             Dim ignored As ModelPoint3 = Nothing
             Return TryResolveExactAnchor(annotationId,
@@ -808,7 +808,7 @@ Public NotInheritable Class ProjectionAnnotationEngine
 
         ' On section views every other anchor must come from the emitted section contour,
         ' including witness-less plan and model sources.
-        If currentView IsNot Nothing AndAlso currentView.SectionMode <> ProjectionSectionMode.ModelOnly Then
+        If currentView IsNot Nothing AndAlso currentView.SectionMode <> ProjectionSectionMode.None Then
             Return TryResolveSectionAnchor(annotationId,
                                            bindingId,
                                            binding.Reference,
@@ -933,7 +933,7 @@ Public NotInheritable Class ProjectionAnnotationEngine
                                                             ByVal requiresPhysicalElevation As Boolean,
                                                             ByRef localPoint As ModelPoint3,
                                                             ByRef worldPoint As ModelPoint3) As Boolean
-        If currentView IsNot Nothing AndAlso currentView.SectionMode <> ProjectionSectionMode.ModelOnly Then
+        If currentView IsNot Nothing AndAlso currentView.SectionMode <> ProjectionSectionMode.None Then
             AddIssue(issues, issueKeys, annotationId, bindingId,
                      ProjectionAnnotationIssueKind.Incompatible,
                      "Пересечение недоступно на секционном виде.", Array.Empty(Of SourceElementReference)())
@@ -1480,12 +1480,12 @@ Public NotInheritable Class ProjectionAnnotationEngine
         ' Endpoints and interior points are emitted separately, and a point is accepted only when
         ' its role was actually drawn in this view. Unknown roles are refused.
         Select Case curve.PointRole
-            Case ProjectionPlanCurvePointRole.FirstEndpoint,
-                 ProjectionPlanCurvePointRole.SecondEndpoint
+            Case ProjectionPlanCurvePointRole.Start,
+                 ProjectionPlanCurvePointRole.End
                 pointRoleEmitted = emittedCurve.EndpointsEmitted
 
-            Case ProjectionPlanCurvePointRole.Interior,
-                 ProjectionPlanCurvePointRole.Sample
+            Case ProjectionPlanCurvePointRole.Midpoint,
+                 ProjectionPlanCurvePointRole.Parameter
                 pointRoleEmitted = emittedCurve.InteriorEmitted
 
             Case Else
@@ -1610,7 +1610,7 @@ Public NotInheritable Class ProjectionAnnotationEngine
         ' from an earlier revision is refused even if its edge is unchanged.
         If elementValue.Reference.Representation <> SourceRepresentation.Model OrElse
            witness Is Nothing OrElse
-           (witness.Kind <> ProjectionAnchorKind.ModelCorner AndAlso
+           (witness.Kind <> ProjectionAnchorKind.ModelVertex AndAlso
             witness.Kind <> ProjectionAnchorKind.ModelEdgeMidpoint AndAlso
             witness.Kind <> ProjectionAnchorKind.ModelEdgePoint) OrElse
            Not String.Equals(elementValue.SourceRevision,
@@ -1630,7 +1630,7 @@ Public NotInheritable Class ProjectionAnnotationEngine
         End If
 
         ' Any other topology kind never matches.
-        If elementValue.Topology.Kind <> ModelTopologyKind.PresentationTriangles Then Return False
+        If elementValue.Topology.Kind <> ModelTopologyKind.Unknown Then Return False
         ' Presentation triangles are compared against every triangle side, so internal diagonals
         ' of the tessellation also match.
         For Each triangle In elementValue.Triangles
@@ -1663,7 +1663,7 @@ Public NotInheritable Class ProjectionAnnotationEngine
         ' Resolution runs against the full capture first. A source that exists but is left out of
         ' the selection is therefore reported as not in view rather than missing.
         Dim resolution = SourceReferenceResolver.Resolve(binding.Reference, fullCapture)
-        If resolution.Kind <> ReferenceResolutionKind.Unique Then
+        If resolution.Kind <> ReferenceResolutionKind.Exact Then
             Return BindingState.Failed(MapIssueKind(resolution.Kind),
                                        If(String.IsNullOrWhiteSpace(resolution.Message),
                                           "Источник аннотации не разрешён.", resolution.Message),

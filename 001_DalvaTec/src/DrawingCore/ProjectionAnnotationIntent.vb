@@ -371,7 +371,7 @@ Public NotInheritable Class ProjectionDimensionAlignmentGroup
         ContractValidation.Finite(spacingMm, NameOf(spacingMm))
         ' Only Linear and Stair get a spacing rule here. Any other mode needs only a finite
         ' spacing.
-        If mode = ProjectionDimensionGroupMode.Linear AndAlso spacingMm <> 0R Then
+        If mode = ProjectionDimensionGroupMode.Line AndAlso spacingMm <> 0R Then
             Throw New ArgumentException(
                 "Линейная группа размеров должна иметь нулевой шаг.", NameOf(spacingMm))
         End If

@@ -255,7 +255,7 @@ Public NotInheritable Class ProjectionDrawingSession
             ' In AllElements mode the reference list stays empty. Bindings come from every model
             ' element of the new capture when the document is built, so new or removed models need
             ' no resolution.
-            If selectionModeValue = ProjectionSelectionMode.AllElements Then
+            If selectionModeValue = ProjectionSelectionMode.All Then
                 ' A duplicate model id throws ProjectionResolutionException and is reported as
                 ' Ambiguous. A model without triangles throws ArgumentException and falls through
                 ' to the generic Error branch.
@@ -292,7 +292,7 @@ Public NotInheritable Class ProjectionDrawingSession
     End Function
 
     Public Function GetEffectiveCapture() As SourceCapture
-        If selectionModeValue = ProjectionSelectionMode.AllElements Then Return captureValue
+        If selectionModeValue = ProjectionSelectionMode.All Then Return captureValue
         If effectiveCaptureCache IsNot Nothing Then Return effectiveCaptureCache
 
         Dim selectedElements As New List(Of SourceElementSnapshot)()
@@ -459,7 +459,7 @@ Public NotInheritable Class ProjectionDrawingSession
         ValidateModelInventory(capture, NameOf(capture))
         Dim copied = references.ToList()
         If copied.Any(Function(item) item Is Nothing) Then Throw New ArgumentException("Коллекция содержит пустую ссылку.", parameterName)
-        If mode = ProjectionSelectionMode.AllElements Then
+        If mode = ProjectionSelectionMode.All Then
             If copied.Count <> 0 Then Throw New ArgumentException("Режим всех элементов не принимает отдельные ссылки.", parameterName)
             Return New List(Of SourceElementReference)()
         End If
@@ -539,7 +539,7 @@ Public NotInheritable Class ProjectionDrawingSession
         references As IEnumerable(Of SourceElementReference),
         style As CubeDrawingStyle) As DrawingAssociationDocument
         Dim bindings = New List(Of SourceElementBinding)()
-        If mode = ProjectionSelectionMode.AllElements Then
+        If mode = ProjectionSelectionMode.All Then
             For Each element In capture.Elements
                 If element.Reference.Representation = SourceRepresentation.Model Then
                     bindings.Add(New SourceElementBinding(element.Reference.RawElementId, element.Reference))

@@ -158,7 +158,7 @@ Public NotInheritable Class ProjectionDrawingSettings
         Next
         ' AllObjects must have no stored references, and Selected must have at least one. Any
         ' other mode is not checked against the count.
-        If selectionMode = ProjectionSelectionMode.AllObjects AndAlso normalizedReferences.Count <> 0 Then
+        If selectionMode = ProjectionSelectionMode.All AndAlso normalizedReferences.Count <> 0 Then
             Throw New ArgumentException("Режим всех элементов не должен содержать сохранённые ссылки.", NameOf(references))
         End If
         If selectionMode = ProjectionSelectionMode.Selected AndAlso normalizedReferences.Count = 0 Then
@@ -491,7 +491,7 @@ Any(Function(item) item.View <> ProjectionKind.Left OrElse
     Friend Shared Sub ValidateKindAndSelectionMode(kind As ProjectionDrawingKind, selectionMode As ProjectionSelectionMode, parameterName As String)
         ' ElementOrthographic sheets need an explicit model selection, so AllObjects is rejected
         ' for them.
-        If kind = ProjectionDrawingKind.ElementOrthographic AndAlso selectionMode = ProjectionSelectionMode.AllObjects Then
+        If kind = ProjectionDrawingKind.ElementOrthographic AndAlso selectionMode = ProjectionSelectionMode.All Then
             Throw New ArgumentException("Для листа отдельной детали требуется явный выбор моделей.", parameterName)
         End If
     End Sub

@@ -431,7 +431,7 @@ Namespace DrawingCore
                 chain.FoundationOutwardExtentMetres * 1000R / scale
             Dim dx = chain.OutwardNormal.U
             Dim dy = chain.OutwardNormal.V
-            Dim direction = If(chain.Direction = PilePlanDimensionDirection.HorizontalColumns, "columns", "rows")
+            Dim direction = If(chain.Direction = PilePlanDimensionDirection.Columns, "columns", "rows")
             For index = 0 To chain.Groups.Count - 1
                 Dim group = chain.Groups(index)
                 Dim first = ToPaper(

@@ -103,7 +103,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                                                           viewId As String) As Boolean
         Dim viewSettings = settings.ViewSettings(viewId)
         Return viewSettings.Enabled _
-            AndAlso (viewSettings.SectionMode = ProjectionSectionMode.Profile _
+            AndAlso (viewSettings.SectionMode = ProjectionSectionMode.None _
                      OrElse viewSettings.SectionMode = ProjectionSectionMode.SectionOnly)
     End Function
 

@@ -191,7 +191,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                 Continue For
             End If
 
-            Dim kindValue = If(parameter = 0.5R, ProjectionAnchorKind.ModelEdgeMidpoint, ProjectionAnchorKind.ModelEdgeEndpoint)
+            Dim kindValue = If(parameter = 0.5R, ProjectionAnchorKind.ModelEdgeMidpoint, ProjectionAnchorKind.ModelVertex)
             Dim anchor = New ProjectionAnchorWitness(
                 kindValue,
                 trace.OwnerSourceRevision,
@@ -404,7 +404,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
             If Not ReplacesOwnedModel(feature.SourceKind) Then
                 Continue For
             End If
-            If feature.OwnershipMode <> ProjectionPlanOwnershipMode.RequiresAnyOwner AndAlso
+            If feature.OwnershipMode <> ProjectionPlanOwnershipMode.ExactOwners AndAlso
                 feature.OwnershipMode <> ProjectionPlanOwnershipMode.RequiresAllOwners Then
 
                 Continue For
@@ -559,7 +559,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
     End Function
 
     Private Shared Function ReplacesOwnedModel(sourceKind As ProjectionPlanSourceKind) As Boolean
-        Return sourceKind = ProjectionPlanSourceKind.VisibleForeground OrElse
+        Return sourceKind = ProjectionPlanSourceKind.SpecialPlan OrElse
             sourceKind = ProjectionPlanSourceKind.TopContour
     End Function
 

@@ -286,7 +286,7 @@ Namespace DrawingCore
                 ' answer counts as a collision, so doubtful lanes are rejected.
                 Select Case SheetCurveOutputGeometry.PaintedStrokeIntersectsRectangle(
                 curveValue, path.GetBounds())
-                    Case SheetCurveClearanceResult.Disjoint : Return False
+                    Case SheetCurveClearanceResult.Clear : Return False
                     Case SheetCurveClearanceResult.Unresolved : Return True
                 End Select
                 Dim scans() As RectangleF
@@ -304,7 +304,7 @@ Namespace DrawingCore
                     region.Inflate(CSng(AutomaticTextPackingToleranceMm),
                 CSng(AutomaticTextPackingToleranceMm))
                     If SheetCurveOutputGeometry.PaintedStrokeIntersectsRectangle(curveValue, region) <>
-                        SheetCurveClearanceResult.Disjoint Then Return True
+                        SheetCurveClearanceResult.Clear Then Return True
                 Next
                 Return False
             Catch exception As ArgumentException

@@ -289,8 +289,8 @@ Public NotInheritable Class SectionSheetRenderer
 
     Private Shared Function PlaneCaption(ByVal document As SectionStudyDocument) As String
         ' Uses the Unicode minus sign rather than a hyphen for the negative viewing direction.
-        Dim sign = If(document.Plane.Direction = SectionDirection.PositiveAxis, "+", "−")
-        Dim kind = If(document.ViewMode = SectionViewMode.Section, "Сечение", "Разрез")
+        Dim sign = If(document.Plane.Direction = SectionDirection.Positive, "+", "−")
+        Dim kind = If(document.ViewMode = SectionViewMode.SectionOnly, "Сечение", "Разрез")
         ' The coordinate times 1000 is shown as millimetres with at most three decimals, so 1.2345
         ' becomes "1234.5".
         Return "Плоскость " & document.Plane.Axis.ToString() & " = " &

@@ -334,7 +334,7 @@ Namespace DrawingCore
                 If isCut AndAlso display.AllowSectionCut Then
                     role = SectionElementRole.CutSurface
                     include = True
-                ElseIf document.ViewMode = SectionViewMode.Section Then
+                ElseIf document.ViewMode = SectionViewMode.SectionOnly Then
                     include = False
                 ElseIf isCut Then
                     role = SectionElementRole.ShownUncut
@@ -424,7 +424,7 @@ Namespace DrawingCore
             If plane Is Nothing Then Throw New ArgumentNullException("plane")
             If displays Is Nothing Then Throw New ArgumentNullException("displays")
             If style Is Nothing Then Throw New ArgumentNullException("style")
-            If viewMode <> SectionViewMode.Section AndAlso viewMode <> SectionViewMode.CutWithBackground Then
+            If viewMode <> SectionViewMode.SectionOnly AndAlso viewMode <> SectionViewMode.CutWithBackground Then
                 Throw New ArgumentException("Неизвестный режим вида.", "viewMode")
             End If
 

@@ -133,11 +133,17 @@ namespace BridgeSectionMenu.Layers
                 }
                 if (points.Count != 2) return;
 
-                // The cut is kept between stations 0 and the cutter's length.
+                // The cut is kept between stations 0 and the cutter's length; a vertical cut stands
+                // at one station and is kept whole when that station lies over the cutter.
                 double s0 = line.Station(points[0].Pos), s1 = line.Station(points[1].Pos);
+                if (Math.Abs(s1 - s0) <= Tolerance)
+                {
+                    if (s0 >= -Tolerance && s0 <= line.Length + Tolerance) joiner.Add(points[0], points[1]);
+                    return;
+                }
                 double lo = Math.Max(0.0, Math.Min(s0, s1)), hi = Math.Min(line.Length, Math.Max(s0, s1));
                 if (hi - lo <= Tolerance) return;
-                Func<double, Vector3D> at = s => Math.Abs(s1 - s0) <= Tolerance ? points[0] : points[0] + (points[1] - points[0]) * ((s - s0) / (s1 - s0));
+                Func<double, Vector3D> at = s => points[0] + (points[1] - points[0]) * ((s - s0) / (s1 - s0));
                 joiner.Add(at(s0 <= s1 ? lo : hi), at(s0 <= s1 ? hi : lo));
             }
 

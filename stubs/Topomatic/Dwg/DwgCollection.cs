@@ -61,14 +61,11 @@ namespace Topomatic.Dwg
             if (entity == null) throw new System.ArgumentNullException(nameof(entity));
             if (Items.Contains(entity)) return;
             if (entity.Owner != null && entity.Owner != this) entity.Owner.Remove(entity);
+            if (entity.Layer == null && Owner.Drawing != null) entity.Layer = Owner.Drawing.Layers.Current;
             Items.Add(entity);
             entity.Owner = this;
             entity.Drawing = Owner.Drawing;
-            if (Owner.Drawing != null)
-            {
-                if (entity.Layer == null) entity.Layer = Owner.Drawing.Layers.Current;
-                Owner.Drawing.RaiseAfterAddEntity(entity);
-            }
+            Owner.Drawing?.RaiseAfterAddEntity(entity);
         }
 
         public override bool Remove(DwgEntity entity)

@@ -91,6 +91,12 @@ namespace Topomatic.Dwg.Entities
         /// <summary>The drawing the entity belongs to (Nothing until added to one of its spaces or blocks).</summary>
         public Drawing Drawing { get; internal set; }
 
+        /// <summary>The drawing that owns the entity (Nothing while it is detached).</summary>
+        public Drawing Database
+        {
+            get { return Drawing; }
+        }
+
         internal DwgEntities Owner { get; set; }
 
         /// <summary>The drawing given to <see cref="Prepare"/> for an entity painted without being added.</summary>
