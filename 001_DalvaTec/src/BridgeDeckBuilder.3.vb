@@ -48,7 +48,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
       ' Throws KeyNotFoundException if a station has no elevation.
       Dim stationElevation As Double = stationElevations(station)
       Dim section As List(Of BridgeDeckRegionSectionPoint) = If(structuralSection, BridgeSuperstructureGeometry.ResolveStructuralRegionSection(deck, region, station, stationElevation), BridgeSuperstructureGeometry.ResolveRegionSection(deck, region, station, stationElevation))
-      sectionStations.Add(section.Select(Function(point) point.ToVector3D(alignment, station, transverseOffset)).ToList())
+      sectionStations.Add(section.Select(Function(point) ToWorldPoint(alignment, station, point.Offset + transverseOffset, point.Elevation)).ToList())
     Next
 
     Return CreateGridTriangles(sectionStations)

@@ -176,8 +176,8 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         Dim secondKey = New MeshVertexKey(edge.Second.X, edge.Second.Y)
         ' The apex is the owner vertex whose plan position matches neither edge endpoint. Its side
         ' of the edge fixes the sign of the constraint.
-        Dim ownerApex = {owner.A, owner.B, owner.C}.First(Function(vertex) New MeshVertexKey(vertex.X, vertex.Y) <> firstKey AndAlso
-        New MeshVertexKey(vertex.X, vertex.Y) <> secondKey)
+        Dim ownerApex = {owner.A, owner.B, owner.C}.First(Function(vertex) Not New MeshVertexKey(vertex.X, vertex.Y).Equals(firstKey) AndAlso
+        Not New MeshVertexKey(vertex.X, vertex.Y).Equals(secondKey))
         Dim ownerSide = CrossProduct(edge.Second.Pos - edge.First.Pos, ownerApex.Pos - edge.First.Pos)
 
         ' A zero cross product means the apex lies on the edge line, so the owner triangle has no
@@ -390,7 +390,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         ' contained.
         Dim containingSupportTriangle = supportIndex.Query(queryEnvelope).
             FirstOrDefault(Function(candidate)
-                               Dim supportPolygon = factory.CreatePolygon(candidate.Closed.ToArray())
+                               Dim supportPolygon = candidate.Polygon
 
                                Return supportPolygon.Intersects(point)
                            End Function)
@@ -398,12 +398,12 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         ' triangles within the tolerance.
         Dim nearestSupportTriangle = If(containingSupportTriangle, supportIndex.Query(queryEnvelope).
             Where(Function(candidate)
-                      Dim candidatePolygon = factory.CreatePolygon(candidate.Closed.ToArray())
+                      Dim candidatePolygon = candidate.Polygon
 
                       Return candidatePolygon.Distance(point) <= DistanceTolerance
                   End Function).
             OrderBy(Function(candidate)
-                        Dim candidatePolygon = factory.CreatePolygon(candidate.Closed.ToArray())
+                        Dim candidatePolygon = candidate.Polygon
 
                         Return candidatePolygon.Distance(point)
                     End Function).

@@ -25,8 +25,8 @@ Partial Public NotInheritable Class BridgeDeckBuilder
             Dim factory As New NetTopologySuite.Geometries.GeometryFactory()
             ' The scale of 1e6 snaps to a 1e-6 grid, the same size as GeometryTolerance.
             Dim precision As New PrecisionModel(1000000.0)
-            Dim footprintPolygons = footprintTriangles.Select(Function(triangle) factory.CreatePolygon(New Coordinate() {triangle.A.Pos.NTSToCoord(), triangle.B.Pos.NTSToCoord(), triangle.C.Pos.NTSToCoord(), triangle.A.Pos.NTSToCoord()})).ToList()
-            Dim surfacePolygons = surfaceTriangles.Select(Function(triangle) factory.CreatePolygon(New Coordinate() {triangle.A.Pos.NTSToCoord(), triangle.B.Pos.NTSToCoord(), triangle.C.Pos.NTSToCoord(), triangle.A.Pos.NTSToCoord()})).ToList()
+            Dim footprintPolygons = footprintTriangles.Select(Function(triangle) CreateTrianglePolygon(factory, triangle)).ToList()
+            Dim surfacePolygons = surfaceTriangles.Select(Function(triangle) CreateTrianglePolygon(factory, triangle)).ToList()
             Dim footprintGeometry = FixedPrecisionUnion(footprintPolygons.Cast(Of Geometry)(), precision)
             Dim surfaceGeometry = FixedPrecisionUnion(surfacePolygons.Cast(Of Geometry)(), precision)
             Dim uncoveredFootprint As Geometry
@@ -209,7 +209,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 Continue For
             End If
 
-            grid.Add(section.Select(Function(point) SuperstructureSurfacePoint(alignment, station + point.AlongOffset, transverseOffset + point.TransverseOffset, point.Elevation)).ToList())
+            grid.Add(section.Select(Function(point) ToWorldPoint(alignment, station, point.Offset + transverseOffset, point.TopElevation)).ToList())
         Next
 
         Return CreateGridTriangles(grid)

@@ -1,5 +1,6 @@
 Imports Topomatic.Cad.Foundation
 Imports Topomatic.Cad.View
+Imports Topomatic.Cad.View.Hints
 Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
 
@@ -69,11 +70,11 @@ Public Class BridgePlanCompoundLayer
         SyncLock Layers
             alive = Layers.Select(Function(item) TryCast(item.Target, BridgePlanCompoundLayer)).Where(Function(item) item IsNot Nothing).ToList()
         End SyncLock
-        For Each layer In alive
-            If layer.BridgeModel Is Nothing Then Continue For
-            If ReferenceEquals(layer.BridgeModel, root) OrElse ReferenceEquals(layer.BridgeModel.Arrangement, root.Arrangement) Then
-                layer.BridgeModel = root
-                layer.SelectionSet.Clear()
+        For Each planLayer In alive
+            If planLayer.BridgeModel Is Nothing Then Continue For
+            If ReferenceEquals(planLayer.BridgeModel, root) OrElse ReferenceEquals(planLayer.BridgeModel.Arrangement, root.Arrangement) Then
+                planLayer.BridgeModel = root
+                planLayer.SelectionSet.Clear()
             End If
         Next
     End Sub

@@ -102,7 +102,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             ' synchronization, and only then does the creation callback run against that kind.
             BeginNewAnnotation()
             RunSynchronized(Sub()
-                                annotationKindInput.SelectedIndex = kindIndex
+                                kindInput.SelectedIndex = kindIndex
                             End Sub)
             UpdateContextualUi()
 

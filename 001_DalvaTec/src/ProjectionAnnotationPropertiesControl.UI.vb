@@ -107,8 +107,8 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         RunSynchronized(
             Sub()
                 GroupDirectionInput.Items.Clear()
-                GroupDirectionInput.Items.Add(New GroupDirectionItem("Справа или сверху", 1))
-                GroupDirectionInput.Items.Add(New GroupDirectionItem("Слева или снизу", -1))
+                GroupDirectionInput.Items.Add(New GroupDirectionItem(1, "Справа или сверху"))
+                GroupDirectionInput.Items.Add(New GroupDirectionItem(-1, "Слева или снизу"))
                 ' Zero counts as positive, so it selects "Справа или сверху" (1).
                 SelectGroupDirection(If(normalSign >= 0, 1, -1))
             End Sub)
@@ -132,6 +132,15 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             ' selection is left unchanged.
             If DirectCast(GroupModeInput.Items(index), GroupModeItem).Value = value Then
                 GroupModeInput.SelectedIndex = index
+                Return
+            End If
+        Next
+    End Sub
+
+    Private Sub SelectGroupDirection(value As Integer)
+        For index = 0 To GroupDirectionInput.Items.Count - 1
+            If DirectCast(GroupDirectionInput.Items(index), GroupDirectionItem).Value = value Then
+                GroupDirectionInput.SelectedIndex = index
                 Return
             End If
         Next

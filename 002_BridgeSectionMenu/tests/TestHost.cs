@@ -49,6 +49,9 @@ namespace BridgeSectionMenu.Tests
             return new DwgLine { StartPoint = new Vector3D(x1, y1, 0), EndPoint = new Vector3D(x2, y2, 0) };
         }
 
+        /// <summary>Corner indices of the six faces of a box: bottom four corners, then top four.</summary>
+        private static readonly int[][] BoxFaces = { new[] { 3, 2, 1, 0 }, new[] { 4, 5, 6, 7 }, new[] { 0, 1, 5, 4 }, new[] { 1, 2, 6, 5 }, new[] { 2, 3, 7, 6 }, new[] { 3, 0, 4, 7 } };
+
         /// <summary>
         /// A box model: its solid spans ±dx, ±dy about the element origin and 0..dz upwards, and
         /// the entity places it at the position, turned by the rotation (radians).
@@ -61,7 +64,7 @@ namespace BridgeSectionMenu.Tests
                 new Vector3D(-dx, -dy, 0), new Vector3D(dx, -dy, 0), new Vector3D(dx, dy, 0), new Vector3D(-dx, dy, 0),
                 new Vector3D(-dx, -dy, dz), new Vector3D(dx, -dy, dz), new Vector3D(dx, dy, dz), new Vector3D(-dx, dy, dz),
             };
-            foreach (var f in new[] { new[] { 3, 2, 1, 0 }, new[] { 4, 5, 6, 7 }, new[] { 0, 1, 5, 4 }, new[] { 1, 2, 6, 5 }, new[] { 2, 3, 7, 6 }, new[] { 3, 0, 4, 7 } })
+            foreach (var f in BoxFaces)
                 Tools.AddFace(shell, f.Select(i => c[i]).ToList());
             var element = new StaticSolidElement("box", "SmdxElement", new ImProperties(), shell, new ImDocuments());
             return new DwgModel3DElement { Element = element, Position = position, Rotation = rotation };
@@ -74,7 +77,7 @@ namespace BridgeSectionMenu.Tests
             foreach (var z in new[] { 0.0, dz })
                 foreach (var p in new[] { new[] { -dx, -dy }, new[] { dx, -dy }, new[] { dx, dy }, new[] { -dx, dy } })
                     mesh.Positions.Add(new Vector3F((float)p[0], (float)p[1], (float)z));
-            foreach (var q in new[] { new[] { 3, 2, 1, 0 }, new[] { 4, 5, 6, 7 }, new[] { 0, 1, 5, 4 }, new[] { 1, 2, 6, 5 }, new[] { 2, 3, 7, 6 }, new[] { 3, 0, 4, 7 } })
+            foreach (var q in BoxFaces)
             {
                 mesh.TriangleIndices.Add(new Topomatic.Visualization.Geometry.Face(q[0], q[1], q[2]));
                 mesh.TriangleIndices.Add(new Topomatic.Visualization.Geometry.Face(q[0], q[2], q[3]));

@@ -1,4 +1,4 @@
-// Stand-in of the CAD host's plan presentation of project models: draws alignments, surfaces and drawings simply in a CadView.
+// Stand-in of the CAD host's plan presentation of project models: draws alignments and surfaces simply in a CadView.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -10,8 +10,8 @@ using Topomatic.Dwg.Entities;
 namespace HostRunner
 {
     /// <summary>
-    /// Draws the given parts of the project: alignment plans with ticks every 20 m, surface points
-    /// coloured from low (blue) to high (brown), and every entity of the drawings.
+    /// Draws the given parts of the project: alignment plans with ticks every 20 m and surface
+    /// points coloured from low (blue) to high (brown). Drawings are shown by drawing layers.
     /// </summary>
     internal sealed class PlanLayer : CadViewLayer
     {
@@ -37,12 +37,6 @@ namespace HostRunner
             {
                 if (item.Alignment != null) points.AddRange(item.Alignment.Plan.Select(p => new Vector2D(p[0], p[1])));
                 if (item.Surface != null) points.AddRange(item.Surface.Points.Select(p => new Vector2D(p[0], p[1])));
-                if (item.Drawing != null)
-                {
-                    item.Drawing.UpdateBounds();
-                    var b = item.Drawing.Bounds;
-                    if (!b.IsNan && !b.IsInfinity && b.Min.X <= b.Max.X) { points.Add(b.Min); points.Add(b.Max); }
-                }
             }
             limits = points.Count == 0 ? BoundingBox2D.Empty : BoundingBox2D.CreateFromPoints(points);
             return points.Count > 0;
@@ -51,7 +45,6 @@ namespace HostRunner
         protected override void OnPaint(CadPen pen)
         {
             foreach (var item in Items.Where(i => i.Surface != null)) PaintSurface(pen, item.Surface);
-            foreach (var item in Items.Where(i => i.Drawing != null)) PaintDrawing(pen, item.Drawing);
             foreach (var item in Items.Where(i => i.Alignment != null)) PaintAlignment(pen, item.Alignment);
         }
 
@@ -71,18 +64,6 @@ namespace HostRunner
                 pen.DrawLine(c - new Vector2D(size, 0), c + new Vector2D(size, 0));
                 pen.DrawLine(c - new Vector2D(0, size), c + new Vector2D(0, size));
                 pen.EndDraw();
-            }
-        }
-
-        private static void PaintDrawing(CadPen pen, Topomatic.Dwg.Drawing drawing)
-        {
-            var entities = drawing.ActiveSpace?.Entities;
-            if (entities == null) return;
-            var args = new PaintEntityEventArgs(false, pen);
-            foreach (var entity in entities.ToList())
-            {
-                pen.Color = Color.LightSkyBlue;
-                try { PaintEntityEventArgs.PaintEntity(entity, args); } catch { }
             }
         }
 

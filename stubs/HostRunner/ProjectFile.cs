@@ -21,6 +21,8 @@ namespace HostRunner
         [JsonProperty("plan")] public List<double[]> Plan { get; set; } = new List<double[]>();
         /// <summary>Profile vertices [station, elevation].</summary>
         [JsonProperty("profile")] public List<double[]> Profile { get; set; } = new List<double[]>();
+        /// <summary>Cross-section template nodes [offset (right positive), height above the profile, link code]; none means no corridor.</summary>
+        [JsonProperty("template")] public List<double[]> Template { get; set; } = new List<double[]>();
     }
 
     internal sealed class SurfaceData

@@ -5,7 +5,10 @@ using System.IO;
 using System.Linq;
 using Newtonsoft.Json;
 using Topomatic.ApplicationPlatform;
+using Topomatic.Alg;
+using Topomatic.Alg.Runtime;
 using Topomatic.Cad.Foundation;
+using Topomatic.Dwg;
 
 namespace HostRunner
 {
@@ -34,8 +37,11 @@ namespace HostRunner
         public static LoadedProject Current { get; private set; }
 
         /// <summary>
-        /// Tree: "Трассы" (alignments), "Поверхности" (dtm), "Чертежи" (drawings) and the bridges
-        /// folder holding the bridges model (its own drawing).
+        /// Tree: "Трассы" (road models .roadx: alignment and project surface), "Поверхности"
+        /// (terrain models .dtm), "Чертежи" (drawings) and the bridges folder holding the bridges
+        /// model (.arr, an arrangement). The arrangement's finder knows the other models by their
+        /// paths under the project file's folder, and its drawing becomes the engine's working
+        /// drawing.
         /// </summary>
         public static Project Load(string path)
         {
@@ -44,23 +50,29 @@ namespace HostRunner
             var project = new Project(name, path);
             var loaded = new LoadedProject { File = file };
             ProjectModel.RegisterFactory(DrawingType, m => new Topomatic.Dwg.Drawing());
+            ProjectModel.RegisterFactory(BridgesType, m => CreateArrangement(m));
+            ApplicationEngine.Current = new ApplicationEngine();
+
+            var surfaces = file.Surfaces.Select(s => new { Data = s, Surface = HostObjects.CreateSurface(s) }).ToList();
+            var projectSurface = surfaces.FirstOrDefault(s => file.Bridges != null && string.Equals(s.Data.Name, file.Bridges.Project, StringComparison.OrdinalIgnoreCase))
+                ?? surfaces.FirstOrDefault(s => string.Equals(s.Data.Role, "project", StringComparison.OrdinalIgnoreCase));
 
             if (file.Alignments.Count > 0)
             {
                 var folder = project.Root.Add(new ProjectModel(project, "Трассы", ProjectModel.FolderType));
                 foreach (var a in file.Alignments)
                 {
-                    var model = folder.Add(new ProjectModel(project, a.Name + ".alg", AlignmentType, HostObjects.CreateAlignment(a)));
+                    var model = folder.Add(new ProjectModel(project, a.Name + ".roadx", AlignmentType, HostObjects.CreateRoad(a, projectSurface?.Surface)));
                     loaded.Items.Add(new LoadedItem { Model = model, Alignment = a });
                 }
             }
-            if (file.Surfaces.Count > 0)
+            if (surfaces.Count > 0)
             {
                 var folder = project.Root.Add(new ProjectModel(project, "Поверхности", ProjectModel.FolderType));
-                foreach (var s in file.Surfaces)
+                foreach (var s in surfaces)
                 {
-                    var model = folder.Add(new ProjectModel(project, s.Name + ".dtm", SurfaceType, HostObjects.CreateTerrain(s)));
-                    loaded.Items.Add(new LoadedItem { Model = model, Surface = s });
+                    var model = folder.Add(new ProjectModel(project, s.Data.Name + ".dtm", SurfaceType, HostObjects.CreateTerrain(s.Surface)));
+                    loaded.Items.Add(new LoadedItem { Model = model, Surface = s.Data });
                 }
             }
             if (file.Drawings.Count > 0)
@@ -75,13 +87,35 @@ namespace HostRunner
             }
             if (file.Bridges != null)
             {
-                var folder = project.Root.Add(new ProjectModel(project, file.Bridges.Name ?? "Мосты", ProjectModel.FolderType));
-                var bridges = HostObjects.CreateBridgesModel(file.Bridges, loaded);
-                var model = folder.Add(new ProjectModel(project, (file.Bridges.Name ?? "Мосты") + ".arr", BridgesType, bridges.Model));
-                loaded.Items.Add(new LoadedItem { Model = model, Drawing = bridges.Drawing });
+                var folderName = file.Bridges.Name ?? "Мосты";
+                var folder = project.Root.Add(new ProjectModel(project, folderName, ProjectModel.FolderType));
+                var model = folder.Add(new ProjectModel(project, folderName + ".arr", BridgesType));
+                var arrangement = (Arrangement)model.Model;
+                loaded.Items.Add(new LoadedItem { Model = model, Drawing = arrangement.Drawing });
             }
             Current = loaded;
             return project;
+        }
+
+        /// <summary>The file a model stands for: its path in the tree under the project file's folder.</summary>
+        public static string ModelPath(ProjectModel model)
+        {
+            var folder = Path.GetDirectoryName(Path.GetFullPath(model.Project.FileName));
+            return model.Uri.Components.Aggregate(folder, Path.Combine);
+        }
+
+        /// <summary>
+        /// A new bridges model: an arrangement in the model's folder whose finder knows every other
+        /// model of the project; the first one's drawing is the engine's working drawing.
+        /// </summary>
+        private static Arrangement CreateArrangement(ProjectModel model)
+        {
+            var folder = model.Parent ?? model.Project.Root;
+            var arrangement = HostObjects.CreateArrangement(ModelPath(folder));
+            foreach (var other in model.Project.Root.Descendants().Where(m => !m.IsFolder && !ReferenceEquals(m, model) && m.Model != null))
+                arrangement.ModelFinder.Register(ModelPath(other), other.Model);
+            if (ApplicationEngine.Current.Drawing == null) ApplicationEngine.Current.Drawing = (DwgModelSpace)arrangement.Drawing;
+            return arrangement;
         }
 
         private static Topomatic.Dwg.Drawing CreateDrawing(DrawingData data)

@@ -569,11 +569,11 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' such as plain support axes, never block captions.
         collisionCount += document.Lines.Where(
             Function(line) IsPlanCaptionInkObstacle(line.DimensionId, includePlanDimensionInk) AndAlso
-                BoundsOverlap(clearanceBounds, SheetPathBounds(line))
+                BoundsOverlapWithGap(clearanceBounds, SheetPathBounds(line), 0R)
             ).Count()
         collisionCount += document.Polygons.Where(
             Function(polygon) IsPlanCaptionInkObstacle(polygon.DimensionId, includePlanDimensionInk) AndAlso
-                BoundsOverlap(clearanceBounds, SheetPathBounds(polygon))
+                BoundsOverlapWithGap(clearanceBounds, SheetPathBounds(polygon), 0R)
             ).Count()
         Return collisionCount
     End Function
@@ -620,6 +620,25 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         Return first.Left < second.Right + gap AndAlso first.Right > second.Left - gap AndAlso
                first.Top < second.Bottom + gap AndAlso first.Bottom > second.Top - gap
     End Function
+
+    ''' <summary>Paper bounds of a line, widened by half its thickness.</summary>
+    Private Shared Function SheetPathBounds(line As SheetLine) As RectangleF
+        Dim radius = CSng(line.Thickness * 0.5R)
+        Return RectangleF.FromLTRB(
+            CSng(Math.Min(line.A.X, line.B.X)) - radius,
+            CSng(Math.Min(line.A.Y, line.B.Y)) - radius,
+            CSng(Math.Max(line.A.X, line.B.X)) + radius,
+            CSng(Math.Max(line.A.Y, line.B.Y)) + radius)
+    End Function
+
+    Private Shared Function SheetPathBounds(polygon As SheetPolygon) As RectangleF
+        Return RectangleF.FromLTRB(
+            CSng(polygon.Points.Min(Function(point) point.X)),
+            CSng(polygon.Points.Min(Function(point) point.Y)),
+            CSng(polygon.Points.Max(Function(point) point.X)),
+            CSng(polygon.Points.Max(Function(point) point.Y)))
+    End Function
+
 
     ''' <summary>
     ''' A station chain is meaningful only when all ordered anchors introduce a displacement along the

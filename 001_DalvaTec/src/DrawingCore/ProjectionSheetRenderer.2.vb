@@ -96,7 +96,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
             End If
 
             Dim elementOverride = view.SectionElements.FirstOrDefault(
-                Function(item) item.ElementId = elementValue.Reference.Id)
+                Function(item) ProjectionSectionElementOverride.FullReferenceEquals(item.Reference, elementValue.Reference))
             ' An element with no override stays in. An override excludes it if any one of the
             ' three flags is off. With duplicate ids, only the first override counts.
             If elementOverride IsNot Nothing AndAlso
@@ -319,6 +319,11 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
     Private Shared Function IsFiniteSectionValue(value As Double) As Boolean
         Return Not Double.IsNaN(value) AndAlso
             Not Double.IsInfinity(value)
+    End Function
+
+    ''' <summary>An enabled view whose scale override is its own, not taken over through the link to the front view.</summary>
+    Private Shared Function HasExplicitFixedScale(view As ProjectionViewSettings) As Boolean
+        Return view IsNot Nothing AndAlso view.Enabled AndAlso view.ScaleDenominatorOverride.HasValue AndAlso Not view.LinkedToFront
     End Function
 
     Private Shared Function NoSectionCoordinateFailure(sectionView As ProjectionKind) As InvalidOperationException

@@ -22,14 +22,14 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         For Each itemBounds In movableBounds
             Dim itr = New RectangleF(CSng(itemBounds.Left + offsetX), CSng(itemBounds.Top + offsetY), itemBounds.Width, itemBounds.Height)
             If Not Contains(frame, itr) OrElse obstacles.Any(
-                Function(obstacle) Overlaps(itr, obstacle)) Then
+                Function(obstacle) BoundsOverlapWithGap(itr, obstacle, 0R)) Then
                 Return False
             End If
         Next
 
         For Each itemBounds In fixedBounds
             If Not Contains(frame, itemBounds) OrElse obstacles.Any(
-                Function(obstacle) Overlaps(itemBounds, obstacle)) Then
+                Function(obstacle) BoundsOverlapWithGap(itemBounds, obstacle, 0R)) Then
                 Return False
             End If
         Next

@@ -21,7 +21,7 @@ Namespace DrawingCore
 
                 ' The first override with a matching stable key wins. An element is skipped if the
                 ' override hides it, excludes it from the section or forbids cutting.
-                Dim elementOverride = view.SectionElements.FirstOrDefault(Function(item) item.StableElementKey = ToStableElementKey(element.Reference))
+                Dim elementOverride = view.SectionElements.FirstOrDefault(Function(item) ProjectionSectionElementOverride.FullReferenceEquals(item.Reference, element.Reference))
                 If elementOverride IsNot Nothing AndAlso
                         (Not elementOverride.VisibleInView OrElse Not elementOverride.IncludeInSection OrElse Not elementOverride.AllowCut) Then
                     Continue For

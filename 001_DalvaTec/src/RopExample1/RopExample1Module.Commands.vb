@@ -239,7 +239,7 @@ Namespace RopExample1
             If request = BridgeDeckDialogRequest.SelectClipContour Then
                 Dim polyline = BridgePlanPicker.PickClosedPolyline(PlanView, "Выберите замкнутую полилинию контура")
                 If polyline Is Nothing Then Return Nothing
-                points = Enumerable.Range(0, polyline.Count).Select(Function(index) polyline(index).Pos).ToList()
+                points = Enumerable.Range(0, polyline.Count).Select(Function(index) polyline(index).Vertex).ToList()
             Else
                 points = BridgePlanPicker.DrawContour(PlanView, "Укажите вершины контура")
                 If points Is Nothing Then Return Nothing
@@ -622,7 +622,10 @@ Namespace RopExample1
                 Do
                     Dim bridge = axis.getBridge()
                     Dim objects = bridge.getBridgeObjects(axis.DWGEntity)
-                    Dim context As New BridgeConeDesignDialogContext(New BridgeConeDesignPreviewBuilder(), False, False, entry.Root.Arrangement)
+                    ' The preview builds the cones in the bridge's world frame, as the build will.
+                    Dim previewBuilder As New BridgeConeDesignPreviewBuilder(
+                        Function(edited) BridgeConeDesignBuilder.Calculate(entry.Root, bridge, objects, edited).Select(Function(item) item.Local).ToList())
+                    Dim context As New BridgeConeDesignDialogContext(previewBuilder, False, False, entry.Root.Arrangement)
                     Using dialog As New BridgeConeDesignDialog(parameters, context)
                         Dim result = dialog.ShowDialog(Owner)
                         If result <> DialogResult.OK Then Return

@@ -171,6 +171,9 @@ namespace Topomatic.Cad.View
         public virtual Vector3D Location { get => _location; set => _location = value; }
         public GripType GripType { get; set; }
         public GripAction GripAction { get; set; }
+        /// <summary>Caption pair a grip shows beside its glyph; Rotation turns the glyph (radians).</summary>
+        public KeyValuePair<string, string> Caption { get; set; }
+        public double Rotation { get; set; }
 
         public void AddGrip(string caption, string name, ClickGrip clickGrip)
         {

@@ -210,7 +210,7 @@ namespace Topomatic.ApplicationPlatform.Plugins
             return project == null ? Enumerable.Empty<ProjectModel>() : project.Root.Descendants();
         }
 
-        /// <summary>The model holding the object: its Model, the drawing it is, or the drawing/surface/alignment that holds it.</summary>
+        /// <summary>The model holding the object: its Model, or the model whose drawing, surface or alignment it is or whose drawing holds it.</summary>
         public static IProjectModel FindModel(object obj)
         {
             if (obj == null) return null;
@@ -223,10 +223,33 @@ namespace Topomatic.ApplicationPlatform.Plugins
 
         private static bool ModelHolds(object model, object obj)
         {
-            if (model == null) return false;
-            if (model is IDrawingContainer container) return DrawingHolds(container.Drawing, obj);
-            if (model is Topomatic.Dwg.Drawing drawing) return DrawingHolds(drawing, obj);
+            foreach (var part in Parts(model))
+                if (ReferenceEquals(part, obj) || (part is Topomatic.Dwg.Drawing drawing && DrawingHolds(drawing, obj))) return true;
             return false;
+        }
+
+        /// <summary>What a model object is made of: its drawing (arrangement, container), surface and its situation (terrain), alignment (road).</summary>
+        private static IEnumerable<object> Parts(object model)
+        {
+            switch (model)
+            {
+                case Topomatic.Dwg.Drawing drawing:
+                    yield return drawing;
+                    break;
+                case IDrawingContainer container:
+                    yield return container.Drawing;
+                    break;
+                case Topomatic.Arrangements.ArrangementModel arrangement:
+                    yield return arrangement.Drawing;
+                    break;
+                case Topomatic.Dtm.TerrainModel terrain:
+                    yield return terrain.Surface;
+                    yield return terrain.Surface?.Situation;
+                    break;
+                case Topomatic.Alg.Road.Core.RoadModel road:
+                    yield return road.Alignment;
+                    break;
+            }
         }
 
         private static bool DrawingHolds(Topomatic.Dwg.Drawing drawing, object obj)
@@ -270,9 +293,11 @@ namespace Topomatic.ApplicationPlatform.Plugins
         public static IProjectModel CreateModel(IProjectModel parent, string modelType, string name)
         {
             var folder = RequireFolder(parent);
-            var model = new ProjectModel(folder.Project, name, modelType);
-            if (model.Model == null) throw new NotSupportedException("The host cannot create a model of type «" + modelType + "».");
-            return folder.Add(model);
+            // The model is placed first, so that its factory knows the folder it is created in.
+            var model = folder.Add(new ProjectModel(folder.Project, name, modelType));
+            if (model.Model != null) return model;
+            folder.Remove(model, false);
+            throw new NotSupportedException("The host cannot create a model of type «" + modelType + "».");
         }
 
         public static string GetFileName(IProjectModel model) => model?.Uri?.LastPathComponent;

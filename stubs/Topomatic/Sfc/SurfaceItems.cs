@@ -104,7 +104,7 @@ namespace Topomatic.Sfc
         public string Description { get; set; }
         public long Layer { get; set; }
         public int Count => _nodes.Count;
-        public StructureLineNode this[int index] => _nodes[index];
+        public StructureLineNode this[int index] { get => _nodes[index]; set => _nodes[index] = value; }
 
         public void Add(StructureLineNode node) => _nodes.Add(node);
         public void Add(int pointIndex) => _nodes.Add(new StructureLineNode(pointIndex));

@@ -35,10 +35,10 @@ namespace Topomatic.Dwg.Layer
             get { return _selectionSet; }
         }
 
-        /// <summary>The first drawing layer of the view, or Nothing.</summary>
+        /// <summary>The topmost (last added) drawing layer of the view, or Nothing.</summary>
         public static DrawingLayer GetDrawingLayer(CadView view)
         {
-            return view?.Layers.OfType<DrawingLayer>().FirstOrDefault();
+            return view?.Layers.OfType<DrawingLayer>().LastOrDefault();
         }
 
         internal IEnumerable<DwgEntity> Entities

@@ -1,0 +1,1182 @@
+Imports Newtonsoft.Json
+Imports Topomatic.Cad.Foundation
+Imports Topomatic.Dwg
+Imports Topomatic.Dwg.Entities
+Imports Topomatic.Visualization
+Imports Topomatic.Visualization.Runtime
+Imports Brep = Topomatic.Cad.Foundation.Brep
+
+''' <summary>
+''' The bridge construction engine. PlacementStructureBeams lays the beams of every span and row
+''' along their row trajectories between the support axes, keeping the support gaps and the
+''' overhangs of the beams, puts them on the project surface and writes their axes, contours,
+''' plan outlines and 3D models as tagged records, together with the support axes and the
+''' bearing axes. The pier and abutment methods compute the points of the support parts from
+''' the support axis, the beams resting on it and the surfaces (Placement…), and draw them as
+''' tagged axes, contours and bodies (Drawing…).
+''' </summary>
+Public Class ProjectBridge
+
+    Private Const Tolerance As Double = 0.000000001
+    Private Const DefaultGap As Double = 0.05
+    Private Const AxisMargin As Double = 1.5
+    Private Const LineExtension As Double = 1000.0
+    Private Const RecordLabel As String = "Мосты и путепроводы"
+    Private Const StyleCollection As String = "Искусственные сооружения"
+    Private Const BeamStyleGroup As String = "Балки мостовых сооружений"
+    Private Const SupportStyleGroup As String = "Опоры мостовых сооружений"
+
+    ''' <summary>The arrangement that owns the bridges model (surface lookups).</summary>
+    Public Property BridgeModel As Topomatic.Alg.Arrangement
+    ''' <summary>The bridges drawing new entities go into.</summary>
+    Public Property ActivDocument As Drawing
+    Public Property ProjectAlignment As Topomatic.Alg.Alignment
+    ''' <summary>The surface beams follow (beam top lies the row's surface offset below it).</summary>
+    Public Property ProjectSurface As Topomatic.Sfc.Surface
+    ''' <summary>The existing ground; Nothing when the bridge names none.</summary>
+    Public Property EgSurface As Topomatic.Sfc.Surface
+
+#Region "Beams"
+
+    ''' <summary>
+    ''' Lays out and draws the beams. beams holds, per span and row, the beam to place: an
+    ''' existing beam axis record (its id and album data are kept) or a new record whose
+    ''' KeyParameter carries the album beam. definingAxis is the axis of the defining support;
+    ''' pillars the support axis records by number (their gaps and flags are kept; a support
+    ''' without a record gets a new one); trajectories the row trajectories by row number.
+    ''' With a fixed beam length the supports follow from the beams; with floating beams the
+    ''' beams fill the space between the given support axes.
+    ''' </summary>
+    Public Sub PlacementStructureBeams(bridgeAxis As StructureElement,
+                                       beams As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement)),
+                                       definingAxis As DwgLine,
+                                       pillars As Dictionary(Of Integer, List(Of StructureElement)),
+                                       trajectories As Dictionary(Of Integer, StructureElement),
+                                       objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                       note As String,
+                                       templateXml As String)
+        If bridgeAxis Is Nothing OrElse bridgeAxis.DWGEntity Is Nothing Then Throw New ArgumentNullException(NameOf(bridgeAxis))
+        If beams Is Nothing OrElse beams.Count = 0 Then Throw New InvalidOperationException("Не заданы балки для раскладки.")
+        Dim bridge As Bridges = bridgeAxis.getBridge()
+        If bridge Is Nothing Then Throw New InvalidOperationException("Не удалось прочитать параметры сооружения.")
+        Dim drawing As Drawing = If(ActivDocument, bridgeAxis.DWGEntity.Drawing)
+        If drawing Is Nothing Then Throw New InvalidOperationException("Чертёж сооружения не найден.")
+        Dim surface As Topomatic.Sfc.Surface = ProjectSurface
+        If surface Is Nothing Then surface = FuncAlignment.getSurfaceToAlignment(bridge.AlignmentName)
+        If surface Is Nothing Then Throw New InvalidOperationException("Проектная поверхность для раскладки балок не найдена.")
+        If objects Is Nothing Then objects = New Dictionary(Of StructureElement.typeObject, List(Of StructureElement))()
+        If pillars Is Nothing Then pillars = New Dictionary(Of Integer, List(Of StructureElement))()
+
+        ' Spans must run 1..N; rows are those of the first span, and every span holds them all.
+        Dim spanNumbers As List(Of Integer) = beams.Keys.OrderBy(Function(value) value).ToList()
+        For index As Integer = 0 To spanNumbers.Count - 1
+            If spanNumbers(index) <> index + 1 Then Throw New InvalidOperationException("Пролёты должны идти подряд, начиная с первого.")
+        Next
+        Dim rowNumbers As List(Of Integer) = beams(spanNumbers(0)).Keys.OrderBy(Function(value) value).ToList()
+        If rowNumbers.Count = 0 Then Throw New InvalidOperationException("Не заданы ряды балок.")
+        Dim spanCount As Integer = spanNumbers.Count
+        Dim supportCount As Integer = spanCount + 1
+
+        ' The beam of every span and row, read from its record.
+        Dim data As New Dictionary(Of Integer, Dictionary(Of Integer, BeamI))()
+        For Each span In spanNumbers
+            data.Add(span, New Dictionary(Of Integer, BeamI)())
+            For Each row In rowNumbers
+                Dim element As StructureElement = Nothing
+                If Not beams(span).TryGetValue(row, element) OrElse element Is Nothing Then
+                    Throw New InvalidOperationException("Не назначена балка для пролета №" & span.ToString() & ", ряда №" & row.ToString() & ".")
+                End If
+                Dim beam As BeamI = element.getBeamI()
+                If beam Is Nothing OrElse Not (beam.lenght > 0.0) OrElse beam.a < 0.0 OrElse beam.b < 0.0 OrElse beam.a + beam.b >= beam.lenght Then
+                    Throw New InvalidOperationException("Параметры балки пролета №" & span.ToString() & ", ряда №" & row.ToString() & " неполны.")
+                End If
+                beam.numberProlet = span
+                beam.numberRow = row
+                data(span).Add(row, beam)
+            Next
+        Next
+
+        ' Row offsets: a preserved value first, then the trajectory, the bridge rows and the beam.
+        Dim offsets As New Dictionary(Of Integer, Double())()
+        For Each row In rowNumbers
+            offsets.Add(row, ResolveRowOffsets(row, bridge, trajectories, data(spanNumbers(0))(row)))
+        Next
+
+        ' Row paths in plan, all running toward increasing station.
+        Dim paths As New Dictionary(Of Integer, RowPath)()
+        For Each row In rowNumbers
+            paths.Add(row, ResolveRowPath(row, offsets(row)(0), trajectories))
+        Next
+
+        ' Support records: kept from the input, else new.
+        Dim supports As New Dictionary(Of Integer, StructureElement)()
+        For number As Integer = 1 To supportCount
+            supports.Add(number, ResolveSupportRecord(number, supportCount, pillars, bridge, bridgeAxis.IdStructure))
+        Next
+        Dim definingNumber As Integer = supports.Where(Function(pair) ReadPillar(pair.Value).Defining).Select(Function(pair) pair.Key).DefaultIfEmpty(0).Min()
+        If definingNumber <= 0 Then
+            definingNumber = 1
+            Dim first As Pillar = ReadPillar(supports(1))
+            first.Defining = True
+            supports(1).KeyParameter = JsonConvert.SerializeObject(first)
+        End If
+
+        Dim layout As Layout = ComputeLayout(bridge, data, rowNumbers, spanCount, paths, supports, definingNumber, definingAxis)
+        ' A rotation of one support turns its movement into gaps (TryApply); the layout is then
+        ' made again with those gaps.
+        If BridgeSupportRotationRebuildScope.IsActive Then
+            Dim probe As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement)) = CreateProbeBeams(layout, beams, data, rowNumbers, spanNumbers)
+            BridgeSupportRotationRebuildScope.ApplyInitialTargetGaps(probe, PairedSupports(supports))
+            layout = ComputeLayout(bridge, data, rowNumbers, spanCount, paths, supports, definingNumber, definingAxis)
+        End If
+
+        ' Old beam parts of the bridge go; the beam axes and support axes are reused in place.
+        Dim reusedAxes As New HashSet(Of DwgEntity)()
+        For Each span In spanNumbers
+            For Each row In rowNumbers
+                Dim element = beams(span)(row)
+                If TypeOf element.DWGEntity Is DwgLine Then reusedAxes.Add(element.DWGEntity)
+            Next
+        Next
+        For Each support In supports.Values
+            If TypeOf support.DWGEntity Is DwgLine Then reusedAxes.Add(support.DWGEntity)
+        Next
+        RemoveRoles(drawing, objects, reusedAxes,
+                    StructureElement.typeObject.axisBeam, StructureElement.typeObject.counterTopBeam,
+                    StructureElement.typeObject.counterBottomBeam, StructureElement.typeObject.modelBeam,
+                    StructureElement.typeObject.beamPlanContour, StructureElement.typeObject.axisPillarBeams,
+                    StructureElement.typeObject.axisPillar)
+
+        ' Trajectories that reach placement only through the map are added to the drawing.
+        If trajectories IsNot Nothing Then
+            For Each row In rowNumbers
+                Dim trajectory As StructureElement = Nothing
+                If Not trajectories.TryGetValue(row, trajectory) OrElse trajectory Is Nothing OrElse trajectory.DWGEntity Is Nothing Then Continue For
+                If Not drawing.ActiveSpace.Entities.Contains(trajectory.DWGEntity) Then
+                    drawing.ActiveSpace.Add(trajectory.DWGEntity)
+                    WriteRecord(trajectory, "траектории ряда №" & row.ToString())
+                End If
+            Next
+        End If
+
+        ' Beam axes on the project surface.
+        Dim strict As Boolean = BridgeStrictRebuildScope.IsEnabled
+        Dim placed As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
+        For Each span In spanNumbers
+            placed.Add(span, New Dictionary(Of Integer, StructureElement)())
+            For Each row In rowNumbers
+                Dim source = beams(span)(row)
+                Dim beam = data(span)(row)
+                Dim ends = layout.BeamAxes(span)(row)
+                Dim line As DwgLine = TryCast(source.DWGEntity, DwgLine)
+                If line Is Nothing Then line = New DwgLine()
+                line.StartPoint = New Vector3D(ends.Item1, 0.0)
+                line.EndPoint = New Vector3D(ends.Item2, 0.0)
+                If Not CalculationBeams.correctElevation(line, beam, surface, offsets(row)(1)) Then
+                    If strict Then
+                        Throw New InvalidOperationException("Проектная поверхность не покрывает балку пролета №" & span.ToString() & ", ряда №" & row.ToString() & ".")
+                    End If
+                    Trace.WriteLine("Mirobex: балка пролета №" & span.ToString() & ", ряда №" & row.ToString() & " вне проектной поверхности.")
+                    Continue For
+                End If
+                beam.offsetAlignment = offsets(row)(0)
+                beam.offsetSurface = offsets(row)(1)
+                If beam._elementBridgePoint Is Nothing Then beam._elementBridgePoint = New PointsCollections()
+                beam._elementBridgePoint.StartAxisPoint = line.StartPoint
+                beam._elementBridgePoint.EndAxisPoint = line.EndPoint
+                Dim record As New StructureElement(RecordLabel, StructureElement.classStructure.BeamI, StructureElement.typeObject.axisBeam,
+                                                   StructureElement.GetDescription(StructureElement.typeObject.axisBeam),
+                                                   JsonConvert.SerializeObject(beam), bridgeAxis.IdStructure,
+                                                   If(String.IsNullOrWhiteSpace(source.IdElement), NewId(), source.IdElement), String.Empty, String.Empty)
+                record.DWGEntity = line
+                If Not drawing.ActiveSpace.Entities.Contains(line) Then drawing.ActiveSpace.Add(line)
+                WriteRecord(record, "оси балки", note)
+                placed(span).Add(row, record)
+            Next
+        Next
+
+        ' Fixed lengths kept through a support rotation, checked against the surface.
+        BridgeFixedBeamLengthPreservationScope.Restore(placed)
+        BridgeFixedBeamLengthPreservationScope.ValidateSurfaceCompatibility(placed, surface)
+
+        ' Beam parts from the final axes.
+        Dim beamStyles As Dictionary(Of StructureElement.typeObject, ProjectCivilStructuresStyle) = LoadBeamStyles(drawing, templateXml)
+        For Each span In spanNumbers
+            For Each row In rowNumbers
+                Dim record As StructureElement = Nothing
+                If Not placed(span).TryGetValue(row, record) Then Continue For
+                DrawBeamParts(drawing, record, bridgeAxis.IdStructure, span, row, beamStyles)
+            Next
+        Next
+
+        ' Support axes and bearing axes.
+        For number As Integer = 1 To supportCount
+            Dim support = supports(number)
+            Dim axisEnds = layout.SupportAxes(number)
+            Dim elevation As Double = SupportElevation(placed, number, spanCount)
+            Dim line As DwgLine = TryCast(support.DWGEntity, DwgLine)
+            If line Is Nothing Then line = New DwgLine()
+            line.StartPoint = New Vector3D(axisEnds.Item1, elevation)
+            line.EndPoint = New Vector3D(axisEnds.Item2, elevation)
+            Dim pillar As Pillar = ReadPillar(support)
+            pillar.Number = number
+            pillar.NumberPillar = number
+            If pillar._elementBridgePoint Is Nothing Then pillar._elementBridgePoint = New PointsCollections()
+            pillar._elementBridgePoint.StartAxisPoint = line.StartPoint
+            pillar._elementBridgePoint.EndAxisPoint = line.EndPoint
+            support.KeyParameter = JsonConvert.SerializeObject(pillar)
+            support.ClassObject = If(number = 1 OrElse number = supportCount, StructureElement.classStructure.LastPillar, StructureElement.classStructure.MiddlePillar)
+            support.Name = StructureElement.typeObject.axisPillar
+            support.IdStructure = bridgeAxis.IdStructure
+            If String.IsNullOrWhiteSpace(support.IdElement) Then support.IdElement = NewId()
+            support.DWGEntity = line
+            If Not drawing.ActiveSpace.Entities.Contains(line) Then drawing.ActiveSpace.Add(line)
+            WriteRecord(support, "оси опоры №" & number.ToString())
+            DrawBearingAxes(drawing, placed, number, spanCount, rowNumbers, bridgeAxis.IdStructure)
+        Next
+
+        ' Gaps measured after a rotation, then the minimum gaps.
+        BridgeSupportRotationRebuildScope.ApplyFinalMeasuredGaps(placed, PairedSupports(supports))
+        BridgeSupportRotationRebuildScope.ValidateMinimumClearances(placed, PairedSupports(supports))
+
+        ' The bridge keeps its span count and rows.
+        bridge.ProletCount = spanCount
+        bridge.ConditionalRows = rowNumbers.ToDictionary(Function(row) row, Function(row) New Double() {offsets(row)(0), offsets(row)(1)})
+        Dim definingStation As Double
+        If TryGetStation(layout.SupportAxes(definingNumber), definingStation) AndAlso Not BridgePillarAxisPreservationScope.IsActive Then
+            bridge.HorizontalOffset = definingStation - bridge.startPlacementPosition
+        End If
+        bridgeAxis.KeyParameter = JsonConvert.SerializeObject(bridge)
+        WriteRecord(bridgeAxis, "сооружения")
+    End Sub
+
+    ''' <summary>Plan layout: the bearing-to-bearing axis of every beam and every support axis.</summary>
+    Private NotInheritable Class Layout
+        Friend ReadOnly BeamAxes As New Dictionary(Of Integer, Dictionary(Of Integer, Tuple(Of Vector2D, Vector2D)))()
+        Friend ReadOnly SupportAxes As New Dictionary(Of Integer, Tuple(Of Vector2D, Vector2D))()
+    End Class
+
+    ''' <summary>
+    ''' Positions along the row paths: the defining support crosses every row where its axis does;
+    ''' from there each beam starts half the support's gap past the support and, with a fixed
+    ''' length, ends at its length, the next support lying half its gap beyond. With floating
+    ''' beams, or a support axis that is kept, the support crosses the rows where its axis does
+    ''' and the beams fill the space between.
+    ''' </summary>
+    Private Function ComputeLayout(bridge As Bridges,
+                                   data As Dictionary(Of Integer, Dictionary(Of Integer, BeamI)),
+                                   rowNumbers As List(Of Integer),
+                                   spanCount As Integer,
+                                   paths As Dictionary(Of Integer, RowPath),
+                                   supports As Dictionary(Of Integer, StructureElement),
+                                   definingNumber As Integer,
+                                   definingAxis As DwgLine) As Layout
+        Dim result As New Layout()
+        Dim supportCount As Integer = spanCount + 1
+        Dim floating As Boolean = bridge.TypeBridge = Bridges.typePlacementBeam.float
+        Dim crossings As New Dictionary(Of Integer, Dictionary(Of Integer, Double))()
+        Dim gaps As New Dictionary(Of Integer, Dictionary(Of Integer, Double))()
+        For number As Integer = 1 To supportCount
+            gaps.Add(number, RowGaps(number, ReadPillar(supports(number)), rowNumbers))
+        Next
+
+        ' The defining support.
+        Dim defining As Tuple(Of Vector2D, Vector2D) = Nothing
+        If definingAxis IsNot Nothing AndAlso definingAxis.Length > Tolerance Then
+            defining = Tuple.Create(definingAxis.StartPoint.Pos, definingAxis.EndPoint.Pos)
+        Else
+            defining = StoredAxis(supports(definingNumber))
+        End If
+        If defining Is Nothing Then defining = DefaultDefiningAxis(bridge, paths, rowNumbers)
+        defining = PreservedAxis(supports(definingNumber), defining)
+        crossings.Add(definingNumber, CrossRows(defining, paths, rowNumbers, Nothing, definingNumber))
+
+        ' Supports after and before the defining one.
+        For number As Integer = definingNumber + 1 To supportCount
+            crossings.Add(number, NextCrossings(number, number - 1, +1, floating, data(number - 1), supports, crossings(number - 1), gaps, paths, rowNumbers))
+        Next
+        For number As Integer = definingNumber - 1 To 1 Step -1
+            crossings.Add(number, NextCrossings(number, number + 1, -1, floating, data(number), supports, crossings(number + 1), gaps, paths, rowNumbers))
+        Next
+
+        ' Support axes through the outer rows, extended past them.
+        For number As Integer = 1 To supportCount
+            If number = definingNumber Then
+                result.SupportAxes.Add(number, ExtendAcross(defining, paths, rowNumbers, crossings(number), bridge))
+            Else
+                result.SupportAxes.Add(number, SupportAxisThrough(paths, rowNumbers, crossings(number), defining, bridge))
+            End If
+        Next
+
+        ' Beam axes between the supports.
+        For span As Integer = 1 To spanCount
+            Dim rows As New Dictionary(Of Integer, Tuple(Of Vector2D, Vector2D))()
+            For Each row In rowNumbers
+                Dim beam = data(span)(row)
+                Dim path = paths(row)
+                Dim fullStart As Vector2D = path.PointAt(crossings(span)(row) + gaps(span)(row) / 2.0)
+                Dim fullEndTarget As Vector2D = path.PointAt(crossings(span + 1)(row) - gaps(span + 1)(row) / 2.0)
+                Dim direction As Vector2D = fullEndTarget - fullStart
+                If direction.Length <= Tolerance Then
+                    Throw New InvalidOperationException("Балка пролета №" & span.ToString() & ", ряда №" & row.ToString() & " не помещается между опорами.")
+                End If
+                Dim available As Double = direction.Length
+                direction = direction / available
+                Dim fullLength As Double = If(floating, available, beam.lenght)
+                rows.Add(row, Tuple.Create(fullStart + direction * beam.a, fullStart + direction * (fullLength - beam.b)))
+                If floating Then beam.lenght = available
+            Next
+            result.BeamAxes.Add(span, rows)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Row crossings of support number, reached from its neighbour: along the beam lengths, or
+    ''' where its own (kept or floating) axis crosses the rows.
+    ''' </summary>
+    Private Function NextCrossings(number As Integer, neighbour As Integer, direction As Integer, floating As Boolean,
+                                   spanBeams As Dictionary(Of Integer, BeamI),
+                                   supports As Dictionary(Of Integer, StructureElement),
+                                   neighbourCrossings As Dictionary(Of Integer, Double),
+                                   gaps As Dictionary(Of Integer, Dictionary(Of Integer, Double)),
+                                   paths As Dictionary(Of Integer, RowPath),
+                                   rowNumbers As List(Of Integer)) As Dictionary(Of Integer, Double)
+        Dim stored As Tuple(Of Vector2D, Vector2D) = StoredAxis(supports(number))
+        Dim result As New Dictionary(Of Integer, Double)()
+        For Each row In rowNumbers
+            Dim beam = spanBeams(row)
+            result.Add(row, neighbourCrossings(row) + direction * (gaps(neighbour)(row) / 2.0 + beam.lenght + gaps(number)(row) / 2.0))
+        Next
+        If floating AndAlso stored IsNot Nothing Then
+            Return CrossRows(PreservedAxis(supports(number), stored), paths, rowNumbers, result, number)
+        End If
+        ' A kept axis replaces the one that follows from the beams.
+        Dim computed As Tuple(Of Vector2D, Vector2D) = AxisThroughRows(paths, rowNumbers, result)
+        If computed IsNot Nothing Then
+            Dim preserved As Tuple(Of Vector2D, Vector2D) = PreservedAxis(supports(number), computed)
+            If Not ReferenceEquals(preserved, computed) Then Return CrossRows(preserved, paths, rowNumbers, result, number)
+        End If
+        Return result
+    End Function
+
+    ''' <summary>The line through the crossings of the first and last rows (Nothing with one row).</summary>
+    Private Shared Function AxisThroughRows(paths As Dictionary(Of Integer, RowPath), rowNumbers As List(Of Integer),
+                                            crossings As Dictionary(Of Integer, Double)) As Tuple(Of Vector2D, Vector2D)
+        If rowNumbers.Count < 2 Then Return Nothing
+        Dim first = paths(rowNumbers.First()).PointAt(crossings(rowNumbers.First()))
+        Dim last = paths(rowNumbers.Last()).PointAt(crossings(rowNumbers.Last()))
+        If (last - first).Length <= Tolerance Then Return Nothing
+        Return Tuple.Create(first, last)
+    End Function
+
+    ''' <summary>The axis drawn for a support: through its outer rows, past them by the margin.</summary>
+    Private Shared Function SupportAxisThrough(paths As Dictionary(Of Integer, RowPath), rowNumbers As List(Of Integer),
+                                               crossings As Dictionary(Of Integer, Double),
+                                               defining As Tuple(Of Vector2D, Vector2D), bridge As Bridges) As Tuple(Of Vector2D, Vector2D)
+        Dim through = AxisThroughRows(paths, rowNumbers, crossings)
+        If through Is Nothing Then
+            ' One row: parallel to the defining axis through its crossing.
+            Dim center = paths(rowNumbers(0)).PointAt(crossings(rowNumbers(0)))
+            Dim direction = defining.Item2 - defining.Item1
+            direction = direction / direction.Length
+            through = Tuple.Create(center - direction * 0.5, center + direction * 0.5)
+        End If
+        Return ExtendAcross(through, paths, rowNumbers, crossings, bridge)
+    End Function
+
+    ''' <summary>
+    ''' The segment of the axis line between the outer rows, extended past each by the margin
+    ''' (at least to the structure widths measured from the middle).
+    ''' </summary>
+    Private Shared Function ExtendAcross(axis As Tuple(Of Vector2D, Vector2D), paths As Dictionary(Of Integer, RowPath),
+                                         rowNumbers As List(Of Integer), crossings As Dictionary(Of Integer, Double),
+                                         bridge As Bridges) As Tuple(Of Vector2D, Vector2D)
+        Dim direction = axis.Item2 - axis.Item1
+        direction = direction / direction.Length
+        Dim origin = axis.Item1
+        Dim values = rowNumbers.Select(Function(row) Vector2D.Dot(paths(row).PointAt(crossings(row)) - origin, direction)).ToList()
+        Dim low = values.Min()
+        Dim high = values.Max()
+        Dim middle = (low + high) / 2.0
+        Dim halfWidth = Math.Max((high - low) / 2.0 + AxisMargin, Math.Max(bridge.LeftStructureWidth, bridge.RightStructureWidth))
+        Return Tuple.Create(origin + direction * (middle - halfWidth), origin + direction * (middle + halfWidth))
+    End Function
+
+    ''' <summary>Where the axis line crosses each row, the nearest to the hint when given.</summary>
+    Private Shared Function CrossRows(axis As Tuple(Of Vector2D, Vector2D), paths As Dictionary(Of Integer, RowPath),
+                                      rowNumbers As List(Of Integer), hints As Dictionary(Of Integer, Double),
+                                      number As Integer) As Dictionary(Of Integer, Double)
+        Dim result As New Dictionary(Of Integer, Double)()
+        For Each row In rowNumbers
+            Dim hint As Double? = If(hints Is Nothing, CType(Nothing, Double?), hints(row))
+            Dim value As Double
+            If Not paths(row).Cross(axis.Item1, axis.Item2, hint, value) Then
+                Throw New InvalidOperationException("Ось опоры №" & number.ToString() & " не пересекает траекторию ряда №" & row.ToString() & ".")
+            End If
+            result.Add(row, value)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>A support axis across the alignment at the bridge's defining station.</summary>
+    Private Function DefaultDefiningAxis(bridge As Bridges, paths As Dictionary(Of Integer, RowPath),
+                                         rowNumbers As List(Of Integer)) As Tuple(Of Vector2D, Vector2D)
+        If ProjectAlignment Is Nothing Then Throw New InvalidOperationException("Определяющая ось опоры не задана.")
+        Dim station As Double = bridge.startPlacementPosition + bridge.HorizontalOffset
+        Dim line = ProjectAlignment.Plan.CompoundLine
+        Dim left As Vector2D, right As Vector2D
+        If Not line.StaOffsetToPos(station, -10.0, left) OrElse Not line.StaOffsetToPos(station, 10.0, right) Then
+            Throw New InvalidOperationException("Станция определяющей опоры вне трассы.")
+        End If
+        Return Tuple.Create(left, right)
+    End Function
+
+    Private Function TryGetStation(axis As Tuple(Of Vector2D, Vector2D), ByRef station As Double) As Boolean
+        If ProjectAlignment Is Nothing OrElse axis Is Nothing Then Return False
+        Dim offset As Double
+        Return ProjectAlignment.Plan.CompoundLine.PosToStaOffset((axis.Item1 + axis.Item2) / 2.0, station, offset)
+    End Function
+
+    ''' <summary>The stored plan axis of a support record, or Nothing.</summary>
+    Private Shared Function StoredAxis(support As StructureElement) As Tuple(Of Vector2D, Vector2D)
+        Dim line = If(support Is Nothing, Nothing, TryCast(support.DWGEntity, DwgLine))
+        If line Is Nothing OrElse line.Length <= Tolerance Then Return Nothing
+        Return Tuple.Create(line.StartPoint.Pos, line.EndPoint.Pos)
+    End Function
+
+    ''' <summary>The axis a preservation scope keeps for the support, else the given one.</summary>
+    Private Shared Function PreservedAxis(support As StructureElement, axis As Tuple(Of Vector2D, Vector2D)) As Tuple(Of Vector2D, Vector2D)
+        If support Is Nothing OrElse String.IsNullOrWhiteSpace(support.IdElement) Then Return axis
+        Dim startPoint As New Vector3D(axis.Item1, 0.0)
+        Dim endPoint As New Vector3D(axis.Item2, 0.0)
+        If Not BridgePillarAxisPreservationScope.TryGet(support.IdElement, startPoint, endPoint) Then Return axis
+        Return Tuple.Create(startPoint.Pos, endPoint.Pos)
+    End Function
+
+    ''' <summary>
+    ''' Gap of every row at a support: the left gap at the first row, the right gap at the last,
+    ''' in between by row order. A coordinated rotation's gap of a row wins.
+    ''' </summary>
+    Private Shared Function RowGaps(number As Integer, pillar As Pillar, rowNumbers As List(Of Integer)) As Dictionary(Of Integer, Double)
+        Dim left As Double = If(pillar.Clearence > 0.0, pillar.Clearence, DefaultGap)
+        Dim right As Double = If(pillar.RightClearence > 0.0, pillar.RightClearence, left)
+        Dim result As New Dictionary(Of Integer, Double)()
+        For index As Integer = 0 To rowNumbers.Count - 1
+            Dim value As Double = If(rowNumbers.Count = 1, left, left + (right - left) * index / (rowNumbers.Count - 1))
+            Dim coordinated As Double
+            If BridgeCoordinatedRotationScope.TryGetClearance(number, rowNumbers(index), coordinated) Then value = coordinated
+            result.Add(rowNumbers(index), value)
+        Next
+        Return result
+    End Function
+
+    ''' <summary>{alignment offset, surface offset} of a row.</summary>
+    Private Shared Function ResolveRowOffsets(row As Integer, bridge As Bridges,
+                                              trajectories As Dictionary(Of Integer, StructureElement),
+                                              beam As BeamI) As Double()
+        Dim values As Double() = Nothing
+        If BridgeBeamOffsetPreservationScope.TryGet(row, values) Then Return New Double() {values(0), values(1)}
+        Dim trajectory As StructureElement = Nothing
+        If trajectories IsNot Nothing AndAlso trajectories.TryGetValue(row, trajectory) AndAlso trajectory IsNot Nothing Then
+            Dim parameters = trajectory.getAxisPlacementBeams()
+            If parameters IsNot Nothing Then Return New Double() {parameters.OffsetProjectAlignment, parameters.OffsetProjectSurface}
+        End If
+        Dim rows = bridge.getConditionalRows()
+        If rows.TryGetValue(row, values) AndAlso values IsNot Nothing AndAlso values.Length >= 2 Then Return New Double() {values(0), values(1)}
+        Return New Double() {beam.offsetAlignment, beam.offsetSurface}
+    End Function
+
+    ''' <summary>The plan path of a row: its trajectory polyline, else the alignment at the offset.</summary>
+    Private Function ResolveRowPath(row As Integer, alignmentOffset As Double,
+                                    trajectories As Dictionary(Of Integer, StructureElement)) As RowPath
+        Dim points As New List(Of Vector2D)()
+        Dim trajectory As StructureElement = Nothing
+        If trajectories IsNot Nothing AndAlso trajectories.TryGetValue(row, trajectory) AndAlso trajectory IsNot Nothing Then
+            Dim polyline = TryCast(trajectory.DWGEntity, DwgPolyline)
+            If polyline IsNot Nothing Then
+                For Each vertex In polyline
+                    points.Add(vertex.Vertex)
+                Next
+            End If
+        End If
+        If points.Count < 2 Then
+            Dim polyline = FuncAlignment.getPolylineOffsetByAlignment(ProjectAlignment, alignmentOffset)
+            If polyline Is Nothing Then Throw New InvalidOperationException("Не удалось построить траекторию ряда №" & row.ToString() & ".")
+            points = polyline.Select(Function(vertex) vertex.Vertex).ToList()
+        End If
+        ' Paths run toward increasing station.
+        If ProjectAlignment IsNot Nothing Then
+            Dim firstStation, lastStation, offset As Double
+            If ProjectAlignment.Plan.CompoundLine.PosToStaOffset(points.First(), firstStation, offset) AndAlso
+               ProjectAlignment.Plan.CompoundLine.PosToStaOffset(points.Last(), lastStation, offset) AndAlso
+               lastStation < firstStation Then
+                points.Reverse()
+            End If
+        End If
+        Return New RowPath(points)
+    End Function
+
+    ''' <summary>The record of a support: the given one (its last entry), else a new axis record.</summary>
+    Private Shared Function ResolveSupportRecord(number As Integer, supportCount As Integer,
+                                                 pillars As Dictionary(Of Integer, List(Of StructureElement)),
+                                                 bridge As Bridges, bridgeId As String) As StructureElement
+        Dim list As List(Of StructureElement) = Nothing
+        If pillars.TryGetValue(number, list) AndAlso list IsNot Nothing Then
+            Dim found = list.LastOrDefault(Function(item) item IsNot Nothing)
+            If found IsNot Nothing Then
+                If found.getPillar() Is Nothing Then Throw New IO.InvalidDataException("Параметры опоры №" & number.ToString() & " повреждены.")
+                Return found
+            End If
+        End If
+        Dim pillar As New Pillar With {.Number = number, .NumberPillar = number, .Clearence = DefaultGap, .RightClearence = DefaultGap, .MinClearence = DefaultGap}
+        Return New StructureElement(RecordLabel,
+                                    If(number = 1 OrElse number = supportCount, StructureElement.classStructure.LastPillar, StructureElement.classStructure.MiddlePillar),
+                                    StructureElement.typeObject.axisPillar, StructureElement.GetDescription(StructureElement.typeObject.axisPillar),
+                                    JsonConvert.SerializeObject(pillar), bridgeId, NewId(), String.Empty, String.Empty)
+    End Function
+
+    Private Shared Function ReadPillar(support As StructureElement) As Pillar
+        Dim pillar = If(support Is Nothing, Nothing, support.getPillar())
+        If pillar Is Nothing Then Throw New IO.InvalidDataException("Параметры опоры повреждены.")
+        Return pillar
+    End Function
+
+    ''' <summary>Support number → {record, record}: the list form the gap scopes read at index 1.</summary>
+    Private Shared Function PairedSupports(supports As Dictionary(Of Integer, StructureElement)) As Dictionary(Of Integer, List(Of StructureElement))
+        Return supports.ToDictionary(Function(pair) pair.Key, Function(pair) New List(Of StructureElement) From {pair.Value, pair.Value})
+    End Function
+
+    ''' <summary>Beam axis records (not in the drawing) of a layout, for the gap measurement.</summary>
+    Private Shared Function CreateProbeBeams(layout As Layout,
+                                             beams As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement)),
+                                             data As Dictionary(Of Integer, Dictionary(Of Integer, BeamI)),
+                                             rowNumbers As List(Of Integer), spanNumbers As List(Of Integer)) As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))
+        Dim result As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
+        For Each span In spanNumbers
+            result.Add(span, New Dictionary(Of Integer, StructureElement)())
+            For Each row In rowNumbers
+                Dim ends = layout.BeamAxes(span)(row)
+                Dim beam = data(span)(row)
+                If beam._elementBridgePoint Is Nothing Then beam._elementBridgePoint = New PointsCollections()
+                beam._elementBridgePoint.StartAxisPoint = New Vector3D(ends.Item1, 0.0)
+                beam._elementBridgePoint.EndAxisPoint = New Vector3D(ends.Item2, 0.0)
+                result(span).Add(row, New StructureElement With {
+                    .Name = StructureElement.typeObject.axisBeam,
+                    .IdElement = If(String.IsNullOrWhiteSpace(beams(span)(row).IdElement), span.ToString() & ":" & row.ToString(), beams(span)(row).IdElement),
+                    .KeyParameter = JsonConvert.SerializeObject(beam),
+                    .DWGEntity = New DwgLine With {.StartPoint = beam._elementBridgePoint.StartAxisPoint, .EndPoint = beam._elementBridgePoint.EndAxisPoint}})
+            Next
+        Next
+        Return result
+    End Function
+
+    ''' <summary>Top contour, bottom contour, 3D model and plan outline of a placed beam.</summary>
+    Private Shared Sub DrawBeamParts(drawing As Drawing, axisRecord As StructureElement, bridgeId As String,
+                                     span As Integer, row As Integer,
+                                     styles As Dictionary(Of StructureElement.typeObject, ProjectCivilStructuresStyle))
+        Dim line = DirectCast(axisRecord.DWGEntity, DwgLine)
+        Dim beam As BeamI = axisRecord.getBeamI()
+        Dim key As String = JsonConvert.SerializeObject(New ModelBeam(span, row))
+        Dim topStart As List(Of Vector3D) = Nothing, topEnd As List(Of Vector3D) = Nothing
+        Dim bodyStart As List(Of Vector3D) = Nothing, bodyEnd As List(Of Vector3D) = Nothing
+        If Not CalculationBeams.restoreElementsBeam(line, beam, topStart, topEnd, CalculationBeams.rectoreBeam.siteMonolit) OrElse
+           Not CalculationBeams.restoreElementsBeam(line, beam, bodyStart, bodyEnd, CalculationBeams.rectoreBeam.fullBeam) Then
+            Throw New InvalidOperationException("Не удалось построить контуры балки пролета №" & span.ToString() & ", ряда №" & row.ToString() & ".")
+        End If
+
+        Dim top As New DwgPolyline3D() With {.Closed = True}
+        For Each point In {topStart(0), topEnd(0), topEnd(1), topStart(1)}
+            top.Add(point)
+        Next
+        AddTagged(drawing, top, StructureElement.typeObject.counterTopBeam, StructureElement.classStructure.BeamI, key, bridgeId, styles)
+
+        Dim bottom As New DwgPolyline3D() With {.Closed = True}
+        For Each point In {bodyStart(3), bodyEnd(3), bodyEnd(2), bodyStart(2)}
+            bottom.Add(point)
+        Next
+        AddTagged(drawing, bottom, StructureElement.typeObject.counterBottomBeam, StructureElement.classStructure.BeamI, key, bridgeId, styles)
+
+        ' The body: a custom section along the axis, else the album section (body and top plate).
+        Dim shell As Brep.Shell
+        If beam.CustomGeometry IsNot Nothing Then
+            shell = BridgeCustomBeamGeometry.CreateShell(BridgeCustomBeamRuntimeGeometry.CreateWorldMesh(beam, line.StartPoint, line.EndPoint))
+        Else
+            Dim startSection As New List(Of Vector3D) From {topStart(0), topStart(1), bodyStart(1), bodyStart(2), bodyStart(3), bodyStart(0)}
+            Dim endSection As New List(Of Vector3D) From {topEnd(0), topEnd(1), bodyEnd(1), bodyEnd(2), bodyEnd(3), bodyEnd(0)}
+            shell = CreateDwgObject.CreateLoftShell(Distinct(startSection), Distinct(endSection))
+        End If
+        If shell Is Nothing Then Throw New InvalidOperationException("Не удалось построить 3D-модель балки пролета №" & span.ToString() & ", ряда №" & row.ToString() & ".")
+        Dim model As New DwgModel3DElement() With {.Position = bodyStart(3)}
+        model.Element = New StaticSolidElement("beam", "SmdxElement", New ImProperties(), shell, New ImDocuments()) With {.Origin = bodyStart(3)}
+        AddTagged(drawing, model, StructureElement.typeObject.modelBeam, StructureElement.classStructure.BeamI, key, bridgeId, styles)
+
+        Dim outline As IEnumerable(Of Vector2D)
+        Try
+            If beam.CustomGeometry IsNot Nothing Then
+                outline = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, line.StartPoint, line.EndPoint)
+            Else
+                outline = {topStart(0).Pos, topEnd(0).Pos, topEnd(1).Pos, topStart(1).Pos}
+            End If
+            Dim plan As New BridgeBeamPlanEntity()
+            plan.SetOutline(outline)
+            AddTagged(drawing, plan, StructureElement.typeObject.beamPlanContour, StructureElement.classStructure.BeamI, key, bridgeId, styles)
+        Catch ex As Exception When Not TypeOf ex Is BridgeBeamPlanException
+            Throw New BridgeBeamPlanException(span, row, ex)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The bearing axes at a support: through the bearing points of the beams ending on it and of
+    ''' those starting on it, one line per side.
+    ''' </summary>
+    Private Shared Sub DrawBearingAxes(drawing As Drawing, placed As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement)),
+                                       number As Integer, spanCount As Integer, rowNumbers As List(Of Integer), bridgeId As String)
+        For Each side In {number - 1, number}
+            If side < 1 OrElse side > spanCount OrElse Not placed.ContainsKey(side) Then Continue For
+            Dim points As New List(Of Vector3D)()
+            For Each row In rowNumbers
+                Dim record As StructureElement = Nothing
+                If Not placed(side).TryGetValue(row, record) Then Continue For
+                Dim line = DirectCast(record.DWGEntity, DwgLine)
+                points.Add(If(side = number, line.StartPoint, line.EndPoint))
+            Next
+            If points.Count = 0 Then Continue For
+            Dim first = points.First()
+            Dim last = points.Last()
+            If (last.Pos - first.Pos).Length <= Tolerance Then
+                ' One row: a short line across the beam.
+                Dim beamLine = DirectCast(placed(side)(rowNumbers(0)).DWGEntity, DwgLine)
+                Dim along = beamLine.EndPoint.Pos - beamLine.StartPoint.Pos
+                along = along / along.Length
+                Dim across As New Vector2D(-along.Y, along.X)
+                first = New Vector3D(first.Pos - across * 0.5, first.Z)
+                last = New Vector3D(last.Pos + across * 0.5, last.Z)
+            End If
+            Dim axis As New DwgLine() With {.StartPoint = first, .EndPoint = last}
+            AddTagged(drawing, axis, StructureElement.typeObject.axisPillarBeams, StructureElement.classStructure.BeamI,
+                      JsonConvert.SerializeObject(New AxisBeamsPillar With {.numberPillar = number, .numberProlet = side}), bridgeId, Nothing)
+        Next
+    End Sub
+
+    ''' <summary>Elevation of a support axis: the lowest bearing point of the beams on it.</summary>
+    Private Shared Function SupportElevation(placed As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement)),
+                                             number As Integer, spanCount As Integer) As Double
+        Dim values As New List(Of Double)()
+        For Each side In {number - 1, number}
+            If side < 1 OrElse side > spanCount OrElse Not placed.ContainsKey(side) Then Continue For
+            For Each record In placed(side).Values
+                Dim line = DirectCast(record.DWGEntity, DwgLine)
+                values.Add(If(side = number, line.StartPoint.Z, line.EndPoint.Z))
+            Next
+        Next
+        Return If(values.Count = 0, 0.0, values.Min())
+    End Function
+
+    Private Shared Function LoadBeamStyles(drawing As Drawing, templateXml As String) As Dictionary(Of StructureElement.typeObject, ProjectCivilStructuresStyle)
+        If String.IsNullOrWhiteSpace(templateXml) OrElse Not IO.File.Exists(templateXml) Then Return Nothing
+        Dim result As New Dictionary(Of StructureElement.typeObject, ProjectCivilStructuresStyle)()
+        For Each item In {Tuple.Create(StructureElement.typeObject.counterTopBeam, ProjectCivilStructuresStyle.typeEntity.Полилиния, "Балка (верх контура)"),
+                          Tuple.Create(StructureElement.typeObject.counterBottomBeam, ProjectCivilStructuresStyle.typeEntity.Полилиния, "Балка (низ контура)"),
+                          Tuple.Create(StructureElement.typeObject.modelBeam, ProjectCivilStructuresStyle.typeEntity.Модель, "Балка (модель)")}
+            Dim style As New ProjectCivilStructuresStyle(drawing)
+            style.setObjectStyle(templateXml, StyleCollection, BeamStyleGroup, item.Item2, item.Item3)
+            result.Add(item.Item1, style)
+        Next
+        Return result
+    End Function
+
+#End Region
+
+#Region "Supports"
+
+    ''' <summary>
+    ''' Computes the parts of an intermediate pier from its axis, the beams resting on it and the
+    ''' surfaces: bearing blocks under every beam end, the crossbeam (rigel) under them, the
+    ''' racks down to the grillage or the ground, the grillage, its preparation and the piles.
+    ''' The points go into the parts' _elementBridgePoint.
+    ''' </summary>
+    Public Sub PlacementMiddlePillar(axis As StructureElement, rigel As RigelPillar, fermenters() As SubFermenters,
+                                     racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar,
+                                     piles() As PilePillar,
+                                     objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                     projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface,
+                                     alignment As Topomatic.Alg.Alignment)
+        If rigel Is Nothing Then Throw New ArgumentNullException(NameOf(rigel))
+        Dim frame As SupportFrame = SupportFrame.Create(axis, objects, projectSurface, egSurface)
+        Dim capBottom As Double = PlaceFermenters(frame, fermenters)
+        Dim width As Double = If(rigel.Width > 0.0, rigel.Width, 1.6)
+        Dim height As Double = 1.0
+        PlaceBox(rigel, frame, frame.LowAlong - 0.75, frame.HighAlong + 0.75, -width / 2.0 + rigel.AxisOffset, width / 2.0 + rigel.AxisOffset, capBottom, capBottom - height, frame.Number)
+        PlaceFoundation(frame, capBottom - height, rigel.OffsetLeftRack, rigel.OffsetRightRack, width, racks, grillage, preparation, piles)
+    End Sub
+
+    ''' <summary>Draws the parts PlacementMiddlePillar computed (replacing the support's old ones).</summary>
+    Public Sub DrawingMiddlePillar(axis As StructureElement, rigel As RigelPillar, fermenters() As SubFermenters,
+                                   racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar,
+                                   piles() As PilePillar,
+                                   objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                   projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface,
+                                   target As Drawing, templateXml As String)
+        Dim drawing As Drawing = ResolveDrawing(target, axis)
+        Dim number As Integer = Pillar.AxisNumber(axis)
+        RemoveSupportParts(drawing, objects, number, False)
+        Dim bridgeId As String = axis.IdStructure
+        DrawPart(drawing, rigel, bridgeId, StructureElement.classStructure.RigelPillar, StructureElement.typeObject.axisRigel,
+                 StructureElement.typeObject.counterRigelTop, StructureElement.typeObject.counterRigelBottom, StructureElement.typeObject.modelRigel)
+        DrawCommonParts(drawing, bridgeId, fermenters, racks, grillage, preparation, piles)
+    End Sub
+
+    ''' <summary>
+    ''' Computes the parts of an abutment: bearing blocks, the cap (nozzle), the back wall behind
+    ''' the beam ends, the wing walls and return wings at the sides, racks, grillage, preparation
+    ''' and piles.
+    ''' </summary>
+    Public Sub PlacementLastPillar(axis As StructureElement, nozzle As NozzlePillar, fermenters() As SubFermenters,
+                                   cabinet As CabinetWallPillar, leftHand As HandPillar, rightHand As HandPillar,
+                                   leftPostcard As PostcardPillar, rightPostcard As PostcardPillar,
+                                   racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar,
+                                   piles() As PilePillar,
+                                   objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                   projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface,
+                                   alignment As Topomatic.Alg.Alignment)
+        If nozzle Is Nothing Then Throw New ArgumentNullException(NameOf(nozzle))
+        Dim frame As SupportFrame = SupportFrame.Create(axis, objects, projectSurface, egSurface)
+        Dim capBottom As Double = PlaceFermenters(frame, fermenters)
+        Dim width As Double = 1.6
+        Dim height As Double = 1.0
+        ' The back wall stands on the outer side of the cap: away from the span.
+        Dim outward As Double = frame.Outward
+        Dim low As Double = frame.LowAlong - 0.75
+        Dim high As Double = frame.HighAlong + 0.75
+        PlaceBox(nozzle, frame, low, high, -width / 2.0, width / 2.0, capBottom, capBottom - height, frame.Number)
+        If cabinet IsNot Nothing Then
+            Dim thickness As Double = If(cabinet.WidthPl > 0.0, cabinet.WidthPl, 0.4)
+            Dim wallTop As Double = frame.TopElevation
+            Dim inner As Double = outward * (width / 2.0 - thickness)
+            Dim outer As Double = outward * (width / 2.0)
+            PlaceBox(cabinet, frame, low, high, Math.Min(inner, outer), Math.Max(inner, outer), wallTop, capBottom, frame.Number)
+        End If
+        Dim wingLength As Double = 3.0
+        For Each item In {Tuple.Create(CType(leftHand, PillarElement), low, -1.0), Tuple.Create(CType(rightHand, PillarElement), high, 1.0)}
+            If item.Item1 Is Nothing Then Continue For
+            Dim across As Double = item.Item2
+            Dim near As Double = outward * (width / 2.0)
+            Dim far As Double = outward * (width / 2.0 + wingLength)
+            PlaceBox(item.Item1, frame, across - item.Item3 * 0.2 - 0.2, across - item.Item3 * 0.2 + 0.2, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, capBottom - height, frame.Number)
+        Next
+        For Each item In {Tuple.Create(CType(leftPostcard, PillarElement), low), Tuple.Create(CType(rightPostcard, PillarElement), high)}
+            If item.Item1 Is Nothing Then Continue For
+            Dim near As Double = outward * (width / 2.0 + wingLength)
+            Dim far As Double = outward * (width / 2.0 + wingLength + 1.5)
+            PlaceBox(item.Item1, frame, item.Item2 - 0.15, item.Item2 + 0.15, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, frame.TopElevation - 1.5, frame.Number)
+        Next
+        PlaceFoundation(frame, capBottom - height, nozzle.OffsetLeftRack, nozzle.OffsetRightRack, width, racks, grillage, preparation, piles)
+    End Sub
+
+    ''' <summary>Draws the parts PlacementLastPillar computed (replacing the support's old ones).</summary>
+    Public Sub DrawingLastPillar(axis As StructureElement, nozzle As NozzlePillar, fermenters() As SubFermenters,
+                                 cabinet As CabinetWallPillar, leftHand As HandPillar, rightHand As HandPillar,
+                                 leftPostcard As PostcardPillar, rightPostcard As PostcardPillar,
+                                 racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar,
+                                 piles() As PilePillar,
+                                 objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                 projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface,
+                                 target As Drawing, templateXml As String)
+        Dim drawing As Drawing = ResolveDrawing(target, axis)
+        Dim number As Integer = Pillar.AxisNumber(axis)
+        RemoveSupportParts(drawing, objects, number, True)
+        Dim bridgeId As String = axis.IdStructure
+        DrawPart(drawing, nozzle, bridgeId, StructureElement.classStructure.NozzlePillar, StructureElement.typeObject.axisNozzle,
+                 StructureElement.typeObject.contourNozzleTop, StructureElement.typeObject.contourNozzleBottom, StructureElement.typeObject.modelNozzle)
+        DrawPart(drawing, cabinet, bridgeId, StructureElement.classStructure.CabinetWallPillar, StructureElement.typeObject.axisCabinetWall,
+                 StructureElement.typeObject.contourCabinetWallTop, StructureElement.typeObject.contourCabinetWallBottom, StructureElement.typeObject.modelCabinetWall)
+        DrawPart(drawing, leftHand, bridgeId, StructureElement.classStructure.HandLeftPillar, StructureElement.typeObject.axisLeftHand,
+                 StructureElement.typeObject.counterLeftHandTop, StructureElement.typeObject.counterLeftHandBottom, StructureElement.typeObject.modelLeftHand)
+        DrawPart(drawing, rightHand, bridgeId, StructureElement.classStructure.HandRightPillar, StructureElement.typeObject.axisRightHand,
+                 StructureElement.typeObject.counterRightHandTop, StructureElement.typeObject.counterRightHandBottom, StructureElement.typeObject.modelRightHand)
+        DrawPart(drawing, leftPostcard, bridgeId, StructureElement.classStructure.PostcardLeftPillar, StructureElement.typeObject.axisLeftPostcard,
+                 StructureElement.typeObject.counterLeftPostcardTop, StructureElement.typeObject.counterLeftPostcardBottom, StructureElement.typeObject.modelLeftPostcard)
+        DrawPart(drawing, rightPostcard, bridgeId, StructureElement.classStructure.PostcardRightPillar, StructureElement.typeObject.axisRightPostcard,
+                 StructureElement.typeObject.counterRightPostcardTop, StructureElement.typeObject.counterRightPostcardBottom, StructureElement.typeObject.modelRightPostcard)
+        DrawCommonParts(drawing, bridgeId, fermenters, racks, grillage, preparation, piles)
+    End Sub
+
+    ''' <summary>The support axis in plan with the beams resting on it and the surfaces.</summary>
+    Private NotInheritable Class SupportFrame
+        Friend Number As Integer
+        Friend Origin As Vector2D
+        ''' <summary>Unit vector along the support axis.</summary>
+        Friend Along As Vector2D
+        ''' <summary>Unit vector across it (Along turned left).</summary>
+        Friend Across As Vector2D
+        Friend Bearings As New List(Of Tuple(Of BeamI, Vector3D, Integer))()
+        Friend LowAlong As Double
+        Friend HighAlong As Double
+        Friend TopElevation As Double
+        Friend BearingElevation As Double
+        ''' <summary>+1 or -1: the side across the axis that holds no span (abutments).</summary>
+        Friend Outward As Double = 1.0
+        Friend Ground As Topomatic.Sfc.Surface
+
+        Friend Shared Function Create(axis As StructureElement,
+                                      objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                      projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface) As SupportFrame
+            Dim line = If(axis Is Nothing, Nothing, TryCast(axis.DWGEntity, DwgLine))
+            If line Is Nothing OrElse line.Length <= Tolerance Then Throw New InvalidOperationException("Ось опоры не найдена.")
+            Dim result As New SupportFrame With {.Number = Pillar.AxisNumber(axis), .Origin = line.StartPoint.Pos, .Ground = egSurface}
+            Dim along = line.EndPoint.Pos - line.StartPoint.Pos
+            result.Along = along / along.Length
+            result.Across = New Vector2D(-result.Along.Y, result.Along.X)
+            Dim sides = Pillar.getBeamsPillarByNumber(result.Number, objects)
+            Dim spanSide As Double = 0.0
+            For index As Integer = 0 To 1
+                For Each element In sides(index).Values
+                    Dim beam = element.getBeamI()
+                    Dim beamLine = TryCast(element.DWGEntity, DwgLine)
+                    If beam Is Nothing OrElse beamLine Is Nothing Then Continue For
+                    Dim point As Vector3D = If(index = 0, beamLine.EndPoint, beamLine.StartPoint)
+                    Dim other As Vector3D = If(index = 0, beamLine.StartPoint, beamLine.EndPoint)
+                    result.Bearings.Add(Tuple.Create(beam, point, index))
+                    spanSide += Vector2D.Dot(other.Pos - point.Pos, result.Across)
+                Next
+            Next
+            If spanSide > 0.0 Then result.Outward = -1.0
+            If result.Bearings.Count > 0 Then
+                result.LowAlong = result.Bearings.Min(Function(item) result.AlongOf(item.Item2.Pos))
+                result.HighAlong = result.Bearings.Max(Function(item) result.AlongOf(item.Item2.Pos))
+                result.BearingElevation = result.Bearings.Min(Function(item) item.Item2.Z)
+                result.TopElevation = result.Bearings.Max(Function(item) item.Item2.Z + item.Item1.height + item.Item1.heightTopPlate)
+            Else
+                result.LowAlong = AxisMargin
+                result.HighAlong = Math.Max(AxisMargin, line.Length - AxisMargin)
+                Dim elevation As Double
+                Dim middle = (line.StartPoint.Pos + line.EndPoint.Pos) / 2.0
+                If Not FuncSurface.getElevationToSurface(projectSurface, middle, elevation) Then elevation = line.StartPoint.Z
+                result.TopElevation = elevation
+                result.BearingElevation = elevation - 1.5
+            End If
+            Return result
+        End Function
+
+        Friend Function AlongOf(point As Vector2D) As Double
+            Return Vector2D.Dot(point - Origin, Along)
+        End Function
+
+        Friend Function ToWorld(along As Double, across As Double, z As Double) As Vector3D
+            Return New Vector3D(Origin + Me.Along * along + Me.Across * across, z)
+        End Function
+
+        ''' <summary>Ground elevation under the plan point (the bearing level less 6 m without ground).</summary>
+        Friend Function GroundAt(along As Double, across As Double) As Double
+            Dim elevation As Double
+            If FuncSurface.getElevationToSurface(Ground, Origin + Me.Along * along + Me.Across * across, elevation) Then Return elevation
+            Return BearingElevation - 6.0
+        End Function
+    End Class
+
+    ''' <summary>Bearing blocks under every beam end; returns the level of their bottoms.</summary>
+    Private Shared Function PlaceFermenters(frame As SupportFrame, fermenters() As SubFermenters) As Double
+        Dim bottom As Double = frame.BearingElevation - 0.15
+        If fermenters Is Nothing OrElse fermenters.Length = 0 Then Return bottom
+        Dim index As Integer = 0
+        For Each item In fermenters
+            If item Is Nothing Then Continue For
+            Dim bearing = frame.Bearings.FirstOrDefault(Function(value) value.Item1.numberProlet = item.NumberProlet AndAlso value.Item1.numberRow = item.NumberRow)
+            If bearing Is Nothing AndAlso index < frame.Bearings.Count Then bearing = frame.Bearings(index)
+            index += 1
+            If bearing Is Nothing Then Continue For
+            Dim height As Double = If(item.DeltaHeight > 0.0, item.DeltaHeight, 0.15)
+            Dim width As Double = If(item.Width > 0.0, item.Width, 0.6)
+            Dim length As Double = If(item.Lenght > 0.0, item.Lenght, 0.5)
+            Dim along = frame.AlongOf(bearing.Item2.Pos) + item.OffsetX
+            Dim across = Vector2D.Dot(bearing.Item2.Pos - frame.Origin, frame.Across) + item.OffsetY
+            item.TopElevation = bearing.Item2.Z
+            PlaceBox(item, frame, along - width / 2.0, along + width / 2.0, across - length / 2.0, across + length / 2.0, bearing.Item2.Z, bearing.Item2.Z - height, frame.Number)
+            bottom = Math.Min(bottom, bearing.Item2.Z - height)
+        Next
+        Return bottom
+    End Function
+
+    ''' <summary>Racks under the cap, then the grillage, its preparation and the piles.</summary>
+    Private Shared Sub PlaceFoundation(frame As SupportFrame, capBottom As Double, offsetLeft As Double, offsetRight As Double, capWidth As Double,
+                                       racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar, piles() As PilePillar)
+        Dim low As Double = frame.LowAlong - 0.75 + Math.Max(0.0, offsetLeft)
+        Dim high As Double = frame.HighAlong + 0.75 - Math.Max(0.0, offsetRight)
+        Dim ground As Double = frame.GroundAt((low + high) / 2.0, 0.0)
+        Dim grillageTop As Double = Math.Min(capBottom - 0.5, ground - 0.5)
+        Dim grillageHeight As Double = 1.5
+        Dim rackList = If(racks, New RackPillar() {}).Where(Function(item) item IsNot Nothing).ToList()
+        For index As Integer = 0 To rackList.Count - 1
+            Dim rack = rackList(index)
+            Dim along As Double = If(rackList.Count = 1, (low + high) / 2.0, low + 0.6 + (high - low - 1.2) * index / (rackList.Count - 1)) + rack.OffsetAxisX
+            Dim size As Double = If(rack.RackType = RackPillar.TypeRack.Circle, If(rack.Diameter > 0.0, rack.Diameter, 1.0), If(rack.WidthTop > 0.0, rack.WidthTop, 1.0))
+            Dim bottom As Double = If(grillage IsNot Nothing, grillageTop, frame.GroundAt(along, 0.0) - Math.Max(0.0, rack.TopSeal))
+            If rack.FixedHeight AndAlso rack.Height > 0.0 Then bottom = capBottom - rack.Height
+            rack.Height = capBottom - bottom
+            PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, -size / 2.0, size / 2.0, capBottom, bottom, frame.Number)
+            rack.NumberSubPillars = Math.Max(1, rack.NumberSubPillars)
+        Next
+        If grillage Is Nothing Then Return
+        Dim grillageWidth As Double = Math.Max(capWidth + 1.0, 3.0)
+        PlaceBox(grillage, frame, low - 0.5, high + 0.5, -grillageWidth / 2.0, grillageWidth / 2.0, grillageTop, grillageTop - grillageHeight, frame.Number)
+        grillage.BottomElevation = grillageTop - grillageHeight
+        If preparation IsNot Nothing Then
+            PlaceBox(preparation, frame, low - 0.6, high + 0.6, -grillageWidth / 2.0 - 0.1, grillageWidth / 2.0 + 0.1, grillage.BottomElevation, grillage.BottomElevation - 0.1, frame.Number)
+        End If
+        Dim pileList = If(piles, New PilePillar() {}).Where(Function(item) item IsNot Nothing).ToList()
+        If pileList.Count = 0 Then Return
+        Dim columns As Integer = Math.Max(1, pileList.Max(Function(item) item.NumberColumn))
+        Dim rows As Integer = Math.Max(1, pileList.Max(Function(item) item.NumberRow))
+        For index As Integer = 0 To pileList.Count - 1
+            Dim pile = pileList(index)
+            Dim column As Integer = If(pile.NumberColumn > 0, pile.NumberColumn, index + 1)
+            Dim row As Integer = If(pile.NumberRow > 0, pile.NumberRow, 1)
+            Dim along As Double = If(columns = 1, (low + high) / 2.0, low + (high - low) * (column - 1) / (columns - 1)) + pile.OffsetX
+            Dim across As Double = If(rows = 1, 0.0, -grillageWidth / 2.0 + 0.75 + (grillageWidth - 1.5) * (row - 1) / (rows - 1)) + pile.OffsetY
+            Dim height As Double = If(pile.Height > 0.0, pile.Height, 12.0)
+            pile.TopElevation = grillage.BottomElevation + Math.Max(0.0, pile.TopSeal)
+            pile.BottomElevation = pile.TopElevation - height
+            pile.Height = height
+            Dim size As Double = If(pile.Type = PilePillar.TypePile.Drilling, If(pile.Diameter > 0.0, pile.Diameter, 1.0), If(pile.Width > 0.0, pile.Width, 0.35))
+            If pile.Type = PilePillar.TypePile.Drilling Then pile.Diameter = size Else pile.Width = size
+            PlaceBox(pile, frame, along - size / 2.0, along + size / 2.0, across - size / 2.0, across + size / 2.0, pile.TopElevation, pile.BottomElevation, frame.Number)
+            pile.Rotation = Math.Atan2(frame.Along.Y, frame.Along.X)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Fills a part's points as a box in the support frame: the axis along the part's centre
+    ''' line, the centre top and bottom, and the four corners coded pt1..pt4 with their drop to
+    ''' the bottom (bottom point = X - dx, Y - dy, Z + dz).
+    ''' </summary>
+    Private Shared Sub PlaceBox(part As PillarElement, frame As SupportFrame, alongLow As Double, alongHigh As Double,
+                                acrossLow As Double, acrossHigh As Double, top As Double, bottom As Double, number As Integer)
+        If part Is Nothing Then Return
+        If bottom >= top Then bottom = top - 0.1
+        part.NumberPillar = number
+        If part.Number <= 0 Then part.Number = 1
+        Dim points As New PointsCollections()
+        Dim acrossMiddle As Double = (acrossLow + acrossHigh) / 2.0
+        Dim alongMiddle As Double = (alongLow + alongHigh) / 2.0
+        points.StartAxisPoint = frame.ToWorld(alongLow, acrossMiddle, top)
+        points.EndAxisPoint = frame.ToWorld(alongHigh, acrossMiddle, top)
+        points.CenterTopPoint = frame.ToWorld(alongMiddle, acrossMiddle, top)
+        points.CenterBottomPoint = frame.ToWorld(alongMiddle, acrossMiddle, bottom)
+        Dim corners = {Tuple.Create(alongLow, acrossLow), Tuple.Create(alongHigh, acrossLow), Tuple.Create(alongHigh, acrossHigh), Tuple.Create(alongLow, acrossHigh)}
+        For index As Integer = 0 To 3
+            Dim corner = frame.ToWorld(corners(index).Item1, corners(index).Item2, top)
+            points.ListPointModel.Add(index + 1, New PointStructure(corner.X, corner.Y, top, 0.0, 0.0, bottom - top, 0.0, "pt" & (index + 1).ToString()))
+        Next
+        part._elementBridgePoint = points
+    End Sub
+
+    ''' <summary>The parts every support has below the cap.</summary>
+    Private Shared Sub DrawCommonParts(drawing As Drawing, bridgeId As String, fermenters() As SubFermenters, racks() As RackPillar,
+                                       grillage As GrillagePillar, preparation As PreparationPillar, piles() As PilePillar)
+        For Each item In If(fermenters, New SubFermenters() {})
+            DrawPart(drawing, item, bridgeId, StructureElement.classStructure.SubFermenters, StructureElement.typeObject.axisSubFermenters,
+                     StructureElement.typeObject.counterSubFermentersTop, StructureElement.typeObject.counterSubFermentersBottom, StructureElement.typeObject.modelSubFermenters)
+        Next
+        For Each item In If(racks, New RackPillar() {})
+            DrawPart(drawing, item, bridgeId, StructureElement.classStructure.RackPillar, StructureElement.typeObject.axisRack,
+                     StructureElement.typeObject.counterRackTop, StructureElement.typeObject.counterRackBottom, StructureElement.typeObject.modelRack)
+        Next
+        DrawPart(drawing, grillage, bridgeId, StructureElement.classStructure.GrillagePillar, StructureElement.typeObject.axisGrillage,
+                 StructureElement.typeObject.counterGrillageTop, StructureElement.typeObject.counterGrillageBottom, StructureElement.typeObject.modelGrillage)
+        DrawPart(drawing, preparation, bridgeId, StructureElement.classStructure.PreparationPillar, StructureElement.typeObject.axisPreparation,
+                 StructureElement.typeObject.counterPreparationTop, StructureElement.typeObject.counterPreparationBottom, StructureElement.typeObject.modelPreparation)
+        For Each item In If(piles, New PilePillar() {})
+            DrawPart(drawing, item, bridgeId, StructureElement.classStructure.PilePillar, StructureElement.typeObject.axisPile,
+                     StructureElement.typeObject.counterPileTop, StructureElement.typeObject.counterPileBottom, StructureElement.typeObject.modelPile)
+        Next
+    End Sub
+
+    ''' <summary>A part's axis, top and bottom outlines and body, each tagged with the part's parameters.</summary>
+    Private Shared Sub DrawPart(drawing As Drawing, part As PillarElement, bridgeId As String, classObject As StructureElement.classStructure,
+                                axisRole As StructureElement.typeObject, topRole As StructureElement.typeObject,
+                                bottomRole As StructureElement.typeObject, modelRole As StructureElement.typeObject)
+        If part Is Nothing OrElse part._elementBridgePoint Is Nothing OrElse part._elementBridgePoint.ListPointModel Is Nothing OrElse
+           part._elementBridgePoint.ListPointModel.Count < 3 Then Return
+        Dim key As String = JsonConvert.SerializeObject(part)
+        Dim points = part._elementBridgePoint
+        AddTagged(drawing, New DwgLine() With {.StartPoint = points.StartAxisPoint, .EndPoint = points.EndAxisPoint},
+                  axisRole, classObject, key, bridgeId, Nothing)
+        Dim topPoints = points.ListPointModel.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X, pair.Value.Y, pair.Value.Z)).ToList()
+        Dim bottomPoints = points.ListPointModel.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X - pair.Value.dx, pair.Value.Y - pair.Value.dy, pair.Value.Z + pair.Value.dz)).ToList()
+        Dim creator As New CreateDwgObject(drawing)
+        AddTagged(drawing, creator.createPolyline3D(topPoints, True), topRole, classObject, key, bridgeId, Nothing)
+        AddTagged(drawing, creator.createPolyline3D(bottomPoints, True), bottomRole, classObject, key, bridgeId, Nothing)
+        Dim model As DwgModel3DElement
+        Dim pile = TryCast(part, PilePillar)
+        If pile IsNot Nothing Then
+            pile._elementBridgePoint.CenterTopPoint = New Vector3D(pile._elementBridgePoint.CenterTopPoint.Pos, pile.TopElevation)
+            pile._elementBridgePoint.CenterBottomPoint = New Vector3D(pile._elementBridgePoint.CenterTopPoint.Pos, pile.BottomElevation)
+            model = PileModel.CreatePreviewModel(pile, Nothing, Nothing)
+        Else
+            Dim shell = CreateDwgObject.CreateLoftShell(topPoints, bottomPoints)
+            If shell Is Nothing Then Throw New InvalidOperationException("Не удалось построить 3D-модель элемента опоры.")
+            model = New DwgModel3DElement() With {.Position = bottomPoints(0)}
+            model.Element = New StaticSolidElement(modelRole.ToString(), "SmdxElement", New ImProperties(), shell, New ImDocuments()) With {.Origin = bottomPoints(0)}
+        End If
+        AddTagged(drawing, model, modelRole, classObject, key, bridgeId, Nothing)
+    End Sub
+
+    ''' <summary>Removes the drawn parts of a support (all roles below its axis) from the drawing and the map.</summary>
+    Private Shared Sub RemoveSupportParts(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                          number As Integer, lastPillar As Boolean)
+        If objects Is Nothing OrElse number <= 0 Then Return
+        Dim roles As New List(Of StructureElement.typeObject) From {
+            StructureElement.typeObject.axisSubFermenters, StructureElement.typeObject.counterSubFermentersTop, StructureElement.typeObject.counterSubFermentersBottom, StructureElement.typeObject.modelSubFermenters,
+            StructureElement.typeObject.axisRack, StructureElement.typeObject.counterRackTop, StructureElement.typeObject.counterRackBottom, StructureElement.typeObject.modelRack,
+            StructureElement.typeObject.axisGrillage, StructureElement.typeObject.counterGrillageTop, StructureElement.typeObject.counterGrillageBottom, StructureElement.typeObject.modelGrillage,
+            StructureElement.typeObject.axisPreparation, StructureElement.typeObject.counterPreparationTop, StructureElement.typeObject.counterPreparationBottom, StructureElement.typeObject.modelPreparation,
+            StructureElement.typeObject.axisPile, StructureElement.typeObject.counterPileTop, StructureElement.typeObject.counterPileBottom, StructureElement.typeObject.modelPile}
+        If lastPillar Then
+            roles.AddRange({StructureElement.typeObject.axisNozzle, StructureElement.typeObject.contourNozzleTop, StructureElement.typeObject.contourNozzleBottom, StructureElement.typeObject.modelNozzle,
+                            StructureElement.typeObject.axisCabinetWall, StructureElement.typeObject.contourCabinetWallTop, StructureElement.typeObject.contourCabinetWallBottom, StructureElement.typeObject.modelCabinetWall,
+                            StructureElement.typeObject.axisLeftHand, StructureElement.typeObject.counterLeftHandTop, StructureElement.typeObject.counterLeftHandBottom, StructureElement.typeObject.modelLeftHand,
+                            StructureElement.typeObject.axisRightHand, StructureElement.typeObject.counterRightHandTop, StructureElement.typeObject.counterRightHandBottom, StructureElement.typeObject.modelRightHand,
+                            StructureElement.typeObject.axisLeftPostcard, StructureElement.typeObject.counterLeftPostcardTop, StructureElement.typeObject.counterLeftPostcardBottom, StructureElement.typeObject.modelLeftPostcard,
+                            StructureElement.typeObject.axisRightPostcard, StructureElement.typeObject.counterRightPostcardTop, StructureElement.typeObject.counterRightPostcardBottom, StructureElement.typeObject.modelRightPostcard})
+        Else
+            roles.AddRange({StructureElement.typeObject.axisRigel, StructureElement.typeObject.counterRigelTop, StructureElement.typeObject.counterRigelBottom, StructureElement.typeObject.modelRigel})
+        End If
+        For Each role In roles
+            Dim items As List(Of StructureElement) = Nothing
+            If Not objects.TryGetValue(role, items) OrElse items Is Nothing Then Continue For
+            For Each item In items.ToList()
+                If item Is Nothing OrElse PillarElement.ReadInteger(item.KeyParameter, "NumberPillar") <> number Then Continue For
+                If item.DWGEntity IsNot Nothing AndAlso drawing.ActiveSpace.Entities.Contains(item.DWGEntity) Then drawing.ActiveSpace.Entities.Remove(item.DWGEntity)
+                items.Remove(item)
+            Next
+        Next
+    End Sub
+
+    Private Function ResolveDrawing(target As Drawing, axis As StructureElement) As Drawing
+        If target IsNot Nothing Then Return target
+        If ActivDocument IsNot Nothing Then Return ActivDocument
+        If axis IsNot Nothing AndAlso axis.DWGEntity IsNot Nothing AndAlso axis.DWGEntity.Drawing IsNot Nothing Then Return axis.DWGEntity.Drawing
+        Throw New InvalidOperationException("Чертёж сооружения не найден.")
+    End Function
+
+#End Region
+
+#Region "Records"
+
+    ''' <summary>Adds the entity to the drawing with its record (and style when loaded).</summary>
+    Private Shared Sub AddTagged(drawing As Drawing, entity As DwgEntity, role As StructureElement.typeObject,
+                                 classObject As StructureElement.classStructure, keyParameter As String, bridgeId As String,
+                                 styles As Dictionary(Of StructureElement.typeObject, ProjectCivilStructuresStyle))
+        drawing.ActiveSpace.Add(entity)
+        Dim record As New StructureElement(RecordLabel, classObject, role, StructureElement.GetDescription(role), keyParameter,
+                                           bridgeId, NewId(), String.Empty, String.Empty)
+        record.DWGEntity = entity
+        WriteRecord(record, StructureElement.GetDescription(role))
+        Dim style As ProjectCivilStructuresStyle = Nothing
+        If styles IsNot Nothing AndAlso styles.TryGetValue(role, style) Then style.setObjectStyle(entity)
+    End Sub
+
+    Private Shared Sub WriteRecord(record As StructureElement, what As String, Optional note As String = "")
+        If Not FuncXRecords.setXRecords(record.DWGEntity, StructureElement.tableXRecords.PROJECT_STRUCTURES, record, note) Then
+            Throw New InvalidOperationException("Не удалось сохранить данные " & what & ".")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Removes the records of the roles from the drawing and the map, except the entities kept
+    ''' for reuse (those stay in the drawing and leave the map).
+    ''' </summary>
+    Private Shared Sub RemoveRoles(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                   keep As HashSet(Of DwgEntity), ParamArray roles As StructureElement.typeObject())
+        For Each role In roles
+            Dim items As List(Of StructureElement) = Nothing
+            If Not objects.TryGetValue(role, items) Then Continue For
+            If items IsNot Nothing Then
+                For Each item In items
+                    If item Is Nothing OrElse item.DWGEntity Is Nothing OrElse keep.Contains(item.DWGEntity) Then Continue For
+                    If drawing.ActiveSpace.Entities.Contains(item.DWGEntity) Then drawing.ActiveSpace.Entities.Remove(item.DWGEntity)
+                Next
+            End If
+            objects.Remove(role)
+        Next
+    End Sub
+
+    Private Shared Function NewId() As String
+        Return Guid.NewGuid().ToString()
+    End Function
+
+    Private Shared Function Distinct(points As List(Of Vector3D)) As List(Of Vector3D)
+        Dim result As New List(Of Vector3D)()
+        For Each point In points
+            If result.Count > 0 AndAlso (result(result.Count - 1) - point).Length <= 0.000001 Then Continue For
+            If result.Count > 0 AndAlso (result(0) - point).Length <= 0.000001 Then Continue For
+            result.Add(point)
+        Next
+        Return result
+    End Function
+
+#End Region
+
+    ''' <summary>A row path in plan measured by its length from the first vertex.</summary>
+    Private NotInheritable Class RowPath
+        Private ReadOnly _points As List(Of Vector2D)
+        Private ReadOnly _measures As New List(Of Double)()
+
+        Friend Sub New(points As List(Of Vector2D))
+            _points = New List(Of Vector2D)()
+            For Each point In points
+                If _points.Count > 0 AndAlso (_points(_points.Count - 1) - point).Length <= Tolerance Then Continue For
+                _points.Add(point)
+            Next
+            If _points.Count < 2 Then Throw New InvalidOperationException("Траектория ряда вырождена.")
+            _measures.Add(0.0)
+            For index As Integer = 1 To _points.Count - 1
+                _measures.Add(_measures(index - 1) + (_points(index) - _points(index - 1)).Length)
+            Next
+        End Sub
+
+        ''' <summary>The point at a measure; beyond the ends the end segments are extended.</summary>
+        Friend Function PointAt(measure As Double) As Vector2D
+            Dim segment As Integer = _points.Count - 2
+            For index As Integer = 1 To _points.Count - 1
+                If measure <= _measures(index) Then
+                    segment = index - 1
+                    Exit For
+                End If
+            Next
+            Dim direction = _points(segment + 1) - _points(segment)
+            Dim length = direction.Length
+            Return _points(segment) + direction * ((measure - _measures(segment)) / length)
+        End Function
+
+        ''' <summary>
+        ''' Measure where the infinite line through a and b crosses the path (its end segments
+        ''' extended), the nearest to the hint, or the first when none is given.
+        ''' </summary>
+        Friend Function Cross(a As Vector2D, b As Vector2D, hint As Double?, ByRef measure As Double) As Boolean
+            Dim lineDirection = b - a
+            If lineDirection.Length <= Tolerance Then Return False
+            Dim found As Boolean = False
+            For index As Integer = 0 To _points.Count - 2
+                Dim p = _points(index)
+                Dim d = _points(index + 1) - p
+                Dim denominator As Double = d.X * lineDirection.Y - d.Y * lineDirection.X
+                If Math.Abs(denominator) <= Tolerance Then Continue For
+                Dim w = a - p
+                Dim t As Double = (w.X * lineDirection.Y - w.Y * lineDirection.X) / denominator
+                Dim lowLimit As Double = If(index = 0, -LineExtension / d.Length, 0.0)
+                Dim highLimit As Double = If(index = _points.Count - 2, 1.0 + LineExtension / d.Length, 1.0)
+                If t < lowLimit - Tolerance OrElse t > highLimit + Tolerance Then Continue For
+                Dim candidate As Double = _measures(index) + t * d.Length
+                If Not found OrElse (hint.HasValue AndAlso Math.Abs(candidate - hint.Value) < Math.Abs(measure - hint.Value)) Then
+                    measure = candidate
+                    found = True
+                    If Not hint.HasValue Then Exit For
+                End If
+            Next
+            Return found
+        End Function
+    End Class
+
+End Class
