@@ -51,7 +51,7 @@ Friend NotInheritable Class BridgeConeSupportSubtractionAdapter
             If Not String.Equals((If(record.IdStructure, String.Empty)).Trim(), bridgeId.Trim(), StringComparison.Ordinal) Then Continue For
             If Not SupportDrawingSourceAdapter.IsSupportedRole(record.Name) Then Continue For
             ' The bridge identity was already matched above, so it is not required again here.
-            If SupportDrawingSourceAdapter.ReadSupportNumber(record, requireBridgeIdentity:=False) <> terminalSupportNumber Then Continue For
+            If SupportDrawingSourceAdapter.ReadSupportNumber(record, axisRecord:=False) <> terminalSupportNumber Then Continue For
             ' The check runs before adding, so at most MaximumRelevantModels obstacles are
             ' accepted.
             If obstacles.Count >= MaximumRelevantModels Then Throw ComplexityFailure()

@@ -817,7 +817,7 @@ Partial Public NotInheritable Class BridgeCustomBeamConstructorDialog
         If Me.IsDirty AndAlso MessageBox.Show(Me, "Текущие изменения не сохранены. Продолжить открытие?", "Пользовательская балка", MessageBoxButtons.YesNo, MessageBoxIcon.Warning) <> DialogResult.Yes Then Return
         Dim openResult As BridgeCustomBeamOpenResult
         Try
-            openResult = _services.OpenDraft()
+            openResult = _services.OpenDraft.Invoke()
         Catch ex As Exception
             SetStatus(ex.Message, True)
             Return

@@ -225,7 +225,6 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 parameters.SurfacePatchHandle = EnsureSurfacePatch(modelSurface, removedPatch, [structure].IdStructure)
                 patchAllocated = parameters.SurfacePatchHandle <> removedPatch
                 data.PatchHandle = parameters.SurfacePatchHandle
-                parameters.SurfaceFootprintTriangleIndexes = CreateInitialSituationFootprint(modelSituation, data)
                 parameters.SurfacePointStart = PublishSurface(modelSurface, data)
                 parameters.SurfacePointCount = data.SurfacePoints.Count
                 PublishEntities(drawing, [structure].IdStructure, data, generated)

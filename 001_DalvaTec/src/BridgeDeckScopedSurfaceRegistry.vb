@@ -5,14 +5,14 @@ Imports System.Runtime.CompilerServices
 ''' bridge, so they can be told apart from the model's own surfaces. Held weakly: a copy that
 ''' nobody uses any more leaves the registry with it.
 ''' </summary>
-Friend Module BridgeDeckScopedSurfaceRegistry
-    Private ReadOnly marked As New ConditionalWeakTable(Of Object, Object)()
+Friend NotInheritable Class BridgeDeckScopedSurfaceRegistry
+    Private Shared ReadOnly marked As New ConditionalWeakTable(Of Object, Object)()
 
-    Friend Sub Mark(ByVal surface As Object)
+    Friend Shared Sub Mark(ByVal surface As Object)
         If surface Is Nothing Then Throw New ArgumentNullException(NameOf(surface))
         SyncLock marked
             Dim existing As Object = Nothing
             If Not marked.TryGetValue(surface, existing) Then marked.Add(surface, Nothing)
         End SyncLock
     End Sub
-End Module
+End Class

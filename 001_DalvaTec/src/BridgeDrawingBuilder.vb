@@ -1275,7 +1275,7 @@ Friend NotInheritable Class BridgeDrawingBuilder
             End If
             entities.Add(pair.Key)
         Next
-        For Each entities In groups.Values
+        For Each entities As List(Of DwgEntity) In groups.Values
             Dim bounds = EntityBounds(entities)
             If IsUsable(bounds) Then view.FeatureModelX.Add((bounds.Left + bounds.Right) / 2.0)
         Next

@@ -142,7 +142,7 @@ Public NotInheritable Class BridgePlanContextResolver
             root = New MirobexBridgesModel()
             root.Arrangement = arrangement
             root.Drawing = arrangement.Drawing
-            root.Surface = New Topomatic.Sfc.Surface() With {.Name = PluginCoreOps.GetFileName(model), .Situation = New Drawing()}
+            root.Surface = New Topomatic.Sfc.Surface() With {.Name = PluginCoreOps.GetFileName(model), .Situation = root.Drawing}
             Roots.Add(value, root)
         End SyncLock
         BridgeModelRuntime.Register(root, root.Arrangement)

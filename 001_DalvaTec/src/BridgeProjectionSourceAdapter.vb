@@ -628,7 +628,7 @@ Friend NotInheritable Class BridgeProjectionSourceAdapter
             Dim axisIdentity = RequiredIdentity(stored.Data.IdElement, "ось балки")
             ' This count spans beam axes of every class, so an id shared with any other beam axis
             ' drops the snapshot.
-            If (tagged.Count(Function(item) item.Data.Name = StructureElement.typeObject.axisBeam _
+            If (tagged.AsEnumerable().Count(Function(item) item.Data.Name = StructureElement.typeObject.axisBeam _
                 AndAlso String.Equals(item.Data.IdStructure, modelIdentity, StringComparison.Ordinal) _
                 AndAlso Not String.IsNullOrWhiteSpace(item.Data.IdElement) _
                 AndAlso String.Equals(item.Data.IdElement.Trim(), axisIdentity, StringComparison.Ordinal)) <> 1) Then Return Nothing

@@ -72,7 +72,7 @@ Public NotInheritable Class BridgeRoadPavementSchemeLibrary
                 ' This counts the slabs on the slab region's side that have the same normalized
                 ' name. Any count other than one means the selector would not pick a single slab
                 ' on load.
-                If parameters.Slabs.Count(Function(candidate) parameters.Regions.Single(Function(candidateRegion) String.Equals(candidateRegion.Id, candidate.RegionId, StringComparison.Ordinal)).Side = slabRegion.Side AndAlso
+                If parameters.Slabs.AsEnumerable.Count(Function(candidate) parameters.Regions.Single(Function(candidateRegion) String.Equals(candidateRegion.Id, candidate.RegionId, StringComparison.Ordinal)).Side = slabRegion.Side AndAlso
                                               String.Equals(NormalizeSlabName(candidate.Name), slabName, StringComparison.Ordinal)) <> 1 Then _
                     Throw New InvalidOperationException($"Для зоны «{zone.Name}» должна существовать ровно одна монолитная плита «{slabName}» на выбранной стороне.")
                 zoneTemplate.SlabName = slabName

@@ -29,4 +29,11 @@ Public NotInheritable Class ControlConsoleWindow
         End Get
     End Property
 
+    ''' <summary>
+    ''' Writes the text to the host's console, which is the process console.
+    ''' </summary>
+    Public Sub WriteText(ByVal text As String, ByVal color As System.Windows.Media.Color)
+        Console.WriteLine(text)
+    End Sub
+
 End Class

@@ -33,7 +33,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         ' The source view is looked up by exact ordinal Id. When no view matches, the "left"
         ' view from the draft settings is used.
         Dim sourceView = If(requestValue.CurrentViews.FirstOrDefault(
-            Function(view) view IsNot Nothing AndAlso String.Equals(view.Id, requestValue.SourceViewId, StringComparison.Ordinal)),
+            Function(view) view IsNot Nothing AndAlso String.Equals(view.ViewId, requestValue.ActiveViewId, StringComparison.Ordinal)),
                             settings.ViewSettings("left"))
         Dim candidate = renderer.CreateExtraLeftSectionCandidate(session,
                                                                  settings,

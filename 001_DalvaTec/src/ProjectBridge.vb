@@ -719,12 +719,10 @@ Public Class ProjectBridge
                                    projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface,
                                    target As Drawing, templateXml As String)
         Dim drawing As Drawing = ResolveDrawing(target, axis)
-        Dim number As Integer = Pillar.AxisNumber(axis)
-        RemoveSupportParts(drawing, objects, number, False)
         Dim bridgeId As String = axis.IdStructure
-        DrawPart(drawing, rigel, bridgeId, StructureElement.classStructure.RigelPillar, StructureElement.typeObject.axisRigel,
+        DrawPart(drawing, objects, rigel, bridgeId, StructureElement.classStructure.RigelPillar, StructureElement.typeObject.axisRigel,
                  StructureElement.typeObject.counterRigelTop, StructureElement.typeObject.counterRigelBottom, StructureElement.typeObject.modelRigel)
-        DrawCommonParts(drawing, bridgeId, fermenters, racks, grillage, preparation, piles)
+        DrawCommonParts(drawing, objects, bridgeId, fermenters, racks, grillage, preparation, piles)
     End Sub
 
     ''' <summary>
@@ -784,22 +782,20 @@ Public Class ProjectBridge
                                  projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface,
                                  target As Drawing, templateXml As String)
         Dim drawing As Drawing = ResolveDrawing(target, axis)
-        Dim number As Integer = Pillar.AxisNumber(axis)
-        RemoveSupportParts(drawing, objects, number, True)
         Dim bridgeId As String = axis.IdStructure
-        DrawPart(drawing, nozzle, bridgeId, StructureElement.classStructure.NozzlePillar, StructureElement.typeObject.axisNozzle,
+        DrawPart(drawing, objects, nozzle, bridgeId, StructureElement.classStructure.NozzlePillar, StructureElement.typeObject.axisNozzle,
                  StructureElement.typeObject.contourNozzleTop, StructureElement.typeObject.contourNozzleBottom, StructureElement.typeObject.modelNozzle)
-        DrawPart(drawing, cabinet, bridgeId, StructureElement.classStructure.CabinetWallPillar, StructureElement.typeObject.axisCabinetWall,
+        DrawPart(drawing, objects, cabinet, bridgeId, StructureElement.classStructure.CabinetWallPillar, StructureElement.typeObject.axisCabinetWall,
                  StructureElement.typeObject.contourCabinetWallTop, StructureElement.typeObject.contourCabinetWallBottom, StructureElement.typeObject.modelCabinetWall)
-        DrawPart(drawing, leftHand, bridgeId, StructureElement.classStructure.HandLeftPillar, StructureElement.typeObject.axisLeftHand,
+        DrawPart(drawing, objects, leftHand, bridgeId, StructureElement.classStructure.HandLeftPillar, StructureElement.typeObject.axisLeftHand,
                  StructureElement.typeObject.counterLeftHandTop, StructureElement.typeObject.counterLeftHandBottom, StructureElement.typeObject.modelLeftHand)
-        DrawPart(drawing, rightHand, bridgeId, StructureElement.classStructure.HandRightPillar, StructureElement.typeObject.axisRightHand,
+        DrawPart(drawing, objects, rightHand, bridgeId, StructureElement.classStructure.HandRightPillar, StructureElement.typeObject.axisRightHand,
                  StructureElement.typeObject.counterRightHandTop, StructureElement.typeObject.counterRightHandBottom, StructureElement.typeObject.modelRightHand)
-        DrawPart(drawing, leftPostcard, bridgeId, StructureElement.classStructure.PostcardLeftPillar, StructureElement.typeObject.axisLeftPostcard,
+        DrawPart(drawing, objects, leftPostcard, bridgeId, StructureElement.classStructure.PostcardLeftPillar, StructureElement.typeObject.axisLeftPostcard,
                  StructureElement.typeObject.counterLeftPostcardTop, StructureElement.typeObject.counterLeftPostcardBottom, StructureElement.typeObject.modelLeftPostcard)
-        DrawPart(drawing, rightPostcard, bridgeId, StructureElement.classStructure.PostcardRightPillar, StructureElement.typeObject.axisRightPostcard,
+        DrawPart(drawing, objects, rightPostcard, bridgeId, StructureElement.classStructure.PostcardRightPillar, StructureElement.typeObject.axisRightPostcard,
                  StructureElement.typeObject.counterRightPostcardTop, StructureElement.typeObject.counterRightPostcardBottom, StructureElement.typeObject.modelRightPostcard)
-        DrawCommonParts(drawing, bridgeId, fermenters, racks, grillage, preparation, piles)
+        DrawCommonParts(drawing, objects, bridgeId, fermenters, racks, grillage, preparation, piles)
     End Sub
 
     ''' <summary>The support axis in plan with the beams resting on it and the surfaces.</summary>
@@ -915,7 +911,6 @@ Public Class ProjectBridge
             If rack.FixedHeight AndAlso rack.Height > 0.0 Then bottom = capBottom - rack.Height
             rack.Height = capBottom - bottom
             PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, -size / 2.0, size / 2.0, capBottom, bottom, frame.Number)
-            rack.NumberSubPillars = Math.Max(1, rack.NumberSubPillars)
         Next
         If grillage Is Nothing Then Return
         Dim grillageWidth As Double = Math.Max(capWidth + 1.0, 3.0)
@@ -955,7 +950,6 @@ Public Class ProjectBridge
         If part Is Nothing Then Return
         If bottom >= top Then bottom = top - 0.1
         part.NumberPillar = number
-        If part.Number <= 0 Then part.Number = 1
         Dim points As New PointsCollections()
         Dim acrossMiddle As Double = (acrossLow + acrossHigh) / 2.0
         Dim alongMiddle As Double = (alongLow + alongHigh) / 2.0
@@ -972,41 +966,41 @@ Public Class ProjectBridge
     End Sub
 
     ''' <summary>The parts every support has below the cap.</summary>
-    Private Shared Sub DrawCommonParts(drawing As Drawing, bridgeId As String, fermenters() As SubFermenters, racks() As RackPillar,
+    Private Shared Sub DrawCommonParts(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)), bridgeId As String, fermenters() As SubFermenters, racks() As RackPillar,
                                        grillage As GrillagePillar, preparation As PreparationPillar, piles() As PilePillar)
         For Each item In If(fermenters, New SubFermenters() {})
-            DrawPart(drawing, item, bridgeId, StructureElement.classStructure.SubFermenters, StructureElement.typeObject.axisSubFermenters,
+            DrawPart(drawing, objects, item, bridgeId, StructureElement.classStructure.SubFermenters, StructureElement.typeObject.axisSubFermenters,
                      StructureElement.typeObject.counterSubFermentersTop, StructureElement.typeObject.counterSubFermentersBottom, StructureElement.typeObject.modelSubFermenters)
         Next
         For Each item In If(racks, New RackPillar() {})
-            DrawPart(drawing, item, bridgeId, StructureElement.classStructure.RackPillar, StructureElement.typeObject.axisRack,
+            DrawPart(drawing, objects, item, bridgeId, StructureElement.classStructure.RackPillar, StructureElement.typeObject.axisRack,
                      StructureElement.typeObject.counterRackTop, StructureElement.typeObject.counterRackBottom, StructureElement.typeObject.modelRack)
         Next
-        DrawPart(drawing, grillage, bridgeId, StructureElement.classStructure.GrillagePillar, StructureElement.typeObject.axisGrillage,
+        DrawPart(drawing, objects, grillage, bridgeId, StructureElement.classStructure.GrillagePillar, StructureElement.typeObject.axisGrillage,
                  StructureElement.typeObject.counterGrillageTop, StructureElement.typeObject.counterGrillageBottom, StructureElement.typeObject.modelGrillage)
-        DrawPart(drawing, preparation, bridgeId, StructureElement.classStructure.PreparationPillar, StructureElement.typeObject.axisPreparation,
+        DrawPart(drawing, objects, preparation, bridgeId, StructureElement.classStructure.PreparationPillar, StructureElement.typeObject.axisPreparation,
                  StructureElement.typeObject.counterPreparationTop, StructureElement.typeObject.counterPreparationBottom, StructureElement.typeObject.modelPreparation)
         For Each item In If(piles, New PilePillar() {})
-            DrawPart(drawing, item, bridgeId, StructureElement.classStructure.PilePillar, StructureElement.typeObject.axisPile,
+            DrawPart(drawing, objects, item, bridgeId, StructureElement.classStructure.PilePillar, StructureElement.typeObject.axisPile,
                      StructureElement.typeObject.counterPileTop, StructureElement.typeObject.counterPileBottom, StructureElement.typeObject.modelPile)
         Next
     End Sub
 
     ''' <summary>A part's axis, top and bottom outlines and body, each tagged with the part's parameters.</summary>
-    Private Shared Sub DrawPart(drawing As Drawing, part As PillarElement, bridgeId As String, classObject As StructureElement.classStructure,
+    Private Shared Sub DrawPart(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)), part As PillarElement, bridgeId As String, classObject As StructureElement.classStructure,
                                 axisRole As StructureElement.typeObject, topRole As StructureElement.typeObject,
                                 bottomRole As StructureElement.typeObject, modelRole As StructureElement.typeObject)
         If part Is Nothing OrElse part._elementBridgePoint Is Nothing OrElse part._elementBridgePoint.ListPointModel Is Nothing OrElse
            part._elementBridgePoint.ListPointModel.Count < 3 Then Return
         Dim key As String = JsonConvert.SerializeObject(part)
         Dim points = part._elementBridgePoint
-        AddTagged(drawing, New DwgLine() With {.StartPoint = points.StartAxisPoint, .EndPoint = points.EndAxisPoint},
-                  axisRole, classObject, key, bridgeId, Nothing)
+        ReplacePart(drawing, objects, New DwgLine() With {.StartPoint = points.StartAxisPoint, .EndPoint = points.EndAxisPoint},
+                  axisRole, classObject, key, bridgeId)
         Dim topPoints = points.ListPointModel.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X, pair.Value.Y, pair.Value.Z)).ToList()
         Dim bottomPoints = points.ListPointModel.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X - pair.Value.dx, pair.Value.Y - pair.Value.dy, pair.Value.Z + pair.Value.dz)).ToList()
         Dim creator As New CreateDwgObject(drawing)
-        AddTagged(drawing, creator.createPolyline3D(topPoints, True), topRole, classObject, key, bridgeId, Nothing)
-        AddTagged(drawing, creator.createPolyline3D(bottomPoints, True), bottomRole, classObject, key, bridgeId, Nothing)
+        ReplacePart(drawing, objects, creator.createPolyline3D(topPoints, True), topRole, classObject, key, bridgeId)
+        ReplacePart(drawing, objects, creator.createPolyline3D(bottomPoints, True), bottomRole, classObject, key, bridgeId)
         Dim model As DwgModel3DElement
         Dim pile = TryCast(part, PilePillar)
         If pile IsNot Nothing Then
@@ -1019,38 +1013,36 @@ Public Class ProjectBridge
             model = New DwgModel3DElement() With {.Position = bottomPoints(0)}
             model.Element = New StaticSolidElement(modelRole.ToString(), "SmdxElement", New ImProperties(), shell, New ImDocuments()) With {.Origin = bottomPoints(0)}
         End If
-        AddTagged(drawing, model, modelRole, classObject, key, bridgeId, Nothing)
+        ReplacePart(drawing, objects, model, modelRole, classObject, key, bridgeId)
     End Sub
 
-    ''' <summary>Removes the drawn parts of a support (all roles below its axis) from the drawing and the map.</summary>
-    Private Shared Sub RemoveSupportParts(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
-                                          number As Integer, lastPillar As Boolean)
-        If objects Is Nothing OrElse number <= 0 Then Return
-        Dim roles As New List(Of StructureElement.typeObject) From {
-            StructureElement.typeObject.axisSubFermenters, StructureElement.typeObject.counterSubFermentersTop, StructureElement.typeObject.counterSubFermentersBottom, StructureElement.typeObject.modelSubFermenters,
-            StructureElement.typeObject.axisRack, StructureElement.typeObject.counterRackTop, StructureElement.typeObject.counterRackBottom, StructureElement.typeObject.modelRack,
-            StructureElement.typeObject.axisGrillage, StructureElement.typeObject.counterGrillageTop, StructureElement.typeObject.counterGrillageBottom, StructureElement.typeObject.modelGrillage,
-            StructureElement.typeObject.axisPreparation, StructureElement.typeObject.counterPreparationTop, StructureElement.typeObject.counterPreparationBottom, StructureElement.typeObject.modelPreparation,
-            StructureElement.typeObject.axisPile, StructureElement.typeObject.counterPileTop, StructureElement.typeObject.counterPileBottom, StructureElement.typeObject.modelPile}
-        If lastPillar Then
-            roles.AddRange({StructureElement.typeObject.axisNozzle, StructureElement.typeObject.contourNozzleTop, StructureElement.typeObject.contourNozzleBottom, StructureElement.typeObject.modelNozzle,
-                            StructureElement.typeObject.axisCabinetWall, StructureElement.typeObject.contourCabinetWallTop, StructureElement.typeObject.contourCabinetWallBottom, StructureElement.typeObject.modelCabinetWall,
-                            StructureElement.typeObject.axisLeftHand, StructureElement.typeObject.counterLeftHandTop, StructureElement.typeObject.counterLeftHandBottom, StructureElement.typeObject.modelLeftHand,
-                            StructureElement.typeObject.axisRightHand, StructureElement.typeObject.counterRightHandTop, StructureElement.typeObject.counterRightHandBottom, StructureElement.typeObject.modelRightHand,
-                            StructureElement.typeObject.axisLeftPostcard, StructureElement.typeObject.counterLeftPostcardTop, StructureElement.typeObject.counterLeftPostcardBottom, StructureElement.typeObject.modelLeftPostcard,
-                            StructureElement.typeObject.axisRightPostcard, StructureElement.typeObject.counterRightPostcardTop, StructureElement.typeObject.counterRightPostcardBottom, StructureElement.typeObject.modelRightPostcard})
-        Else
-            roles.AddRange({StructureElement.typeObject.axisRigel, StructureElement.typeObject.counterRigelTop, StructureElement.typeObject.counterRigelBottom, StructureElement.typeObject.modelRigel})
-        End If
-        For Each role In roles
-            Dim items As List(Of StructureElement) = Nothing
-            If Not objects.TryGetValue(role, items) OrElse items Is Nothing Then Continue For
+    ''' <summary>
+    ''' Adds a part's entity with its record. An earlier entity of the same logical part (same
+    ''' support, sub-support, role and member) leaves the drawing and the map, and the new record
+    ''' takes its element id.
+    ''' </summary>
+    Private Shared Sub ReplacePart(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                   entity As DwgEntity, role As StructureElement.typeObject, classObject As StructureElement.classStructure,
+                                   keyParameter As String, bridgeId As String)
+        Dim record As New StructureElement(RecordLabel, classObject, role, StructureElement.GetDescription(role), keyParameter,
+                                           bridgeId, NewId(), String.Empty, String.Empty)
+        Dim identity As String = Nothing
+        Dim items As List(Of StructureElement) = Nothing
+        If objects IsNot Nothing AndAlso objects.TryGetValue(role, items) AndAlso items IsNot Nothing AndAlso
+           SupportRelayoutReconciler.TryGetLogicalIdentity(record, identity) Then
             For Each item In items.ToList()
-                If item Is Nothing OrElse PillarElement.ReadInteger(item.KeyParameter, "NumberPillar") <> number Then Continue For
+                Dim other As String = Nothing
+                If item Is Nothing OrElse Not String.Equals(item.IdStructure, bridgeId, StringComparison.Ordinal) OrElse
+                   Not SupportRelayoutReconciler.TryGetLogicalIdentity(item, other) OrElse
+                   Not String.Equals(other, identity, StringComparison.Ordinal) Then Continue For
+                If Not String.IsNullOrWhiteSpace(item.IdElement) Then record.IdElement = item.IdElement
                 If item.DWGEntity IsNot Nothing AndAlso drawing.ActiveSpace.Entities.Contains(item.DWGEntity) Then drawing.ActiveSpace.Entities.Remove(item.DWGEntity)
                 items.Remove(item)
             Next
-        Next
+        End If
+        drawing.ActiveSpace.Add(entity)
+        record.DWGEntity = entity
+        WriteRecord(record, StructureElement.GetDescription(role))
     End Sub
 
     Private Function ResolveDrawing(target As Drawing, axis As StructureElement) As Drawing

@@ -515,7 +515,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
 
         ' A dimension in a group can only be dragged while the group's anchor dimension is
         ' available on this sheet.
-        Dim targetGroup = Draft.DimensionGroups.FirstOrDefault(Function(item) item.Contains(dimensionKey))
+        Dim targetGroup = Draft.DimensionGroups.FirstOrDefault(Function(item) item.MemberDimensionKeys.Contains(dimensionKey))
         If targetGroup IsNot Nothing Then
             Dim anchorEntry As DalvaTec.DrawingCore.ProjectionDimensionCatalogEntry = Nothing
             If Not expectedResult.DimensionCatalog.TryGet(targetGroup.AnchorDimensionKey, anchorEntry) OrElse
@@ -528,7 +528,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         ' Для неавтоматического размера перед перемещением выбирается его
         ' аннотация; автоматический размер собственной аннотации не имеет.
         If Not dragEntry.IsAutomatic Then
-            Dim dragIntent = Draft.Dimensions.First(Function(item) String.Equals(item.Key, dimensionKey, StringComparison.Ordinal))
+            Dim dragIntent = Draft.Dimensions.First(Function(item) String.Equals("user:" & item.AnnotationId, dimensionKey, StringComparison.Ordinal))
             CurrentAnnotationId = dragIntent.AnnotationId
             ' Setting CurrentAnnotationId may cancel a pick and reload the annotation, which can
             ' replace the preview. The preview identity is therefore checked again before the drag

@@ -400,7 +400,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             ' order, using ordinal, case-sensitive string equality. An id found in none of
             ' them returns False without a status message.
             If Draft.Dimensions.FirstOrDefault(
-                Function(item) item.AnnotationId.Value.Equals(annotationId)) IsNot Nothing Then
+                Function(item) item.AnnotationId.Equals(annotationId)) IsNot Nothing Then
                 ' Kind indices map as 0 dimension, 1 leader, 2 level mark, 3 free text. An
                 ' existing annotation keeps its kind, so a mismatched selection is reported
                 ' and nothing is written.
@@ -439,7 +439,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             End If
 
             If Draft.Leaders.FirstOrDefault(
-                Function(item) item.AnnotationId.Value.Equals(annotationId)) IsNot Nothing Then
+                Function(item) item.AnnotationId.Equals(annotationId)) IsNot Nothing Then
                 If kindInput.SelectedIndex <> 1 Then
                     RaiseStatus("Существующую выноску нельзя преобразовать в другой тип. Создайте новую аннотацию.", True)
                     Return False
@@ -454,7 +454,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             End If
 
             If Draft.LevelMarks.FirstOrDefault(
-                Function(item) item.AnnotationId.Value.Equals(annotationId)) IsNot Nothing Then
+                Function(item) item.AnnotationId.Equals(annotationId)) IsNot Nothing Then
                 If kindInput.SelectedIndex <> 2 Then
                     RaiseStatus("Существующую отметку уровня нельзя преобразовать в другой тип. Создайте новую аннотацию.", True)
                     Return False
@@ -482,7 +482,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
             End If
 
             If Not Draft.FreeTexts.FirstOrDefault(
-                Function(item) item.AnnotationId.Value.Equals(annotationId)) Is Nothing Then
+                Function(item) item.AnnotationId.Equals(annotationId)) Is Nothing Then
                 If kindInput.SelectedIndex <> 3 Then
                     RaiseStatus("Существующий текст нельзя преобразовать в другой тип. Создайте новую аннотацию.", True)
                     Return False

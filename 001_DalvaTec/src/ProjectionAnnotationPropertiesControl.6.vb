@@ -386,13 +386,13 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
                 UpdateGroupDirectionItems(SelectedGroupNormalSign())
             End If
             If FindGroupOrderItem(item.DimensionKey) Is Nothing Then GroupOrderList.Items.Add(item)
-            RunSynchronized(Sub() GroupOrderList.SetItemChecked(e.Index, True))
+            RunSynchronized(Sub() GroupCandidatesInput.SetItemChecked(e.Index, True))
         Else
             Dim orderItem = FindGroupOrderItem(item.DimensionKey)
             If orderItem IsNot Nothing Then GroupOrderList.Items.Remove(orderItem)
             ' Removing the anchor's member also clears the anchor key.
             If String.Equals(groupAnchorKey, item.DimensionKey, StringComparison.Ordinal) Then groupAnchorKey = Nothing
-            RunSynchronized(Sub() GroupOrderList.SetItemChecked(e.Index, False))
+            RunSynchronized(Sub() GroupCandidatesInput.SetItemChecked(e.Index, False))
             ' The view constraint is released only for a new group whose order list is empty. An
             ' existing group keeps its view and orientation even with no members.
             If loadedGroupId Is Nothing AndAlso GroupOrderList.Items.Count = 0 Then

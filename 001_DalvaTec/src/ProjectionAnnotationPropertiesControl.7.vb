@@ -436,7 +436,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         ' reference materializes it, so an empty reference list offers nothing.
         If workspace.Basis.Settings.SelectionMode = ProjectionSelectionMode.All Then Return workspace.Basis.Choices
         Dim references = workspace.Basis.Settings.References
-        Return workspace.Basis.Choices.Where(Function(item) references.Any(Function(reference) ProjectionAnnotationEditing.ReferenceMaterializesChoice(choice:=item, reference:=reference))).ToArray()
+        Return workspace.Basis.Choices.Where(Function(item) references.Any(Function(reference) item.MatchesReference(reference))).ToArray()
     End Function
 
     Private Sub ReloadReferenceInputs()

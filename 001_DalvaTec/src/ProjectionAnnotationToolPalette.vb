@@ -23,6 +23,7 @@ Friend NotInheritable Class ProjectionAnnotationToolPalette
     Friend Sub New(
         ByVal commandHandler As Action(Of ProjectionAnnotationPaletteCommand),
         ByVal snapModesChanged As Action(Of DrawingCore.ProjectionSnapModes))
+        MyBase.New()
         If commandHandler Is Nothing Then Throw New ArgumentNullException(NameOf(commandHandler))
 
         Me.AutoSize = False

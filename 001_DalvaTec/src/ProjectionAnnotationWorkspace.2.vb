@@ -306,7 +306,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
             ' Keys that are not manual dimension ids yield Nothing and are skipped here. They are
             ' checked later against the catalog.
             Dim localId = ProjectionAnnotationValidation.ManualDimensionId(key, NameOf(keys))
-            If localId IsNot Nothing AndAlso Not Draft.Dimensions.Any(Function(item) String.Equals(item.LocalId, localId, StringComparison.Ordinal)) Then
+            If localId IsNot Nothing AndAlso Not Draft.Dimensions.Any(Function(item) String.Equals(item.AnnotationId, localId, StringComparison.Ordinal)) Then
                 Throw New InvalidOperationException("Группа ссылается на отсутствующий пользовательский размер.")
             End If
         Next

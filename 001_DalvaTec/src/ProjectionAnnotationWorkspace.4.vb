@@ -425,7 +425,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
         End If
 
         Dim occupied As Double() =
-            occupiedDimensions.Select(Function(candidate) candidate.Placement.Distance) _
+            occupiedDimensions.Select(Function(candidate) If(plansCanvas, -candidate.PaperManualOffset.Y, candidate.PaperManualOffset.X)) _
                 .OrderBy(Function(value) value).ToArray()
 
         ' Downward lanes grow negative. With a step of 7 they are 0, -7, -14.
@@ -483,7 +483,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
         End If
 
         Dim occupied As Double() =
-            occupiedDimensions.Select(Function(candidate) candidate.Placement.Distance) _
+            occupiedDimensions.Select(Function(candidate) If(plansCanvas, -candidate.PaperManualOffset.Y, candidate.PaperManualOffset.X)) _
                 .OrderBy(Function(value) value).ToArray()
         Dim direction As Double = If(downward, -1.0, 1.0)
         ' This uses the same lane search as DefaultDimensionOffset, over the distances of this

@@ -255,8 +255,8 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
     Partial Private NotInheritable Class DimensionBaseline
         Friend Sub New(coordinate As Double, minimumAlong As Double, maximumAlong As Double)
             Me.Coordinate = coordinate
-            Me.MinimumAlong = minimumAlong
-            Me.MaximumAlong = maximumAlong
+            Me._MinimumAlong = minimumAlong
+            Me._MaximumAlong = maximumAlong
         End Sub
 
         Friend ReadOnly Property Coordinate As Double

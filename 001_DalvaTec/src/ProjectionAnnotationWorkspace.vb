@@ -280,7 +280,7 @@ Implements IDisposable
     ThrowIfUnavailable()
     ' Ordinal match. If no dimension has this id, including when annotationId is Nothing, the call
     ' becomes a plain create and Nothing gets a generated id.
-    Dim existing = Draft.Dimensions.FirstOrDefault(Function(item) String.Equals(item.DimensionId, annotationId, StringComparison.Ordinal))
+    Dim existing = Draft.Dimensions.FirstOrDefault(Function(item) String.Equals(item.AnnotationId, annotationId, StringComparison.Ordinal))
     If existing Is Nothing Then
       Return SetLinearDimensionById(
         annotationId,
@@ -416,13 +416,13 @@ Implements IDisposable
 
     ' Dimensions and leaders share one id space; a dimension may not take a leader's id.
     ' ReplaceLeader enforces the reverse.
-    If Draft.Leaders.Any(Function(item) String.Equals(item.LeaderId, annotationId, StringComparison.Ordinal)) Then
+    If Draft.Leaders.Any(Function(item) String.Equals(item.AnnotationId, annotationId, StringComparison.Ordinal)) Then
       Throw New InvalidOperationException("Идентификатор уже принадлежит выноске.")
     End If
 
     ' An existing dimension with this id means a replacement. The grouped-dimension rules are
     ' checked only in that case, against the new view, axis and offset.
-    Dim existingGroupedDimension = Draft.Dimensions.FirstOrDefault(Function(item) String.Equals(item.DimensionId, annotationId, StringComparison.Ordinal))
+    Dim existingGroupedDimension = Draft.Dimensions.FirstOrDefault(Function(item) String.Equals(item.AnnotationId, annotationId, StringComparison.Ordinal))
     If existingGroupedDimension IsNot Nothing Then
       ValidateGroupedDimensionReplacement(
         existingGroupedDimension,
@@ -452,7 +452,7 @@ Implements IDisposable
       secondWitness)
     ' The old entry is removed and the new one appended, so a replaced dimension moves to the end
     ' of the list.
-    Dim dimensions = Draft.Dimensions.Where(Function(item) Not String.Equals(item.DimensionId, annotationId, StringComparison.Ordinal)).ToList()
+    Dim dimensions = Draft.Dimensions.Where(Function(item) Not String.Equals(item.AnnotationId, annotationId, StringComparison.Ordinal)).ToList()
     dimensions.Add(dimension)
     Return New ProjectionAnnotationDocument(bindings, dimensions, Draft.Leaders, Draft.LevelMarks, Draft.FreeTexts, Draft.AutomaticDimensionOffsets, Draft.DimensionGroups, Draft.ShowAutomaticDimensions)
   End Function
@@ -525,7 +525,7 @@ Implements IDisposable
                                         offset As PaperPoint2,
                                         text As String) As String
     ThrowIfUnavailable()
-    Dim existing = Draft.Leaders.FirstOrDefault(Function(item) String.Equals(item.LeaderId, annotationId, StringComparison.Ordinal))
+    Dim existing = Draft.Leaders.FirstOrDefault(Function(item) String.Equals(item.AnnotationId, annotationId, StringComparison.Ordinal))
     If existing Is Nothing Then
       Return SetLeaderById(
         annotationId,
@@ -594,11 +594,11 @@ Implements IDisposable
 
     Dim id = If(annotationId, Guid.NewGuid().ToString("N"))
     ' A leader may not take an id that already belongs to a dimension.
-    If Draft.Dimensions.Any(Function(item) String.Equals(item.DimensionId, id, StringComparison.Ordinal)) Then
+    If Draft.Dimensions.Any(Function(item) String.Equals(item.AnnotationId, id, StringComparison.Ordinal)) Then
       Throw New InvalidOperationException("Идентификатор уже принадлежит размеру.")
     End If
 
-    Dim existingGroupedLeader = Draft.Leaders.FirstOrDefault(Function(item) String.Equals(item.LeaderId, id, StringComparison.Ordinal))
+    Dim existingGroupedLeader = Draft.Leaders.FirstOrDefault(Function(item) String.Equals(item.AnnotationId, id, StringComparison.Ordinal))
     Dim bindings = New List(Of SourceElementBinding)(Draft.Bindings)
     ' On replacement the old anchor binding id is offered to InternReference so the binding can be
     ' reused.
@@ -613,7 +613,7 @@ Implements IDisposable
       text,
       anchorWitness)
     ' A replaced leader moves to the end of the list.
-    Dim leaders = Draft.Leaders.Where(Function(item) Not String.Equals(item.LeaderId, id, StringComparison.Ordinal)).ToList()
+    Dim leaders = Draft.Leaders.Where(Function(item) Not String.Equals(item.AnnotationId, id, StringComparison.Ordinal)).ToList()
     leaders.Add(leader)
     Dim document = New ProjectionAnnotationDocument(bindings, Draft.Dimensions, leaders, Draft.LevelMarks, Draft.FreeTexts, Draft.AutomaticDimensionOffsets, Draft.DimensionGroups, Draft.ShowAutomaticDimensions)
     AdoptDraft(document, id)

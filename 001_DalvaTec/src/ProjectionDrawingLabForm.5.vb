@@ -173,7 +173,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
             operationContext.Stage = "Автоподбор формата и положения видов"
 
             Dim shouldAutoPresetBeamViews As Boolean =
-                    ShouldAutoPresetBeamViews(kind, candidateReferences) AndAlso
+                    ProjectionDrawingLabForm.ShouldAutoPresetBeamViews(kind, candidateReferences) AndAlso
                     retainedViews Is Nothing
             ' AndAlso short-circuits, so TryApplyFreshBeamRowPreset runs only when no views
             ' were retained and never overwrites user views.
@@ -316,7 +316,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         ' support section selection.
         Dim previousSectionElements As ProjectionSectionElementOverride() =
                 frontView.SectionElements.
-                    Where(Function(element) element.Enabled AndAlso element.BearsLocalCoordinate AndAlso element.SupportsSectionSelection).
+                    Where(Function(element) element.VisibleInView AndAlso element.IncludeInSection AndAlso element.AllowCut).
                     ToArray()
         SeedFreshSelectionPresetCandidate(candidate, retainedViews, freshReferences)
 
@@ -522,7 +522,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
     Private Shared Function ReconcileSectionElements(sectionElements As IEnumerable(Of ProjectionSectionElementOverride),
                                                      freshReferences As IReadOnlyList(Of SourceElementReference)) As IReadOnlyList(Of ProjectionSectionElementOverride)
         Return sectionElements.
-            Where(Function(element) element.ReferencesBelongToCurrentCapture(freshReferences)).
+            Where(Function(element) freshReferences.Any(Function(reference) ProjectionSectionElementOverride.FullReferenceEquals(element.Reference, reference))).
             ToArray()
     End Function
 

@@ -442,7 +442,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
                         view.ViewId,
                         view.View,
                         False,
-                        view.PaperOrigin,
+                        view.PaperOffset,
                         view.HiddenMode,
                         view.SectionMode,
                         view.LocalCoordinateMetres,
@@ -463,7 +463,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
             ' Single throws if the toggled id is missing or appears more than once. The catch
             ' below then cancels the toggle with that message.
             e.ReplacementView = candidate.Single(
-                Function(view) String.Equals(view.ViewId, e.ViewId, StringComparison.Ordinal))
+                Function(view) String.Equals(view.ViewId, e.CurrentView.ViewId, StringComparison.Ordinal))
         Catch ex As Exception
             e.Cancel = True
             e.ErrorMessage = ex.Message
@@ -532,33 +532,27 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
     End Sub
 
     ''' <summary>
-    ''' A view counts as used when its id, compared ordinally, appears in a dimension's own
-    ''' reference, its dimension-line owner, or its host section. Leader owners, level-mark
-    ''' hosts and dimension-group references count too. Null owners compare as Nothing and so do
-    ''' not match a non-Nothing id. annotations must not be Nothing.
+    ''' A view counts as used when its id, compared ordinally, is the view of a dimension, a
+    ''' leader, a level mark or a dimension group (anchor witnesses always share their
+    ''' annotation's view). annotations must not be Nothing.
     ''' </summary>
     Private Shared Function AnnotationDocumentUsesView(annotations As DrawingCore.ProjectionAnnotationDocument,
                                                        viewId As String) As Boolean
         Return annotations.Dimensions.Any(
                 Function(item)
-                    Return String.Equals(item.Reference.ViewId, viewId, StringComparison.Ordinal) _
-                        OrElse String.Equals(
-                            item.DimensionLineOwnerReference?.ViewId,
-                            viewId,
-                            StringComparison.Ordinal) _
-                        OrElse String.Equals(item.HostSectionViewId, viewId, StringComparison.Ordinal)
+                    Return String.Equals(item.ViewId, viewId, StringComparison.Ordinal)
                 End Function) _
             OrElse annotations.Leaders.Any(
                 Function(item)
-                    Return String.Equals(item.Owner?.ViewId, viewId, StringComparison.Ordinal)
+                    Return String.Equals(item.ViewId, viewId, StringComparison.Ordinal)
                 End Function) _
             OrElse annotations.LevelMarks.Any(
                 Function(item)
-                    Return String.Equals(item.HostViewId, viewId, StringComparison.Ordinal)
+                    Return String.Equals(item.ViewId, viewId, StringComparison.Ordinal)
                 End Function) _
             OrElse annotations.DimensionGroups.Any(
                 Function(group)
-                    Return String.Equals(group.ViewReference.ViewId, viewId, StringComparison.Ordinal)
+                    Return String.Equals(group.ViewId, viewId, StringComparison.Ordinal)
                 End Function)
     End Function
 

@@ -34,7 +34,7 @@ Friend NotInheritable Class ProjectionViewLinkReconciler
         ' OrderedViews would otherwise drop them silently, because it picks only one view per
         ' kind.
         RequireCanonicalViews(result)
-        Dim orderedViews = OrderedViews(result)
+        Dim orderedViews = ProjectionViewLinkReconciler.OrderedViews(result)
         Dim frontView = orderedViews.Single(Function(item) item.View =
             DrawingCore.ProjectionKind.Front)
         Dim frontScale = EffectiveScale(frontView, globalScaleDenominator)

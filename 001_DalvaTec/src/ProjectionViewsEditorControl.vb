@@ -394,7 +394,7 @@ Friend NotInheritable Class ProjectionViewsEditorControl
         End If
         Dim orderedViewIds = New String() {"front", "top", "left"}
         For Each viewId In orderedViewIds
-            If viewValues.Count(Function(item) String.Equals(item.ViewId, viewId, StringComparison.Ordinal)) <> 1 Then
+            If viewValues.AsEnumerable().Count(Function(item) String.Equals(item.ViewId, viewId, StringComparison.Ordinal)) <> 1 Then
                 Throw New ArgumentException("Редактору требуются виды спереди, сверху и слева.", NameOf(viewValues))
             End If
         Next

@@ -105,6 +105,6 @@ Public NotInheritable Class SupportBeamSelection
         ' Counts only spans that hold at least one element; a required count of zero or less
         ' always passes.
         If requiredCount <= 0 Then Return True
-        Return source IsNot Nothing AndAlso source.Count(Function(span) span IsNot Nothing AndAlso span.Count > 0) >= requiredCount
+        Return source IsNot Nothing AndAlso source.Where(Function(span) span IsNot Nothing AndAlso span.Count > 0).Count >= requiredCount
     End Function
 End Class

@@ -1,5 +1,6 @@
 // Stand-in of the CAD host program: it does the host's part and no more (loads the plug-ins, opens the project, shows the main window, runs commands).
 using System;
+using Topomatic.ApplicationEnvironment;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
@@ -26,6 +27,11 @@ namespace HostRunner
                 Console.Error.WriteLine("usage: HostRunner.exe <project.json> [Command ...]");
                 return 2;
             }
+
+            // The host's resource folders (LookInFolders) hold the utility folder installed beside the plug-ins.
+            var utility = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MirobexToolsUtility");
+            if (Directory.Exists(utility))
+                ProcessEnvironment.Current.Insert(0, EnvironmentModifier.Append, "LookInFolders", utility);
 
             var mainForm = new MainForm();
             var host = ApplicationHost.Start(mainForm);
@@ -86,7 +92,7 @@ namespace HostRunner
                     log.Add("plug-in " + file + ": some types failed to load (" + e.LoaderExceptions.FirstOrDefault()?.Message + ")");
                 }
 
-                var hosts = types.Where(t => typeof(PluginHostInitializator).IsAssignableFrom(t) && !t.IsAbstract).ToList();
+                var hosts = types.Where(IsPluginHost).ToList();
                 if (hosts.Count == 0) log.Add("plug-in " + file + ": no PluginHostInitializator found");
                 foreach (var hostType in hosts)
                 {
@@ -116,6 +122,19 @@ namespace HostRunner
                         }
                     }
                 }
+            }
+        }
+
+        /// <summary>A type that cannot be loaded here (it needs WPF, which Mono lacks) is no plug-in host.</summary>
+        private static bool IsPluginHost(Type type)
+        {
+            try
+            {
+                return typeof(PluginHostInitializator).IsAssignableFrom(type) && !type.IsAbstract;
+            }
+            catch (TypeLoadException)
+            {
+                return false;
             }
         }
 

@@ -321,7 +321,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' nothing is drawn and no note is added.
         If options.ShowBridgeAxis AndAlso PlanCategoryVisible(settings, "axis/axisBridge") AndAlso
             annotations.IsAvailable(BridgePlanAnnotationGroup.BridgeAxis) Then
-            fallbackAxis = fallbackAxes.FirstOrDefault(Function(axis) axis.IsBridgeAxis)
+            fallbackAxis = fallbackAxes.FirstOrDefault(Function(axis) axis.Role = "axisBridge")
             If fallbackAxis IsNot Nothing Then
                 AddBridgeAxis(document, settings, layout.TopOrigin, fallbackAxis, styles)
             End If
@@ -368,7 +368,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
             captionY = planDimensionBottom + document.Style.TextGapMm
         End If
         Dim supports As BridgePlanSupportAnchor() =
-            annotations.Supports.OrderBy(Function(anchor) anchor.Station.DistanceFromReferenceMetres).ToArray()
+            annotations.Supports.OrderBy(Function(anchor) anchor.AxisStationMetres).ToArray()
         If options.ShowSupportAxes AndAlso PlanCategoryVisible(settings, "axis/axisPillar") AndAlso
             annotations.IsAvailable(BridgePlanAnnotationGroup.SupportAxes) Then
             Dim axisNumbersBottom As Double = captionY

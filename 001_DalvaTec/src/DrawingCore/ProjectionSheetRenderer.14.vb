@@ -546,7 +546,7 @@ Namespace DrawingCore
                     For Each candidate In candidates
                         Dim contourDepth = candidate
                         Dim containingCount =
-                            candidates.Count(Function(item) item.Polygon.Contains(contourDepth.Polygon))
+                            candidates.AsEnumerable().Count(Function(item) item.Polygon.Contains(contourDepth.Polygon))
                         If containingCount Mod 2 = 0 Then
                             components.Add(New SectionComponentInterval(
                                 contourDepth.Minimum,

@@ -91,7 +91,7 @@ Namespace DrawingCore
                 ' Each pile must map to exactly one plan feature whose axis is a single line. If
                 ' any pile fails, the whole block gets no dimensions rather than a partial chain.
                 For Each item In group
-                    Dim items = features.Where(Function(feature) feature.Provenance.Equals(item.Reference)).ToArray()
+                    Dim items = features.Where(Function(feature) feature.OwnerSemanticKeys.Contains(item.Reference.SemanticKey)).ToArray()
                     If items.Length <> 1 OrElse Not UsablePileAxis(items(0)) Then
                         complete = False
                         Exit For
@@ -384,8 +384,8 @@ Namespace DrawingCore
             If candidates.Length = 0 Then Return Nothing
             state = -1
             If candidates.Length <> 1 Then Return Nothing
-            Dim selected = features.Where(Function(feature) feature.Provenance.Equals(candidates(0).Reference) AndAlso
-                String.Equals(feature.Role, contourRole, StringComparison.Ordinal)).ToArray()
+            Dim selected = features.Where(Function(feature) feature.OwnerSemanticKeys.Contains(candidates(0).Reference.SemanticKey) AndAlso
+                String.Equals(feature.SourceRole, contourRole, StringComparison.Ordinal)).ToArray()
             ' The contour must be a single feature with the given role, made of one closed path.
             If selected.Length <> 1 OrElse selected(0).Paths.Count <> 1 OrElse
                Not selected(0).Paths(0).Closed Then Return Nothing

@@ -18,13 +18,13 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         activeViewId As String) As ProjectionDrawingSettings
         Dim views = settings.Views.
             Select(Function(view) New ProjectionViewSettings(
-                view.Id,
-                view.Enabled OrElse String.Equals(view.Id, activeViewId, StringComparison.OrdinalIgnoreCase),
+                view.ViewId, view.View,
+                view.Enabled OrElse String.Equals(view.ViewId, activeViewId, StringComparison.OrdinalIgnoreCase),
+                New PaperPoint2(0.0, 0.0), view.HiddenMode,
                 view.SectionMode,
-                view.SectionDistance,
-                New PaperPoint2(0.0, 0.0),
-                view.ScaleDenominatorOverride,
-                view.SectionElements)).
+                view.LocalCoordinateMetres, view.SectionHatch, view.SectionElements,
+                view.ScaleDenominatorOverride, view.LinkedToFront, view.BeamRowNumber,
+                view.SectionDesignation, view.SectionCutHostViewId)).
             ToArray()
         Return New ProjectionDrawingSettings(
             settings.Scope,
@@ -149,7 +149,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' nearer the overall midpoint. Value itself is the last key, so ties resolve the same way
         ' every run.
         Dim orderedCandidates = candidates.
-            Select(Function(item) New SectionCoordinateCandidate(item.Key, item.Value, overallMidpoint)).
+            Select(Function(item) New SectionCoordinateCandidate(item.Key, owners.Where(Function(owner) HasSectionCoordinateClearance(owner, item.Key)).Count(), item.Value, Math.Abs(item.Key - overallMidpoint))).
             OrderByDescending(Function(candidate) candidate.PotentialCount).
             ThenByDescending(Function(candidate) candidate.IsLegacyMidpoint).
             ThenBy(Function(candidate) candidate.DistanceFromOverallMidpoint).

@@ -334,7 +334,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         Dim result As New ProjectionViewGeometryCatalog()
         For Each view In settings.Views
             Dim models = presentation.VisibleModels.Where(
-                Function(item) item.Reference.ModelSemanticKey = view.TargetModelSemanticKey).ToArray()
+                Function(item) view.IncludesModel(item.Reference)).ToArray()
             ' Disabled views still get an entry so that the catalog holds one geometry per view;
             ' CreateEmittedPlanFeatureCatalog looks every view up by ViewId.
             If Not view.Enabled Then
@@ -520,10 +520,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
             StringComparer.Ordinal)
         hiddenModelKeys.ExceptWith(
             globallyVisibleModels.Where(
-                Function(model) String.Equals(
-                    model.Reference.ModelSemanticKey,
-                    view.TargetModelSemanticKey,
-                    StringComparison.Ordinal)).Select(
+                Function(model) view.IncludesModel(model.Reference)).Select(
                     Function(model) model.Reference.SemanticKey))
         ' Returns the same snapshot instance when nothing needs to be removed.
         If hiddenModelKeys.Count = 0 Then
@@ -531,8 +528,8 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         End If
 
         Dim features = source.Features.Where(
-            Function(feature) Not hiddenModelKeys.Contains(
-                feature.Source.Reference.SemanticKey)).ToArray()
+            Function(feature) Not hiddenModelKeys.Overlaps(
+                feature.OwnerSemanticKeys)).ToArray()
         Dim presentFeatureKeys = New HashSet(
             Of String)(
                 features.Select(Function(feature) feature.StableKey),
@@ -540,8 +537,8 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' Issues without a feature key apply to the whole snapshot and are always kept; keyed
         ' issues survive only if their feature does.
         Dim qualityIssues = source.QualityIssues.Where(
-            Function(issue) issue.FeatureKey Is Nothing OrElse
-                           presentFeatureKeys.Contains(issue.FeatureKey)).ToArray()
+            Function(issue) issue.FeatureStableKey Is Nothing OrElse
+                           presentFeatureKeys.Contains(issue.FeatureStableKey)).ToArray()
         ' The shared empty snapshot is returned when nothing remains.
         If features.Length = 0 AndAlso qualityIssues.Length = 0 Then
             Return ProjectionPlanGeometrySnapshot.Empty

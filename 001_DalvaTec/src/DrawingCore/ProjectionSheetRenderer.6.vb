@@ -391,7 +391,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' A replacing feature survives only if none of its owners was suppressed. Non-replacing
         ' features depend only on the options.
         Dim features = capturedFeatures.
-            Where(Function(feature) PlanFeatureEnabled(feature, settings.Options.Plan) AndAlso
+            Where(Function(feature) PlanFeatureEnabled(feature, settings.PlanAnnotationOptions) AndAlso
                 (Not ReplacesOwnedModel(feature.SourceKind) OrElse
                     Not feature.OwnerSemanticKeys.Any(
                         Function(ownerSemanticKey) suppressedOwnerSemanticKeys.Contains(ownerSemanticKey)))).
@@ -582,7 +582,7 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
         ' Issues without an origin key are kept. Others survive only if their originating feature
         ' was retained.
         Dim qualityIssues = source.QualityIssues.
-            Where(Function(issue) issue.OriginKey Is Nothing OrElse retainedStableKeys.Contains(issue.OriginKey)).
+            Where(Function(issue) issue.FeatureStableKey Is Nothing OrElse retainedStableKeys.Contains(issue.FeatureStableKey)).
             ToArray()
 
         ' With nothing left, the shared empty snapshot is returned instead of a new one.

@@ -556,7 +556,7 @@ Namespace DrawingCore
                 Try
                     Dim boundary = LocalTopBoundary(candidates(0).TopBoundaryMask, frame)
                     Dim ownerSegments =
-                        projection.Segments.Where(Function(item) item.Reference.RawElementId = ownerId).ToArray()
+                        projection.Segments.Where(Function(item) item.BindingId = ownerId).ToArray()
                     Dim tolerance = TopBoundaryTolerance(boundary)
                     ' Coverage is checked both before and after filtering. Any failure, including
                     ' an exception from the helpers, leaves that owner's segments unchanged and

@@ -190,7 +190,7 @@ Namespace DrawingCore
             ' Face ids keep counting across elements through nextFaceId. IncidentFaceIds therefore
             ' never matches a face of another element, and coincident faces of neighbouring
             ' elements are tested against each other's edges as occluders.
-            For Each input In inputs
+            For Each input As ElementInput In inputs
                 Dim collapsedFaces As Integer
                 Dim orphanEdges As Integer
                 ' Collapse handling applies only to Unknown topology. CompleteBrep and every other

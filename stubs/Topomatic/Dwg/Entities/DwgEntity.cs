@@ -76,10 +76,13 @@ namespace Topomatic.Dwg.Entities
             set { _transparency = value; Changed(); }
         }
 
-        /// <summary>Visible unless its layer is hidden.</summary>
+        private bool _hidden;
+
+        /// <summary>Visible unless hidden itself or its layer is hidden.</summary>
         public bool IsVisible
         {
-            get { return _layer == null || _layer.Visible; }
+            get { return !_hidden && (_layer == null || _layer.Visible); }
+            set { _hidden = !value; }
         }
 
         /// <summary>Editable unless its layer is locked.</summary>
