@@ -491,7 +491,7 @@ Partial Public NotInheritable Class BridgeConeDesignBuilder
         End If
         ' Unlike WingPoint, the code must match exactly one point model and its coordinates must
         ' be finite. This boundary feeds the SupportWingTop elevation mode.
-        Dim matches = hand._elementBridgePoint.ListPointModel.Values.Where(Function(candidate) candidate.ListPoint.FirstOrDefault(Function(attribute) CStr(attribute.Code) = code) IsNot Nothing).ToList()
+        Dim matches = hand._elementBridgePoint.ListPointModel.Values.Where(Function(candidate) CStr(candidate.Code) = code).ToList()
         If matches.Count <> 1 Then Throw New InvalidOperationException("Точка верха откосного крыла «" & code & "» должна быть задана ровно один раз.")
         Dim point = matches(0)
         If Not IsFinite(point.X) OrElse Not IsFinite(point.Y) OrElse Not IsFinite(point.Z) Then

@@ -321,7 +321,7 @@ Partial Public Class PanelProjectBridge
             Case StructureElement.typeObject.transitionSlabPlan To StructureElement.typeObject.transitionSlabSleeperModel,
                  StructureElement.typeObject.axisTransitionSlab
                 Return CategoryTransition
-            Case StructureElement.typeObject.bridgeFencePlan, StructureElement.typeObject.bridgeFenceRail
+            Case StructureElement.typeObject.bridgeFencePlan To StructureElement.typeObject.bridgeFenceReflectorModel, StructureElement.typeObject.bridgeFenceRail
                 Return CategoryFences
             Case StructureElement.typeObject.bridgeDeckPlan To StructureElement.typeObject.bridgeDeckSlabModel,
                  StructureElement.typeObject.bridgeDeckCoverModel, StructureElement.typeObject.bridgeDeckSlabPlan,
@@ -330,13 +330,16 @@ Partial Public Class PanelProjectBridge
             Case StructureElement.typeObject.axisTrajectoryPlacementBeams
                 Return CategoryBeams
         End Select
-        If BridgeDeletionPolicy.IsBeamMonolithEntity(name) Then Return CategoryMonolith
-        If BridgeDeletionPolicy.IsBeamEntity(name) Then Return CategoryBeams
-        If BridgeDeletionPolicy.IsTransitionSlabEntity(name) Then Return CategoryTransition
-        If BridgeDeletionPolicy.IsFenceEntity(name) Then Return CategoryFences
-        If name = StructureElement.typeObject.axisPillar OrElse BridgeDeletionPolicy.IsSupportEntity(data) Then Return CategorySupports
+        Dim category As String = Nothing
+        ClassifyByPolicy(data, category)
+        If category IsNot Nothing Then Return category
+        If name = StructureElement.typeObject.axisPillar Then Return CategorySupports
         Return CategoryStructure
     End Function
+
+    ''' <summary>Beams, monolith, transition slabs, fences and supports as BridgeDeletionPolicy tells them (PanelProjectBridge.Rebuild.vb).</summary>
+    Partial Private Shared Sub ClassifyByPolicy(data As StructureElement, ByRef category As String)
+    End Sub
 
     Private Shared Function ScopeOf(category As String) As BridgeDeletionScope?
         Select Case category
@@ -494,11 +497,13 @@ Partial Public Class PanelProjectBridge
             If Not FuncAlignment.getAlignmentByName(bridge.AlignmentName, alignment) OrElse alignment Is Nothing Then
                 Throw New InvalidOperationException("Трасса «" & bridge.AlignmentName & "» не найдена в проекте.")
             End If
-            BridgeRebuildService.RebuildAll(entry.Root, info.Axis, alignment, TemplateXml)
+            Dim done = False
+            RebuildAll(entry.Root, info.Axis, alignment, TemplateXml, done)
+            If Not done Then Throw New InvalidOperationException("Пересчёт сооружения недоступен в этой сборке.")
             Dim piers = PierNumbers(info.BridgeKey)
             AfterModelChange()
-            For Each number In piers
-                SectionMessageBus.RaiseRefreshSectionByPier(number.ToString(CultureInfo.InvariantCulture))
+            For Each pierNumber In piers
+                SectionMessageBus.RaiseRefreshSectionByPier(pierNumber.ToString(CultureInfo.InvariantCulture))
             Next
             SetStatus("Сооружение пересчитано.")
         Catch ex As Exception
@@ -506,6 +511,17 @@ Partial Public Class PanelProjectBridge
         Finally
             Cursor.Current = Cursors.Default
         End Try
+    End Sub
+
+    ''' <summary>BridgeRebuildService.RebuildAll (PanelProjectBridge.Rebuild.vb); done tells that it ran.</summary>
+    Partial Private Shared Sub RebuildAll(root As MirobexBridgesModel, axis As StructureElement, alignment As Topomatic.Alg.Alignment, templateXml As String, ByRef done As Boolean)
+    End Sub
+
+    ''' <summary>
+    ''' BridgeRebuildService.RemoveBridge, or RemoveBridgeComponents for a scope
+    ''' (PanelProjectBridge.Rebuild.vb); done tells that it ran.
+    ''' </summary>
+    Partial Private Shared Sub Remove(root As MirobexBridgesModel, axis As StructureElement, scope As BridgeDeletionScope?, ByRef done As Boolean)
     End Sub
 
     ''' <summary>Deletes the selected bridge, or the beams, supports or beam monolith of its category.</summary>
@@ -523,11 +539,9 @@ Partial Public Class PanelProjectBridge
         End If
         If MessageBox.Show(FindForm(), question, "Искусственные сооружения", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
         Try
-            If info.Kind = NodeKind.Bridge Then
-                BridgeRebuildService.RemoveBridge(entry.Root, info.Axis.IdStructure)
-            Else
-                BridgeRebuildService.RemoveBridgeComponents(entry.Root, info.Axis.DWGEntity, info.Scope.Value)
-            End If
+            Dim done = False
+            Remove(entry.Root, info.Axis, If(info.Kind = NodeKind.Bridge, CType(Nothing, BridgeDeletionScope?), info.Scope), done)
+            If Not done Then Throw New InvalidOperationException("Удаление сооружения недоступно в этой сборке.")
             AfterModelChange()
             SetStatus("Удалено.")
         Catch ex As Exception

@@ -109,3 +109,31 @@ Public Class UpdateClientTests
     End Function
 
 End Class
+
+Public Class SupportRecordTests
+
+    <Fact>
+    Public Sub ARecordWrittenOnAnEntityIsReadBackStrictly()
+        Dim drawing As New Drawing()
+        Dim rack As New DwgPolyline()
+        drawing.ActiveSpace.Add(rack)
+        Dim written As New StructureElement() With {
+            .Name = StructureElement.typeObject.modelRack, .ClassObject = StructureElement.classStructure.MiddlePillar,
+            .KeyParameter = "{""NumberPillar"":3}", .IdStructure = "bridge-1", .IdElement = " rack-7 "}
+
+        Assert.True(FuncXRecords.setXRecords(rack, StructureElement.tableXRecords.PROJECT_STRUCTURES, written, "checked"))
+        Dim read = SupportDrawingSourceAdapter.ReadTaggedRecordStrict(rack)
+
+        Assert.Equal(StructureElement.typeObject.modelRack, read.Name)
+        Assert.Equal(StructureElement.classStructure.MiddlePillar, read.ClassObject)
+        Assert.Equal("rack-7", read.IdElement)
+        Assert.Equal("checked", read.Note)
+        Assert.Same(rack, read.DWGEntity)
+        Assert.Equal(3, SupportDrawingSourceAdapter.ReadSupportNumber(read, False))
+
+        written.IdStructure = " "
+        FuncXRecords.setXRecords(rack, StructureElement.tableXRecords.PROJECT_STRUCTURES, written, Nothing)
+        Assert.Throws(Of InvalidOperationException)(Function() SupportDrawingSourceAdapter.ReadTaggedRecordStrict(rack))
+    End Sub
+
+End Class

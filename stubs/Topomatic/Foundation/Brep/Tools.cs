@@ -38,9 +38,9 @@ namespace Topomatic.Cad.Foundation.Brep
             var first = vertices[0].Position;
             var ox = vertices[1].Position - first;
             if (normal.Length > 0 && ox.Length > 0)
-                face.Plane = new Plane(first, ox, Vector3D.Cross(normal, ox));
+                face.Plane = new Plane(first, normal, ox);
             else
-                face.Plane = new Plane(first, Vector3D.UnitZ);
+                face.Plane = new Plane(Vector3D.UnitZ, first);
             shell.Faces.Add(face);
         }
 
@@ -193,7 +193,7 @@ namespace Topomatic.Cad.Foundation.Brep
             }
             foreach (var f in source.Faces)
             {
-                var nf = new Face { Plane = f.Plane == null ? null : new Plane(f.Plane.Position, f.Plane.Ox, f.Plane.Oy) };
+                var nf = new Face { Plane = f.Plane == null ? null : new Plane(f.Plane.Position, f.Plane.Oz, f.Plane.Ox) };
                 foreach (var loop in f.Loops)
                 {
                     var nl = nf.Loops.Add();
@@ -277,7 +277,7 @@ namespace Topomatic.Cad.Foundation.Brep
             var loops = face.Loops.Where(l => l.Count >= 3).ToList();
             if (loops.Count == 0) return result;
             var normal = FaceNormal(face);
-            var plane = new Plane(loops[0].Vertices()[0].Position, normal);
+            var plane = new Plane(normal, loops[0].Vertices()[0].Position);
             var outer = loops[0].Vertices();
             if (loops.Count == 1 && outer.Count == 3)
             {
@@ -390,7 +390,7 @@ namespace Topomatic.Cad.Foundation.Brep
             var result = new Shell();
             if (cutter == null || shell == null || cutter.Faces.Count == 0) return result;
             var first = cutter.Faces[0];
-            var plane = new Plane(first.Loops[0].Vertices()[0].Position, FaceNormal(first));
+            var plane = new Plane(FaceNormal(first), first.Loops[0].Vertices()[0].Position);
             double scale = Math.Max(1.0, GetBounds(cutter).IsInfinity ? 1.0 : (GetBounds(cutter).Max - GetBounds(cutter).Min).Length);
             double tol = 1e-9 * scale;
             if (cutter.Vertices.Any(v => Math.Abs(plane.Distance(v.Position)) > tol * 1000)) return result;

@@ -120,17 +120,17 @@ namespace Topomatic.Cad.Foundation.Brep
     /// <summary>A plane with its own frame: Position, axes Ox, Oy and normal Oz = Ox x Oy.</summary>
     public class Plane
     {
-        public Plane(Vector3D position, Vector3D ox, Vector3D oy)
+        /// <summary>Plane through position with the given normal and x axis (the callers pass origin, normal, tangent).</summary>
+        public Plane(Vector3D position, Vector3D normal, Vector3D ox)
         {
             Position = position;
-            Ox = Vector3D.Normalize(ox);
-            var z = Vector3D.Cross(ox, oy);
-            Oz = Vector3D.Normalize(z);
+            Oz = Vector3D.Normalize(normal);
+            Ox = Vector3D.Normalize(ox - Oz * Vector3D.Dot(ox, Oz));
             Oy = Vector3D.Cross(Oz, Ox);
         }
 
-        /// <summary>Plane through position with the given normal; Ox is chosen perpendicular to it.</summary>
-        public Plane(Vector3D position, Vector3D normal)
+        /// <summary>Plane with the given normal through position; Ox is chosen perpendicular to the normal.</summary>
+        public Plane(Vector3D normal, Vector3D position)
         {
             Position = position;
             Oz = Vector3D.Normalize(normal);
@@ -156,14 +156,14 @@ namespace Topomatic.Cad.Foundation.Brep
 
         public Vector3D ToWorld(Vector2D p) => Position + Ox * p.X + Oy * p.Y;
 
-        internal Plane Flipped() => new Plane(Position, Ox, -Oy);
+        internal Plane Flipped() => new Plane(Position, -Oz, Ox);
 
         internal Plane Transformed(Matrix m)
         {
             var p = Vector3D.Transform(Position, m);
             var x = Vector3D.Transform(Position + Ox, m) - p;
             var y = Vector3D.Transform(Position + Oy, m) - p;
-            return new Plane(p, x, y);
+            return new Plane(p, Vector3D.Cross(x, y), x);
         }
     }
 
