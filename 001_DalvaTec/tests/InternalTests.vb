@@ -137,3 +137,31 @@ Public Class SupportRecordTests
     End Sub
 
 End Class
+
+Public Class BridgeObjectsTests
+
+    Private Shared Function Tagged(drawing As Drawing, role As StructureElement.typeObject, bridgeId As String) As DwgPolyline
+        Dim entity As New DwgPolyline()
+        drawing.ActiveSpace.Add(entity)
+        FuncXRecords.setXRecords(entity, StructureElement.tableXRecords.PROJECT_STRUCTURES,
+            New StructureElement() With {.Name = role, .IdStructure = bridgeId, .IdElement = Guid.NewGuid().ToString()}, Nothing)
+        Return entity
+    End Function
+
+    <Fact>
+    Public Sub OnlyTheRecordsOfTheAxisBridgeAreCollectedByRole()
+        Dim drawing As New Drawing()
+        Dim axis = Tagged(drawing, StructureElement.typeObject.axisBridge, "bridge-1")
+        Tagged(drawing, StructureElement.typeObject.modelBeam, "bridge-1")
+        Tagged(drawing, StructureElement.typeObject.modelBeam, " bridge-1 ")
+        Tagged(drawing, StructureElement.typeObject.modelBeam, "bridge-2")
+        drawing.ActiveSpace.Add(New DwgPolyline())
+
+        Dim objects = New Bridges().getBridgeObjects(axis)
+
+        Assert.Equal(2, objects(StructureElement.typeObject.modelBeam).Count)
+        Assert.Same(axis, objects(StructureElement.typeObject.axisBridge).Single().DWGEntity)
+        Assert.Null(New Bridges().getBridgeObjects(drawing.ActiveSpace.Entities.Last()))
+    End Sub
+
+End Class
