@@ -81,11 +81,8 @@ namespace HostRunner
             PlanWindow = ModelWindows.OpenPlan(_project);
             _host.ReadyForAsyncWork = true;
             // Commands named on the command line run once the window is up, one after another.
-            foreach (var command in _startCommands)
-            {
-                var name = command;
-                BeginInvoke((Action)(() => RunCommand(name, null)));
-            }
+            // (a command's modal dialog pumps messages, so the next one starts only when it returns)
+            BeginInvoke((Action)(() => { foreach (var name in _startCommands) RunCommand(name, null); }));
         }
 
         protected override void OnFormClosing(FormClosingEventArgs e)
