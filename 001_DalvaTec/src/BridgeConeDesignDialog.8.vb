@@ -118,7 +118,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         ' still fits on a small screen. Neither dimension drops below 1.
         MinimumSize = New Size(Math.Min(designMinimumSize.Width, Math.Max(1, workingArea.Width - 24)),
                                Math.Min(designMinimumSize.Height, Math.Max(1, workingArea.Height - 24)))
-        Dim currentDpi = Math.Max(1, DeviceDpi)
+        Dim currentDpi = Math.Max(1, ScreenDpi())
         Dim savedDpi = If(state.SavedDpi > 0, state.SavedDpi, currentDpi)
         ' Rescales the saved size when the monitor DPI differs. Example: saved at 96, now 144,
         ' gives 1.5, so a saved width of 800 becomes 1200 before it is clamped to the working
@@ -155,6 +155,14 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         End If
     End Sub
 
+    ''' <summary>
+    ''' Read apart from its callers, so that a WinForms without Control.DeviceDpi (Mono's) still
+    ''' compiles them; they read it only when a view-state file is kept.
+    ''' </summary>
+    Private Function ScreenDpi() As Integer
+        Return DeviceDpi
+    End Function
+
     Private Sub DialogFormClosed(sender As Object, e As FormClosedEventArgs)
         If String.IsNullOrWhiteSpace(context.ViewStatePath) Then
             Return
@@ -178,7 +186,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
             .BoundsY = normalBounds.Y,
             .Width = normalBounds.Width,
             .Height = normalBounds.Height,
-            .SavedDpi = Math.Max(1, DeviceDpi),
+            .SavedDpi = Math.Max(1, ScreenDpi()),
             .MonitorDeviceName = If(screen Is Nothing, String.Empty, screen.DeviceName),
             .Maximized = WindowState = FormWindowState.Maximized,
             .SectionKey = If(sectionKey, "geometry"),

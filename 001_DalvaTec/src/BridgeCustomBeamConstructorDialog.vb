@@ -558,7 +558,7 @@ Partial Public NotInheritable Class BridgeCustomBeamConstructorDialog
         If _preview IsNot Nothing OrElse IsDisposed OrElse Not IsHandleCreated Then Return
         Dim preview As IBridgeCustomBeamPreview = Nothing
         Try
-            preview = If(_services.PreviewFactory Is Nothing, DirectCast(New BridgeCustomBeamPreview3d(), IBridgeCustomBeamPreview), _services.PreviewFactory())
+            preview = If(_services.PreviewFactory Is Nothing, DirectCast(New BridgeCustomBeamPreview3d(), IBridgeCustomBeamPreview), _services.PreviewFactory.Invoke())
             If preview Is Nothing OrElse preview.View Is Nothing Then Throw New InvalidOperationException("Фабрика 3D-вида не вернула элемент управления.")
             preview.View.Dock = DockStyle.Fill
             PreviewHost.Controls.Add(preview.View)

@@ -16,8 +16,8 @@ Partial Public NotInheritable Class BridgeCustomRackConstructorDialog
     Private ReadOnly preview3d As New BridgeCustomBeamPreview3d()
 
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If disposing Then modernStyle.Dispose()
         MyBase.Dispose(disposing)
+        If disposing Then modernStyle.Dispose()
     End Sub
 
 End Class

@@ -5,24 +5,11 @@
 Friend NotInheritable Class FormCreateLastPillars
     Inherits SupportPillarFormBase
 
-    ''' <summary>Legacy flag: True while the form is open; the voice closer clears it.</summary>
-    Public boolShow As Boolean = True
-
     Private Shared ReadOnly NozzleRows As SupportParameterRow() = {
         New SupportParameterRow("bridge_nozzle_height", "Высота насадки, м", 1.0, "Height"),
         New SupportParameterRow("bridge_nozzle_width", "Ширина насадки, м", 1.5, "Width"),
         New SupportParameterRow("bridge_nozzle_cabwidth", "Ширина под шкафную стенку, м", 0.5, "CabinetWidth"),
-        New SupportParameterRow("heightBottomNozzle", "Высота нижней части, м", 0.0, "HeightBottom"),
-        New SupportParameterRow("axisOffset", "Смещение от оси опоры, м", 0.0, "AxisOffset"),
-        New SupportParameterRow("outletLeftBeam", "Вылет за крайнюю балку слева, м", 0.6, "OutletLeftBeam"),
-        New SupportParameterRow("outletRightBeam", "Вылет за крайнюю балку справа, м", 0.6, "OutletRightBeam"),
-        New SupportParameterRow("heightDrain", "Подъём гребня, м", 0.0, "HeightDrain"),
-        New SupportParameterRow("offsetLeftRack", "Зазор до крайней стойки слева, м", 0.5, "OffsetLeftRack"),
-        New SupportParameterRow("offsetRightRack", "Зазор до крайней стойки справа, м", 0.5, "OffsetRightRack"),
-        New SupportParameterRow("heightLeftConsole", "Высота левой консоли, м", 0.0, "HeightLeftConsole"),
-        New SupportParameterRow("lenghtLeftConsole", "Длина левой консоли, м", 0.0, "LenghtLeftConsole"),
-        New SupportParameterRow("heightRightConsole", "Высота правой консоли, м", 0.0, "HeightRightConsole"),
-        New SupportParameterRow("lenghtRightConsole", "Длина правой консоли, м", 0.0, "LenghtRightConsole")}
+        New SupportParameterRow("heightBottomNozzle", "Высота нижней части, м", 0.0, "HeightBottom")}.Concat(CapRows).ToArray()
     Private Shared ReadOnly CabinetWallRows As SupportParameterRow() = {
         New SupportParameterRow("bridge_cabwall_width", "Толщина стенки, м", 0.4, "Width"),
         New SupportParameterRow("bridge_cabwall_height", "Высота стенки (0 — до проектной поверхности), м", 0.0, "Height"),
@@ -36,6 +23,7 @@ Friend NotInheritable Class FormCreateLastPillars
         New SupportParameterRow("heightUPl", "Высота вута, м", 0.0, "HeightUPl")}
 
     Public Sub New()
+        MyBase.New(SupportRelayoutReconciler.SupportKind.Last, StructureElement.classStructure.LastPillar, "Насадка", "Крайние опоры")
         InitializeForm()
     End Sub
 
@@ -64,41 +52,9 @@ Friend NotInheritable Class FormCreateLastPillars
             New SupportParameterRow(prefix & "heightn", "Высота на конце, м", 0.0, "HeightN")}
     End Function
 
-    Protected Overrides ReadOnly Property Kind As SupportRelayoutReconciler.SupportKind
-        Get
-            Return SupportRelayoutReconciler.SupportKind.Last
-        End Get
-    End Property
-
-    Protected Overrides ReadOnly Property PillarClass As StructureElement.classStructure
-        Get
-            Return StructureElement.classStructure.LastPillar
-        End Get
-    End Property
-
-    Protected Overrides ReadOnly Property CapTitle As String
-        Get
-            Return "Насадка"
-        End Get
-    End Property
-
-    Protected Overrides ReadOnly Property FormTitle As String
-        Get
-            Return "Крайние опоры"
-        End Get
-    End Property
-
-    Protected Overrides Property boolShowValue As Boolean
-        Get
-            Return boolShow
-        End Get
-        Set(value As Boolean)
-            boolShow = value
-        End Set
-    End Property
-
     Protected Overrides Sub AddOwnTabs(tabs As TabControl)
         DGV_Nozzle = SupportParameterGrid.Create("DGV_Nozzle", NozzleRows, 1, "Насадка")
+        CapGrid = DGV_Nozzle
         DGV_CabinetWall = SupportParameterGrid.Create("DGV_CabinetWall", CabinetWallRows, 1, "Стенка")
         DGV_LeftHand = SupportParameterGrid.Create("DGV_LeftHand", HandRows("left"), 1, "Левое крыло")
         DGV_RightHand = SupportParameterGrid.Create("DGV_RightHand", HandRows("right"), 1, "Правое крыло")
@@ -167,11 +123,6 @@ Friend NotInheritable Class FormCreateLastPillars
         If rightPostcard IsNot Nothing Then SupportParameterGrid.WriteFrom(DGV_RightPostcard, 1, PostcardRows("right"), rightPostcard.getPostcardPillar())
     End Sub
 
-    Private Function RequirePillarAxis() As StructureElement
-        If pillarAxis Is Nothing Then Throw New InvalidOperationException("Не найдена ось опоры №" & numberPillar & ".")
-        Return pillarAxis
-    End Function
-
     Protected Overrides Sub Placement(pb As ProjectBridge, models As SupportPillarModels, items As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)))
         pb.PlacementLastPillar(RequirePillarAxis(), DirectCast(models.Cap, NozzlePillar), models.Bearings, models.CabinetWall,
                                models.LeftHand, models.RightHand, models.LeftPostcard, models.RightPostcard,
@@ -204,12 +155,4 @@ Friend NotInheritable Class FormCreateLastPillars
                                                     models.LeftHand, models.RightHand, models.LeftPostcard, models.RightPostcard,
                                                     models.Racks, models.Grillage, models.Preparation)
     End Function
-
-    Protected Overrides Function CapDrain() As Double
-        Return SupportParameterGrid.Number(DGV_Nozzle, "heightDrain", 1)
-    End Function
-
-    Protected Overrides Sub SetCapClearance(tag As String, value As Double)
-        SupportParameterGrid.SetValue(DGV_Nozzle, tag, 1, value)
-    End Sub
 End Class

@@ -5,66 +5,22 @@
 Friend NotInheritable Class FormCreateMiddlePillars
     Inherits SupportPillarFormBase
 
-    ''' <summary>Legacy flag: True while the form is open; the voice closer clears it.</summary>
-    Public boolShow As Boolean = True
-
     Private Shared ReadOnly RigelRows As SupportParameterRow() = {
         New SupportParameterRow("bridge_rigel_height", "Высота ригеля, м", 1.2, "Height"),
         New SupportParameterRow("bridge_rigel_width", "Ширина ригеля, м", 1.6, "Width"),
         New SupportParameterRow("bridge_rigel_face_height", "Высота торца, м", 0.8, "FaceHeight"),
-        New SupportParameterRow("axisOffset", "Смещение от оси опоры, м", 0.0, "AxisOffset"),
-        New SupportParameterRow("outletLeftBeam", "Вылет за крайнюю балку слева, м", 0.6, "OutletLeftBeam"),
-        New SupportParameterRow("outletRightBeam", "Вылет за крайнюю балку справа, м", 0.6, "OutletRightBeam"),
-        New SupportParameterRow("heightDrain", "Подъём гребня, м", 0.0, "HeightDrain"),
         New SupportParameterRow("minElevationBeams", "Запас под низом балок, м", 0.0, "MinElevationBeams"),
-        New SupportParameterRow("offsetLeftRack", "Зазор до крайней стойки слева, м", 0.5, "OffsetLeftRack"),
-        New SupportParameterRow("offsetRightRack", "Зазор до крайней стойки справа, м", 0.5, "OffsetRightRack"),
         New SupportParameterRow("bridge_rigel_bevel_rack_left", "Скос над стойкой слева, м", 0.0, "BevelRackLeft"),
-        New SupportParameterRow("bridge_rigel_bevel_rack_right", "Скос над стойкой справа, м", 0.0, "BevelRackRight"),
-        New SupportParameterRow("heightLeftConsole", "Высота левой консоли, м", 0.0, "HeightLeftConsole"),
-        New SupportParameterRow("lenghtLeftConsole", "Длина левой консоли, м", 0.0, "LenghtLeftConsole"),
-        New SupportParameterRow("heightRightConsole", "Высота правой консоли, м", 0.0, "HeightRightConsole"),
-        New SupportParameterRow("lenghtRightConsole", "Длина правой консоли, м", 0.0, "LenghtRightConsole")}
+        New SupportParameterRow("bridge_rigel_bevel_rack_right", "Скос над стойкой справа, м", 0.0, "BevelRackRight")}.Concat(CapRows).ToArray()
 
     Public Sub New()
+        MyBase.New(SupportRelayoutReconciler.SupportKind.Middle, StructureElement.classStructure.MiddlePillar, "Ригель", "Промежуточные опоры")
         InitializeForm()
     End Sub
 
-    Protected Overrides ReadOnly Property Kind As SupportRelayoutReconciler.SupportKind
-        Get
-            Return SupportRelayoutReconciler.SupportKind.Middle
-        End Get
-    End Property
-
-    Protected Overrides ReadOnly Property PillarClass As StructureElement.classStructure
-        Get
-            Return StructureElement.classStructure.MiddlePillar
-        End Get
-    End Property
-
-    Protected Overrides ReadOnly Property CapTitle As String
-        Get
-            Return "Ригель"
-        End Get
-    End Property
-
-    Protected Overrides ReadOnly Property FormTitle As String
-        Get
-            Return "Промежуточные опоры"
-        End Get
-    End Property
-
-    Protected Overrides Property boolShowValue As Boolean
-        Get
-            Return boolShow
-        End Get
-        Set(value As Boolean)
-            boolShow = value
-        End Set
-    End Property
-
     Protected Overrides Sub AddOwnTabs(tabs As TabControl)
         DGV_Rigel = SupportParameterGrid.Create("DGV_Rigel", RigelRows, 1, "Ригель")
+        CapGrid = DGV_Rigel
         CB_ModelRigel.Items.AddRange(ElementModelNames())
         If CB_ModelRigel.Items.Count > 0 Then CB_ModelRigel.SelectedIndex = 0
         tabs.TabPages.Add(ElementPage("Ригель", DGV_Rigel, Caption("Модель TLC"), CB_ModelRigel))
@@ -86,11 +42,6 @@ Friend NotInheritable Class FormCreateMiddlePillars
         Dim stored = items.Where(Function(item) SupportFormState.IsExactRoot(item, StructureElement.typeObject.axisRigel, numberPillar, subNumber)).FirstOrDefault()
         If stored IsNot Nothing Then SupportParameterGrid.WriteFrom(DGV_Rigel, 1, RigelRows, stored.getRigelPillar())
     End Sub
-
-    Private Function RequirePillarAxis() As StructureElement
-        If pillarAxis Is Nothing Then Throw New InvalidOperationException("Не найдена ось опоры №" & numberPillar & ".")
-        Return pillarAxis
-    End Function
 
     Protected Overrides Sub Placement(pb As ProjectBridge, models As SupportPillarModels, items As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)))
         pb.PlacementMiddlePillar(RequirePillarAxis(), DirectCast(models.Cap, RigelPillar), models.Bearings, models.Racks, models.Grillage,
@@ -117,12 +68,4 @@ Friend NotInheritable Class FormCreateMiddlePillars
         Return SupportFrontCaptureBuilder.BuildMiddle(scope, owner, frame, DirectCast(models.Cap, RigelPillar), models.Bearings, models.Racks,
                                                       models.Grillage, models.Preparation)
     End Function
-
-    Protected Overrides Function CapDrain() As Double
-        Return SupportParameterGrid.Number(DGV_Rigel, "heightDrain", 1)
-    End Function
-
-    Protected Overrides Sub SetCapClearance(tag As String, value As Double)
-        SupportParameterGrid.SetValue(DGV_Rigel, tag, 1, value)
-    End Sub
 End Class

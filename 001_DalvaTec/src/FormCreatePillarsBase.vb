@@ -69,6 +69,18 @@ Friend MustInherit Class SupportPillarFormBase
     Private ReadOnly previewTimer As New Timer() With {.Interval = 700}
     Private loading As Boolean
 
+    ''' <summary>The rows the rigel and the nozzle grids share.</summary>
+    Protected Shared ReadOnly CapRows As SupportParameterRow() = {
+        New SupportParameterRow("axisOffset", "Смещение от оси опоры, м", 0.0, "AxisOffset"),
+        New SupportParameterRow("outletLeftBeam", "Вылет за крайнюю балку слева, м", 0.6, "OutletLeftBeam"),
+        New SupportParameterRow("outletRightBeam", "Вылет за крайнюю балку справа, м", 0.6, "OutletRightBeam"),
+        New SupportParameterRow("heightDrain", "Подъём гребня, м", 0.0, "HeightDrain"),
+        New SupportParameterRow("offsetLeftRack", "Зазор до крайней стойки слева, м", 0.5, "OffsetLeftRack"),
+        New SupportParameterRow("offsetRightRack", "Зазор до крайней стойки справа, м", 0.5, "OffsetRightRack"),
+        New SupportParameterRow("heightLeftConsole", "Высота левой консоли, м", 0.0, "HeightLeftConsole"),
+        New SupportParameterRow("lenghtLeftConsole", "Длина левой консоли, м", 0.0, "LenghtLeftConsole"),
+        New SupportParameterRow("heightRightConsole", "Высота правой консоли, м", 0.0, "HeightRightConsole"),
+        New SupportParameterRow("lenghtRightConsole", "Длина правой консоли, м", 0.0, "LenghtRightConsole")}
     Protected Shared ReadOnly BearingRows As SupportParameterRow() = {
         New SupportParameterRow("numberProlet", "Пролёт", 0, "NumberProlet"),
         New SupportParameterRow("numberRow", "Ряд балок", 0, "NumberRow"),
@@ -77,7 +89,8 @@ Friend MustInherit Class SupportPillarFormBase
         New SupportParameterRow("deltaHeightBeam", "Зазор под балкой, м", 0.05, "DeltaHeightBeam"),
         New SupportParameterRow("offsetX", "Вдоль ригеля X, м", 0.0, "OffsetX"),
         New SupportParameterRow("offsetY", "Вдоль оси балки Y, м", 0.0, "OffsetY"),
-        New SupportParameterRow("deltaHeight", "Высота подферменника от ребра, м", 0.15, "DeltaHeight"),
+        New SupportParameterRow("height", "Высота подферменника от ребра, м", 0.15, "Height"),
+        New SupportParameterRow("deltaHeight", "Высота уширения, м", 0.0, "DeltaHeight"),
         New SupportParameterRow("topWidthU", "Уширение поверху, м", 0.0, "TopWidthU"),
         New SupportParameterRow("bottomWidthU", "Уширение понизу, м", 0.0, "BottomWidthU")}
     Protected Shared ReadOnly RackRows As SupportParameterRow() = {
@@ -115,15 +128,23 @@ Friend MustInherit Class SupportPillarFormBase
         New SupportParameterRow("WidthExpand", "Уширение, м", 0.0, "WidthExpand"),
         New SupportParameterRow("HeightExpand", "Высота уширения, м", 0.0, "HeightExpand")}
 
-    Protected Sub New()
-        PileLayoutEditor = New PileLayoutEditorControl(CapTitle) With {.Dock = DockStyle.Top, .Height = 230}
+    ''' <summary>Legacy flag: True while the form is open; the voice closer clears it.</summary>
+    Public boolShow As Boolean = True
+
+    Protected ReadOnly Kind As SupportRelayoutReconciler.SupportKind
+    Protected ReadOnly PillarClass As StructureElement.classStructure
+    Private ReadOnly FormTitle As String
+    ''' <summary>The grid of the cap (rigel or nozzle) the form adds; its heightDrain and rack clearance rows.</summary>
+    Protected CapGrid As DataGridView
+
+    Protected Sub New(kind As SupportRelayoutReconciler.SupportKind, pillarClass As StructureElement.classStructure, capTitle As String, formTitle As String)
+        Me.Kind = kind
+        Me.PillarClass = pillarClass
+        Me.FormTitle = formTitle
+        PileLayoutEditor = New PileLayoutEditorControl(capTitle) With {.Dock = DockStyle.Top, .Height = 230}
     End Sub
 
 #Region "What each form adds"
-    Protected MustOverride ReadOnly Property Kind As SupportRelayoutReconciler.SupportKind
-    Protected MustOverride ReadOnly Property PillarClass As StructureElement.classStructure
-    Protected MustOverride ReadOnly Property CapTitle As String
-    Protected MustOverride ReadOnly Property FormTitle As String
     ''' <summary>The tabs of the form's own elements, added before the shared ones.</summary>
     Protected MustOverride Sub AddOwnTabs(tabs As TabControl)
     ''' <summary>Reads the form's own elements (cap, walls, wings) of sub-support number.</summary>
@@ -137,6 +158,7 @@ Friend MustInherit Class SupportPillarFormBase
 #End Region
 
 #Region "Layout"
+    ''' <summary>Builds the window; the derived form calls it once its own controls exist.</summary>
     Protected Sub InitializeForm()
         Name = [GetType]().Name
         Text = FormTitle
@@ -817,15 +839,15 @@ Friend MustInherit Class SupportPillarFormBase
 
     Private Sub EditBearingHeight()
         Dim column = CurrentBearingColumn()
-        Using dialog As New SupportBearingHeightDialog(SupportParameterGrid.Number(DGV_SubFermenter, "deltaHeight", column, 0.15), CapDrain())
+        Using dialog As New SupportBearingHeightDialog(SupportParameterGrid.Number(DGV_SubFermenter, "height", column, 0.15), CapDrain())
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
-            SupportParameterGrid.SetValue(DGV_SubFermenter, "deltaHeight", column, dialog.EdgeHeight)
+            SupportParameterGrid.SetValue(DGV_SubFermenter, "height", column, dialog.EdgeHeight)
         End Using
     End Sub
 
     ''' <summary>The ridge rise of the cap top, metres (the heightDrain row of the cap grid).</summary>
-    Protected Overridable Function CapDrain() As Double
-        Return 0R
+    Private Function CapDrain() As Double
+        Return SupportParameterGrid.Number(CapGrid, "heightDrain", 1)
     End Function
 
     ''' <summary>One pad under both spans of each row; needs a calculated cap.</summary>
@@ -911,7 +933,9 @@ Friend MustInherit Class SupportPillarFormBase
     End Function
 
     ''' <summary>Writes a face clearance of the racks into the cap grid of the form.</summary>
-    Protected MustOverride Sub SetCapClearance(tag As String, value As Double)
+    Private Sub SetCapClearance(tag As String, value As Double)
+        SupportParameterGrid.SetValue(CapGrid, tag, 1, value)
+    End Sub
 #End Region
 
 #Region "Placement"
@@ -967,7 +991,7 @@ Friend MustInherit Class SupportPillarFormBase
                 End If
                 StorePillar(lastPillar)
                 root.Modified = True
-                boolShowValue = False
+                boolShow = False
                 DialogResult = DialogResult.OK
                 Close()
             Catch ex As Exception
@@ -1003,8 +1027,10 @@ Friend MustInherit Class SupportPillarFormBase
         FuncXRecords.setXRecords(axisRecord.DWGEntity, StructureElement.tableXRecords.PROJECT_STRUCTURES, axisRecord, Nothing)
     End Sub
 
-    ''' <summary>Mirrors the legacy boolShow field of the form.</summary>
-    Protected MustOverride Property boolShowValue As Boolean
+    Protected Function RequirePillarAxis() As StructureElement
+        If pillarAxis Is Nothing Then Throw New InvalidOperationException("Не найдена ось опоры №" & numberPillar & ".")
+        Return pillarAxis
+    End Function
 #End Region
 
     ''' <summary>The options of sub-support number (beam rows, flags, pile layout).</summary>

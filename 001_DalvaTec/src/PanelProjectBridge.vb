@@ -268,7 +268,8 @@ Partial Public Class PanelProjectBridge
             End If
             items.Add(New NodeInfo With {
                 .Kind = NodeKind.Element, .BridgeKey = record.IdStructure, .Axis = axis, .Data = data, .Entity = entity,
-                .PierNumber = If(category = CategorySupports, Pillar.AxisNumber(data), 0)})
+                .PierNumber = If(category <> CategorySupports, 0, If(data.Name = StructureElement.typeObject.axisPillar, Pillar.AxisNumber(data),
+                                   PillarElement.ReadInteger(data.KeyParameter, "NumberPillar")))})
         Next
 
         For Each category In CategoryOrder

@@ -616,7 +616,7 @@ Public Class ProjectBridge
             If beam.CustomGeometry IsNot Nothing Then
                 outline = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, line.StartPoint, line.EndPoint)
             Else
-                outline = {topStart(0).Pos, topEnd(0).Pos, topEnd(1).Pos, topStart(1).Pos}
+                outline = {topStart(0).Pos, topEnd(0).Pos, topEnd(1).Pos, topStart(1).Pos, topStart(0).Pos}
             End If
             Dim plan As New BridgeBeamPlanEntity()
             plan.SetOutline(outline)
@@ -749,7 +749,8 @@ Public Class ProjectBridge
         Dim high As Double = frame.HighAlong + 0.75
         PlaceBox(nozzle, frame, low, high, -width / 2.0, width / 2.0, capBottom, capBottom - height, frame.Number)
         If cabinet IsNot Nothing Then
-            Dim thickness As Double = If(cabinet.WidthPl > 0.0, cabinet.WidthPl, 0.4)
+            ' WidthPl is the width of the wall's plate (зуб), not its thickness.
+            Dim thickness As Double = 0.4
             Dim wallTop As Double = frame.TopElevation
             Dim inner As Double = outward * (width / 2.0 - thickness)
             Dim outer As Double = outward * (width / 2.0)
@@ -882,14 +883,15 @@ Public Class ProjectBridge
             If bearing Is Nothing AndAlso index < frame.Bearings.Count Then bearing = frame.Bearings(index)
             index += 1
             If bearing Is Nothing Then Continue For
-            Dim height As Double = If(item.DeltaHeight > 0.0, item.DeltaHeight, 0.15)
+            ' DeltaHeight is the height of the widening, not of the pad.
+            Dim height As Double = If(item.Height > 0.0, item.Height, 0.15)
             Dim width As Double = If(item.Width > 0.0, item.Width, 0.6)
             Dim length As Double = If(item.Lenght > 0.0, item.Lenght, 0.5)
             Dim along = frame.AlongOf(bearing.Item2.Pos) + item.OffsetX
             Dim across = Vector2D.Dot(bearing.Item2.Pos - frame.Origin, frame.Across) + item.OffsetY
-            item.TopElevation = bearing.Item2.Z
-            PlaceBox(item, frame, along - width / 2.0, along + width / 2.0, across - length / 2.0, across + length / 2.0, bearing.Item2.Z, bearing.Item2.Z - height, frame.Number)
-            bottom = Math.Min(bottom, bearing.Item2.Z - height)
+            item.TopElevation = bearing.Item2.Z - Math.Max(0.0, item.DeltaHeightBeam)
+            PlaceBox(item, frame, along - width / 2.0, along + width / 2.0, across - length / 2.0, across + length / 2.0, item.TopElevation, item.TopElevation - height, frame.Number)
+            bottom = Math.Min(bottom, item.TopElevation - height)
         Next
         Return bottom
     End Function
@@ -1025,7 +1027,7 @@ Public Class ProjectBridge
                                    entity As DwgEntity, role As StructureElement.typeObject, classObject As StructureElement.classStructure,
                                    keyParameter As String, bridgeId As String)
         Dim record As New StructureElement(RecordLabel, classObject, role, StructureElement.GetDescription(role), keyParameter,
-                                           bridgeId, NewId(), String.Empty, String.Empty)
+                                           bridgeId, NewId(), String.Empty, String.Empty) With {.ClassBridgeObject = StructureElement.classBridge.Pillars}
         Dim identity As String = Nothing
         Dim items As List(Of StructureElement) = Nothing
         If objects IsNot Nothing AndAlso objects.TryGetValue(role, items) AndAlso items IsNot Nothing AndAlso

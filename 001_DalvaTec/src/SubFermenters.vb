@@ -20,6 +20,8 @@ Public Class SubFermenters
     ''' <summary>Widths of the widening at its top and bottom, metres (0: none).</summary>
     Public Property TopWidthU As Double
     Public Property BottomWidthU As Double
+    ''' <summary>Height of the pad from the cap edge (SupportBearingHeightDialog), metres (0: the default).</summary>
+    Public Property Height As Double
     ''' <summary>Height of the widening, and the clearance left under the beam, metres.</summary>
     Public Property DeltaHeight As Double
     Public Property DeltaHeightBeam As Double

@@ -31,11 +31,9 @@ Namespace RopExample1
                 Dim folder = project.Root.GetChilds().FirstOrDefault(Function(item) String.Equals(PluginCoreOps.GetFileName(item), name, StringComparison.OrdinalIgnoreCase))
                 If folder Is Nothing Then folder = PluginCoreOps.CreateFolder(project.Root, name)
                 Dim fileName = name & BridgePlanContextResolver.ModelExtension
-                If folder.GetChilds().Any(Function(item) String.Equals(PluginCoreOps.GetFileName(item), fileName, StringComparison.OrdinalIgnoreCase)) Then
-                    ShowMessage("Модель мостов «" & name & "» уже есть в проекте.")
-                    Return
-                End If
-                Dim model = PluginCoreOps.CreateModel(folder, BridgePlanContextResolver.ModelType, fileName)
+                ' A sub-object that already holds its bridges model stores the new structure there.
+                Dim model = folder.GetChilds().FirstOrDefault(Function(item) String.Equals(PluginCoreOps.GetFileName(item), fileName, StringComparison.OrdinalIgnoreCase))
+                If model Is Nothing Then model = PluginCoreOps.CreateModel(folder, BridgePlanContextResolver.ModelType, fileName)
                 Dim root = BridgePlanContextResolver.GetRoot(model)
                 If root Is Nothing Then Throw New InvalidOperationException("Среда проекта не создала модель мостов.")
                 If PlanView IsNot Nothing Then BridgePlanContextResolver.Attach(PlanView, root)
@@ -97,7 +95,8 @@ Namespace RopExample1
                     Dim axis = FindStructureAxis(drawing, structureId)
                     Dim bridge = If(axis Is Nothing, Nothing, axis.getBridge())
                     Dim deck = If(draft, LoadDeck(axis, bridge))
-                    Dim superstructure = If(draftSuper, LoadSuperstructure(axis, deck))
+                    ' Only the pavement and slab dialogs take the superstructure; a deck draft may be mid-edit.
+                    Dim superstructure = If(draftSuper, If(kind = DeckCommand.Parameters OrElse kind = DeckCommand.Clip, Nothing, LoadSuperstructure(axis, deck)))
                     Dim dialog As Object
                     Select Case kind
                         Case DeckCommand.Parameters
@@ -608,30 +607,87 @@ Namespace RopExample1
 
         Public Sub CreateConesPillars()
             Try
-                Dim entry = ResolveEntry()
-                If entry Is Nothing Then Return
-                Dim structureId = ResolveStructureId(entry.Root.Drawing, Nothing)
-                Dim axis = FindStructureAxis(entry.Root.Drawing, structureId)
-                If axis Is Nothing Then
-                    ShowMessage("В модели нет сооружения. Создайте его командой «Параметры сооружения».")
+                Dim entry = ResolveEntry(quiet:=True)
+                Dim structureId = If(entry Is Nothing, Nothing, ResolveStructureId(entry.Root.Drawing, Nothing))
+                If structureId Is Nothing Then
+                    ' Without a bridge of the project the designer runs standalone, on its demonstration ground.
+                    Using dialog As New BridgeConeDesignDialog(BridgeConeDesignParameters.CreateDefaults(), ConeContext(BridgeConeDesignDialogContext.CreateStandalone()))
+                        dialog.ShowDialog(Owner)
+                    End Using
                     Return
                 End If
                 Dim parameters As BridgeConeDesignParameters = Nothing
-                Dim message As String = Nothing
-                If Not BridgeConeDesignParametersStore.TryLoadFromAxis(axis.DWGEntity, parameters, message) OrElse parameters Is Nothing Then parameters = BridgeConeDesignParameters.CreateDefaults()
+                Dim standard = False
+                Dim note As String = Nothing
+                Dim editorState As BridgeConeStandardEditorState = Nothing
+                Dim reopen As Action(Of BridgeConeDesignDialog) = Nothing
                 Do
+                    Dim axis = FindStructureAxis(entry.Root.Drawing, structureId)
+                    If axis Is Nothing Then Throw New InvalidOperationException("Ось сооружения не найдена.")
                     Dim bridge = axis.getBridge()
                     Dim objects = bridge.getBridgeObjects(axis.DWGEntity)
+                    If parameters Is Nothing Then
+                        Dim message As String = Nothing
+                        editorState = Nothing
+                        note = Nothing
+                        If BridgeConeDesignParametersStore.TryLoadFromAxis(axis.DWGEntity, parameters, message) AndAlso parameters IsNot Nothing Then
+                            standard = parameters.Cones.Any(Function(cone) cone IsNot Nothing AndAlso BridgeConeDesignGeometry.UsesStandardGeometry(cone))
+                        ElseIf Not String.IsNullOrWhiteSpace(message) Then
+                            Throw New InvalidDataException(message)
+                        Else
+                            ' A new design starts as standard cones fitted to the caps of the end supports.
+                            Try
+                                parameters = BridgeConeDesignBuilder.CreateStandardDraft(bridge, objects)
+                                standard = True
+                                note = "Начальные значения заданы по насадкам крайних опор."
+                            Catch ex As InvalidOperationException
+                                parameters = BridgeConeDesignParameters.CreateDefaults()
+                                standard = False
+                            End Try
+                        End If
+                    End If
                     ' The preview builds the cones in the bridge's world frame, as the build will.
                     Dim previewBuilder As New BridgeConeDesignPreviewBuilder(
                         Function(edited) BridgeConeDesignBuilder.Calculate(entry.Root, bridge, objects, edited).Select(Function(item) item.Local).ToList())
-                    Dim context As New BridgeConeDesignDialogContext(previewBuilder, False, False, entry.Root.Arrangement)
+                    Dim context = ConeContext(New BridgeConeDesignDialogContext(previewBuilder, False, BridgeConeParametersStore.HasAny(axis.DWGEntity), entry.Root.Arrangement))
+                    context.IsStandardWorkflow = standard
+                    context.StandardInitializationNote = note
+                    context.AllowRoadTransitionCad = True
+                    context.RoadTransitionTerrainSamplerFactory = Function(edited, cone) BridgeConeDesignBuilder.CreateLocalTerrainSampler(entry.Root, objects, edited, cone)
+                    If editorState IsNot Nothing Then context.EditorState = editorState
                     Using dialog As New BridgeConeDesignDialog(parameters, context)
+                        dialog.SetSubobjectChoices(SubobjectChoices(), entry.Id)
+                        dialog.SetStructureChoices(GetStructureChoices(entry.Root.Drawing, False), structureId)
+                        If reopen IsNot Nothing Then reopen(dialog)
+                        reopen = Nothing
                         Dim result = dialog.ShowDialog(Owner)
+                        If result = DialogResult.Retry Then
+                            ' A plan request: the pick is served and the dialog reopens with its draft
+                            ' and the sub-dialog that asked for it.
+                            parameters = dialog.DraftParameters
+                            If standard Then editorState = dialog.EditorState
+                            If dialog.RequestedStairPlacement Then
+                                Dim coneId As String = dialog.RequestedStairConeId
+                                Dim stairId As String = dialog.RequestedStairPlacementId
+                                parameters = PlaceConeStair(entry, bridge, objects, parameters, coneId, stairId)
+                                reopen = Sub(again) again.ReopenStairDesigner(coneId, stairId)
+                            ElseIf dialog.RequestedRoadTransitionCad Then
+                                Dim coneId = dialog.RequestedRoadTransitionConeId
+                                Dim state = ServeRoadTransitionRequest(entry, objects, parameters, coneId, dialog.RequestedRoadTransitionRequest, dialog.RequestedRoadTransitionEditorState)
+                                reopen = Sub(again) again.ReopenRoadTransitionEditor(coneId, state)
+                            ElseIf dialog.Request = BridgeDeckDialogRequest.SwitchSubobject Then
+                                entry = If(ResolveEntry(dialog.RequestedSubobjectId), entry)
+                                structureId = ResolveStructureId(entry.Root.Drawing, Nothing)
+                                If structureId Is Nothing Then Return
+                                parameters = Nothing
+                            ElseIf dialog.Request = BridgeDeckDialogRequest.SwitchStructure Then
+                                structureId = ResolveStructureId(entry.Root.Drawing, dialog.RequestedStructureId)
+                                parameters = Nothing
+                            End If
+                            Continue Do
+                        End If
                         If result <> DialogResult.OK Then Return
-                        parameters = dialog.Parameters
-                        BridgeConeDesignParametersStore.SaveToAxis(axis.DWGEntity, parameters)
-                        BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, parameters, dialog.ReplaceLegacyV1)
+                        BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, dialog.Parameters, dialog.ReplaceLegacyV1)
                         entry.Root.Modified = True
                         RefreshViews()
                         Return
@@ -641,6 +697,65 @@ Namespace RopExample1
                 ShowError(ex)
             End Try
         End Sub
+
+        ''' <summary>
+        ''' The dialog's window state is kept per user. It is measured in the screen's DPI, which a
+        ''' WinForms without Control.DeviceDpi (Mono's) can't give: there it is not kept.
+        ''' </summary>
+        Private Shared Function ConeContext(context As BridgeConeDesignDialogContext) As BridgeConeDesignDialogContext
+            If GetType(Control).GetProperty("DeviceDpi") Is Nothing Then Return context
+            context.ViewStatePath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "Mirobex", "BridgeConeDesignDialog", "view-state-v1.json")
+            Return context
+        End Function
+
+        ''' <summary>
+        ''' The stair the designer asked to place: its start picked on the plan (on the finished crest,
+        ''' or free with a second point for its direction), in the cone's local frame.
+        ''' </summary>
+        Private Shared Function PlaceConeStair(entry As BridgeModelEntry, bridge As Bridges, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                               draft As BridgeConeDesignParameters, coneId As String, stairId As String) As BridgeConeDesignParameters
+            Dim cone = draft.Cones.First(Function(item) item IsNot Nothing AndAlso item.Id = coneId)
+            Dim index = cone.Stairs.FindIndex(Function(item) item IsNot Nothing AndAlso item.Id = stairId)
+            If index < 0 Then Throw New InvalidOperationException("Лестница для размещения не найдена.")
+            Dim stair = cone.Stairs(index)
+            ' The cones are laid out without stairs; the stair is placed on that geometry.
+            Dim bare = BridgeConeDesignParameters.Clone(draft)
+            For Each item In bare.Cones
+                item.Stairs.Clear()
+            Next
+            Dim geometry = BridgeConeDesignBuilder.Calculate(entry.Root, bridge, objects, bare).First(Function(item) item.Local.Parameters.Id = coneId)
+            Dim first = BridgePlanPicker.PickPoint(PlanView, "Укажите начало лестницы")
+            If Not first.HasValue Then Return draft
+            Dim second As BridgeConeDesignPoint? = Nothing
+            If stair.DesignedProfile IsNot Nothing AndAlso stair.DesignedProfile.AnchorMode = BridgeConeStairAnchorMode.FreePoint Then
+                Dim point = BridgePlanPicker.PickPoint(PlanView, "Укажите направление лестницы")
+                If Not point.HasValue Then Return draft
+                second = geometry.Frame.ToLocal(New Vector3D(point.Value.X, point.Value.Y, 0.0))
+            End If
+            cone.Stairs(index) = BridgeConeStairCadPlacement.Apply(stair, geometry.Local, geometry.Frame.ToLocal(New Vector3D(first.Value.X, first.Value.Y, 0.0)), second)
+            Return draft
+        End Function
+
+        ''' <summary>
+        ''' A road transition editor's plan request: a road profile point, a crest guide point or the
+        ''' transition length picked on the plan, or a road cross-section imported at the picked
+        ''' station. The editor reopens with the edited state.
+        ''' </summary>
+        Private Shared Function ServeRoadTransitionRequest(entry As BridgeModelEntry, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                                           draft As BridgeConeDesignParameters, coneId As String,
+                                                           request As BridgeConeRoadTransitionCadRequest, state As BridgeConeRoadTransitionEditorState) As BridgeConeRoadTransitionEditorState
+            Dim cone = draft.Cones.First(Function(item) item IsNot Nothing AndAlso item.Id = coneId)
+            Dim frame = BridgeConeDesignBuilder.ResolveRoadTransitionFrame(entry.Root, objects, cone)
+            Dim point = BridgePlanPicker.PickPoint(PlanView, If(request.Kind = BridgeConeRoadTransitionCadRequestKind.ImportRoadSection, "Укажите сечение дороги", "Укажите точку сопряжения"))
+            If Not point.HasValue Then Return state
+            If request.Kind = BridgeConeRoadTransitionCadRequestKind.ImportRoadSection Then
+                Dim imported = BridgeConeRoadElevationSource.ImportRoadSection(entry.Root.Arrangement, frame, cone.RoadElevationModelReference,
+                                                                               New Vector3D(point.Value.X, point.Value.Y, 0.0), cone.StandardRoadTransition)
+                Return BridgeConeRoadTransitionCadGeometry.ApplyEditorImport(state, imported)
+            End If
+            Dim local = frame.ToLocal(New Vector3D(point.Value.X, point.Value.Y, 0.0))
+            Return BridgeConeRoadTransitionCadGeometry.ApplyEditorPick(state, request, local.X, local.Y, 0.002)
+        End Function
 
         Public Sub BridgeMoveConeStairHandle()
             Try
@@ -816,7 +931,9 @@ Namespace RopExample1
 
         Public Sub BridgeElementDesigner()
             Try
-                Using dialog As New BridgeCustomBeamConstructorDialog(New BridgeCustomBeamDraft(), CreateBeamServices())
+                ' A new beam starts from the dialog's default preset (I, 1200 × 900 mm, wall 120 mm), 12 m long.
+                Dim draft As New BridgeCustomBeamDraft() With {.Definition = BridgeCustomBeamEditorModel.CreatePreset("I", 1.2, 0.9, 0.12), .Length = 12.0}
+                Using dialog As New BridgeCustomBeamConstructorDialog(draft, CreateBeamServices())
                     dialog.ShowDialog(Owner)
                 End Using
             Catch ex As Exception
@@ -952,8 +1069,12 @@ Namespace RopExample1
         End Function
 
         Private Shared Sub ShowCubeLab()
-            Dim lab As New CubeDrawingLabForm()
-            lab.Show(Owner)
+            Try
+                Dim lab As New CubeDrawingLabForm()
+                lab.Show(Owner)
+            Catch ex As Exception
+                ShowError(ex)
+            End Try
         End Sub
 
         Private Shared Sub ShowSupportLab()

@@ -146,7 +146,8 @@ Namespace RopExample1
                                                              String.Equals(Path.GetExtension(item.Uri.LastPathComponent), ".dtm", StringComparison.OrdinalIgnoreCase))
                 result.Add(New BridgeConeRoadModelChoice(Path.GetFileNameWithoutExtension(model.Uri.LastPathComponent), model.Uri.LastPathComponent))
             Next
-            Return result.Cast(Of Object)().ToArray()
+            ' Typed array: the combo's binding reads DisplayName/RelativePath from the element type.
+            Return result.ToArray()
         End Function
 
         ''' <summary>The station of a point picked on the plan, on the alignment.</summary>

@@ -143,7 +143,9 @@ namespace Topomatic.Cad.View
         {
             e.Graphics.Clear(BackColor);
             e.Graphics.SmoothingMode = System.Drawing.Drawing2D.SmoothingMode.AntiAlias;
-            var dc = new DeviceContext(ClientSize.Width, ClientSize.Height, ViewMatrix, new GdiGraphics(e.Graphics)) { WireFrame = true };
+            // The wireframe is drawn in a colour that stands out from the panel's background (dark on a light one).
+            var ink = BackColor.GetBrightness() > 0.5f ? Color.FromArgb(40, 48, 60) : Color.White;
+            var dc = new DeviceContext(ClientSize.Width, ClientSize.Height, ViewMatrix, new GdiGraphics(e.Graphics) { Color = ink }) { WireFrame = true };
             var camera = Camera ?? new CameraBase();
             var ray = new Ray3D(camera.Eye, camera.Forward);
             var frustum = new BoundingFrustum(ViewMatrix);

@@ -12,7 +12,7 @@ namespace Topomatic.Dwg
     /// AfterAddEntity, ModifyEntity and BeforeRemoveEntity with the entity as sender; BeginUpdate/EndUpdate raise
     /// BeforeUpdate/AfterUpdate around a batch.
     /// </summary>
-    public class Drawing : IDisposable
+    public partial class Drawing : IDisposable
     {
         private static readonly Dictionary<string, Func<DwgEntity>> s_activators = new Dictionary<string, Func<DwgEntity>>(StringComparer.OrdinalIgnoreCase);
 

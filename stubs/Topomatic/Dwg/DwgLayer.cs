@@ -103,6 +103,17 @@ namespace Topomatic.Dwg
             return layer;
         }
 
+        /// <summary>Removes the layers not named (layer "0" and the current layer stay).</summary>
+        internal void Retain(ICollection<string> names)
+        {
+            foreach (var layer in _layers.ToList())
+            {
+                if (layer.Name == "0" || layer == Current || names.Contains(layer.Name)) continue;
+                _layers.Remove(layer);
+                _names.Remove(layer.Name);
+            }
+        }
+
         public IEnumerator<DwgLayer> GetEnumerator()
         {
             return _layers.ToList().GetEnumerator();

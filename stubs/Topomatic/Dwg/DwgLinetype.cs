@@ -82,6 +82,11 @@ namespace Topomatic.Dwg
             get { return _items.Sum(item => Math.Abs(item.DashDotLength)); }
         }
 
+        internal void Clear()
+        {
+            _items.Clear();
+        }
+
         internal bool SameAs(LinetypePattern other)
         {
             if (other == null) return Count == 0;
@@ -188,6 +193,17 @@ namespace Topomatic.Dwg
             string freeName = name;
             for (int n = 1; this[freeName] != null; n++) freeName = name + "_" + n;
             return Add(freeName, description, pattern);
+        }
+
+        /// <summary>Removes the linetypes not named (ByLayer, ByBlock and Continuous stay).</summary>
+        internal void Retain(ICollection<string> names)
+        {
+            foreach (var linetype in _linetypes.ToList())
+            {
+                if (linetype == ByLayer || linetype == ByBlock || linetype == Continuous || names.Contains(linetype.Name)) continue;
+                _linetypes.Remove(linetype);
+                _names.Remove(linetype.Name);
+            }
         }
 
         public IEnumerator<DwgLinetype> GetEnumerator()

@@ -15,7 +15,18 @@ namespace Topomatic.Dwg
             ObjectID = Interlocked.Increment(ref s_lastId);
         }
 
-        public long ObjectID { get; }
+        public long ObjectID { get; private set; }
+
+        /// <summary>Gives a reloaded object the id it was saved with (ids handed out later stay above it).</summary>
+        internal void RestoreObjectID(long id)
+        {
+            if (id <= 0) return;
+            ObjectID = id;
+            long last;
+            while ((last = Interlocked.Read(ref s_lastId)) < id && Interlocked.CompareExchange(ref s_lastId, id, last) != last)
+            {
+            }
+        }
 
         public bool HasExtensionDictionary
         {

@@ -52,7 +52,7 @@ namespace Topomatic.Sfc
         IEnumerator IEnumerable.GetEnumerator() => GetEnumerator();
     }
 
-    public class Surface : Topomatic.FoundationClasses.UndoObject
+    public partial class Surface : Topomatic.FoundationClasses.UndoObject
     {
         private const double Eps = 1e-9;
         private TriangleGrid _grid;

@@ -166,6 +166,18 @@ namespace Topomatic.Sfc
 
         public bool ContainsKey(int handle) => _items.ContainsKey(handle);
 
+        /// <summary>The last handle given out (the next patch gets the one after it).</summary>
+        internal int LastHandle => _lastHandle;
+
+        /// <summary>Replaces the patches by the given handles and codes, and the handle counter by the given value.</summary>
+        internal void Reset(IEnumerable<KeyValuePair<int, int>> handlesAndCodes, int lastHandle)
+        {
+            _items.Clear();
+            foreach (var item in handlesAndCodes) _items[item.Key] = new SurfacePatch(_owner, item.Key) { Code = item.Value };
+            _lastHandle = Math.Max(lastHandle, _items.Count == 0 ? 0 : _items.Keys.Max());
+            _owner.OnContentChanged();
+        }
+
         public bool TryGetValue(int handle, out SurfacePatch patch) => _items.TryGetValue(handle, out patch);
 
         /// <summary>Removes the patch; its triangles stay and keep the handle.</summary>

@@ -132,6 +132,12 @@ namespace Topomatic.Visualization
             _references.Add(reference);
         }
 
+        /// <summary>Puts back a reference of an element read from storage.</summary>
+        internal void AddLoadedReference(ImElementWrapper reference)
+        {
+            _references.Add(reference);
+        }
+
         /// <summary>The element's own triangles placed by the matrix (children not included).</summary>
         internal virtual IEnumerable<Vector3D[]> OwnTriangles(Matrix placement)
         {

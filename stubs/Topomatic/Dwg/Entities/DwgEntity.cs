@@ -181,6 +181,7 @@ namespace Topomatic.Dwg.Entities
             node.AddDouble("LinetypeScale", _linetypeScale);
             node.AddInt32("Lineweight", (int)_lineweight);
             node.AddInt32("Transparency", _transparency.Value);
+            if (_hidden) node.AddInt32("Hidden", 1);
             OnSaveToStg(node);
         }
 
@@ -193,6 +194,7 @@ namespace Topomatic.Dwg.Entities
             _linetypeScale = node.GetDouble("LinetypeScale", 1.0);
             _lineweight = (Lineweight)node.GetInt32("Lineweight", (int)Lineweight.WEIGHT_BY_LAYER);
             _transparency = new Transparency(node.GetInt32("Transparency", 255));
+            _hidden = node.GetInt32("Hidden", 0) != 0;
             OnLoadFromStg(node);
             OnRegen(EventArgs.Empty);
         }
@@ -286,6 +288,7 @@ namespace Topomatic.Dwg.Entities
                 case "LEADER": return new DwgLeader();
                 case "DIMENSIONROTATED": return new DwgDimensionRotated();
                 case "DIMENSIONALIGNED": return new DwgDimensionAligned();
+                case "MODEL3D": return new Topomatic.Visualization.Runtime.DwgModel3DElement();
                 default: return null;
             }
         }

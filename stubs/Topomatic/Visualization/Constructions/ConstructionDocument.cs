@@ -24,7 +24,7 @@ namespace Topomatic.Visualization.Constructions
             Triangles = new List<int[]>();
         }
 
-        public string FileName { get; private set; }
+        public string FileName { get; internal set; }
 
         internal List<ImProperty> Properties { get; }
 
@@ -66,6 +66,12 @@ namespace Topomatic.Visualization.Constructions
             foreach (var property in document.Properties) GetProperties().Add(new ImProperty(property.Name, property.Tag, property.Value));
             if (properties != null)
                 foreach (var property in properties) GetProperties().Add(property);
+        }
+
+        /// <summary>The template the element was built from.</summary>
+        internal ConstructionDocument Document
+        {
+            get { return _document; }
         }
 
         public bool IsUpdating

@@ -151,6 +151,7 @@ namespace Topomatic.Visualization.Runtime
         {
             StgPoints.Save(node, "Placement", new[] { _position, _scale, _normal });
             node.AddDouble("Rotation", _rotation);
+            if (_element != null) ElementStg.Save(node.AddArray("Element", StgType.Stg).AddNode(), _element);
         }
 
         protected override void OnLoadFromStg(StgNode node)
@@ -163,6 +164,8 @@ namespace Topomatic.Visualization.Runtime
                 _normal = placement[2];
             }
             _rotation = node.GetDouble("Rotation", 0);
+            var element = node.GetArray("Element", StgType.Stg);
+            _element = element != null && element.Count > 0 ? ElementStg.Load(element.GetNode(0)) : null;
             _cache = null;
         }
     }

@@ -1,0 +1,99 @@
+Imports Newtonsoft.Json
+Imports Topomatic.Cad.Foundation
+Imports Topomatic.Dwg
+Imports Topomatic.Dwg.Entities
+
+''' <summary>
+''' A bridge along y = 8 with two abutments, at x = 170 (start) and x = 240 (finish): each has its
+''' support axis, its cap (outer face and back wall) and two wing walls running toward the approach,
+''' recorded as the abutment command records them. The ground surface is named by the bridge (none:
+''' the cones stand on a constant level).
+''' </summary>
+Friend Module ConeBridgeFixture
+
+    Friend Const BridgeId As String = "bridge-cones"
+
+    Friend Function AddBridge(drawing As Drawing, Optional groundSurface As String = "") As StructureElement
+        Dim axisLine As New DwgPolyline()
+        axisLine.Add(New BugleVector2D(New Vector2D(160, 8), 0.0))
+        axisLine.Add(New BugleVector2D(New Vector2D(250, 8), 0.0))
+        Dim bridge As New Bridges() With {.NameBridge = "Мост 1", .AlignmentName = "Ось дороги", .EarthSurfaceName = groundSurface, .startPlacementPosition = 160, .ProletCount = 1}
+        Dim axis = Tag(drawing, axisLine, StructureElement.typeObject.axisBridge, JsonConvert.SerializeObject(bridge))
+        AddAbutment(drawing, 1, 170.0, -1.0)
+        AddAbutment(drawing, 2, 240.0, 1.0)
+        Return axis
+    End Function
+
+    ''' <summary>One abutment at x; toward is -1 or +1, the direction of its approach.</summary>
+    Private Sub AddAbutment(drawing As Drawing, number As Integer, x As Double, toward As Double)
+        Tag(drawing, New DwgLine() With {.StartPoint = New Vector3D(x, 1, 100.5), .EndPoint = New Vector3D(x, 15, 100.5)},
+            StructureElement.typeObject.axisPillar, JsonConvert.SerializeObject(New Pillar() With {.Number = number, .NumberPillar = number}))
+        Dim cap As New NozzlePillar() With {.Number = 1, .NumberPillar = number}
+        AddPoint(cap, "rightPt1", x, 2, 100.5)
+        AddPoint(cap, "rightPt2", x, 14, 100.5)
+        AddPoint(cap, "middlePt1", x + 1.5 * toward, 2, 101.2)
+        AddPoint(cap, "middlePt2", x + 1.5 * toward, 14, 101.2)
+        Tag(drawing, New DwgLine() With {.StartPoint = New Vector3D(x, 2, 100.5), .EndPoint = New Vector3D(x, 14, 100.5)},
+            StructureElement.typeObject.axisNozzle, JsonConvert.SerializeObject(cap))
+        For Each side In {Pillar.SidePillarElement.Left, Pillar.SidePillarElement.Right}
+            Dim y = If(side = Pillar.SidePillarElement.Left, 14.0, 2.0)
+            Dim wing As New HandPillar() With {.Number = 1, .NumberPillar = number, .SideHand = side}
+            AddPoint(wing, "leftPt1", x + 1.5 * toward, y, 101.2)
+            AddPoint(wing, "leftPt2", x + 7.5 * toward, y, 101.2)
+            Tag(drawing, New DwgLine() With {.StartPoint = New Vector3D(x + 1.5 * toward, y, 101.2), .EndPoint = New Vector3D(x + 7.5 * toward, y, 101.2)},
+                If(side = Pillar.SidePillarElement.Left, StructureElement.typeObject.axisLeftHand, StructureElement.typeObject.axisRightHand),
+                JsonConvert.SerializeObject(wing))
+        Next
+    End Sub
+
+    Private Sub AddPoint(element As PillarElement, code As String, x As Double, y As Double, z As Double)
+        Dim points = element._elementBridgePoint.ListPointModel
+        points.Add(points.Count, New PointStructure(x, y, z, 0, 0, 0, 0, code))
+    End Sub
+
+    Private Function Tag(drawing As Drawing, entity As DwgEntity, role As StructureElement.typeObject, keyParameter As String) As StructureElement
+        drawing.ActiveSpace.Add(entity)
+        Dim data As New StructureElement(role.ToString(), StructureElement.classStructure.OtherObject, role, role.ToString(), keyParameter,
+                                         BridgeId, Guid.NewGuid().ToString("N"), String.Empty, String.Empty)
+        FuncXRecords.setXRecords(entity, StructureElement.tableXRecords.PROJECT_STRUCTURES, data, "")
+        data.DWGEntity = entity
+        Return data
+    End Function
+
+End Module
+
+Public Class BridgeConeJobsTests
+
+    Private Shared Function NewRoot() As MirobexBridgesModel
+        Dim drawing As New DwgModelSpace()
+        Dim arrangement As New Topomatic.Alg.Arrangement(drawing, New Topomatic.Arrangements.ModelFinder(IO.Path.GetTempPath()))
+        drawing.Arrangement = arrangement
+        Dim root As New MirobexBridgesModel() With {.Arrangement = arrangement, .Drawing = drawing}
+        root.Surface = New Topomatic.Sfc.Surface() With {.Situation = drawing}
+        Return root
+    End Function
+
+    Private Shared Function Objects(axis As StructureElement) As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))
+        Return axis.getBridge().getBridgeObjects(axis.DWGEntity)
+    End Function
+
+    ''' <summary>Job 15: standard cones drafted from the abutment caps are built, tagged and saved on the axis.</summary>
+    <Fact>
+    Public Sub StandardConesDraftedFromTheCapsAreBuiltAndSavedOnTheAxis()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(axis.getBridge(), Objects(axis))
+
+        BridgeConeDesignBuilder.Build(root, axis, axis.getBridge(), Objects(axis), parameters)
+
+        Dim plans = root.Drawing.ActiveSpace.Entities.OfType(Of BridgeConePlanEntity)().ToList()
+        Assert.Equal(2, plans.Count)
+        Dim saved As BridgeConeDesignParameters = Nothing
+        Dim message As String = Nothing
+        Assert.True(BridgeConeDesignParametersStore.TryLoadFromAxis(axis.DWGEntity, saved, message), message)
+        Assert.Equal({1, 2}, saved.Cones.Select(Function(cone) cone.SupportNumber).ToArray())
+        Assert.NotEmpty(saved.OwnedElementIds)
+        Assert.Equal(saved.OwnedElementIds.Count, Objects(axis).Where(Function(pair) BridgeConeDesignBuilder.ConeDesignTypes.Contains(pair.Key)).Sum(Function(pair) pair.Value.Count))
+    End Sub
+
+End Class
