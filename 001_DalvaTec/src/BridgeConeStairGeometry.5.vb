@@ -121,6 +121,11 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         sampler As BridgeConeTerrainSampler,
         minimumThickness As Double) As List(Of BridgeConeStairBodyWedge)
 
+        ' A designed body without ground under it has its underside the thickness below the tread.
+        If sampler Is Nothing Then sampler = Function(x As Double, y As Double, ByRef z As Double)
+                                                 z = walkingElevation - minimumThickness
+                                                 Return True
+                                             End Function
         Dim sampledWedges = CreateSampledBodyWedges(
             footprint, walkingElevation, sampler, minimumThickness)
         Dim resultWedges As New List(Of BridgeConeStairBodyWedge)(sampledWedges.Count)

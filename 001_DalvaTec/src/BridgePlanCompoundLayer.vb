@@ -131,6 +131,8 @@ Public Class BridgePlanCompoundLayer
             Dim direction As Vector2D
             If alignment.Plan.CompoundLine.PosToStaOffset(pivot.Pos, station, offset) AndAlso
                alignment.Plan.CompoundLine.GetTangentPosition(station, position, direction) Then
+                ' The host gives the tangent as its two end points.
+                direction -= position
                 tangentAngle = Math.Atan2(direction.Y, direction.X)
                 skew = SkewDegrees(direction, axis)
                 pivot = New Vector3D(pivot.X, pivot.Y, 0.0)

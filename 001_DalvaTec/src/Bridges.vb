@@ -81,7 +81,9 @@ Public Class Bridges
 
     ''' <summary>
     ''' The support axes of the bridge by support number. A non-empty filter keeps only the axes
-    ''' whose class (ClassObject) has that name.
+    ''' whose class (ClassObject) has that name. Each list holds at least two entries: item 0 is
+    ''' the support's axis record and item 1 the record carrying its Pillar parameters, which the
+    ''' rebuild and rotation services read and write back; a support with one record has it in both.
     ''' </summary>
     Public Function getPillars(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
                                filter As String) As Dictionary(Of Integer, List(Of StructureElement))
@@ -98,6 +100,9 @@ Public Class Bridges
                 result(number).Add(item)
             Next
         End If
+        For Each list In result.Values
+            If list.Count = 1 Then list.Add(list(0))
+        Next
         Return New Dictionary(Of Integer, List(Of StructureElement))(result)
     End Function
 

@@ -689,7 +689,8 @@ Friend MustInherit Class SupportPillarFormBase
     ''' <summary>Checks every value grid of the form; the first wrong value throws its message.</summary>
     Protected Sub ValidateGrids()
         For Each grid In AllGrids(ElementTabs)
-            grid.EndEdit()
+            ' A cell whose edit its validation refused holds the reason in its ErrorText.
+            If Not grid.EndEdit() AndAlso grid.CurrentCell IsNot Nothing Then Throw New ArgumentException(grid.CurrentCell.ErrorText)
             SupportNumericInput.ValidateGrid(grid)
         Next
         Dim layout As PileLayoutDefinition = Nothing
@@ -1063,10 +1064,9 @@ Friend MustInherit Class SupportPillarFormBase
     End Sub
 
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If disposing Then
-            previewTimer.Dispose()
-            modernStyle.Dispose()
-        End If
+        If disposing Then previewTimer.Dispose()
         MyBase.Dispose(disposing)
+        ' The fonts go after the controls that draw with them (Mono recreates handles while disposing).
+        If disposing Then modernStyle.Dispose()
     End Sub
 End Class

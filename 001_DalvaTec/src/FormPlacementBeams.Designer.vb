@@ -21,7 +21,8 @@ Partial Class FormPlacementBeams
     Private ReadOnly statusLabel As New Label()
 
     Protected Overrides Sub Dispose(disposing As Boolean)
-        If disposing Then modernStyle.Dispose()
         MyBase.Dispose(disposing)
+        ' The fonts go after the controls that draw with them (Mono recreates handles while disposing).
+        If disposing Then modernStyle.Dispose()
     End Sub
 End Class

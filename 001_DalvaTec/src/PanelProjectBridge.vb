@@ -249,7 +249,7 @@ Partial Public Class PanelProjectBridge
         Return record.IdStructure
     End Function
 
-    Private Function CreateBridgeNode(record As BridgeTaggedEntityRecord) As TreeNode
+    Friend Function CreateBridgeNode(record As BridgeTaggedEntityRecord) As TreeNode
         Dim axis As StructureElement = Nothing
         If record.AxisEntity IsNot Nothing AndAlso Not BridgeTaggedEntityIndex.TryReadStructureData(record.AxisEntity, axis) Then axis = Nothing
         Dim bridgeNode As New TreeNode(BridgeCaption(record)) With {
@@ -777,10 +777,10 @@ Partial Public Class PanelProjectBridge
         Return table
     End Function
 
-    Private Shared Function SupportAxesReport(bridge As Bridges, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))) As DataTable
+    Friend Shared Function SupportAxesReport(bridge As Bridges, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))) As DataTable
         Dim table = NewTable("Оси опор", "Опора", "Тип", "Начало X", "Начало Y", "Конец X", "Конец Y", "Длина, м")
         For Each pair In bridge.getPillars(objects, Nothing).OrderBy(Function(item) item.Key)
-            For Each axis In pair.Value
+            For Each axis In pair.Value.Take(1) ' Bridges.getPillars: item 0 is the axis record
                 Dim first, last As Vector3D
                 If Not TryGetEnds(axis.DWGEntity, first, last) Then Continue For
                 table.Rows.Add(pair.Key.ToString(CultureInfo.CurrentCulture),
@@ -795,7 +795,7 @@ Partial Public Class PanelProjectBridge
     Private Shared Function GapsReport(bridge As Bridges, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))) As DataTable
         Dim table = NewTable("Деформационные зазоры", "Опора", "Зазор слева, мм", "Зазор справа, мм", "Минимальный зазор, мм")
         For Each pair In bridge.getPillars(objects, Nothing).OrderBy(Function(item) item.Key)
-            For Each axis In pair.Value
+            For Each axis In pair.Value.Skip(pair.Value.Count - 1) ' the last record carries the Pillar parameters
                 Dim pillar = axis.getPillar()
                 If pillar Is Nothing Then Continue For
                 table.Rows.Add(pair.Key.ToString(CultureInfo.CurrentCulture), Number(pillar.Clearence * 1000.0, 0),

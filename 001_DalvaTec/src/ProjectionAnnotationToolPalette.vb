@@ -151,7 +151,13 @@ Friend NotInheritable Class ProjectionAnnotationToolPalette
     ''' gives 6.25, rounded to 6.
     ''' </summary>
     Private Function ScaleLogical(ByVal value As Integer) As Integer
-        Return Math.Max(1, CInt(value * Me.DeviceDpi / 96.0R))
+        Return Math.Max(1, CInt(value * DpiOf(Me) / 96.0R))
+    End Function
+
+    ''' <summary>The control's DPI; a WinForms without Control.DeviceDpi (Mono's) gives 96.</summary>
+    Private Shared Function DpiOf(control As Control) As Integer
+        If GetType(Control).GetProperty("DeviceDpi") Is Nothing Then Return 96
+        Return CObj(control).DeviceDpi
     End Function
 
     Private NotInheritable Class PaletteRenderer
@@ -237,7 +243,7 @@ Friend NotInheritable Class ProjectionAnnotationToolPalette
             Dim strokeColor As Color = If(Me.Enabled,
                 BridgeModernDialogStyle.TextColor, SystemColors.GrayText)
             ' The stroke scales with the owner's DPI and never drops below 1.35 px.
-            Dim width As Single = Math.Max(1.35!, Me.Owner.DeviceDpi / 96.0F * 1.35!)
+            Dim width As Single = Math.Max(1.35!, DpiOf(Me.Owner) / 96.0F * 1.35!)
             Using pen As New Pen(strokeColor, width)
                 pen.StartCap = LineCap.Round
                 pen.EndCap = LineCap.Round

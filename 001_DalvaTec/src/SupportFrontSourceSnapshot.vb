@@ -26,7 +26,7 @@ Friend NotInheritable Class SupportFrontSourceSnapshot
             Next
         End If
         metadataValue = New ReadOnlyDictionary(Of String, SupportFrontElementMetadata)(metadataSnapshot)
-        IsReady = capture IsNot Nothing AndAlso FailureMessage.Length = 0
+        IsReady = capture IsNot Nothing AndAlso Me.FailureMessage.Length = 0
         If IsReady Then
             ' Metadata is sorted by BindingId, so the revision does not depend on dictionary
             ' enumeration order.
@@ -34,7 +34,7 @@ Friend NotInheritable Class SupportFrontSourceSnapshot
         Else
             ' The owner and message are part of the revision, so different failures never
             ' share a revision.
-            Revision = "failed|" & owner.ToString(System.Globalization.CultureInfo.InvariantCulture) & "|" & FailureMessage
+            Revision = "failed|" & owner.ToString(System.Globalization.CultureInfo.InvariantCulture) & "|" & Me.FailureMessage
         End If
     End Sub
 

@@ -63,6 +63,24 @@ namespace BridgeSectionMenu.Tests
             Assert.Equal(contour[0].Y, pivot.Y, 3);
         }
 
+        /// <summary>
+        /// A solid given in drawing coordinates with its origin at the insertion point (as the
+        /// pier builder places its bodies) is cut where it stands, not shifted by its position.
+        /// </summary>
+        [Fact]
+        public void SolidWithAnOriginIsCutWhereItStands()
+        {
+            var corner = new Vector3D(30, 6, 50);
+            var shell = new Topomatic.Cad.Foundation.Brep.Shell();
+            var c = new[] { 0, 1, 2, 3, 4, 5, 6, 7 }.Select(i => corner + new Vector3D((i + 1) % 4 / 2 * 4, i % 4 / 2 * 2, i / 4 * 3)).ToList();
+            foreach (var f in new[] { new[] { 3, 2, 1, 0 }, new[] { 4, 5, 6, 7 }, new[] { 0, 1, 5, 4 }, new[] { 1, 2, 6, 5 }, new[] { 2, 3, 7, 6 }, new[] { 3, 0, 4, 7 } })
+                Topomatic.Cad.Foundation.Brep.Tools.AddFace(shell, f.Select(i => c[i]).ToList());
+            var element = new Topomatic.Visualization.StaticSolidElement("rigel", "SmdxElement", new Topomatic.Visualization.ImProperties(), shell, new Topomatic.Visualization.ImDocuments()) { Origin = corner };
+            var model = new Topomatic.Visualization.Runtime.DwgModel3DElement { Element = element, Position = corner };
+            var e = TestHost.Extents(Assert.Single(SectionGeometryHelper.CreateSection(model, Polyline(-5, 7, 0, 7, 60, 7), out _)));
+            Assert.Equal(new double[] { 35, 50, 39, 53 }, e.Select(v => Math.Round(v, 3)));
+        }
+
         [Fact]
         public void LinePastTheModelGivesNoContourAndAOnePointLineNoSection()
         {

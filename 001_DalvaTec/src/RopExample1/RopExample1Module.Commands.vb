@@ -110,6 +110,7 @@ Namespace RopExample1
                             dialog = New BridgeDeckClipDialog(deck)
                         Case DeckCommand.Pavement
                             Dim form As New BridgeRoadPavementDialog(deck, superstructure, PavementSchemesDirectory)
+                            form.SetBeamThicknessRows(BeamThicknessRows(axis, bridge))
                             If selectedPart IsNot Nothing Then form.SetSelectedZoneId(selectedPart)
                             dialog = form
                         Case Else
@@ -186,6 +187,21 @@ Namespace RopExample1
                 deck.AlignmentReference = AlignmentNames()(0)
             End If
             Return deck
+        End Function
+
+        ''' <summary>
+        ''' The cover over each laid beam (span, row): its offset below the road surface in mm. The
+        ''' bridge has no vertical offset of its own, so the offset is taken as it is.
+        ''' </summary>
+        Private Shared Function BeamThicknessRows(axis As StructureElement, bridge As Bridges) As List(Of BridgeBeamThicknessRow)
+            Dim result As New List(Of BridgeBeamThicknessRow)()
+            If axis Is Nothing OrElse bridge Is Nothing Then Return result
+            For Each span In bridge.getBeams(bridge.getBridgeObjects(axis.DWGEntity))
+                For Each row In span.Value
+                    result.Add(New BridgeBeamThicknessRow(span.Key, row.Key, row.Value.getBeamI().offsetSurface * 1000.0))
+                Next
+            Next
+            Return result
         End Function
 
         Private Shared Function LoadSuperstructure(axis As StructureElement, deck As BridgeDeckParameters) As BridgeSuperstructureParameters
@@ -391,7 +407,7 @@ Namespace RopExample1
                     Dim direction As Vector2D
                     Dim center = (axis.StartPoint.Pos + axis.EndPoint.Pos) / 2.0
                     If alignment.Plan.CompoundLine.PosToStaOffset(center, station, offset) AndAlso alignment.Plan.CompoundLine.GetTangentPosition(station, position, direction) Then
-                        skew = BridgePlanCompoundLayer.SkewDegrees(direction, axis)
+                        skew = BridgePlanCompoundLayer.SkewDegrees(direction - position, axis)
                     End If
                     If supportNumber = 0 AndAlso support IsNot Nothing Then supportNumber = Pillar.AxisNumber(support)
                 End If
@@ -422,7 +438,7 @@ Namespace RopExample1
                     If Not alignment.Plan.CompoundLine.PosToStaOffset(pivot, station, offset) OrElse
                        Not alignment.Plan.CompoundLine.GetTangentPosition(station, position, direction) Then Return
                     Dim point = BridgePlanPicker.PickPoint(PlanView, "Укажите направление оси опоры")
-                    If point.HasValue Then dialog.ApplyRotationDirection(pivot, point.Value, Math.Atan2(direction.Y, direction.X))
+                    If point.HasValue Then dialog.ApplyRotationDirection(pivot, point.Value, Math.Atan2(direction.Y - position.Y, direction.X - position.X))
                 Case BridgeStructureTransformRequest.PickMovePoints
                     Dim first = BridgePlanPicker.PickPoint(PlanView, "Укажите базовую точку")
                     If Not first.HasValue Then Return

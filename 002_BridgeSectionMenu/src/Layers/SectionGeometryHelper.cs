@@ -81,11 +81,13 @@ namespace BridgeSectionMenu.Layers
                     {
                         for (int eleNum = 0; eleNum < ShellsForIntersecting.Count; eleNum++)
                         {
-                            // The shell lies in the element's own frame; a copy of it is placed in the
-                            // drawing by the entity's matrix, where the cutters are.
+                            // The shell lies in the element's own frame (a solid's vertices less its
+                            // origin); a copy of it is placed in the drawing by the entity's matrix,
+                            // where the cutters are.
                             var shell = new Topomatic.Cad.Foundation.Brep.Shell();
                             Tools.Copy(ShellsForIntersecting[eleNum], shell);
-                            Tools.Multmatrix(entity.Matrix, shell);
+                            var origin = (referenceList[eleNum] as StaticSolidElement)?.Origin ?? Vector3D.Empty;
+                            Tools.Multmatrix(Matrix.CreateTranslation(-origin.X, -origin.Y, -origin.Z) * entity.Matrix, shell);
                             var element = referenceList[eleNum];
 
                             // The cut face extends 1 unit beyond the entity's depth bounds so it

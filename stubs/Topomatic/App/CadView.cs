@@ -551,6 +551,8 @@ namespace Topomatic.Cad.View
         /// <summary>"x, y" or "x y" + Enter: a left click at that world point.</summary>
         private void OnCoordinateKeyDown(object sender, KeyEventArgs e)
         {
+            // The box holds the view's focus after a click: Esc is the view's key.
+            if (e.KeyCode == Keys.Escape) { OnKeyDown(e); return; }
             if (e.KeyCode != Keys.Enter) return;
             e.Handled = true;
             e.SuppressKeyPress = true;
