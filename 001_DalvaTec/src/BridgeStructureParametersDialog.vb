@@ -1184,7 +1184,7 @@ Public Partial Class BridgeStructureParametersDialog
             surfaceCombo.Text = value
             Return
         End If
-        surfaceCombo.SelectedValue = value
+        If value IsNot Nothing Then surfaceCombo.SelectedValue = value
         If surfaceCombo.SelectedIndex < 0 Then surfaceCombo.Text = value
     End Sub
 

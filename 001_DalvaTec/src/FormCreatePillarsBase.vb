@@ -689,8 +689,13 @@ Friend MustInherit Class SupportPillarFormBase
     ''' <summary>Checks every value grid of the form; the first wrong value throws its message.</summary>
     Protected Sub ValidateGrids()
         For Each grid In AllGrids(ElementTabs)
-            ' A cell whose edit its validation refused holds the reason in its ErrorText.
-            If Not grid.EndEdit() AndAlso grid.CurrentCell IsNot Nothing Then Throw New ArgumentException(grid.CurrentCell.ErrorText)
+            ' A cell whose edit was refused keeps the user in it: its reason, else the number check's.
+            If Not grid.EndEdit() AndAlso grid.CurrentCell IsNot Nothing Then
+                Dim cell = grid.CurrentCell
+                If cell.ErrorText.Length > 0 Then Throw New ArgumentException(cell.ErrorText)
+                Dim number As Double
+                SupportNumericInput.TryReadOptional(cell.EditedFormattedValue, Convert.ToString(cell.OwningRow.Tag), number)
+            End If
             SupportNumericInput.ValidateGrid(grid)
         Next
         Dim layout As PileLayoutDefinition = Nothing
