@@ -19,9 +19,7 @@ Public NotInheritable Class BridgeCustomBeamRuntimeGeometry
     Private Const MaximumOutputTriangles As Integer = 500000
     Private Const MaximumCandidatePairs As Integer = 2000000
 
-    ' Overlays of the footprints (intersection, difference) run on the robust overlay: the faces of
-    ' a skewed beam meet along near-collinear edges that the classic overlay cannot node.
-    Private Shared ReadOnly Factory As GeometryFactory = New NetTopologySuite.NtsGeometryServices(GeometryOverlay.NG).CreateGeometryFactory()
+    Private Shared ReadOnly Factory As New GeometryFactory()
 
     Private NotInheritable Class ProjectedTriangle
 

@@ -174,6 +174,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                     OrderBy(Function(item) point.Distance(item.Polygon)).
                     FirstOrDefault()
         End If
+        If owner Is Nothing Then Console.Error.WriteLine("DBG103 " & coordinate.X.ToString("R") & " " & coordinate.Y.ToString("R") & " cand=" & candidates.Count.ToString() & " d=" & String.Join(",", candidates.Select(Function(c) point.Distance(c.Polygon).ToString("R"))))
         If owner Is Nothing Then Throw New InvalidOperationException("Не удалось восстановить отметку вершины обрезанной сетки.")
         existing = New Vector3D(flat, _
             InterpolateTriangleElevation(flat, owner.Triangle))

@@ -51,8 +51,10 @@ Public NotInheritable Class CalculationBeams
 
         Dim vertical As Vector3D = Vector3D.UnitZ
         If Math.Abs(Vector3D.Dot(vertical, direction)) > 0.999 Then vertical = Vector3D.UnitY
-        Dim width As Vector3D = Vector3D.Normalize(Vector3D.Cross(vertical, direction))
-        Dim up As Vector3D = Vector3D.Normalize(Vector3D.Cross(direction, width))
+        ' width points to the right of the axis, so the left plate lies to the left (corner 0 and the
+        ' 0-1 edge of a top contour face the previous, left row).
+        Dim width As Vector3D = Vector3D.Normalize(Vector3D.Cross(direction, vertical))
+        Dim up As Vector3D = Vector3D.Normalize(Vector3D.Cross(width, direction))
 
         ' (width offset, height) of each corner in the section.
         Dim section As Double(,)

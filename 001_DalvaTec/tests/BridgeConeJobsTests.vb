@@ -96,4 +96,51 @@ Public Class BridgeConeJobsTests
         Assert.Equal(saved.OwnedElementIds.Count, Objects(axis).Where(Function(pair) BridgeConeDesignBuilder.ConeDesignTypes.Contains(pair.Key)).Sum(Function(pair) pair.Value.Count))
     End Sub
 
+    ''' <summary>
+    ''' Job 16 and the fault under it: a monolithic stair made as the designer makes it, placed by a
+    ''' plan point on the crest as the command places it, is built with its concrete body.
+    ''' </summary>
+    <Fact>
+    Public Sub AMonolithicStairPlacedOnThePlanIsBuiltWithItsBody()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim bridge = axis.getBridge()
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(bridge, Objects(axis))
+        Dim geometry = BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), parameters)(0)
+        Dim stair As New BridgeConeStairDesignParameters() With {.Name = "Лестница 1", .Assembly = Nothing,
+            .DesignedProfile = New BridgeConeStairDesignedProfileParameters() With {.GenerationMode = BridgeConeStairDesignedGenerationMode.FollowFinishedSurface}}
+        Dim front = geometry.Local.FinishedSurfaceGrid(geometry.Local.SectionRowIndices(BridgeConeDesignSectionRole.Front))(0)
+        Dim picked = geometry.Frame.ToWorld(front.X, front.Y, 0.0)
+        parameters.Cones(0).Stairs.Add(BridgeConeStairCadPlacement.Apply(stair, geometry.Local, geometry.Frame.ToLocal(New Vector3D(picked.X, picked.Y, 0.0)), Nothing))
+
+        BridgeConeDesignBuilder.Build(root, axis, bridge, Objects(axis), parameters)
+
+        Dim built = BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), parameters)(0).Local.StairGeometries.Single()
+        Assert.NotEmpty(built.BodyWedges)
+        Assert.True(built.BodyWedges.Sum(Function(wedge) wedge.Volume) > 0)
+        Assert.NotEmpty(Objects(axis)(StructureElement.typeObject.bridgeConeDesignStairBodyModel))
+    End Sub
+
+    ''' <summary>Job 17: a side extension end dragged on the plan lengthens that side of the cone.</summary>
+    <Fact>
+    Public Sub ASideExtensionEndDraggedOnThePlanLengthensThatSide()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim bridge = axis.getBridge()
+        BridgeConeDesignBuilder.Build(root, axis, bridge, Objects(axis), BridgeConeDesignBuilder.CreateStandardDraft(bridge, Objects(axis)))
+        Dim saved As BridgeConeDesignParameters = Nothing
+        BridgeConeDesignParametersStore.TryLoadFromAxis(axis.DWGEntity, saved, Nothing)
+        Dim plan = root.Drawing.ActiveSpace.Entities.OfType(Of BridgeConePlanEntity)().First(Function(item) item.ConeId = saved.Cones(0).Id)
+        Dim locator = plan.StandardSideExtensionLocators.First()
+        Dim guide = locator.WorldFullGuide
+        Dim request As New BridgeConeStandardSideExtensionPlanHandleRequest(root.Drawing, ConeBridgeFixture.BridgeId, plan.ConeId, locator.Side,
+                                                                             guide(guide.Length - 1), plan.SourceFingerprint, locator.WorldEndpoint)
+
+        Dim candidate = BridgeConeStandardSideExtensionPlanHandleEdit.CreateCandidate(saved, BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), saved), request)
+
+        Dim before = saved.Cones(0).StandardSideExtension
+        Dim after = candidate.Cones(0).StandardSideExtension
+        Assert.True(Math.Max(after.LeftExtent, after.RightExtent) > Math.Max(before.LeftExtent, before.RightExtent))
+    End Sub
+
 End Class

@@ -22,6 +22,9 @@ namespace HostRunner
         {
             Application.EnableVisualStyles();
             Application.SetCompatibleTextRenderingDefault(false);
+            // Like a host, an error in a window's event is reported and the program goes on.
+            Application.SetUnhandledExceptionMode(UnhandledExceptionMode.CatchException);
+            Application.ThreadException += (s, e) => Console.Error.WriteLine("HostRunner: " + e.Exception);
             if (args.Length == 0)
             {
                 Console.Error.WriteLine("usage: HostRunner.exe <project.json> [Command ...]");
