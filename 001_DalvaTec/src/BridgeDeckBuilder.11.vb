@@ -161,8 +161,8 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         If canonical.TryGetValue(key, existing) Then Return existing
         Dim flat = New Vector2D(coordinate.X, coordinate.Y)
         Dim envelope = New Envelope(coordinate)
-        ' Only triangles within 1e-5 of the vertex are considered. If none of them intersects it,
-        ' the method throws.
+        ' Only triangles within 1e-5 of the vertex are considered; a vertex snapped to the 1e-6 grid
+        ' may lie just outside its triangle. If none of them is within 1e-5, the method throws.
         envelope.ExpandBy(GeometryTolerance * 10.0)
         Dim point = factory.CreatePoint(coordinate)
         Dim candidates = sourceIndex.Query(envelope)
@@ -170,11 +170,10 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                     FirstOrDefault(Function(item) point.Covers(item.Polygon))
         If owner Is Nothing Then
             owner = candidates.
-                    Where(Function(item) point.Intersects(item.Polygon)).
+                    Where(Function(item) point.Distance(item.Polygon) <= GeometryTolerance * 10.0).
                     OrderBy(Function(item) point.Distance(item.Polygon)).
                     FirstOrDefault()
         End If
-        If owner Is Nothing Then Console.Error.WriteLine("DBG103 " & coordinate.X.ToString("R") & " " & coordinate.Y.ToString("R") & " cand=" & candidates.Count.ToString() & " d=" & String.Join(",", candidates.Select(Function(c) point.Distance(c.Polygon).ToString("R"))))
         If owner Is Nothing Then Throw New InvalidOperationException("Не удалось восстановить отметку вершины обрезанной сетки.")
         existing = New Vector3D(flat, _
             InterpolateTriangleElevation(flat, owner.Triangle))

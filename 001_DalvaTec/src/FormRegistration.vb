@@ -20,7 +20,6 @@ Partial Public Class FormRegistration
     ''' </summary>
     Public boolShow As Boolean
 
-    Private ReadOnly modernStyle As New BridgeModernDialogStyle()
     Private activateButton As Button
     Private busy As Boolean
 
@@ -36,76 +35,33 @@ Partial Public Class FormRegistration
     End Property
 
     Private Sub InitializeDialog()
-        Text = "Активация лицензии"
-        modernStyle.ConfigureForm(Me, New Size(600, 440), New Size(520, 420))
-
-        Dim content As New Panel With {
-            .Dock = DockStyle.Fill,
-            .BackColor = BridgeModernDialogStyle.CanvasColor,
-            .Padding = New Padding(18, 14, 18, 14)
-        }
-        Dim card = modernStyle.CreateCard(14)
-        Dim layout As New TableLayoutPanel With {
-            .Dock = DockStyle.Fill,
-            .ColumnCount = 2,
-            .RowCount = 4,
-            .Margin = Padding.Empty
-        }
-        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 170.0F))
-        layout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38.0F))
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 38.0F))
-        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 30.0F))
+        ' The plain input-dialog layout of the support dialogs: rows of caption and field, then the buttons.
+        Dim layout = SupportBearingDialogUi.Body(Me, "Активация лицензии", New Size(560, 320))
+        layout.RowCount = 5
+        For Each height As Single In New Single() {40, 40, 30}
+            layout.RowStyles.Add(New RowStyle(SizeType.Absolute, height))
+        Next
         layout.RowStyles.Add(New RowStyle(SizeType.Percent, 100.0F))
-
-        layout.Controls.Add(CaptionLabel("Имя пользователя"), 0, 0)
-        userNameTextBox.Dock = DockStyle.Fill
+        layout.RowStyles.Add(New RowStyle(SizeType.Absolute, 44.0F))
         userNameTextBox.Text = Environment.UserName
-        layout.Controls.Add(userNameTextBox, 1, 0)
-        layout.Controls.Add(CaptionLabel("Ключ активации"), 0, 1)
-        keyTextBox.Dock = DockStyle.Fill
-        layout.Controls.Add(keyTextBox, 1, 1)
-
+        layout.Controls.Add(SupportBearingDialogUi.InputRow("Имя пользователя", userNameTextBox), 0, 0)
+        layout.Controls.Add(SupportBearingDialogUi.InputRow("Ключ активации", keyTextBox), 0, 1)
         serverLabel.Dock = DockStyle.Fill
-        serverLabel.ForeColor = BridgeModernDialogStyle.MutedTextColor
         serverLabel.AutoEllipsis = True
         serverLabel.Text = If(ServerAddress.Length = 0,
                               "Адрес сервера лицензий не задан (" & ServerSetting & ").",
                               "Сервер лицензий: " & ServerAddress)
         layout.Controls.Add(serverLabel, 0, 2)
-        layout.SetColumnSpan(serverLabel, 2)
-
         statusLabel.Dock = DockStyle.Fill
-        statusLabel.ForeColor = BridgeModernDialogStyle.TextColor
-        statusLabel.TextAlign = ContentAlignment.TopLeft
-        statusLabel.Margin = New Padding(0, 8, 0, 0)
         layout.Controls.Add(statusLabel, 0, 3)
-        layout.SetColumnSpan(statusLabel, 2)
-
-        card.Controls.Add(layout)
-        content.Controls.Add(card)
-
-        Dim footer = modernStyle.CreateFooter("Активировать", AddressOf ActivateClicked, Me, True)
-        activateButton = footer.Controls.OfType(Of Button)().FirstOrDefault(Function(item) item.Name = "PrimaryActionButton")
-        Controls.Add(modernStyle.CreateRoot(
-            modernStyle.CreateHeader("Активация лицензии", "Введите имя пользователя и ключ активации; нужно подключение к сети."),
-            content,
-            footer))
+        activateButton = New Button() With {.Text = "Активировать", .AutoSize = True}
+        AddHandler activateButton.Click, AddressOf ActivateClicked
+        layout.Controls.Add(SupportBearingDialogUi.Buttons(Me, activateButton), 0, 4)
+        Controls.Add(layout)
 
         AddHandler keyTextBox.TextChanged, Sub() statusLabel.Text = String.Empty
         AddHandler Shown, Sub() keyTextBox.Focus()
-        AddHandler Disposed, Sub() modernStyle.Dispose()
     End Sub
-
-    Private Function CaptionLabel(text As String) As Label
-        Return New Label With {
-            .Dock = DockStyle.Fill,
-            .Text = text,
-            .Font = modernStyle.BoldFont,
-            .ForeColor = BridgeModernDialogStyle.TextColor,
-            .TextAlign = ContentAlignment.MiddleLeft
-        }
-    End Function
 
     Private Async Sub ActivateClicked(sender As Object, e As EventArgs)
         If busy Then Return
@@ -179,7 +135,7 @@ Partial Public Class FormRegistration
 
     Private Sub ShowStatus(text As String, isError As Boolean)
         statusLabel.Text = text
-        statusLabel.ForeColor = If(isError, Color.FromArgb(185, 28, 28), BridgeModernDialogStyle.TextColor)
+        statusLabel.ForeColor = If(isError, Color.FromArgb(185, 28, 28), SystemColors.ControlText)
     End Sub
 
 End Class

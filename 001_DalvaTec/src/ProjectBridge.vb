@@ -147,11 +147,15 @@ Public Class ProjectBridge
                     StructureElement.typeObject.beamPlanContour, StructureElement.typeObject.axisPillarBeams,
                     StructureElement.typeObject.axisPillar)
 
-        ' Trajectories that reach placement only through the map are added to the drawing.
+        ' Trajectories that reach placement only through the map are added to the drawing; a row
+        ' whose trajectory the drawing holds already (same element id) keeps it.
         If trajectories IsNot Nothing Then
+            Dim drawn As List(Of StructureElement) = Nothing
+            If objects Is Nothing OrElse Not objects.TryGetValue(StructureElement.typeObject.axisTrajectoryPlacementBeams, drawn) Then drawn = New List(Of StructureElement)()
             For Each row In rowNumbers
                 Dim trajectory As StructureElement = Nothing
                 If Not trajectories.TryGetValue(row, trajectory) OrElse trajectory Is Nothing OrElse trajectory.DWGEntity Is Nothing Then Continue For
+                If drawn.Any(Function(item) item IsNot Nothing AndAlso item.IdElement = trajectory.IdElement) Then Continue For
                 If Not drawing.ActiveSpace.Entities.Contains(trajectory.DWGEntity) Then
                     drawing.ActiveSpace.Add(trajectory.DWGEntity)
                     WriteRecord(trajectory, "траектории ряда №" & row.ToString())

@@ -1,0 +1,213 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports DalvaTec.DrawingCore
+Imports DalvaTec.RopExample1
+Imports Newtonsoft.Json
+Imports Topomatic.Alg
+Imports Topomatic.Cad.Foundation
+Imports Topomatic.Cad.View
+Imports Topomatic.Dwg
+Imports Topomatic.Dwg.Entities
+Imports Topomatic.Sfc
+
+''' <summary>
+''' Jobs 28–31 and 33–37: the drawing menu, the standard bridge sheets, the projection lab and the
+''' working-drawing book, the cube and section labs with their style, and the bridge cross-section
+''' window with its DWG export, each through the code its command or window runs.
+''' </summary>
+<Collection("Bridges model")>
+Public Class DrawingJobsTests
+
+    ''' <summary>
+    ''' A bridges model over a straight road (x = station, red profile at 100 m) with its axis
+    ''' between stations 40 and 80 and two spans of two rows of the first stock beam.
+    ''' </summary>
+    Private Shared Function NewBridgeWithBeams(ByRef alignment As Alignment) As MirobexBridgesModel
+        alignment = New Alignment(New CompoundLine(New BugleVector2D() {New BugleVector2D(New Vector2D(0, 0)), New BugleVector2D(New Vector2D(200, 0))})) With {.Name = "Ось"}
+        Dim profile As New ProjectProfile()
+        profile.Add(0, 100)
+        profile.Add(200, 100)
+        alignment.Transitions.Add(New Transition(profile))
+        Dim drawing As New DwgModelSpace()
+        Dim root As New MirobexBridgesModel() With {.Drawing = drawing, .Arrangement = New Arrangement(drawing, Nothing)}
+        root.Surface = New Surface() With {.Name = "Мосты.arr", .Situation = drawing}
+        BridgeModelRuntime.Register(root, root.Arrangement)
+        Dim points As New List(Of Vector3D)()
+        For x = -10 To 210 Step 20
+            For y = -30 To 30 Step 15
+                points.Add(New Vector3D(x, y, 100))
+            Next
+        Next
+        Dim surface = Topomatic.Sfc.Surface.FromPoints(points)
+
+        Dim axisLine As New DwgPolyline()
+        axisLine.Add(New BugleVector2D(New Vector2D(40, 0), 0.0))
+        axisLine.Add(New BugleVector2D(New Vector2D(80, 0), 0.0))
+        root.Drawing.ActiveSpace.Add(axisLine)
+        Dim bridge As New Bridges() With {.NameBridge = "Мост 1", .AlignmentName = "Ось", .startPlacementPosition = 40.0,
+                                          .LeftStructureWidth = 6.0, .RightStructureWidth = 6.0,
+                                          .ConditionalRows = New Dictionary(Of Integer, Double()) From {{1, {-1.0, 0.1}}, {2, {1.0, 0.1}}}}
+        Dim axis As New StructureElement("Ось сооружения", StructureElement.classStructure.OtherObject, StructureElement.typeObject.axisBridge,
+                                         "Мост 1", JsonConvert.SerializeObject(bridge), "bridge-1", "axis-1", String.Empty, String.Empty)
+        Assert.True(FuncXRecords.setXRecords(axisLine, StructureElement.tableXRecords.PROJECT_STRUCTURES, axis, ""))
+        axis.DWGEntity = axisLine
+
+        Dim stock = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MirobexToolsUtility", "TopomaticRobur", "DesignBridge", "Beams")
+        Dim album = BridgeCustomBeamAlbumCatalog.Discover(stock, Nothing).First()
+        Dim mark = JsonConvert.SerializeObject(BridgeCustomBeamAlbumStore.ReadAlbum(album.XmlPath).First())
+        Dim projectBridge As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment, .ProjectSurface = surface}
+        Dim beams As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
+        For span = 1 To 2
+            beams.Add(span, New Dictionary(Of Integer, StructureElement)())
+            For row = 1 To 2
+                beams(span).Add(row, New StructureElement With {.Name = StructureElement.typeObject.axisBeam, .IdStructure = "bridge-1",
+                                                                 .IdElement = Guid.NewGuid().ToString(), .KeyParameter = mark})
+            Next
+        Next
+        BridgeRebuildService.ExecuteBeamPlacementTransaction(
+            root,
+            Sub() projectBridge.PlacementStructureBeams(axis, beams, Nothing, Nothing, Nothing, bridge.getBridgeObjects(axis.DWGEntity), String.Empty, String.Empty),
+            Sub() BridgeRotationService.RebuildExistingSupports(projectBridge, bridge, bridge.getBridgeObjects(axis.DWGEntity), String.Empty))
+        Return root
+    End Function
+
+    ''' <summary>The section context of the bridge as the resolver fills it for the chosen record.</summary>
+    Private Shared Function NewContext(root As MirobexBridgesModel, alignment As Alignment) As BridgeSectionContext
+        Dim index = BridgeTaggedEntityIndex.Build(root.Drawing.Blocks.SelectMany(Function(block) block.Entities))
+        Dim context As New BridgeSectionContext With {.Arrangement = root.Arrangement, .Drawing = root.Drawing, .Alignment = alignment,
+                                                      .Record = index(BridgeDrawingGroupManager.GetGroupName("bridge-1")), .TrackedBridgeId = "bridge-1"}
+        For Each entity As DwgEntity In context.Record.Entities
+            Dim element As StructureElement = Nothing
+            If Not BridgeTaggedEntityIndex.TryReadStructureData(entity, element) Then Continue For
+            If Not context.StructureData.ContainsKey(element.Name) Then context.StructureData.Add(element.Name, New List(Of StructureElement)())
+            context.StructureData(element.Name).Add(element)
+        Next
+        Return context
+    End Function
+
+    <Fact>
+    Public Sub DrawingMenuItemsCallTheirDrawingLabAndProjectionKindsAndTheRegistryClosesOnlyItsMenu()
+        Dim calls As New List(Of String)()
+        Using menu = BridgeDrawingMenu.CreateWithProjection(Sub(kind) calls.Add(kind.ToString()), Sub() calls.Add("cube"),
+                                                            Sub() calls.Add("support"), Sub(kind) calls.Add("projection " & kind.ToString()))
+            For Each item In menu.Items.OfType(Of ToolStripMenuItem)()
+                If item.DropDownItems.Count = 0 Then item.PerformClick()
+                For Each subItem In item.DropDownItems.OfType(Of ToolStripMenuItem)()
+                    subItem.PerformClick()
+                Next
+            Next
+            Assert.Equal({"Plan", "General", "DeckCrossSection", "cube", "support", "projection BridgePlan", "projection ElementOrthographic"}, calls.ToArray())
+
+            BridgeVoiceWindowRegistry.SetDrawingMenu(menu)
+            menu.Show(New System.Drawing.Point(10, 10))
+            Using older As New ContextMenuStrip()
+                BridgeVoiceWindowRegistry.ClearDrawingMenu(older)
+            End Using
+            Assert.True(BridgeVoiceWindowRegistry.CloseDrawingMenu())
+            Assert.False(menu.Visible)
+            BridgeVoiceWindowRegistry.ClearDrawingMenu(menu)
+            Assert.False(BridgeVoiceWindowRegistry.CloseDrawingMenu())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub PlanSheetClonesTheBridgePlanOntoAFramedSheetOfTheChosenFormat()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Dim context = NewContext(root, alignment)
+        Dim options As New BridgeDrawingOptions With {.SheetName = "A3", .SheetWidth = 420, .SheetHeight = 297, .Landscape = True, .AutomaticScale = True, .ScaleDenominator = 100, .Station = 60}
+
+        Using sheet = BridgeDrawingBuilder.Build(context, BridgeDrawingKind.Plan, options, New BuildOperationContext("Чертёж моста", "Проверьте исходные данные моста.", "Построение чертежа"))
+            Dim entities = sheet.ActiveSpace.Entities.ToList()
+            Assert.Contains(entities, Function(entity) entity.Layer IsNot Nothing AndAlso entity.Layer.Name = "ИССО-Ч_Оформление")
+            Assert.Contains(entities, Function(entity) TypeOf entity Is DwgText AndAlso CType(entity, DwgText).Content.StartsWith("План моста  М 1:"))
+            ' The frame is the A3 landscape sheet inset by 5 mm.
+            Dim frames = entities.OfType(Of DwgPolyline)().Where(Function(polyline) polyline.Layer.Name = "ИССО-Ч_Оформление").Select(Function(polyline) polyline.Bounds).ToList()
+            Assert.Contains(frames, Function(frame) Math.Abs(frame.Min.X - 5) < 0.001 AndAlso Math.Abs(frame.Max.X - 415) < 0.001 AndAlso
+                                                      Math.Abs(frame.Min.Y - 5) < 0.001 AndAlso Math.Abs(frame.Max.Y - 292) < 0.001)
+            ' The plan's beam contours are cloned onto the sheet.
+            Assert.True(entities.OfType(Of DwgPolyline)().Count(Function(polyline) polyline.Layer.Name <> "ИССО-Ч_Оформление") >= 4)
+        End Using
+        ' Outside the bridge's stations the cross-section is refused.
+        options.Station = 120
+        Assert.ThrowsAny(Of Exception)(Function() BridgeDrawingBuilder.Build(context, BridgeDrawingKind.DeckCrossSection, options))
+    End Sub
+
+    <Fact>
+    Public Sub SectionAcrossTheFirstSpanCutsBothBeamRowsAndIsExportedAsAWellFormedDxf()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Dim context = NewContext(root, alignment)
+        Dim result = BridgeSectionBuilder.Build(New BridgeSectionDefinition(context, 50.0, New Vector2D(50, 0), New Vector2D(1, 0), 0.0, 11.0, "По пикету", 1))
+        Try
+            Assert.Empty(result.FailedSourceKeys)
+            ' Only the two rows of span 1 lie under station 50; span 2 is registered but not drawn.
+            Dim drawnBeams = result.EntitySources.Values.Where(Function(source) source.Data IsNot Nothing AndAlso source.Data.Name = StructureElement.typeObject.modelBeam).
+                Select(Function(source) source.Key).Distinct().OrderBy(Function(key) key).ToList()
+            Assert.Equal({"bridge-1|beami|beam|1|1", "bridge-1|beami|beam|1|2"}, drawnBeams.ToArray())
+
+            Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "section-" & Guid.NewGuid().ToString("N") & ".dwg")
+            Try
+                Topomatic.Acax.Export.DrawingExportProvider.GetProvider("DWG").SaveToFile(path, result.Drawing)
+                Dim lines = File.ReadAllLines(path)
+                ' Group codes and values alternate, the sections close, and the file ends with EOF.
+                Assert.Equal(0, lines.Length Mod 2)
+                For index = 0 To lines.Length - 1 Step 2
+                    Assert.True(Integer.TryParse(lines(index).Trim(), Nothing), lines(index))
+                Next
+                Assert.Equal("EOF", lines(lines.Length - 1))
+                Assert.Equal(lines.Count(Function(line) line = "SECTION"), lines.Count(Function(line) line = "ENDSEC"))
+                Assert.True(lines.Count(Function(line) line = "POLYLINE") >= 2)
+            Finally
+                File.Delete(path)
+            End Try
+        Finally
+            result.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub CubeSheetWithMovedDimensionAndAppliedStyleComesBackFromItsIbsheetAndIbstyleFiles()
+        Dim session As New CubeDrawingSession(New CuboidModel(1.0, 0.8, 1.2))
+        session.SetScales(20, 25)
+        session.SetDimensionOffset(CubeDimensionIds.Width, New PaperPoint2(5, -3))
+        Dim style As New CubeDrawingStyle(name:="Тест", visibleLineWidthMm:=0.7, dimensionTextHeightMm:=5.0)
+        session.SetStyle(style)
+        Dim sheetPath = Path.Combine(Path.GetTempPath(), "cube-" & Guid.NewGuid().ToString("N") & ".ibsheet")
+        Dim stylePath = Path.ChangeExtension(sheetPath, ".ibstyle")
+        Try
+            CubeDrawingFileStore.Save(sheetPath, session.CaptureSnapshot())
+            CubeDrawingFileStore.SaveStyle(stylePath, style)
+
+            Dim reopened As New CubeDrawingSession(CubeDrawingFileStore.Load(sheetPath))
+            Assert.True(reopened.CaptureSnapshot().SemanticallyEquals(session.CaptureSnapshot()))
+            Assert.Equal(5.0, reopened.GetDimensionOffset(CubeDimensionIds.Width).X)
+            Assert.Equal(1200.0, reopened.GetDimensionValue(CubeDimensionIds.Depth), 6)
+            Assert.True(CubeDrawingFileStore.LoadStyle(stylePath).SemanticallyEquals(style))
+        Finally
+            File.Delete(sheetPath)
+            File.Delete(stylePath)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub SectionStudyPlaneSavedToIbsectionCutsTheThreeBodiesItCrosses()
+        Dim session As New SectionStudySession(SectionStudyDocument.CreateDefault(CubeDrawingStyle.CreateDefault()))
+        session.SetPlane(New OrthogonalSectionPlane(SectionAxis.Y, 0.1, SectionDirection.Positive))
+        Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "study-" & Guid.NewGuid().ToString("N") & ".ibsection")
+        Try
+            SectionStudyFileStore.Save(path, session.Document)
+            Dim reopened = SectionStudyFileStore.Load(path)
+
+            Assert.True(reopened.SemanticallyEquals(session.Document))
+            Dim cut = OrthogonalSectionBuilder.Build(reopened)
+            Assert.Equal(3, cut.Regions.Where(Function(region) region.Role = SectionElementRole.CutSurface).Count())
+        Finally
+            File.Delete(path)
+        End Try
+        ' A plane past every body cuts none of them.
+        session.SetPlane(New OrthogonalSectionPlane(SectionAxis.Y, 5.0, SectionDirection.Positive))
+        Assert.DoesNotContain(OrthogonalSectionBuilder.Build(session.Document).Regions, Function(region) region.Role = SectionElementRole.CutSurface)
+    End Sub
+
+End Class

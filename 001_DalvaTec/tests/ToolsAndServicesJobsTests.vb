@@ -1,0 +1,227 @@
+Imports System.IO
+Imports System.Net
+Imports System.Net.Http
+Imports System.Net.Sockets
+Imports System.Threading
+Imports System.Threading.Tasks
+Imports System.Windows.Forms
+Imports DalvaTec.Deployment
+
+''' <summary>Jobs 21, 22, 38, 39, 41–45: constructors, voice, updates, settings, licence and help.</summary>
+Public Class ToolsAndServicesJobsTests
+
+    Private Shared Function TempFolder() As String
+        Dim folder = Path.Combine(Path.GetTempPath(), "dalvatec-tools-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Return folder
+    End Function
+
+    <Fact>
+    Public Sub ASavedUserBeamIsOfferedByTheAlbumCatalogAndReadBack()
+        Dim userRoot = TempFolder()
+        Try
+            Dim draft As New BridgeCustomBeamDraft() With {
+                .Definition = BridgeCustomBeamEditorModel.CreatePreset("I", 1.2, 0.9, 0.12), .Length = 12.0,
+                .AlbumName = "UserAlbum", .Model = "B-12", .A = 0.3, .B = 0.3}
+            Dim saved = BridgeCustomBeamAlbumStore.Save(userRoot, draft, False)
+
+            Dim entry = BridgeCustomBeamAlbumCatalog.Discover(Nothing, userRoot).Single()
+            Assert.True(entry.IsUser)
+            Assert.Equal(saved, entry.XmlPath)
+            Dim read = BridgeCustomBeamAlbumStore.ReadDraft(entry.XmlPath, "B-12")
+            Assert.Equal(12.0, read.Length, 6)
+            Assert.Equal(0.3, read.A, 6)
+            Assert.Throws(Of InvalidOperationException)(Function() BridgeCustomBeamAlbumStore.Save(userRoot, draft, False))
+        Finally
+            Directory.Delete(userRoot, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ASavedRackIsListedAndLoadedForThePierForms()
+        Dim root = TempFolder()
+        Try
+            Dim rack = BridgeCustomRackGeometry.CreatePreset(BridgeCustomRackPreset.Rectangle, 1.2, 0.8, 5.0)
+            rack.Name = "Rack1"
+            BridgeCustomRackLibrary.Save(rack, root)
+
+            Assert.Equal(New String() {"Rack1"}, BridgeCustomRackLibrary.ListNames(root))
+            Dim loaded = BridgeCustomRackLibrary.Load("Rack1", root)
+            Assert.Equal(5.0, loaded.DesignHeight, 6)
+            Assert.Equal(rack.Definition.Stations.Count, loaded.Definition.Stations.Count)
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheModelPlanBecomesAnOpenStepUnlessThePhraseIsNegated()
+        Const modelJson = "{""version"":1,""steps"":[{""kind"":""open"",""target"":""BridgeFences"",""argument"":""""}]," &
+                          """reply"":{""text"":""Открываю."",""sourceKeys"":[""assistant.capabilities""],""missingData"":false}}"
+        Dim keys = New String() {"assistant.capabilities"}
+        Dim plan As BridgeVoiceTurnPlan = Nothing
+        Dim message As String = Nothing
+
+        Assert.True(BridgeVoiceTurnPlanner.TryCreatePlan("открой ограждения", modelJson, keys, plan, message), message)
+        Dim stepValue = plan.Steps.Single()
+        Assert.Equal("open", stepValue.Kind)
+        Assert.Equal("BridgeFences", stepValue.Target)
+
+        Assert.False(BridgeVoiceTurnPlanner.TryCreatePlan("не открывай ограждения", modelJson, keys, plan, message))
+        Assert.Null(plan)
+        Assert.False(BridgeVoiceTurnPlanner.TryCreatePlan("открой ограждения", modelJson.Replace("BridgeFences", "DeleteEverything"), keys, plan, message))
+    End Sub
+
+    <Fact>
+    Public Sub TheRuntimeManifestPlansOnlyMissingOrChangedAssetsFromHttpsSources()
+        Dim hashA = New String("a"c, 64)
+        Dim hashB = New String("b"c, 64)
+        Dim json = "{""schemaVersion"":2,""runtimeVersion"":""r1"",""assets"":[" &
+                   "{""id"":""llama"",""url"":""https://mirobex.example/voice/llama.zip"",""sha256"":""" & hashA & """,""bytes"":10,""format"":""zip"",""relativePath"":""downloads/llama.zip"",""extractTo"":""llama""}," &
+                   "{""id"":""llm-model"",""url"":""https://mirobex.example/voice/m.gguf"",""sha256"":""" & hashB & """,""bytes"":20,""format"":""file"",""relativePath"":""models/m.gguf"",""extractTo"":""""}]}"
+        Dim manifest As BridgeVoiceRuntimeManifest = Nothing
+        Dim message As String = Nothing
+
+        Assert.True(BridgeVoiceRuntimeManifestParser.TryParse(json, manifest, message), message)
+        Dim due = BridgeVoiceRuntimePlanner.CreateDownloadPlan(manifest, {New BridgeVoiceInstalledAsset("llama", hashA, 10), New BridgeVoiceInstalledAsset("llm-model", hashA, 20)})
+        Assert.Equal("llm-model", due.Single().Asset.Id)
+
+        Assert.False(BridgeVoiceRuntimeManifestParser.TryParse(json.Replace("https://mirobex.example/voice/m.gguf", "http://mirobex.example/voice/m.gguf"), manifest, message))
+        Assert.False(BridgeVoiceRuntimeManifestParser.TryParse(json.Replace("models/m.gguf", "../m.gguf"), manifest, message))
+    End Sub
+
+    Private NotInheritable Class ManifestHandler
+        Inherits HttpMessageHandler
+        Public Response As Func(Of HttpRequestMessage, HttpResponseMessage)
+        Protected Overrides Function SendAsync(request As HttpRequestMessage, cancellationToken As CancellationToken) As Task(Of HttpResponseMessage)
+            Dim answer = Response(request)
+            answer.RequestMessage = request
+            Return Task.FromResult(answer)
+        End Function
+    End Class
+
+    <Fact>
+    Public Async Function TheCheckFindsTheServedReleaseAndRefusesARedirect() As Task
+        Dim manifest = UpdateReleaseTests.Manifest(New String("c"c, 64), 6144).ToString()
+        Dim handler As New ManifestHandler() With {
+            .Response = Function(request) New HttpResponseMessage(HttpStatusCode.OK) With {.Content = New StringContent(manifest)}}
+        Using client As New UpdateClient(handler)
+            Dim release = Await client.CheckAsync(CancellationToken.None)
+            Assert.True(release.IsNewerThan(New Version(1, 0, 0, 0)))
+
+            handler.Response = Function(request)
+                                   Dim moved As New HttpResponseMessage(HttpStatusCode.Found)
+                                   moved.Headers.Location = New Uri("https://elsewhere.example/stable.json")
+                                   Return moved
+                               End Function
+            Await Assert.ThrowsAnyAsync(Of Exception)(Function() client.CheckAsync(CancellationToken.None))
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub TheHourlyCheckIsDueAfterAnHourAndAnnouncesEachNewerReleaseOnce()
+        Dim last = New DateTime(2024, 5, 1, 10, 0, 0, DateTimeKind.Utc)
+        Dim stamp = last.ToString("O", Globalization.CultureInfo.InvariantCulture)
+
+        Assert.True(UpdateNotificationPolicy.IsDue(String.Empty, last))
+        Assert.False(UpdateNotificationPolicy.IsDue(stamp, last.AddMinutes(59)))
+        Assert.True(UpdateNotificationPolicy.IsDue(stamp, last.AddHours(1)))
+        Assert.True(UpdateNotificationPolicy.ShouldNotify(New Version(1, 1, 0, 0), New Version(1, 0, 0, 0), String.Empty))
+        Assert.False(UpdateNotificationPolicy.ShouldNotify(New Version(1, 1, 0, 0), New Version(1, 0, 0, 0), "1.1.0.0"))
+        Assert.False(UpdateNotificationPolicy.ShouldNotify(New Version(1, 0, 0, 0), New Version(1, 0, 0, 0), String.Empty))
+    End Sub
+
+    <Fact>
+    Public Sub OnlyAFolderWithTheUtilityLayoutIsTakenAsTheUtilityRoot()
+        Dim root = TempFolder()
+        Try
+            Dim utility = Path.Combine(root, "MirobexToolsUtility")
+            Dim incomplete = Path.Combine(root, "Incomplete")
+            For Each part In {Path.Combine("FileResources", "Sample"), Path.Combine("FileResources", "SHPForms"), Path.Combine("TopomaticRobur", "DesignBridge")}
+                Directory.CreateDirectory(Path.Combine(utility, part))
+            Next
+            Directory.CreateDirectory(Path.Combine(incomplete, "FileResources", "Sample"))
+
+            Assert.Equal(utility, UtilityPathPolicy.Resolve(incomplete, utility))
+            Assert.Equal(utility, UtilityPathPolicy.Resolve(utility, incomplete))
+            Assert.Null(UtilityPathPolicy.Resolve(incomplete, Path.Combine(root, "missing")))
+        Finally
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
+    Private Shared Function FindAll(Of T As Control)(parent As Control) As List(Of T)
+        Dim result As New List(Of T)()
+        For Each child As Control In parent.Controls
+            If TypeOf child Is T Then result.Add(DirectCast(child, T))
+            result.AddRange(FindAll(Of T)(child))
+        Next
+        Return result
+    End Function
+
+    <Fact>
+    Public Sub TheLicenceFormShowsTheServersRefusalAndActivatesNothing()
+        Dim port As Integer
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        port = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim address = "http://127.0.0.1:" & port & "/"
+        Dim previousContext = SynchronizationContext.Current
+        Using listener As New HttpListener()
+            listener.Prefixes.Add(address)
+            listener.Start()
+            ' The licence server's part: every request is refused.
+            Dim serving = Task.Run(Sub()
+                                       Dim context = listener.GetContext()
+                                       Dim body = Text.Encoding.UTF8.GetBytes("{""activated"":false,""status"":""refused"",""message"":""Активация отклонена сервером лицензий.""}")
+                                       context.Response.StatusCode = 403
+                                       context.Response.OutputStream.Write(body, 0, body.Length)
+                                       context.Response.Close()
+                                   End Sub)
+            Environment.SetEnvironmentVariable(FormRegistration.ServerSetting, address)
+            Try
+                SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+                Using form As New FormRegistration()
+                    form.Show()
+                    Dim boxes = FindAll(Of TextBox)(form)
+                    boxes(1).Text = "ABCD-1234"
+                    FindAll(Of Button)(form).First(Function(item) item.Text = "Активировать").PerformClick()
+                    Dim deadline = DateTime.UtcNow.AddSeconds(20)
+                    Dim status As Label = Nothing
+                    Do
+                        Application.DoEvents()
+                        Thread.Sleep(20)
+                        status = FindAll(Of Label)(form).FirstOrDefault(Function(item) item.Text.StartsWith("Активация не выполнена", StringComparison.Ordinal))
+                    Loop While status Is Nothing AndAlso DateTime.UtcNow < deadline
+
+                    Assert.NotNull(status)
+                    Assert.Contains("403", status.Text)
+                    Assert.False(form.boolShow)
+                    Assert.NotEqual(DialogResult.OK, form.DialogResult)
+                End Using
+                Assert.True(serving.Wait(5000))
+            Finally
+                SynchronizationContext.SetSynchronizationContext(previousContext)
+                Environment.SetEnvironmentVariable(FormRegistration.ServerSetting, Nothing)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SelectingAHelpTopicSelectsItsTargetAndAnUnknownTargetClearsIt()
+        Dim topic = BridgeHelpCatalog.CreateTopics().First(Function(item) item.Title = "Ограждения")
+        Try
+            BridgeHelpSelection.SelectTarget(topic.TargetId)
+            Assert.Equal("fence", BridgeHelpSelection.CurrentTarget)
+            Assert.True(BridgeHelpSelection.IsSelected("fence"))
+
+            BridgeHelpSelection.SelectTarget("no_such_button")
+            Assert.False(BridgeHelpSelection.IsSelected("fence"))
+            Assert.Equal(String.Empty, BridgeHelpSelection.CurrentTarget)
+        Finally
+            BridgeHelpSelection.Clear()
+        End Try
+    End Sub
+
+End Class
