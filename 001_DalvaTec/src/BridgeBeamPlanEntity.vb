@@ -13,19 +13,12 @@ Public NotInheritable Class BridgeBeamPlanEntity
     Public Const DefaultFillColorIndex As Integer = 253
     Public Const DefaultPerimeterColorIndex As Integer = 7
 
-    ''' <summary>Lets drawings create the entity by its alias when they are read.</summary>
-    Public Shared Sub RegisterActivator()
-        Global.Topomatic.Dwg.Drawing.RegisterActivator(EntityAlias, Function() New BridgeBeamPlanEntity())
+    Public Overloads Shared Sub RegisterActivator()
+        RegisterActivator(EntityAlias, Function() New BridgeBeamPlanEntity())
     End Sub
 
     Public Sub New()
-        MyBase.New(DefaultFillColorIndex, DefaultPerimeterColorIndex)
+        MyBase.New(EntityAlias, DefaultFillColorIndex, DefaultPerimeterColorIndex)
     End Sub
-
-    Public Overrides ReadOnly Property EntityName As String
-        Get
-            Return EntityAlias
-        End Get
-    End Property
 
 End Class

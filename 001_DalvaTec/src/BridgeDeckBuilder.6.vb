@@ -38,8 +38,10 @@ Partial Public NotInheritable Class BridgeDeckBuilder
 
             ' The area tolerance is relative, at 1e-8 of the footprint area, with an absolute
             ' floor of 1e-11. For example, an area of 200 gives 2e-6, while an area of 0.0005
-            ' falls back to 1e-11.
-            Dim areaTolerance = Math.Max(0.00000000001, footprintGeometry.Area * 0.00000001)
+            ' falls back to 1e-11. Both unions are snapped to the 1e-6 grid, so on edges that do
+            ' not follow the grid slivers up to one grid step wide along the footprint's boundary
+            ' are tolerated too.
+            Dim areaTolerance = Math.Max(Math.Max(0.00000000001, footprintGeometry.Area * 0.00000001), footprintGeometry.Length * GeometryTolerance)
             If Not uncoveredFootprint.IsEmpty AndAlso uncoveredFootprint.Area > areaTolerance Then
                 Throw New InvalidOperationException($"Проектная поверхность не покрывает зону «{zoneName}» полностью.")
             End If

@@ -8,18 +8,12 @@ Public NotInheritable Class BridgeMonolithPlanEntity
     Public Const EntityAlias As String = "INFRA_BRIDGE_MONOLITH_PLAN"
     Public Const DefaultColorIndex As Integer = 3
 
-    Public Shared Sub RegisterActivator()
-        Global.Topomatic.Dwg.Drawing.RegisterActivator(EntityAlias, Function() New BridgeMonolithPlanEntity())
+    Public Overloads Shared Sub RegisterActivator()
+        RegisterActivator(EntityAlias, Function() New BridgeMonolithPlanEntity())
     End Sub
 
     Public Sub New()
-        MyBase.New(DefaultColorIndex, DefaultColorIndex)
+        MyBase.New(EntityAlias, DefaultColorIndex, DefaultColorIndex)
     End Sub
-
-    Public Overrides ReadOnly Property EntityName As String
-        Get
-            Return EntityAlias
-        End Get
-    End Property
 
 End Class

@@ -303,12 +303,13 @@ Public Class ProjectBridge
             crossings.Add(number, NextCrossings(number, number + 1, -1, floating, data(number), supports, crossings(number + 1), gaps, paths, rowNumbers))
         Next
 
-        ' Support axes through the outer rows, extended past them.
+        ' Support axes through the outer rows, extended past them; an axis a preservation scope
+        ' keeps is drawn as kept.
         For number As Integer = 1 To supportCount
             If number = definingNumber Then
-                result.SupportAxes.Add(number, ExtendAcross(defining, paths, rowNumbers, crossings(number), bridge))
+                result.SupportAxes.Add(number, PreservedAxis(supports(number), ExtendAcross(defining, paths, rowNumbers, crossings(number), bridge)))
             Else
-                result.SupportAxes.Add(number, SupportAxisThrough(paths, rowNumbers, crossings(number), defining, bridge))
+                result.SupportAxes.Add(number, PreservedAxis(supports(number), SupportAxisThrough(paths, rowNumbers, crossings(number), defining, bridge)))
             End If
         Next
 

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports Newtonsoft.Json
 Imports Topomatic.Alg
+Imports Topomatic.ApplicationPlatform
 Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
@@ -13,6 +14,17 @@ Imports Topomatic.Sfc
 ''' </summary>
 <Collection("Bridges model")>
 Public Class BridgeJobs1to6Tests
+
+    ''' <summary>An active host project with the bridges model type the host knows, and a terrain model.</summary>
+    Private Shared Function NewProject() As Project
+        If ApplicationHost.Current Is Nothing Then ApplicationHost.Start(New Windows.Forms.Form())
+        ProjectModel.RegisterFactory(BridgePlanContextResolver.ModelType, Function(model) New Arrangement())
+        Dim project As New Project("Проект", Path.Combine(Path.GetTempPath(), "bridge-jobs.json"))
+        Dim surfaces = project.Root.Add(New ProjectModel(project, "Поверхности", ProjectModel.FolderType))
+        surfaces.Add(New ProjectModel(project, "EG.dtm", "dtm", New Topomatic.Dtm.TerrainModel()))
+        ApplicationHost.Current.ActiveProject = project
+        Return project
+    End Function
 
     ''' <summary>
     ''' A bridges model as the plan context makes it (drawing, arrangement, own surface, registered)
@@ -38,7 +50,7 @@ Public Class BridgeJobs1to6Tests
         axisLine.Add(New BugleVector2D(New Vector2D(80, 0), 0.0))
         root.Drawing.ActiveSpace.Add(axisLine)
         Dim bridge As New Bridges() With {.NameBridge = "Мост 1", .AlignmentName = "Ось", .startPlacementPosition = 40.0,
-                                          .LeftStructureWidth = 6.0, .RightStructureWidth = 6.0, .UseStructureParametersSurface = True}
+                                          .LeftStructureWidth = 1.0, .RightStructureWidth = 1.0, .UseStructureParametersSurface = True}
         Dim axis As New StructureElement("Ось сооружения", StructureElement.classStructure.OtherObject, StructureElement.typeObject.axisBridge,
                                          "Мост 1", JsonConvert.SerializeObject(bridge), "bridge-1", "axis-1", String.Empty, String.Empty)
         Assert.True(FuncXRecords.setXRecords(axisLine, StructureElement.tableXRecords.PROJECT_STRUCTURES, axis, ""))
@@ -97,6 +109,73 @@ Public Class BridgeJobs1to6Tests
     End Function
 
     <Fact>
+    Public Sub AStructureNamedAfterAnExistingSubobjectGoesIntoItsModelAndANewNameMakesOne()
+        Dim project = NewProject()
+        Try
+            Dim first = RopExample1.RopExample1Module.OpenBridgesModel(project, "Мосты")
+
+            Assert.Same(first, RopExample1.RopExample1Module.OpenBridgesModel(project, " Мосты "))
+            Dim second = RopExample1.RopExample1Module.OpenBridgesModel(project, "Мосты 2")
+            Assert.NotSame(first, second)
+            Assert.Equal({"Мосты", "Мосты 2"}, BridgePlanContextResolver.GetModels().Select(Function(item) item.DisplayName).ToArray())
+        Finally
+            ApplicationHost.Current.ActiveProject = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheParametersDialogBindsAndSelectsTheSurfacesTheModuleLists()
+        NewProject()
+        Try
+            Dim deck = NewDeck()
+            deck.SurfaceReference = "EG.dtm"
+            Using dialog As New BridgeStructureParametersDialog(deck, Path.GetTempPath())
+                dialog.SetSurfaceChoices(RopExample1.RopExample1Module.SurfaceChoices("bridge-1"), "DisplayName", "RelativePath")
+
+                Assert.Equal("EG.dtm", dialog.SelectedSurfaceReference)
+            End Using
+        Finally
+            ApplicationHost.Current.ActiveProject = Nothing
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TheDeckIsBuiltIntoTheModelSurfaceAndItsParametersAreStoredOnTheAxis()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewModel(alignment)
+        Dim axis = NewBridge(root)
+
+        Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, NewDeck(), Nothing, True, Nothing))
+
+        Assert.True(root.Surface.Triangles.Count > 0)
+        Dim points = root.Surface.Points.Where(Function(point) Not point.IsRemoved).Select(Function(point) point.Vertex).ToList()
+        Assert.Equal(30.0, points.Min(Function(point) point.X), 3)
+        Assert.Equal(90.0, points.Max(Function(point) point.X), 3)
+        Assert.Equal(100.0, points.Max(Function(point) point.Z), 0)
+        Dim stored As BridgeDeckParameters = Nothing
+        Dim message As String = Nothing
+        Assert.True(BridgeDeckParametersStore.TryLoadFromAxis(axis.DWGEntity, stored, message), message)
+        Assert.Equal(90.0, stored.EndStation)
+    End Sub
+
+    <Fact>
+    Public Sub ClippingTheDeckByAContourKeepsItsSurfaceInsideTheContour()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewModel(alignment)
+        Dim axis = NewBridge(root)
+        Dim deck = NewDeck()
+        deck.ClipContour = New List(Of BridgeDeckPlanPoint) From {
+            New BridgeDeckPlanPoint(45, -25), New BridgeDeckPlanPoint(75, -25), New BridgeDeckPlanPoint(70, 25), New BridgeDeckPlanPoint(50, 25)}
+
+        Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, deck, Nothing, True, Nothing))
+
+        Dim points = root.Surface.Points.Where(Function(point) Not point.IsRemoved).Select(Function(point) point.Vertex).ToList()
+        Assert.NotEmpty(points)
+        Assert.All(points, Sub(point) Assert.InRange(point.X, 44.999, 75.001))
+        Assert.Contains(points, Function(point) point.X < 46.0)
+    End Sub
+
+    <Fact>
     Public Sub RotatingTheBridgeTurnsTheDefiningSupportToTheSkewAndRebuildsTheBeams()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing
         Dim axis = NewBridgeWithBeams(root, alignment)
@@ -107,6 +186,33 @@ Public Class BridgeJobs1to6Tests
         Assert.Equal(20.0, BridgePlanCompoundLayer.SkewDegrees(New Vector2D(1, 0), SupportAxis(axis, support)), 3)
         Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
         Assert.Equal(4, objects(StructureElement.typeObject.modelBeam).Count)
+    End Sub
+
+    <Fact>
+    Public Sub ASupportGripSkewTurnsThatSupportAndRebuildsTheBridge()
+        Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing
+        Dim axis = NewBridgeWithBeams(root, alignment)
+
+        BridgeRotationService.RotateAndRebuild(root, axis, alignment, -15.0, String.Empty, 2)
+
+        Assert.Equal(-15.0, BridgePlanCompoundLayer.SkewDegrees(New Vector2D(1, 0), SupportAxis(axis, 2)), 3)
+        Assert.Equal(4, axis.getBridge().getBridgeObjects(axis.DWGEntity)(StructureElement.typeObject.modelBeam).Count)
+    End Sub
+
+    <Fact>
+    Public Sub ASupportGapIsStoredOnItsPillarAndTheNextSpanMovesByItsGrowth()
+        Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing
+        Dim axis = NewBridgeWithBeams(root, alignment)
+        Dim before = DirectCast(CalculationBeams.getAxisBeam(axis.getBridge().getBridgeObjects(axis.DWGEntity), 2, 1).DWGEntity, DwgLine).StartPoint.X
+
+        Assert.True(BridgeRebuildService.ApplySupportGapAndRebuild(root, axis, 2, BridgeSupportGapSide.Left, 150.0, alignment, String.Empty))
+
+        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        ' The services read a support's parameters at index 1 of its list.
+        Assert.Equal(0.15, axis.getBridge().getPillars(objects, "")(2)(1).getPillar().Clearence, 6)
+        Dim after = DirectCast(CalculationBeams.getAxisBeam(objects, 2, 1).DWGEntity, DwgLine).StartPoint.X
+        ' Row 1 takes the left gap: 50 mm grow to 150, and span 2 starts 0.1 further.
+        Assert.Equal(before + 0.1, after, 3)
     End Sub
 
 End Class

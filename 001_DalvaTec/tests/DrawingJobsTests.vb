@@ -166,6 +166,80 @@ Public Class DrawingJobsTests
         End Try
     End Sub
 
+    ''' <summary>The projection source over the plan view that shows the bridges model, as the drawing menu opens it.</summary>
+    Private Shared Function NewProjectionSource(root As MirobexBridgesModel, view As CadView) As BridgeProjectionSourceAdapter
+        BridgePlanContextResolver.Attach(view, root)
+        Return New BridgeProjectionSourceAdapter(view)
+    End Function
+
+    ''' <summary>The lab's «Применить выбор» for the plan of all models of the bridge.</summary>
+    Private Shared Function NewPlanSession(source As IProjectionDrawingSource) As ProjectionDrawingSession
+        Dim scope = source.GetBridges().Single().Scope
+        Dim capture = source.Capture(scope, Nothing, ProjectionDrawingKind.BridgePlan, Array.Empty(Of SourceElementReference)())
+        Return New ProjectionDrawingSession(capture, ProjectionDrawingKind.BridgePlan, ProjectionSelectionMode.All,
+                                            Array.Empty(Of SourceElementReference)(), CubeDrawingStyle.CreateDefault())
+    End Function
+
+    <Fact>
+    Public Sub ProjectionLabListsTheBridgeAndItsBeamsAndKeepsThePlanSettingsInAnIbdrawing()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Using view As New CadView()
+            Using source = NewProjectionSource(root, view)
+                Dim bridge = source.GetBridges().Single()
+                Assert.Equal(4, source.GetElements(bridge.Scope).Where(Function(item) item.GroupCaption = "Балки и омоноличивание").Count())
+                Dim session = NewPlanSession(source)
+                Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "plan-" & Guid.NewGuid().ToString("N") & ".ibdrawing")
+                Try
+                    WorkingDrawingFileStore.Save(path, session.CaptureSettings())
+                    Dim reopened = WorkingDrawingFileStore.Load(path)
+                    Assert.True(reopened.SemanticallyEquals(session.CaptureSettings()))
+                    Assert.True(reopened.Scope.Matches(bridge.Scope))
+                Finally
+                    File.Delete(path)
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WorkingDrawingBookOfThePlanIsExportedAsADxfWithThePageInPaperSpace()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Using view As New CadView()
+            Dim settings = NewPlanSession(NewProjectionSource(root, view)).CaptureSettings()
+            Using book As New WorkingDrawingBookSession(NewProjectionSource(root, view), WorkingDrawingBookForm.CreateSeedDefinition(settings))
+                book.RefreshAll()
+                Assert.True(book.CanExport)
+                Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "book-" & Guid.NewGuid().ToString("N") & ".dxf")
+                Try
+                    Using snapshot = book.CaptureExportSnapshot()
+                        WorkingDrawingDxfExporter.Export(path, snapshot)
+                    End Using
+                    Dim lines = File.ReadAllLines(path)
+                    Assert.Equal(0, lines.Length Mod 2)
+                    Assert.Equal("EOF", lines(lines.Length - 1))
+                    ' Every entity of the sheet is written to paper space (group 67 = 1).
+                    Dim entityCount = 0
+                    Dim paperSpaceCount = 0
+                    Dim inEntities = False
+                    For index = 0 To lines.Length - 2 Step 2
+                        Dim code = Integer.Parse(lines(index).Trim())
+                        Dim value = lines(index + 1)
+                        If code = 2 AndAlso value = "ENTITIES" Then inEntities = True
+                        If code = 0 AndAlso value = "ENDSEC" Then inEntities = False
+                        If inEntities AndAlso code = 0 AndAlso value <> "VERTEX" AndAlso value <> "SEQEND" Then entityCount += 1
+                        If inEntities AndAlso code = 67 AndAlso value.Trim() = "1" Then paperSpaceCount += 1
+                    Next
+                    Assert.True(entityCount > 100)
+                    Assert.True(paperSpaceCount >= entityCount)
+                Finally
+                    File.Delete(path)
+                End Try
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub CubeSheetWithMovedDimensionAndAppliedStyleComesBackFromItsIbsheetAndIbstyleFiles()
         Dim session As New CubeDrawingSession(New CuboidModel(1.0, 0.8, 1.2))

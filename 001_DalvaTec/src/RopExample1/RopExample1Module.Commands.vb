@@ -13,7 +13,7 @@ Namespace RopExample1
 
 #Region "Job 1: bridges model"
 
-        ''' <summary>Creates a bridges model (a project folder holding the model) and shows it on the plan.</summary>
+        ''' <summary>Opens the bridges model of the named sub-object, made when missing, and shows it on the plan.</summary>
         Public Sub CreateBridgeStructure()
             Try
                 Dim project = If(ApplicationHost.Current Is Nothing, Nothing, ApplicationHost.Current.ActiveProject)
@@ -26,22 +26,30 @@ Namespace RopExample1
                     If dialog.ShowDialog(Owner) <> DialogResult.OK Then Return
                     name = dialog.ModelName
                 End Using
-                If String.IsNullOrWhiteSpace(name) Then name = "Мосты"
-                name = name.Trim()
-                Dim folder = project.Root.GetChilds().FirstOrDefault(Function(item) String.Equals(PluginCoreOps.GetFileName(item), name, StringComparison.OrdinalIgnoreCase))
-                If folder Is Nothing Then folder = PluginCoreOps.CreateFolder(project.Root, name)
-                Dim fileName = name & BridgePlanContextResolver.ModelExtension
-                ' A sub-object that already holds its bridges model stores the new structure there.
-                Dim model = folder.GetChilds().FirstOrDefault(Function(item) String.Equals(PluginCoreOps.GetFileName(item), fileName, StringComparison.OrdinalIgnoreCase))
-                If model Is Nothing Then model = PluginCoreOps.CreateModel(folder, BridgePlanContextResolver.ModelType, fileName)
-                Dim root = BridgePlanContextResolver.GetRoot(model)
-                If root Is Nothing Then Throw New InvalidOperationException("Среда проекта не создала модель мостов.")
+                Dim root = OpenBridgesModel(project, name)
                 If PlanView IsNot Nothing Then BridgePlanContextResolver.Attach(PlanView, root)
                 RefreshViews()
             Catch ex As Exception
                 ShowError(ex)
             End Try
         End Sub
+
+        ''' <summary>
+        ''' The bridges model of the named sub-object (a project folder holding the model): the
+        ''' model it holds already, where the new structure is stored, else a new one.
+        ''' </summary>
+        Friend Shared Function OpenBridgesModel(project As Project, name As String) As MirobexBridgesModel
+            If String.IsNullOrWhiteSpace(name) Then name = "Мосты"
+            name = name.Trim()
+            Dim folder = project.Root.GetChilds().FirstOrDefault(Function(item) String.Equals(PluginCoreOps.GetFileName(item), name, StringComparison.OrdinalIgnoreCase))
+            If folder Is Nothing Then folder = PluginCoreOps.CreateFolder(project.Root, name)
+            Dim fileName = name & BridgePlanContextResolver.ModelExtension
+            Dim model = folder.GetChilds().FirstOrDefault(Function(item) String.Equals(PluginCoreOps.GetFileName(item), fileName, StringComparison.OrdinalIgnoreCase))
+            If model Is Nothing Then model = PluginCoreOps.CreateModel(folder, BridgePlanContextResolver.ModelType, fileName)
+            Dim root = BridgePlanContextResolver.GetRoot(model)
+            If root Is Nothing Then Throw New InvalidOperationException("Среда проекта не создала модель мостов.")
+            Return root
+        End Function
 
 #End Region
 
