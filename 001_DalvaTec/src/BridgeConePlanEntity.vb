@@ -159,13 +159,7 @@ Public NotInheritable Class BridgeConePlanEntity
         Set(value As String)
             ' Names are trimmed and upper-cased, so " solid " is stored as SOLID. Only SOLID and
             ' ANSI31 are accepted.
-            If String.IsNullOrWhiteSpace(value) Then
-                Throw New ArgumentException("Имя штриховки не задано.", NameOf(value))
-            End If
-            Dim normalValue = value.Trim().ToUpperInvariant()
-            If normalValue <> DefaultHatchPatternName AndAlso normalValue <> "ANSI31" Then
-                Throw New ArgumentException("Поддерживаются штриховки SOLID и ANSI31.", NameOf(value))
-            End If
+            Dim normalValue = BridgePlanHatch.NormalizePatternName(value)
             If Not String.Equals(_hatchPatternName, normalValue, StringComparison.Ordinal) Then
                 BeginUpdate()
                 Try
@@ -496,17 +490,7 @@ Public NotInheritable Class BridgeConePlanEntity
         ' The entities are built fresh on each call, so the highlight colours set below change
         ' only these preview copies, never the entity.
         Layout(result, New LayoutEntityEventArgs(1.0R, 0.0R))
-        If highlight Then
-            For Each item In result
-                If TypeOf item Is DwgHatch Then
-                    item.Color = New CadColor(2)
-                    item.Transparency = New Transparency(100)
-                Else
-                    item.Color = New CadColor(1)
-                    item.Lineweight = CType(100, Lineweight)
-                End If
-            Next
-        End If
+        If highlight Then BridgePlanHatch.Highlight(result)
         Return result
     End Function
 
@@ -836,47 +820,11 @@ Public NotInheritable Class BridgeConePlanEntity
     End Sub
 
     Private Function CreateHatch() As DwgHatch
-        Dim hatchObject As New DwgHatch() With {
-            .PatternType = AcPatternType.Predefined,
-            .PatternName = _hatchPatternName,
-            .PatternAngle = _hatchAngle,
-            .PatternScale = _hatchScale,
-            .PatternDouble = False,
-            .HatchStyle = AcHatchStyle.Normal,
-            .Color = _fillColor,
-            .Layer = Layer,
-            .Elevation = 0.0R
-        }
-        ' The boundary takes all points except the last, because IsClosed supplies the closing
-        ' edge. This relies on the outline ending on its first point.
-        Dim boundary As New PolylineBoundaryPath(_outline.Length - 1)
-        For index = 0 To _outline.Length - 2
-            boundary.Add(New BugleVector2D(_outline(index)))
-        Next
-        boundary.IsClosed = True
-        hatchObject.BoundaryPath.Add(boundary)
-        Return hatchObject
+        Return BridgePlanHatch.CreateHatch(Me, _outline, _hatchPatternName, _hatchAngle, _hatchScale, _fillColor)
     End Function
 
     Private Function CreatePolyline(points As Vector2D(), closed As Boolean) As DwgPolyline
-        Dim result As New DwgPolyline() With {
-            .Closed = closed,
-            .Color = Color,
-            .Layer = Layer,
-            .Linetype = Linetype,
-            .LinetypeScale = LinetypeScale,
-            .Lineweight = Lineweight,
-            .Elevation = 0.0R
-        }
-        ' A closed polyline drops its duplicate final point, since Closed already joins the ends.
-        ' Open lines keep every point.
-        Dim count = If(closed AndAlso points.Length > 1 AndAlso SamePoint(points(0), points(points.Length - 1)),
-            points.Length - 1,
-            points.Length)
-        For index = 0 To count - 1
-            result.Add(New BugleVector2D(points(index)))
-        Next
-        Return result
+        Return BridgePlanHatch.CreatePolyline(Me, points, closed)
     End Function
 
 

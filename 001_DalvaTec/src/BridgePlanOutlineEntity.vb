@@ -17,11 +17,26 @@ Public MustInherit Class BridgePlanOutlineEntity
     Private _hatchScale As Double = 1.0R
     Private _hatchAngle As Double
 
-    Protected Sub New(fillColorIndex As Integer, perimeterColorIndex As Integer)
+    Private ReadOnly _entityName As String
+
+    ''' <summary>An outline entity of the given DWG alias, fill colour and perimeter colour.</summary>
+    Protected Sub New(entityName As String, fillColorIndex As Integer, perimeterColorIndex As Integer)
         MyBase.New()
+        _entityName = entityName
         _fillColor = New CadColor(fillColorIndex)
         Color = New CadColor(perimeterColorIndex)
     End Sub
+
+    ''' <summary>Lets drawings create an entity by its alias when they are read.</summary>
+    Protected Shared Sub RegisterActivator(entityName As String, create As Func(Of DwgEntity))
+        Global.Topomatic.Dwg.Drawing.RegisterActivator(entityName, create)
+    End Sub
+
+    Public Overrides ReadOnly Property EntityName As String
+        Get
+            Return _entityName
+        End Get
+    End Property
 
     ''' <summary>A copy of the closed outline.</summary>
     <Browsable(False)>
@@ -38,14 +53,7 @@ Public MustInherit Class BridgePlanOutlineEntity
             Return _fillColor
         End Get
         Set(value As CadColor)
-            If _fillColor = value Then Return
-            BeginUpdate()
-            Try
-                _fillColor = value
-                Regen(EventArgs.Empty)
-            Finally
-                EndUpdate()
-            End Try
+            If _fillColor <> value Then ApplyChange(Sub() _fillColor = value)
         End Set
     End Property
 
@@ -57,17 +65,8 @@ Public MustInherit Class BridgePlanOutlineEntity
             Return _hatchPatternName
         End Get
         Set(value As String)
-            If String.IsNullOrWhiteSpace(value) Then Throw New ArgumentException("Имя штриховки не задано.", NameOf(value))
-            Dim normalValue = value.Trim().ToUpperInvariant()
-            If normalValue <> "SOLID" AndAlso normalValue <> "ANSI31" Then Throw New ArgumentException("Поддерживаются штриховки SOLID и ANSI31.", NameOf(value))
-            If String.Equals(_hatchPatternName, normalValue, StringComparison.Ordinal) Then Return
-            BeginUpdate()
-            Try
-                _hatchPatternName = normalValue
-                Regen(EventArgs.Empty)
-            Finally
-                EndUpdate()
-            End Try
+            Dim normalValue = BridgePlanHatch.NormalizePatternName(value)
+            If Not String.Equals(_hatchPatternName, normalValue, StringComparison.Ordinal) Then ApplyChange(Sub() _hatchPatternName = normalValue)
         End Set
     End Property
 
@@ -81,14 +80,7 @@ Public MustInherit Class BridgePlanOutlineEntity
             If Double.IsNaN(value) OrElse Double.IsInfinity(value) OrElse value <= 0.0R Then
                 Throw New ArgumentOutOfRangeException(NameOf(value), "Масштаб штриховки должен быть положительным конечным числом.")
             End If
-            If _hatchScale = value Then Return
-            BeginUpdate()
-            Try
-                _hatchScale = value
-                Regen(EventArgs.Empty)
-            Finally
-                EndUpdate()
-            End Try
+            If _hatchScale <> value Then ApplyChange(Sub() _hatchScale = value)
         End Set
     End Property
 
@@ -100,16 +92,20 @@ Public MustInherit Class BridgePlanOutlineEntity
         End Get
         Set(value As Double)
             If Double.IsNaN(value) OrElse Double.IsInfinity(value) Then Throw New ArgumentOutOfRangeException(NameOf(value))
-            If _hatchAngle = value Then Return
-            BeginUpdate()
-            Try
-                _hatchAngle = value
-                Regen(EventArgs.Empty)
-            Finally
-                EndUpdate()
-            End Try
+            If _hatchAngle <> value Then ApplyChange(Sub() _hatchAngle = value)
         End Set
     End Property
+
+    ''' <summary>One change in one update, then the entity is regenerated.</summary>
+    Private Sub ApplyChange(change As Action)
+        BeginUpdate()
+        Try
+            change()
+            Regen(EventArgs.Empty)
+        Finally
+            EndUpdate()
+        End Try
+    End Sub
 
     Public Overrides ReadOnly Property IsBackgroud As Boolean
         Get
@@ -127,38 +123,22 @@ Public MustInherit Class BridgePlanOutlineEntity
         If points.Any(Function(p) Double.IsNaN(p.X) OrElse Double.IsNaN(p.Y) OrElse Double.IsInfinity(p.X) OrElse Double.IsInfinity(p.Y)) Then
             Throw New ArgumentException("Координаты контура должны быть конечными.", NameOf(outline))
         End If
-        BeginUpdate()
-        Try
-            _outline = points
-            Regen(EventArgs.Empty)
-        Finally
-            EndUpdate()
-        End Try
+        ApplyChange(Sub() _outline = points)
     End Sub
 
     ''' <summary>The hatch and the closed outline polyline.</summary>
     Public Overrides Sub Layout(entities As IList(Of DwgEntity), e As LayoutEntityEventArgs)
         If entities Is Nothing Then Throw New ArgumentNullException(NameOf(entities))
         If _outline.Length < 4 Then Return
-        entities.Add(CreateHatch())
-        entities.Add(CreatePolyline())
+        entities.Add(BridgePlanHatch.CreateHatch(Me, _outline, _hatchPatternName, _hatchAngle, _hatchScale, _fillColor))
+        entities.Add(BridgePlanHatch.CreatePolyline(Me, _outline, True))
     End Sub
 
     ''' <summary>Fresh entities for painting; highlighted ones are drawn bold in the selection colours.</summary>
     Public Function CreateLayoutEntities(highlight As Boolean) As List(Of DwgEntity)
         Dim result As New List(Of DwgEntity)()
         Layout(result, New LayoutEntityEventArgs(1.0R, 0.0R))
-        If highlight Then
-            For Each item In result
-                If TypeOf item Is DwgHatch Then
-                    item.Color = New CadColor(2)
-                    item.Transparency = New Transparency(100)
-                Else
-                    item.Color = New CadColor(1)
-                    item.Lineweight = CType(100, Lineweight)
-                End If
-            Next
-        End If
+        If highlight Then BridgePlanHatch.Highlight(result)
         Return result
     End Function
 
@@ -244,43 +224,6 @@ Public MustInherit Class BridgePlanOutlineEntity
         OnRegen(EventArgs.Empty)
     End Sub
 
-    Private Function CreateHatch() As DwgHatch
-        Dim hatchObject As New DwgHatch() With {
-            .PatternType = AcPatternType.Predefined,
-            .PatternName = _hatchPatternName,
-            .PatternAngle = _hatchAngle,
-            .PatternScale = _hatchScale,
-            .PatternDouble = False,
-            .HatchStyle = AcHatchStyle.Normal,
-            .Color = _fillColor,
-            .Layer = Layer,
-            .Elevation = 0.0R
-        }
-        Dim boundary As New PolylineBoundaryPath(_outline.Length - 1)
-        For index = 0 To _outline.Length - 2
-            boundary.Add(New BugleVector2D(_outline(index)))
-        Next
-        boundary.IsClosed = True
-        hatchObject.BoundaryPath.Add(boundary)
-        Return hatchObject
-    End Function
-
-    Private Function CreatePolyline() As DwgPolyline
-        Dim result As New DwgPolyline() With {
-            .Closed = True,
-            .Color = Color,
-            .Layer = Layer,
-            .Linetype = Linetype,
-            .LinetypeScale = LinetypeScale,
-            .Lineweight = Lineweight,
-            .Elevation = 0.0R
-        }
-        For index = 0 To _outline.Length - 2
-            result.Add(New BugleVector2D(_outline(index)))
-        Next
-        Return result
-    End Function
-
     Private Shared Function SegmentTouches(first As Vector2D, second As Vector2D, box As BoundingBox2D) As Boolean
         ' Liang–Barsky clipping of the segment against the box.
         Dim t0 = 0.0R
@@ -306,3 +249,80 @@ Public MustInherit Class BridgePlanOutlineEntity
     End Function
 
 End Class
+
+''' <summary>The hatch and outline pieces the hatched plan entities (cone, beam and monolith plans) share.</summary>
+Friend Module BridgePlanHatch
+
+    ''' <summary>SOLID or ANSI31, trimmed and upper-cased, so " solid " becomes SOLID; other names are refused.</summary>
+    Friend Function NormalizePatternName(value As String) As String
+        If String.IsNullOrWhiteSpace(value) Then Throw New ArgumentException("Имя штриховки не задано.", NameOf(value))
+        Dim normalValue = value.Trim().ToUpperInvariant()
+        If normalValue <> "SOLID" AndAlso normalValue <> "ANSI31" Then Throw New ArgumentException("Поддерживаются штриховки SOLID и ANSI31.", NameOf(value))
+        Return normalValue
+    End Function
+
+    ''' <summary>
+    ''' The owner's hatch over a closed outline. The boundary takes all points but the last, because
+    ''' IsClosed supplies the closing edge; this relies on the outline ending on its first point.
+    ''' </summary>
+    Friend Function CreateHatch(owner As DwgEntity, outline As Vector2D(), patternName As String, angle As Double, scale As Double, fillColor As CadColor) As DwgHatch
+        Dim hatchObject As New DwgHatch() With {
+            .PatternType = AcPatternType.Predefined,
+            .PatternName = patternName,
+            .PatternAngle = angle,
+            .PatternScale = scale,
+            .PatternDouble = False,
+            .HatchStyle = AcHatchStyle.Normal,
+            .Color = fillColor,
+            .Layer = owner.Layer,
+            .Elevation = 0.0R
+        }
+        Dim boundary As New PolylineBoundaryPath(outline.Length - 1)
+        For index = 0 To outline.Length - 2
+            boundary.Add(New BugleVector2D(outline(index)))
+        Next
+        boundary.IsClosed = True
+        hatchObject.BoundaryPath.Add(boundary)
+        Return hatchObject
+    End Function
+
+    ''' <summary>
+    ''' A polyline through the points in the owner's line style. A closed polyline drops its
+    ''' duplicate final point, since Closed already joins the ends; open lines keep every point.
+    ''' </summary>
+    Friend Function CreatePolyline(owner As DwgEntity, points As Vector2D(), closed As Boolean) As DwgPolyline
+        Dim result As New DwgPolyline() With {
+            .Closed = closed,
+            .Color = owner.Color,
+            .Layer = owner.Layer,
+            .Linetype = owner.Linetype,
+            .LinetypeScale = owner.LinetypeScale,
+            .Lineweight = owner.Lineweight,
+            .Elevation = 0.0R
+        }
+        Dim count = If(closed AndAlso points.Length > 1 AndAlso points(0).X = points(points.Length - 1).X AndAlso points(0).Y = points(points.Length - 1).Y,
+            points.Length - 1,
+            points.Length)
+        For index = 0 To count - 1
+            result.Add(New BugleVector2D(points(index)))
+        Next
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Marks fresh preview entities as highlighted: hatches yellow and half transparent, lines red
+    ''' and bold. Only these copies change, never the entity.
+    ''' </summary>
+    Friend Sub Highlight(entities As IEnumerable(Of DwgEntity))
+        For Each item In entities
+            If TypeOf item Is DwgHatch Then
+                item.Color = New CadColor(2)
+                item.Transparency = New Transparency(100)
+            Else
+                item.Color = New CadColor(1)
+                item.Lineweight = CType(100, Lineweight)
+            End If
+        Next
+    End Sub
+
+End Module

@@ -15,14 +15,14 @@ Imports Topomatic.Sfc
 Public Class BridgeSuperstructureJobsTests
 
     ''' <summary>
-    ''' A bridges model over a straight road whose red profile lies at 100 m; the road runs askew
-    ''' (not along an axis), as a real one does.
+    ''' A bridges model over a straight road whose red profile climbs at 0.5 % from 100 m; the road
+    ''' runs askew (not along an axis) and rises, as a real one does.
     ''' </summary>
     Private Shared Function NewBridge(ByRef root As MirobexBridgesModel, ByRef alignment As Alignment, ByRef deck As BridgeDeckParameters) As StructureElement
         alignment = New Alignment(New CompoundLine(New BugleVector2D() {New BugleVector2D(New Vector2D(0, 0)), New BugleVector2D(New Vector2D(200, 7))})) With {.Name = "Ось"}
         Dim profile As New ProjectProfile()
         profile.Add(0, 100)
-        profile.Add(250, 100)
+        profile.Add(250, 101.25)
         alignment.Transitions.Add(New Transition(profile))
         Dim drawing As New DwgModelSpace()
         root = New MirobexBridgesModel() With {.Drawing = drawing, .Arrangement = New Arrangement(drawing, Nothing)}
