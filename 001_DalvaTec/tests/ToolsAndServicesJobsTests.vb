@@ -159,6 +159,22 @@ Public Class ToolsAndServicesJobsTests
         Return result
     End Function
 
+    ''' <summary>
+    ''' Brings the form's awaits back through its own message queue, as on the program's UI thread. Mono's
+    ''' WindowsFormsSynchronizationContext posts through one control made on the first thread that used
+    ''' WinForms, whose queue this test's DoEvents does not pump when xunit runs it on another thread.
+    ''' </summary>
+    Private NotInheritable Class FormThreadContext
+        Inherits SynchronizationContext
+        Private ReadOnly owner As Control
+        Public Sub New(owner As Control)
+            Me.owner = owner
+        End Sub
+        Public Overrides Sub Post(d As SendOrPostCallback, state As Object)
+            owner.BeginInvoke(d, New Object() {state})
+        End Sub
+    End Class
+
     <Fact>
     Public Sub TheLicenceFormShowsTheServersRefusalAndActivatesNothing()
         Dim port As Integer
@@ -181,9 +197,9 @@ Public Class ToolsAndServicesJobsTests
                                    End Sub)
             Environment.SetEnvironmentVariable(FormRegistration.ServerSetting, address)
             Try
-                SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
                 Using form As New FormRegistration()
                     form.Show()
+                    SynchronizationContext.SetSynchronizationContext(New FormThreadContext(form))
                     Dim boxes = FindAll(Of TextBox)(form)
                     boxes(1).Text = "ABCD-1234"
                     FindAll(Of Button)(form).First(Function(item) item.Text = "Активировать").PerformClick()
