@@ -40,9 +40,8 @@ Friend NotInheritable Class BridgeCustomBeamPlacementGeometry
     Next
 
     ' A union falling into separate pieces is not a Polygon, so the cast gives Nothing and it
-    ' throws, as it does for holes. The robust overlay nodes the near-collinear edges of a skewed
-    ' beam's triangles, which the classic union rejects.
-    Dim outline = TryCast(NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Union(triangles), Polygon)
+    ' throws, as it does for holes.
+    Dim outline = TryCast(UnaryUnionOp.Union(triangles), Polygon)
     If outline Is Nothing OrElse outline.NumInteriorRings > 0 Then
       Throw New System.InvalidOperationException("Проекция пользовательской балки должна образовывать один замкнутый контур.")
     End If

@@ -183,6 +183,15 @@ Public Class ProjectBridge
                     Trace.WriteLine("Mirobex: балка пролета №" & span.ToString() & ", ряда №" & row.ToString() & " вне проектной поверхности.")
                     Continue For
                 End If
+                ' On a grade the beam length runs along the axis, as the beam frame and the published
+                ' top read it: a floating beam takes the length of its raised axis; a fixed one keeps
+                ' its length, and the end away from the defining support gives up what the rise added.
+                If bridge.TypeBridge = Bridges.typePlacementBeam.float Then
+                    beam.lenght = line.Length + beam.a + beam.b
+                Else
+                    Dim excess As Vector3D = (line.EndPoint - line.StartPoint) * (1.0 - (beam.lenght - beam.a - beam.b) / line.Length)
+                    If span >= definingNumber Then line.EndPoint = line.EndPoint - excess Else line.StartPoint = line.StartPoint + excess
+                End If
                 beam.offsetAlignment = offsets(row)(0)
                 beam.offsetSurface = offsets(row)(1)
                 If beam._elementBridgePoint Is Nothing Then beam._elementBridgePoint = New PointsCollections()
