@@ -883,7 +883,7 @@ Namespace RopExample1
             If Not alignment.Plan.CompoundLine.GetTangentPosition(bridge.startPlacementPosition + bridge.HorizontalOffset, position, direction) Then
                 Throw New InvalidOperationException("Не удалось определить направление трассы у начала моста.")
             End If
-            Return direction
+            Return direction - position
         End Function
 
 #End Region
