@@ -124,21 +124,7 @@ Public NotInheritable Class FuncSurface
     ''' reference is added as "(недоступна)" so that it is not lost on save.
     ''' </summary>
     Public Shared Sub SelectSurfaceChoice(combo As ComboBox, reference As String)
-        If combo Is Nothing Then Return
-        Dim current = TryCast(combo.DataSource, IEnumerable(Of BridgeConeRoadModelChoice))
-        Dim choices = If(current Is Nothing, New List(Of BridgeConeRoadModelChoice)(), New List(Of BridgeConeRoadModelChoice)(current))
-        Dim value As String = If(reference, String.Empty).Trim()
-        Dim selected = choices.FirstOrDefault(Function(item) String.Equals(item.RelativePath, value, StringComparison.OrdinalIgnoreCase))
-        If selected Is Nothing AndAlso value.Length > 0 Then
-            selected = New BridgeConeRoadModelChoice("(недоступна)", value)
-            choices.Add(selected)
-            combo.DataSource = Nothing
-            combo.DisplayMember = NameOf(BridgeConeRoadModelChoice.DisplayName)
-            combo.ValueMember = NameOf(BridgeConeRoadModelChoice.RelativePath)
-            combo.DataSource = choices
-        End If
-        If selected Is Nothing Then selected = choices.FirstOrDefault()
-        combo.SelectedItem = selected
+        BridgeConeRoadElevationSource.SelectChoice(combo, reference)
     End Sub
 
     ''' <summary>The selected choice's reference, or the combo's text when no choice is selected.</summary>

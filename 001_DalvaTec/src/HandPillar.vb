@@ -15,12 +15,6 @@ Public Class HandPillar
     Public Shared Function getHandPillar(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
                                          numberPillar As Integer, side As Pillar.SidePillarElement,
                                          numberSubPillar As Integer) As List(Of StructureElement)
-        Dim roles As StructureElement.typeObject()
-        Select Case side
-            Case Pillar.SidePillarElement.Left : roles = {StructureElement.typeObject.axisLeftHand}
-            Case Pillar.SidePillarElement.Right : roles = {StructureElement.typeObject.axisRightHand}
-            Case Else : roles = {StructureElement.typeObject.axisLeftHand, StructureElement.typeObject.axisRightHand}
-        End Select
-        Return FindElements(objects, numberPillar, numberSubPillar, {"NumberSubPillar", "NumberSubPillars", "Number"}, roles)
+        Return FindSideElements(objects, numberPillar, side, numberSubPillar, StructureElement.typeObject.axisLeftHand, StructureElement.typeObject.axisRightHand)
     End Function
 End Class

@@ -1,15 +1,13 @@
-''' <summary>KeyParameter of the 3D model record of a monolith joint.</summary>
+''' <summary>KeyParameter of the 3D model record of a monolith joint: the span and row, as a beam's.</summary>
 <Serializable()>
 Public Class ModelSiteMonolitBeams
-    Public Property numberProlet As Integer
-    Public Property numberRow As Integer
+    Inherits ModelBeam
 
     Public Sub New()
     End Sub
 
     Public Sub New(numberProlet As Integer, numberRow As Integer)
-        Me.numberProlet = numberProlet
-        Me.numberRow = numberRow
+        MyBase.New(numberProlet, numberRow)
     End Sub
 
     ''' <summary>A new, unsaved model record of a monolith joint.</summary>

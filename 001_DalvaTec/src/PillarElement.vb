@@ -57,6 +57,19 @@ Public Class PillarElement
         Return result
     End Function
 
+    ''' <summary>The records of one side of a sub-support (0: every sub-support): the left or right role, any other side both.</summary>
+    Friend Shared Function FindSideElements(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+                                            numberPillar As Integer, side As Pillar.SidePillarElement, numberSubPillar As Integer,
+                                            leftRole As StructureElement.typeObject, rightRole As StructureElement.typeObject) As List(Of StructureElement)
+        Dim roles As StructureElement.typeObject()
+        Select Case side
+            Case Pillar.SidePillarElement.Left : roles = {leftRole}
+            Case Pillar.SidePillarElement.Right : roles = {rightRole}
+            Case Else : roles = {leftRole, rightRole}
+        End Select
+        Return FindElements(objects, numberPillar, numberSubPillar, {"NumberSubPillar", "NumberSubPillars", "Number"}, roles)
+    End Function
+
     Friend Shared Function ReadInteger(json As String, key As String) As Integer
         Dim value As Integer
         If Integer.TryParse(FuncGSON.getValue(json, key), Globalization.NumberStyles.Integer,

@@ -13,12 +13,6 @@ Public Class PostcardPillar
     Public Shared Function getPoctcardPillar(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
                                              numberPillar As Integer, side As Pillar.SidePillarElement,
                                              numberSubPillar As Integer) As List(Of StructureElement)
-        Dim roles As StructureElement.typeObject()
-        Select Case side
-            Case Pillar.SidePillarElement.Left : roles = {StructureElement.typeObject.axisLeftPostcard}
-            Case Pillar.SidePillarElement.Right : roles = {StructureElement.typeObject.axisRightPostcard}
-            Case Else : roles = {StructureElement.typeObject.axisLeftPostcard, StructureElement.typeObject.axisRightPostcard}
-        End Select
-        Return FindElements(objects, numberPillar, numberSubPillar, {"NumberSubPillar", "NumberSubPillars", "Number"}, roles)
+        Return FindSideElements(objects, numberPillar, side, numberSubPillar, StructureElement.typeObject.axisLeftPostcard, StructureElement.typeObject.axisRightPostcard)
     End Function
 End Class

@@ -29,7 +29,7 @@ Partial Public Class SupportDrawingLabForm
 
         ' The listing source stays open while the window is, so the list follows the plan.
         _listSource = factory()
-        AddHandler _listSource.Changed, AddressOf ListSourceChanged
+        AddHandler _listSource.Changed, AddressOf StateChanged
         LoadSupports()
     End Sub
 
@@ -199,7 +199,7 @@ Partial Public Class SupportDrawingLabForm
             Cursor.Current = Cursors.WaitCursor
             ' The controller owns the source and disposes it, also when it fails to start.
             _controller = New SupportDrawingController(_factory(), selection, CubeDrawingStyle.CreateDefault())
-            AddHandler _controller.StateChanged, AddressOf ControllerStateChanged
+            AddHandler _controller.StateChanged, AddressOf StateChanged
             _currentPath = Nothing
             ShowStudy()
             SetStatus("Опора загружена: " & selection.Caption)
@@ -215,7 +215,7 @@ Partial Public Class SupportDrawingLabForm
 
     Private Sub CloseController()
         If _controller Is Nothing Then Return
-        RemoveHandler _controller.StateChanged, AddressOf ControllerStateChanged
+        RemoveHandler _controller.StateChanged, AddressOf StateChanged
         _controller.Dispose()
         _controller = Nothing
     End Sub
@@ -311,16 +311,8 @@ Partial Public Class SupportDrawingLabForm
         End Try
     End Sub
 
-    Private Sub ControllerStateChanged(sender As Object, e As EventArgs)
-        If IsDisposed Then Return
-        If InvokeRequired Then
-            BeginInvoke(New Action(AddressOf UpdateStatus))
-        Else
-            UpdateStatus()
-        End If
-    End Sub
-
-    Private Sub ListSourceChanged(sender As Object, e As EventArgs)
+    ''' <summary>The controller's state or the listing source changed: the status is refreshed on the UI thread.</summary>
+    Private Sub StateChanged(sender As Object, e As EventArgs)
         If IsDisposed Then Return
         If InvokeRequired Then
             BeginInvoke(New Action(AddressOf UpdateStatus))

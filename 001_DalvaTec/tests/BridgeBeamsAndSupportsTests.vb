@@ -1,5 +1,3 @@
-Imports System.IO
-Imports Newtonsoft.Json
 Imports Topomatic.Alg
 Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg
@@ -17,52 +15,8 @@ Public Class BridgeBeamsAndSupportsTests
     Private Shared Function NewBridge(ByRef root As MirobexBridgesModel, ByRef alignment As Alignment, ByRef surface As Surface) As StructureElement
         root = New MirobexBridgesModel() With {.Drawing = New DwgModelSpace(), .Arrangement = New Arrangement()}
         alignment = New Alignment(New CompoundLine(New BugleVector2D() {New BugleVector2D(New Vector2D(0, 0)), New BugleVector2D(New Vector2D(200, 0))}))
-        Dim points As New List(Of Vector3D)()
-        For x = -10 To 210 Step 20
-            For y = -30 To 30 Step 15
-                points.Add(New Vector3D(x, y, 100))
-            Next
-        Next
-        surface = Surface.FromPoints(points)
-        Dim axisLine As New DwgPolyline()
-        axisLine.Add(New BugleVector2D(New Vector2D(40, 0), 0.0))
-        axisLine.Add(New BugleVector2D(New Vector2D(80, 0), 0.0))
-        root.Drawing.ActiveSpace.Add(axisLine)
-        Dim bridge As New Bridges() With {.NameBridge = "Мост 1", .AlignmentName = "Ось", .startPlacementPosition = 40.0,
-                                          .LeftStructureWidth = 6.0, .RightStructureWidth = 6.0}
-        Dim axis As New StructureElement("Ось сооружения", StructureElement.classStructure.OtherObject, StructureElement.typeObject.axisBridge,
-                                         "Мост 1", JsonConvert.SerializeObject(bridge), "bridge-1", "axis-1", String.Empty, String.Empty)
-        Assert.True(FuncXRecords.setXRecords(axisLine, StructureElement.tableXRecords.PROJECT_STRUCTURES, axis, ""))
-        axis.DWGEntity = axisLine
-        Return axis
-    End Function
-
-    ''' <summary>The first mark of the stock album the build ships.</summary>
-    Private Shared Function StockBeam() As BeamI
-        Dim stock = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MirobexToolsUtility", "TopomaticRobur", "DesignBridge", "Beams")
-        Dim album = BridgeCustomBeamAlbumCatalog.Discover(stock, Nothing).First()
-        Return BridgeCustomBeamAlbumStore.ReadAlbum(album.XmlPath).First()
-    End Function
-
-    ''' <summary>Two spans of two rows placed in one transaction of the bridges model.</summary>
-    Private Shared Function PlaceBeams(root As MirobexBridgesModel, axis As StructureElement, alignment As Alignment, surface As Surface) As ProjectBridge
-        Dim projectBridge As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment, .ProjectSurface = surface}
-        Dim bridge = axis.getBridge()
-        bridge.ConditionalRows = New Dictionary(Of Integer, Double()) From {{1, {-1.0, 0.1}}, {2, {1.0, 0.1}}}
-        axis.KeyParameter = JsonConvert.SerializeObject(bridge)
-        Dim beams As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
-        For span = 1 To 2
-            beams.Add(span, New Dictionary(Of Integer, StructureElement)())
-            For row = 1 To 2
-                beams(span).Add(row, New StructureElement With {.Name = StructureElement.typeObject.axisBeam, .IdStructure = "bridge-1",
-                                                                 .IdElement = Guid.NewGuid().ToString(), .KeyParameter = JsonConvert.SerializeObject(StockBeam())})
-            Next
-        Next
-        BridgeRebuildService.ExecuteBeamPlacementTransaction(
-            root,
-            Sub() projectBridge.PlacementStructureBeams(axis, beams, Nothing, Nothing, Nothing, bridge.getBridgeObjects(axis.DWGEntity), String.Empty, String.Empty),
-            Sub() BridgeRotationService.RebuildExistingSupports(projectBridge, bridge, bridge.getBridgeObjects(axis.DWGEntity), String.Empty))
-        Return projectBridge
+        surface = FlatSurface()
+        Return AddBridgeAxis(root.Drawing, 6.0, Nothing, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
     End Function
 
     <Fact>
@@ -70,7 +24,7 @@ Public Class BridgeBeamsAndSupportsTests
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, surface As Surface = Nothing
         Dim axis = NewBridge(root, alignment, surface)
 
-        PlaceBeams(root, axis, alignment, surface)
+        PlaceBeams(root, axis, alignment, surface, False)
 
         Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
         Assert.Equal(4, objects(StructureElement.typeObject.modelBeam).Count)
@@ -94,7 +48,7 @@ Public Class BridgeBeamsAndSupportsTests
     Public Sub APierAndAnAbutmentArePlacedOnTheBeamsAndDrawnAsTheirPlansAsk()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, surface As Surface = Nothing
         Dim axis = NewBridge(root, alignment, surface)
-        Dim pb = PlaceBeams(root, axis, alignment, surface)
+        Dim pb = PlaceBeams(root, axis, alignment, surface, False)
         Dim bridge = axis.getBridge()
 
         ' The pier (support 2) with a bearing under every beam end, two racks and a grillage.

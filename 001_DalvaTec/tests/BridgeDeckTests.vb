@@ -87,13 +87,6 @@ End Class
 
 Public Class BridgeDeckParametersStoreTests
 
-    Private Shared Function NewAxis() As DwgPolyline
-        Dim drawing As New Drawing()
-        Dim axis As New DwgPolyline()
-        drawing.ActiveSpace.Add(axis)
-        Return axis
-    End Function
-
     <Fact>
     Public Sub SavedParametersReadBackFromTheAxisDictionary()
         Dim axis = NewAxis()

@@ -1,10 +1,6 @@
-Imports System.IO
-Imports Newtonsoft.Json
 Imports Topomatic.Alg
 Imports Topomatic.Cad.Foundation
-Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
-Imports Topomatic.Sfc
 
 ''' <summary>
 ''' Jobs 8–12, 19 and 20: the joints between beams, pavement, deck slab, approach slabs, fences,
@@ -19,60 +15,23 @@ Public Class BridgeSuperstructureJobsTests
     ''' runs askew (not along an axis) and rises, as a real one does.
     ''' </summary>
     Private Shared Function NewBridge(ByRef root As MirobexBridgesModel, ByRef alignment As Alignment, ByRef deck As BridgeDeckParameters) As StructureElement
-        alignment = New Alignment(New CompoundLine(New BugleVector2D() {New BugleVector2D(New Vector2D(0, 0)), New BugleVector2D(New Vector2D(200, 7))})) With {.Name = "Ось"}
-        Dim profile As New ProjectProfile()
-        profile.Add(0, 100)
-        profile.Add(250, 101.25)
-        alignment.Transitions.Add(New Transition(profile))
-        Dim drawing As New DwgModelSpace()
-        root = New MirobexBridgesModel() With {.Drawing = drawing, .Arrangement = New Arrangement(drawing, Nothing)}
-        root.Surface = New Surface() With {.Name = "Мосты.arr", .Situation = drawing}
-        BridgeModelRuntime.Register(root, root.Arrangement)
-        Dim axisLine As New DwgPolyline()
+        alignment = StraightRoad(New Vector2D(200, 7), 250, 101.25)
+        root = NewBridgesModel()
+        Dim points As New List(Of Vector2D)()
         For Each station In {40.0, 80.0}
             Dim point As Vector2D
             Assert.True(alignment.Plan.CompoundLine.StaOffsetToPos(station, 0.0, point))
-            axisLine.Add(New BugleVector2D(point, 0.0))
+            points.Add(point)
         Next
-        root.Drawing.ActiveSpace.Add(axisLine)
-        Dim bridge As New Bridges() With {.NameBridge = "Мост 1", .AlignmentName = "Ось", .startPlacementPosition = 40.0,
-                                          .LeftStructureWidth = 6.0, .RightStructureWidth = 6.0, .UseStructureParametersSurface = True}
-        Dim axis As New StructureElement("Ось сооружения", StructureElement.classStructure.OtherObject, StructureElement.typeObject.axisBridge,
-                                         "Мост 1", JsonConvert.SerializeObject(bridge), "bridge-1", "axis-1", String.Empty, String.Empty)
-        Assert.True(FuncXRecords.setXRecords(axisLine, StructureElement.tableXRecords.PROJECT_STRUCTURES, axis, ""))
-        axis.DWGEntity = axisLine
-        deck = BridgeDeckParameters.CreateDefault()
-        deck.AlignmentReference = "Ось"
-        deck.StartStation = 30.0
-        deck.EndStation = 90.0
-        Assert.True(BridgeDeckBuilder.Build(root, axisLine, alignment, deck, Nothing, True, Nothing))
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, True, Nothing, points.ToArray())
+        deck = DefaultDeck()
+        Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, deck, Nothing, True, Nothing))
         Return axis
     End Function
 
     ''' <summary>Two spans of two rows (1 m left and right) of the first stock mark, as the beam form lays them.</summary>
     Private Shared Sub PlaceBeams(root As MirobexBridgesModel, axis As StructureElement, alignment As Alignment)
-        Dim stock = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MirobexToolsUtility", "TopomaticRobur", "DesignBridge", "Beams")
-        Dim mark = JsonConvert.SerializeObject(BridgeCustomBeamAlbumStore.ReadAlbum(BridgeCustomBeamAlbumCatalog.Discover(stock, Nothing).First().XmlPath).First())
-        Dim projectBridge As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment,
-                                                     .ProjectSurface = BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1")}
-        Dim bridge = axis.getBridge()
-        bridge.ConditionalRows = New Dictionary(Of Integer, Double()) From {{1, {-1.0, 0.1}}, {2, {1.0, 0.1}}}
-        axis.KeyParameter = JsonConvert.SerializeObject(bridge)
-        Dim beams As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
-        For span = 1 To 2
-            beams.Add(span, New Dictionary(Of Integer, StructureElement)())
-            For row = 1 To 2
-                beams(span).Add(row, New StructureElement With {.Name = StructureElement.typeObject.axisBeam, .IdStructure = "bridge-1",
-                                                                 .IdElement = Guid.NewGuid().ToString(), .KeyParameter = mark})
-            Next
-        Next
-        Dim objects = bridge.getBridgeObjects(axis.DWGEntity)
-        Dim trajectories = BridgeRebuildService.ResolvePlacementTrajectories("bridge-1", alignment, objects, bridge.ConditionalRows)
-        BridgeRebuildService.ApplyResolvedPlacementTrajectories(objects, trajectories)
-        BridgeRebuildService.ExecuteBeamPlacementTransaction(
-            root,
-            Sub() projectBridge.PlacementStructureBeams(axis, beams, Nothing, Nothing, trajectories, objects, String.Empty, String.Empty),
-            Sub() BridgeRotationService.RebuildExistingSupports(projectBridge, bridge, bridge.getBridgeObjects(axis.DWGEntity), String.Empty))
+        TestFixtures.PlaceBeams(root, axis, alignment, BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1"), True)
     End Sub
 
     Private Shared Function Objects(axis As StructureElement) As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))

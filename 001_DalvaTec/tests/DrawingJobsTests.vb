@@ -2,13 +2,10 @@ Imports System.IO
 Imports System.Windows.Forms
 Imports DalvaTec.DrawingCore
 Imports DalvaTec.RopExample1
-Imports Newtonsoft.Json
 Imports Topomatic.Alg
 Imports Topomatic.Cad.Foundation
 Imports Topomatic.Cad.View
-Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
-Imports Topomatic.Sfc
 
 ''' <summary>
 ''' Jobs 28–31 and 33–37: the drawing menu, the standard bridge sheets, the projection lab and the
@@ -23,51 +20,10 @@ Public Class DrawingJobsTests
     ''' between stations 40 and 80 and two spans of two rows of the first stock beam.
     ''' </summary>
     Private Shared Function NewBridgeWithBeams(ByRef alignment As Alignment) As MirobexBridgesModel
-        alignment = New Alignment(New CompoundLine(New BugleVector2D() {New BugleVector2D(New Vector2D(0, 0)), New BugleVector2D(New Vector2D(200, 0))})) With {.Name = "Ось"}
-        Dim profile As New ProjectProfile()
-        profile.Add(0, 100)
-        profile.Add(200, 100)
-        alignment.Transitions.Add(New Transition(profile))
-        Dim drawing As New DwgModelSpace()
-        Dim root As New MirobexBridgesModel() With {.Drawing = drawing, .Arrangement = New Arrangement(drawing, Nothing)}
-        root.Surface = New Surface() With {.Name = "Мосты.arr", .Situation = drawing}
-        BridgeModelRuntime.Register(root, root.Arrangement)
-        Dim points As New List(Of Vector3D)()
-        For x = -10 To 210 Step 20
-            For y = -30 To 30 Step 15
-                points.Add(New Vector3D(x, y, 100))
-            Next
-        Next
-        Dim surface = Topomatic.Sfc.Surface.FromPoints(points)
-
-        Dim axisLine As New DwgPolyline()
-        axisLine.Add(New BugleVector2D(New Vector2D(40, 0), 0.0))
-        axisLine.Add(New BugleVector2D(New Vector2D(80, 0), 0.0))
-        root.Drawing.ActiveSpace.Add(axisLine)
-        Dim bridge As New Bridges() With {.NameBridge = "Мост 1", .AlignmentName = "Ось", .startPlacementPosition = 40.0,
-                                          .LeftStructureWidth = 6.0, .RightStructureWidth = 6.0,
-                                          .ConditionalRows = New Dictionary(Of Integer, Double()) From {{1, {-1.0, 0.1}}, {2, {1.0, 0.1}}}}
-        Dim axis As New StructureElement("Ось сооружения", StructureElement.classStructure.OtherObject, StructureElement.typeObject.axisBridge,
-                                         "Мост 1", JsonConvert.SerializeObject(bridge), "bridge-1", "axis-1", String.Empty, String.Empty)
-        Assert.True(FuncXRecords.setXRecords(axisLine, StructureElement.tableXRecords.PROJECT_STRUCTURES, axis, ""))
-        axis.DWGEntity = axisLine
-
-        Dim stock = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MirobexToolsUtility", "TopomaticRobur", "DesignBridge", "Beams")
-        Dim album = BridgeCustomBeamAlbumCatalog.Discover(stock, Nothing).First()
-        Dim mark = JsonConvert.SerializeObject(BridgeCustomBeamAlbumStore.ReadAlbum(album.XmlPath).First())
-        Dim projectBridge As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment, .ProjectSurface = surface}
-        Dim beams As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
-        For span = 1 To 2
-            beams.Add(span, New Dictionary(Of Integer, StructureElement)())
-            For row = 1 To 2
-                beams(span).Add(row, New StructureElement With {.Name = StructureElement.typeObject.axisBeam, .IdStructure = "bridge-1",
-                                                                 .IdElement = Guid.NewGuid().ToString(), .KeyParameter = mark})
-            Next
-        Next
-        BridgeRebuildService.ExecuteBeamPlacementTransaction(
-            root,
-            Sub() projectBridge.PlacementStructureBeams(axis, beams, Nothing, Nothing, Nothing, bridge.getBridgeObjects(axis.DWGEntity), String.Empty, String.Empty),
-            Sub() BridgeRotationService.RebuildExistingSupports(projectBridge, bridge, bridge.getBridgeObjects(axis.DWGEntity), String.Empty))
+        alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim root = NewBridgesModel()
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, TwoRows(), New Vector2D(40, 0), New Vector2D(80, 0))
+        PlaceBeams(root, axis, alignment, FlatSurface(), False)
         Return root
     End Function
 

@@ -38,13 +38,6 @@ End Class
 
 Public Class BridgeConeDesignParametersStoreTests
 
-    Private Shared Function NewAxis() As DwgPolyline
-        Dim drawing As New Drawing()
-        Dim axis As New DwgPolyline()
-        drawing.ActiveSpace.Add(axis)
-        Return axis
-    End Function
-
     <Fact>
     Public Sub ConeParametersRoundTripThroughTheAxis()
         Dim axis = NewAxis()

@@ -782,61 +782,48 @@ Namespace RopExample1
         End Function
 
         Public Sub BridgeMoveConeStairHandle()
-            Try
-                Dim entries = BridgePlanContextResolver.GetModels()
-                Dim request = entries.Select(Function(item) BridgeConeStairPlanHandleRequestBroker.Take(item.Root.Drawing)).FirstOrDefault(Function(item) item IsNot Nothing)
-                If request Is Nothing Then Return
-                ApplyConeHandle(entries, request.Drawing, request.BridgeId,
-                                Function(parameters, geometries) BridgeConeStairPlanHandleEdit.CreateCandidate(parameters, geometries, request))
-            Catch ex As Exception
-                ShowError(ex)
-            End Try
+            ApplyConeHandle(Function(drawing) BridgeConeStairPlanHandleRequestBroker.Take(drawing), Function(request) request.Drawing, Function(request) request.BridgeId,
+                            Function(parameters, geometries, request) BridgeConeStairPlanHandleEdit.CreateCandidate(parameters, geometries, request))
         End Sub
 
         Public Sub BridgeMoveConeRoadTransitionHandle()
-            Try
-                Dim entries = BridgePlanContextResolver.GetModels()
-                Dim request = entries.Select(Function(item) BridgeConeRoadTransitionPlanHandleRequestBroker.Take(item.Root.Drawing)).FirstOrDefault(Function(item) item IsNot Nothing)
-                If request Is Nothing Then Return
-                ApplyConeHandle(entries, request.Drawing, request.BridgeId,
-                                Function(parameters, geometries) BridgeConeRoadTransitionPlanHandleEdit.CreateCandidate(parameters, geometries, request))
-            Catch ex As Exception
-                ShowError(ex)
-            End Try
+            ApplyConeHandle(Function(drawing) BridgeConeRoadTransitionPlanHandleRequestBroker.Take(drawing), Function(request) request.Drawing, Function(request) request.BridgeId,
+                            Function(parameters, geometries, request) BridgeConeRoadTransitionPlanHandleEdit.CreateCandidate(parameters, geometries, request))
         End Sub
 
         Public Sub BridgeMoveConeStandardSideExtensionHandle()
+            ApplyConeHandle(Function(drawing) BridgeConeStandardSideExtensionPlanHandleRequestBroker.Take(drawing), Function(request) request.Drawing, Function(request) request.BridgeId,
+                            Function(parameters, geometries, request) BridgeConeStandardSideExtensionPlanHandleEdit.CreateCandidate(parameters, geometries, request))
+        End Sub
+
+        ''' <summary>A handle drag (the request its broker holds for a model): the edited cone parameters are saved and the cones rebuilt.</summary>
+        Private Shared Sub ApplyConeHandle(Of TRequest As Class)(take As Func(Of Drawing, TRequest), drawingOf As Func(Of TRequest, Drawing), bridgeIdOf As Func(Of TRequest, String),
+                                                                 createCandidate As Func(Of BridgeConeDesignParameters, List(Of BridgeConeWorldGeometry), TRequest, BridgeConeDesignParameters))
             Try
                 Dim entries = BridgePlanContextResolver.GetModels()
-                Dim request = entries.Select(Function(item) BridgeConeStandardSideExtensionPlanHandleRequestBroker.Take(item.Root.Drawing)).FirstOrDefault(Function(item) item IsNot Nothing)
+                Dim request = entries.Select(Function(item) take(item.Root.Drawing)).FirstOrDefault(Function(item) item IsNot Nothing)
                 If request Is Nothing Then Return
-                ApplyConeHandle(entries, request.Drawing, request.BridgeId,
-                                Function(parameters, geometries) BridgeConeStandardSideExtensionPlanHandleEdit.CreateCandidate(parameters, geometries, request))
+                Dim drawing = drawingOf(request)
+                Dim entry = entries.First(Function(item) ReferenceEquals(item.Root.Drawing, drawing))
+                Dim axis = FindStructureAxis(drawing, bridgeIdOf(request))
+                If axis Is Nothing Then Throw New InvalidOperationException("Ось сооружения не найдена.")
+                Dim parameters As BridgeConeDesignParameters = Nothing
+                Dim message As String = Nothing
+                If Not BridgeConeDesignParametersStore.TryLoadFromAxis(axis.DWGEntity, parameters, message) OrElse parameters Is Nothing Then
+                    Throw New InvalidOperationException(If(message, "Параметры конусов не найдены."))
+                End If
+                Dim bridge = axis.getBridge()
+                Dim objects = bridge.getBridgeObjects(axis.DWGEntity)
+                Dim geometries = BridgeConeDesignBuilder.Calculate(entry.Root, bridge, objects, parameters)
+                Dim candidate = createCandidate(parameters, geometries, request)
+                If candidate Is Nothing Then Return
+                BridgeConeDesignParametersStore.SaveToAxis(axis.DWGEntity, candidate)
+                BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, candidate)
+                entry.Root.Modified = True
+                RefreshViews()
             Catch ex As Exception
                 ShowError(ex)
             End Try
-        End Sub
-
-        ''' <summary>A handle drag: the edited cone parameters are saved and the cones rebuilt.</summary>
-        Private Shared Sub ApplyConeHandle(entries As List(Of BridgeModelEntry), drawing As Drawing, bridgeId As String,
-                                           createCandidate As Func(Of BridgeConeDesignParameters, List(Of BridgeConeWorldGeometry), BridgeConeDesignParameters))
-            Dim entry = entries.First(Function(item) ReferenceEquals(item.Root.Drawing, drawing))
-            Dim axis = FindStructureAxis(drawing, bridgeId)
-            If axis Is Nothing Then Throw New InvalidOperationException("Ось сооружения не найдена.")
-            Dim parameters As BridgeConeDesignParameters = Nothing
-            Dim message As String = Nothing
-            If Not BridgeConeDesignParametersStore.TryLoadFromAxis(axis.DWGEntity, parameters, message) OrElse parameters Is Nothing Then
-                Throw New InvalidOperationException(If(message, "Параметры конусов не найдены."))
-            End If
-            Dim bridge = axis.getBridge()
-            Dim objects = bridge.getBridgeObjects(axis.DWGEntity)
-            Dim geometries = BridgeConeDesignBuilder.Calculate(entry.Root, bridge, objects, parameters)
-            Dim candidate = createCandidate(parameters, geometries)
-            If candidate Is Nothing Then Return
-            BridgeConeDesignParametersStore.SaveToAxis(axis.DWGEntity, candidate)
-            BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, candidate)
-            entry.Root.Modified = True
-            RefreshViews()
         End Sub
 
 #End Region

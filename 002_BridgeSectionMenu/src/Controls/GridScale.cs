@@ -2,9 +2,53 @@ using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.Globalization;
+using System.Windows.Forms;
+using BridgeSectionMenu.Layers;
+using Topomatic.Cad.View;
 
 namespace BridgeSectionMenu.Controls
 {
+    /// <summary>
+    /// A ruler strip docked beside a pier section view: redrawn with the view, it marks and labels
+    /// the view's values where the view shows them.
+    /// </summary>
+    public abstract class SectionRuler : Control
+    {
+        protected SectionRuler()
+        {
+            DoubleBuffered = true;
+        }
+
+        /// <summary>
+        /// The layer whose view the ruler follows; nothing is drawn until it is set.
+        /// </summary>
+        public SectionLayer SectionLayer { get; set; }
+
+        /// <summary>
+        /// Attached to the view's Paint, so the ruler is redrawn with every pan or zoom of the view.
+        /// </summary>
+        public void DoPaint(object sender, PaintEventArgs e)
+        {
+            Invalidate();
+        }
+
+        protected override void OnPaint(PaintEventArgs e)
+        {
+            base.OnPaint(e);
+            var view = SectionLayer?.CadView;
+            if (view == null || view.IsDisposed) return;
+            var color = GridScale.MarkColor(BackColor);
+            using (var pen = new Pen(color))
+            using (var brush = new SolidBrush(color))
+                PaintMarks(e.Graphics, view, pen, brush);
+        }
+
+        /// <summary>
+        /// Draws the marks, their labels and the edge line facing the view.
+        /// </summary>
+        protected abstract void PaintMarks(Graphics graphics, CadView view, Pen pen, Brush brush);
+    }
+
     /// <summary>
     /// Mark spacing and labels shared by the two ruler strips of the pier section window.
     /// </summary>

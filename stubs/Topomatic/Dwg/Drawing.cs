@@ -121,12 +121,7 @@ namespace Topomatic.Dwg
             BeginUpdate();
             try
             {
-                foreach (var block in Blocks)
-                    foreach (var entity in block.Entities.ToList()) block.Entities.Remove(entity);
-                for (int i = Layouts.Count - 1; i >= 0; i--)
-                    if (!Layouts[i].IsModel) Layouts.RemoveAt(i);
-                foreach (var block in Blocks.ToList())
-                    if (block != Blocks.ModelSpace) Blocks.Remove(block);
+                ClearContent();
 
                 foreach (var linetype in source.Linetypes)
                 {
@@ -194,6 +189,17 @@ namespace Topomatic.Dwg
             {
                 EndUpdate();
             }
+        }
+
+        /// <summary>Removes every entity, paper layout and block but model space.</summary>
+        private void ClearContent()
+        {
+            foreach (var block in Blocks)
+                foreach (var entity in block.Entities.ToList()) block.Entities.Remove(entity);
+            for (int i = Layouts.Count - 1; i >= 0; i--)
+                if (!Layouts[i].IsModel) Layouts.RemoveAt(i);
+            foreach (var block in Blocks.ToList())
+                if (block != Blocks.ModelSpace) Blocks.Remove(block);
         }
 
         private void CopyEntities(DwgBlock from, DwgBlock to)

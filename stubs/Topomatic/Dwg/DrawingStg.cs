@@ -95,12 +95,7 @@ namespace Topomatic.Dwg
             BeginUpdate();
             try
             {
-                foreach (var block in Blocks)
-                    foreach (var entity in block.Entities.ToList()) block.Entities.Remove(entity);
-                for (int i = Layouts.Count - 1; i >= 0; i--)
-                    if (!Layouts[i].IsModel) Layouts.RemoveAt(i);
-                foreach (var block in Blocks.ToList())
-                    if (block != Blocks.ModelSpace) Blocks.Remove(block);
+                ClearContent();
 
                 var linetypes = Nodes(node, "Linetypes");
                 Linetypes.Retain(new HashSet<string>(linetypes.Select(item => item.GetString("Name", string.Empty)), StringComparer.OrdinalIgnoreCase));

@@ -207,14 +207,7 @@ namespace Topomatic.Dwg.Entities
                 var pathNode = paths.AddNode();
                 pathNode.AddInt32("Closed", path.IsClosed ? 1 : 0);
                 pathNode.AddInt32("LoopType", (int)path.LoopType);
-                var vertices = pathNode.AddArray("Vertices", StgType.Stg);
-                foreach (var vertex in path)
-                {
-                    var item = vertices.AddNode();
-                    item.AddDouble("X", vertex.Vertex.X);
-                    item.AddDouble("Y", vertex.Vertex.Y);
-                    item.AddDouble("Bugle", vertex.Bugle);
-                }
+                StgPoints.SaveBugles(pathNode, "Vertices", path);
             }
         }
 
@@ -232,17 +225,13 @@ namespace Topomatic.Dwg.Entities
             for (int p = 0; paths != null && p < paths.Count; p++)
             {
                 var pathNode = paths.GetNode(p);
-                var vertices = pathNode.GetArray("Vertices", StgType.Stg);
-                var path = new PolylineBoundaryPath(vertices?.Count ?? 0)
+                var vertices = StgPoints.LoadBugles(pathNode, "Vertices");
+                var path = new PolylineBoundaryPath(vertices.Count)
                 {
                     IsClosed = pathNode.GetInt32("Closed", 1) != 0,
                     LoopType = (AcLoopType)pathNode.GetInt32("LoopType", (int)AcLoopType.Polyline)
                 };
-                for (int i = 0; vertices != null && i < vertices.Count; i++)
-                {
-                    var item = vertices.GetNode(i);
-                    path.Add(new BugleVector2D(new Vector2D(item.GetDouble("X", 0), item.GetDouble("Y", 0)), item.GetDouble("Bugle", 0)));
-                }
+                foreach (var vertex in vertices) path.Add(vertex);
                 BoundaryPath.Add(path);
             }
         }

@@ -122,6 +122,31 @@ namespace Topomatic.Dwg.Entities
             return result;
         }
 
+        /// <summary>Writes plan vertices with their bulges.</summary>
+        public static void SaveBugles(StgNode node, string name, IEnumerable<BugleVector2D> vertices)
+        {
+            var array = node.AddArray(name, StgType.Stg);
+            foreach (var vertex in vertices)
+            {
+                var item = array.AddNode();
+                item.AddDouble("X", vertex.Vertex.X);
+                item.AddDouble("Y", vertex.Vertex.Y);
+                item.AddDouble("Bugle", vertex.Bugle);
+            }
+        }
+
+        public static List<BugleVector2D> LoadBugles(StgNode node, string name)
+        {
+            var result = new List<BugleVector2D>();
+            var array = node.GetArray(name, StgType.Stg);
+            for (int i = 0; array != null && i < array.Count; i++)
+            {
+                var item = array.GetNode(i);
+                result.Add(new BugleVector2D(new Vector2D(item.GetDouble("X", 0), item.GetDouble("Y", 0)), item.GetDouble("Bugle", 0)));
+            }
+            return result;
+        }
+
         public static void SavePoint(StgNode node, string name, Vector3D point)
         {
             Save(node, name, new[] { point });

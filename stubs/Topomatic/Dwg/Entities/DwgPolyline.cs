@@ -113,14 +113,7 @@ namespace Topomatic.Dwg.Entities
             node.AddInt32("Closed", _closed ? 1 : 0);
             node.AddDouble("Elevation", _elevation);
             node.AddDouble("Width", _width);
-            var array = node.AddArray("Vertices", StgType.Stg);
-            foreach (var vertex in _vertices)
-            {
-                var item = array.AddNode();
-                item.AddDouble("X", vertex.Vertex.X);
-                item.AddDouble("Y", vertex.Vertex.Y);
-                item.AddDouble("Bugle", vertex.Bugle);
-            }
+            StgPoints.SaveBugles(node, "Vertices", _vertices);
         }
 
         protected override void OnLoadFromStg(StgNode node)
@@ -129,12 +122,7 @@ namespace Topomatic.Dwg.Entities
             _elevation = node.GetDouble("Elevation", 0);
             _width = node.GetDouble("Width", 0);
             _vertices.Clear();
-            var array = node.GetArray("Vertices", StgType.Stg);
-            for (int i = 0; array != null && i < array.Count; i++)
-            {
-                var item = array.GetNode(i);
-                _vertices.Add(new BugleVector2D(new Vector2D(item.GetDouble("X", 0), item.GetDouble("Y", 0)), item.GetDouble("Bugle", 0)));
-            }
+            _vertices.AddRange(StgPoints.LoadBugles(node, "Vertices"));
         }
 
         /// <summary>The vertices, with arcs broken into short chords.</summary>
