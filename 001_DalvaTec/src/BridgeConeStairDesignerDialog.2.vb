@@ -304,11 +304,12 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
 
     Private Sub BindList()
         loading = True
-        stairList.DisplayMember = "Name"
         ' Clearing DataSource first makes the ListBox re-read working.Stairs. Assigning the
-        ' same list object again would not refresh added, removed or renamed items.
+        ' same list object again would not refresh added, removed or renamed items. Clearing it
+        ' also clears DisplayMember, which is therefore set afterwards.
         stairList.DataSource = Nothing
         stairList.DataSource = working.Stairs
+        stairList.DisplayMember = "Name"
         ' No stair is selected after a rebind, and the loading flag stops StairChanged here.
         ' Callers choose the next selection afterwards.
         stairList.SelectedIndex = -1

@@ -395,4 +395,13 @@ Friend NotInheritable Class BridgeConeStairSectionTabControl
             Return ClientRectangle
         End Get
     End Property
+
+    ' The pages follow every resize, also before the handle exists, so no page is still at the
+    ' size it had when added (zero wide) once its window is made.
+    Protected Overrides Sub OnResize(e As EventArgs)
+        MyBase.OnResize(e)
+        For Each page As TabPage In TabPages
+            page.Bounds = DisplayRectangle
+        Next
+    End Sub
 End Class

@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports Newtonsoft.Json
 Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg
@@ -120,6 +121,38 @@ Public Class BridgeConeJobsTests
         Assert.True(built.BodyWedges.Sum(Function(wedge) wedge.Volume) > 0)
         Assert.NotEmpty(Objects(axis)(StructureElement.typeObject.bridgeConeDesignStairBodyModel))
     End Sub
+
+    ''' <summary>
+    ''' Job 16 in its designer, shown: a stair added there is listed by its name (the list keeps its
+    ''' display member when rebound), its designed editor loads (its tab pages are laid out before
+    ''' their windows are made) and «Применить лестницы» commits it.
+    ''' </summary>
+    <Fact>
+    Public Sub AStairAddedInTheDesignerIsListedByItsNameAndCommitted()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(axis.getBridge(), Objects(axis))
+        Dim geometry = BridgeConeDesignBuilder.Calculate(root, axis.getBridge(), Objects(axis), parameters)(0)
+        Using dialog As New BridgeConeStairDesignerDialog(parameters.Cones(0), geometry.Local, True)
+            dialog.Show()
+            FindAll(Of Button)(dialog).First(Function(item) item.Text = "Добавить").PerformClick()
+
+            Dim list = FindAll(Of ListBox)(dialog).Single(Function(item) item.Items.Count > 0)
+            Assert.Equal("Лестница 1", list.GetItemText(list.Items(0)))
+            FindAll(Of Button)(dialog).First(Function(item) item.Text = "Применить лестницы").PerformClick()
+            Assert.Equal(DialogResult.OK, dialog.DialogResult)
+            Assert.NotNull(dialog.Parameters.Stairs.Single().DesignedProfile)
+        End Using
+    End Sub
+
+    Private Shared Function FindAll(Of T As Control)(parent As Control) As List(Of T)
+        Dim result As New List(Of T)()
+        For Each child As Control In parent.Controls
+            If TypeOf child Is T Then result.Add(DirectCast(child, T))
+            result.AddRange(FindAll(Of T)(child))
+        Next
+        Return result
+    End Function
 
     ''' <summary>Job 17: a side extension end dragged on the plan lengthens that side of the cone.</summary>
     <Fact>
