@@ -140,6 +140,9 @@ Partial Public Class PanelProjectBridge
 
     Private Sub MenuOpening(sender As Object, e As System.ComponentModel.CancelEventArgs)
         _menu.Items.Clear()
+        ' The menu can open before the right-clicked node is selected (NodeMouseClick comes later on Mono).
+        Dim clicked = _tree.GetNodeAt(_tree.PointToClient(Control.MousePosition))
+        If clicked IsNot Nothing Then _tree.SelectedNode = clicked
         Dim info = SelectedInfo()
         If info Is Nothing Then
             e.Cancel = True
