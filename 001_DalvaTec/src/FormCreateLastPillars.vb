@@ -124,7 +124,7 @@ Friend NotInheritable Class FormCreateLastPillars
     End Sub
 
     Protected Overrides Sub Placement(pb As ProjectBridge, models As SupportPillarModels, items As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)))
-        pb.PlacementLastPillar(RequirePillarAxis(), DirectCast(models.Cap, NozzlePillar), models.Bearings, models.CabinetWall,
+        pb.PlacementLastPillar(PlacementAxis(models), DirectCast(models.Cap, NozzlePillar), models.Bearings, models.CabinetWall,
                                models.LeftHand, models.RightHand, models.LeftPostcard, models.RightPostcard,
                                models.Racks, models.Grillage, models.Preparation, models.Piles, items,
                                pb.ProjectSurface, pb.EgSurface, pb.ProjectAlignment)

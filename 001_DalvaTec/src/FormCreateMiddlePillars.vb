@@ -44,7 +44,7 @@ Friend NotInheritable Class FormCreateMiddlePillars
     End Sub
 
     Protected Overrides Sub Placement(pb As ProjectBridge, models As SupportPillarModels, items As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)))
-        pb.PlacementMiddlePillar(RequirePillarAxis(), DirectCast(models.Cap, RigelPillar), models.Bearings, models.Racks, models.Grillage,
+        pb.PlacementMiddlePillar(PlacementAxis(models), DirectCast(models.Cap, RigelPillar), models.Bearings, models.Racks, models.Grillage,
                                  models.Preparation, models.Piles, items, pb.ProjectSurface, pb.EgSurface, pb.ProjectAlignment)
     End Sub
 

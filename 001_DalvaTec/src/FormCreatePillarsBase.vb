@@ -32,6 +32,7 @@ Friend MustInherit Class SupportPillarFormBase
     Protected ReadOnly CB_NumberPillar As New ComboBox() With {.Name = "CB_NumberPillar", .DropDownStyle = ComboBoxStyle.DropDownList, .Width = 70}
     Protected ReadOnly CB_Scheme As New ComboBox() With {.Name = "CB_Scheme", .Width = 200}
     Protected ReadOnly ChB_SurfaceFromStructure As New CheckBox() With {.Name = "ChB_SurfaceFromStructure", .Text = "Поверхность из параметров сооружения", .Checked = True, .AutoSize = True}
+    Protected ReadOnly CB_EarthSurface As New ComboBox() With {.Name = "CB_EarthSurface", .DropDownStyle = ComboBoxStyle.DropDownList, .Width = 160}
     Protected ReadOnly SupportLayoutModeBox As New GroupBox() With {.Name = "SupportLayoutModeBox", .Text = "Опора", .Width = 330, .Height = 48}
     Protected ReadOnly RB_SingleSupport As New RadioButton() With {.Name = "RB_SingleSupport", .Text = "Одна на всю ширину", .Checked = True, .AutoSize = True, .Location = New Point(8, 20)}
     Protected ReadOnly RB_DualSupport As New RadioButton() With {.Name = "RB_DualSupport", .Text = "Две независимые", .AutoSize = True, .Location = New Point(180, 20)}
@@ -163,7 +164,7 @@ Friend MustInherit Class SupportPillarFormBase
         Name = [GetType]().Name
         Text = FormTitle
         modernStyle.ConfigureForm(Me, New Size(1400, 860), New Size(1100, 680))
-        For Each combo In {CB_Structure, CB_NumberPillar, CB_Scheme, SupportSectionSelector, CB_ModelPile}
+        For Each combo In {CB_Structure, CB_NumberPillar, CB_Scheme, CB_EarthSurface, SupportSectionSelector, CB_ModelPile}
             modernStyle.ConfigureCombo(combo, combo Is CB_Scheme)
         Next
 
@@ -177,6 +178,8 @@ Friend MustInherit Class SupportPillarFormBase
         Dim saveSchemeButton As New Button() With {.Name = "Btn_SaveScheme", .Text = "Сохранить схему", .AutoSize = True}
         modernStyle.ConfigureButton(saveSchemeButton)
         top.Controls.Add(saveSchemeButton)
+        top.Controls.Add(Caption("Поверхность земли"))
+        top.Controls.Add(CB_EarthSurface)
         top.Controls.Add(ChB_SurfaceFromStructure)
         SupportLayoutModeBox.Controls.Add(RB_SingleSupport)
         SupportLayoutModeBox.Controls.Add(RB_DualSupport)
@@ -223,6 +226,11 @@ Friend MustInherit Class SupportPillarFormBase
         AddHandler CB_Structure.SelectionChangeCommitted, Sub() SelectStructure()
         AddHandler CB_NumberPillar.SelectionChangeCommitted, Sub() SelectSupport()
         AddHandler CB_Scheme.SelectionChangeCommitted, Sub() LoadScheme()
+        ' The ground chosen here is the bridge's own (Bridges.EarthSurfaceName), kept on placement.
+        AddHandler CB_EarthSurface.SelectionChangeCommitted, Sub()
+                                                                 If bridge IsNot Nothing Then bridge.EarthSurfaceName = FuncSurface.getSelectedSurfaceReference(CB_EarthSurface)
+                                                                 SchedulePreview()
+                                                             End Sub
         AddHandler RB_DualSupport.CheckedChanged, Sub() ChangeLayoutMode()
         AddHandler SupportSectionSelector.SelectionChangeCommitted, Sub() SelectGroup()
         AddHandler NUpD_CountRack.ValueChanged, Sub() SupportParameterGrid.SetColumnCount(DGV_Rack, CInt(NUpD_CountRack.Value), "Стойка №")
@@ -346,6 +354,9 @@ Friend MustInherit Class SupportPillarFormBase
         End If
         bridgeAxis = choice.AxisData
         bridge = bridgeAxis.getBridge()
+        ' A bridge with no ground of its own takes the model's last chosen ground.
+        If String.IsNullOrWhiteSpace(bridge.EarthSurfaceName) Then bridge.EarthSurfaceName = BridgeModelSettingsStore.GetSettings(entry.Root.Arrangement).EarthSurfaceRelativePath
+        FuncSurface.ConfigureSurfaceCombo(CB_EarthSurface, entry.Root.Arrangement, bridge.EarthSurfaceName)
         objects = bridge.getBridgeObjects(bridgeAxis.DWGEntity)
         For Each number In bridge.getPillars(objects, PillarClass.ToString()).Keys
             CB_NumberPillar.Items.Add(number)
@@ -969,6 +980,8 @@ Friend MustInherit Class SupportPillarFormBase
         Using snapshot As New MemoryStream()
             root.NativeSaveToStream(snapshot)
             Try
+                bridgeAxis.KeyParameter = Newtonsoft.Json.JsonConvert.SerializeObject(bridge)
+                If Not FuncXRecords.setXRecords(bridgeAxis.DWGEntity, StructureElement.tableXRecords.PROJECT_STRUCTURES, bridgeAxis, "") Then Throw New InvalidOperationException("Не удалось сохранить параметры сооружения.")
                 Dim pb = NewProjectBridge()
                 Dim mode = If(working.Definitions.Count >= 2, SupportLayoutMode.DualIndependent, SupportLayoutMode.SingleFullWidth)
                 Dim lastPillar As Pillar = Nothing
@@ -996,6 +1009,7 @@ Friend MustInherit Class SupportPillarFormBase
                     If Not SupportRelayoutReconciler.Reconcile(root.Drawing, objects, objects, retirement, Kind, failure) Then Throw New InvalidOperationException(failure)
                 End If
                 StorePillar(lastPillar)
+                BridgeModelSettingsStore.GetSettings(root.Arrangement).EarthSurfaceRelativePath = bridge.EarthSurfaceName
                 root.Modified = True
                 boolShow = False
                 DialogResult = DialogResult.OK
@@ -1036,6 +1050,11 @@ Friend MustInherit Class SupportPillarFormBase
     Protected Function RequirePillarAxis() As StructureElement
         If pillarAxis Is Nothing Then Throw New InvalidOperationException("Не найдена ось опоры №" & numberPillar & ".")
         Return pillarAxis
+    End Function
+
+    ''' <summary>The support axis record as placement reads it: with the options now in the form, saved to the drawing on acceptance.</summary>
+    Protected Function PlacementAxis(models As SupportPillarModels) As StructureElement
+        Return SupportFormState.CloneElementForCalculation(RequirePillarAxis(), Newtonsoft.Json.JsonConvert.SerializeObject(models.Pillar))
     End Function
 #End Region
 

@@ -504,11 +504,9 @@ Partial Public Class PanelProjectBridge
             Dim done = False
             RebuildAll(entry.Root, info.Axis, alignment, TemplateXml, done)
             If Not done Then Throw New InvalidOperationException("Пересчёт сооружения недоступен в этой сборке.")
-            Dim piers = PierNumbers(info.BridgeKey)
+            Dim piers = PierNodes(info.BridgeKey)
             AfterModelChange()
-            For Each pierNumber In piers
-                SectionMessageBus.RaiseRefreshSectionByPier(pierNumber.ToString(CultureInfo.InvariantCulture))
-            Next
+            ResendPierWindows(info.BridgeKey, info.Axis, piers)
             SetStatus("Сооружение пересчитано.")
         Catch ex As Exception
             ShowError(ex)
@@ -544,9 +542,11 @@ Partial Public Class PanelProjectBridge
         If MessageBox.Show(FindForm(), question, "Искусственные сооружения", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
         Try
             Dim done = False
+            Dim piers = PierNodes(info.BridgeKey)
             Remove(entry.Root, info.Axis, If(info.Kind = NodeKind.Bridge, CType(Nothing, BridgeDeletionScope?), info.Scope), done)
             If Not done Then Throw New InvalidOperationException("Удаление сооружения недоступно в этой сборке.")
             AfterModelChange()
+            ResendPierWindows(info.BridgeKey, info.Axis, piers)
             SetStatus("Удалено.")
         Catch ex As Exception
             ShowError(ex)
@@ -574,16 +574,16 @@ Partial Public Class PanelProjectBridge
 
 #Region "Pier cross-section window (job 27)"
 
-    ''' <summary>The support numbers of a bridge in the current tree.</summary>
-    Private Function PierNumbers(bridgeKey As String) As List(Of Integer)
-        Dim result As New List(Of Integer)()
+    ''' <summary>The support nodes of a bridge in the current tree, by support number.</summary>
+    Private Function PierNodes(bridgeKey As String) As Dictionary(Of Integer, TreeNode)
+        Dim result As New Dictionary(Of Integer, TreeNode)()
         For Each bridgeNode As TreeNode In _tree.Nodes
             Dim info = TryCast(bridgeNode.Tag, NodeInfo)
             If info Is Nothing OrElse info.BridgeKey <> bridgeKey Then Continue For
             For Each categoryNode As TreeNode In bridgeNode.Nodes
                 For Each pierNode As TreeNode In categoryNode.Nodes
                     Dim pier = TryCast(pierNode.Tag, NodeInfo)
-                    If pier IsNot Nothing AndAlso pier.Kind = NodeKind.Pier AndAlso pier.PierNumber > 0 Then result.Add(pier.PierNumber)
+                    If pier IsNot Nothing AndAlso pier.Kind = NodeKind.Pier AndAlso pier.PierNumber > 0 Then result(pier.PierNumber) = pierNode
                 Next
             Next
         Next
@@ -635,6 +635,29 @@ Partial Public Class PanelProjectBridge
         Catch ex As Exception
             ShowError(ex)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' A rebuild or a deletion replaces the entities a pier window holds: each open window of the
+    ''' bridge's piers (piers: the tree before) gets the models the pier has now, none when it is gone.
+    ''' </summary>
+    Private Sub ResendPierWindows(bridgeKey As String, axis As StructureElement, piers As Dictionary(Of Integer, TreeNode))
+        Dim project = If(ApplicationHost.Current Is Nothing, Nothing, ApplicationHost.Current.ActiveProject)
+        If project Is Nothing Then Return
+        Dim projectSurface As Topomatic.Sfc.Surface = Nothing
+        Dim groundSurface As Topomatic.Sfc.Surface = Nothing
+        ResolveSurfaces(axis, projectSurface, groundSurface)
+        Dim current = PierNodes(bridgeKey)
+        For Each pair In piers
+            Dim pierId = pair.Key.ToString(CultureInfo.InvariantCulture)
+            Dim window As IDocumentWindow = Nothing
+            If Not project.TryGetWindow(pierId, window) Then Continue For
+            Dim node As TreeNode = Nothing
+            If Not current.TryGetValue(pair.Key, node) Then node = pair.Value
+            Dim models = If(ReferenceEquals(node, pair.Value), New List(Of DwgModel3DElement)(), EntitiesOf(node).OfType(Of DwgModel3DElement)().ToList())
+            Dim line = TryCast(DirectCast(node.Tag, NodeInfo).Entity, DwgLine)
+            If line IsNot Nothing Then SectionMessageBus.RaiseShowOnWindowAllSectionModels(pierId, line, models, projectSurface, groundSurface)
+        Next
     End Sub
 
     ''' <summary>A selected pier model is highlighted in its pier's window; other nodes clear it.</summary>

@@ -722,6 +722,7 @@ Public Class ProjectBridge
         Dim width As Double = If(rigel.Width > 0.0, rigel.Width, 1.6)
         Dim height As Double = 1.0
         PlaceBox(rigel, frame, frame.LowAlong - 0.75, frame.HighAlong + 0.75, -width / 2.0 + rigel.AxisOffset, width / 2.0 + rigel.AxisOffset, capBottom, capBottom - height, frame.Number)
+        KeepStoredFoundation(axis, rigel.Number, grillage, preparation)
         PlaceFoundation(frame, capBottom - height, rigel.OffsetLeftRack, rigel.OffsetRightRack, width, racks, grillage, preparation, piles)
     End Sub
 
@@ -784,6 +785,7 @@ Public Class ProjectBridge
             Dim far As Double = outward * (width / 2.0 + wingLength + 1.5)
             PlaceBox(item.Item1, frame, item.Item2 - 0.15, item.Item2 + 0.15, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, frame.TopElevation - 1.5, frame.Number)
         Next
+        KeepStoredFoundation(axis, nozzle.Number, grillage, preparation)
         PlaceFoundation(frame, capBottom - height, nozzle.OffsetLeftRack, nozzle.OffsetRightRack, width, racks, grillage, preparation, piles)
     End Sub
 
@@ -909,6 +911,16 @@ Public Class ProjectBridge
         Next
         Return bottom
     End Function
+
+    ''' <summary>
+    ''' Leaves out a grillage or preparation the sub-support's stored options (its axis record) do not have:
+    ''' the rebuild hands an empty part for an absent one.
+    ''' </summary>
+    Private Shared Sub KeepStoredFoundation(axis As StructureElement, number As Integer, ByRef grillage As GrillagePillar, ByRef preparation As PreparationPillar)
+        Dim instance = axis.getPillar().ResolveSupportInstance(number)
+        If Not instance.PresenceGrillage.GetValueOrDefault() Then grillage = Nothing
+        If Not instance.PresencePreparation.GetValueOrDefault() Then preparation = Nothing
+    End Sub
 
     ''' <summary>Racks under the cap, then the grillage, its preparation and the piles.</summary>
     Private Shared Sub PlaceFoundation(frame As SupportFrame, capBottom As Double, offsetLeft As Double, offsetRight As Double, capWidth As Double,

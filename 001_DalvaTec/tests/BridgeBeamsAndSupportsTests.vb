@@ -1,4 +1,7 @@
+Imports Newtonsoft.Json
+Imports System.IO
 Imports Topomatic.Alg
+Imports Topomatic.ApplicationPlatform
 Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
@@ -44,31 +47,51 @@ Public Class BridgeBeamsAndSupportsTests
         Assert.True(root.Modified)
     End Sub
 
+    ''' <summary>The support axis record as the pier forms hand it to placement: with the form's options.</summary>
+    Private Shared Function AsTheFormPlaces(supportAxis As StructureElement, options As Pillar) As StructureElement
+        Return SupportFormState.CloneElementForCalculation(supportAxis, JsonConvert.SerializeObject(options))
+    End Function
+
+    ''' <summary>The form keeps the options it placed with on the support axis record.</summary>
+    Private Shared Sub StoreOptions(bridgeAxis As StructureElement, options As Pillar)
+        Dim record = Pillar.getAxisPillar(bridgeAxis.getBridge().getBridgeObjects(bridgeAxis.DWGEntity), options.Number)
+        record.KeyParameter = JsonConvert.SerializeObject(options)
+        FuncXRecords.setXRecords(record.DWGEntity, StructureElement.tableXRecords.PROJECT_STRUCTURES, record, Nothing)
+    End Sub
+
     <Fact>
-    Public Sub APierAndAnAbutmentArePlacedOnTheBeamsAndDrawnAsTheirPlansAsk()
-        Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, surface As Surface = Nothing
-        Dim axis = NewBridge(root, alignment, surface)
-        Dim pb = PlaceBeams(root, axis, alignment, surface, False)
+    Public Sub APierAndAnAbutmentArePlacedOnTheBeamsAndDrawnAsTheirPlansAskAndARebuildKeepsThem()
+        ' A bridge with its deck (the rebuild reads its surface) and two spans of beams on it.
+        Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim root = NewBridgesModel()
+        Dim axis = AddBridgeAxis(root.Drawing, 1.0, True, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
+        Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), Nothing, True, Nothing))
+        Dim surface = BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1")
+        Dim pb = PlaceBeams(root, axis, alignment, surface, True)
         Dim bridge = axis.getBridge()
 
         ' The pier (support 2) with a bearing under every beam end, two racks and a grillage.
         Dim objects = bridge.getBridgeObjects(axis.DWGEntity)
-        Dim pillar As New Pillar With {.Number = 2, .NumberPillar = 2, .PresenceRacks = True, .PresencGrillage = True}
-        Dim bearings = {New SubFermenters With {.NumberPillar = 2, .Number = 1, .NumberProlet = 1, .NumberRow = 1, .Width = 0.9, .Lenght = 0.6, .DeltaHeightBeam = 0.05},
-                        New SubFermenters With {.NumberPillar = 2, .Number = 2, .NumberProlet = 2, .NumberRow = 1, .Width = 0.9, .Lenght = 0.6, .DeltaHeightBeam = 0.05}}
+        ' The options as the form reads them: the stored ones with the form's flags.
+        Dim pier = Pillar.getAxisPillar(objects, 2).getPillar()
+        pier.PresenceRacks = True
+        pier.PresencGrillage = True
+        Dim bearings = {New SubFermenters With {.NumberPillar = 2, .Number = 1, .NumberSubPillar = 1, .NumberProlet = 1, .NumberRow = 1, .Width = 0.9, .Lenght = 0.6, .DeltaHeightBeam = 0.05},
+                        New SubFermenters With {.NumberPillar = 2, .Number = 2, .NumberSubPillar = 1, .NumberProlet = 2, .NumberRow = 1, .Width = 0.9, .Lenght = 0.6, .DeltaHeightBeam = 0.05}}
         Dim rigel As New RigelPillar With {.NumberPillar = 2, .Number = 1, .Width = 1.6}
         Dim racks = {New RackPillar With {.NumberPillar = 2, .Number = 1, .NumberSubPillars = 1, .Diameter = 1.0},
                      New RackPillar With {.NumberPillar = 2, .Number = 2, .NumberSubPillars = 1, .Diameter = 1.0}}
         Dim grillage As New GrillagePillar With {.NumberPillar = 2, .Number = 1}
-        Dim pierAxis = Pillar.getAxisPillar(objects, 2)
+        Dim pierAxis = AsTheFormPlaces(Pillar.getAxisPillar(objects, 2), pier)
         pb.PlacementMiddlePillar(pierAxis, rigel, bearings, racks, grillage, Nothing, Nothing, objects, surface, Nothing, alignment)
-        Dim plan = SupportRelayoutReconciler.BuildMiddlePlan("bridge-1", 2, pillar, rigel, bearings, racks, grillage, Nothing, Nothing)
+        Dim plan = SupportRelayoutReconciler.BuildMiddlePlan("bridge-1", 2, pier, rigel, bearings, racks, grillage, Nothing, Nothing)
         Assert.True(plan.IsValid, plan.Failure)
         pb.DrawingMiddlePillar(pierAxis, rigel, bearings, racks, grillage, Nothing, Nothing,
                                SupportRelayoutReconciler.CreateWorkingDictionary(objects, plan, SupportRelayoutReconciler.SupportKind.Middle),
                                surface, Nothing, Nothing, String.Empty)
         Dim failure As String = Nothing
         Assert.True(SupportRelayoutReconciler.Reconcile(root.Drawing, objects, bridge.getBridgeObjects(axis.DWGEntity), plan, SupportRelayoutReconciler.SupportKind.Middle, failure), failure)
+        StoreOptions(axis, pier)
 
         ' The abutment (support 1): a cap, its back wall, wing walls and return wings.
         objects = bridge.getBridgeObjects(axis.DWGEntity)
@@ -78,14 +101,16 @@ Public Class BridgeBeamsAndSupportsTests
         Dim rightHand As New HandPillar With {.NumberPillar = 1, .Number = 1, .NumberSubPillar = 1, .SideHand = Pillar.SidePillarElement.Right}
         Dim leftPostcard As New PostcardPillar With {.NumberPillar = 1, .Number = 1, .NumberSubPillar = 1, .SidePostcard = Pillar.SidePillarElement.Left}
         Dim rightPostcard As New PostcardPillar With {.NumberPillar = 1, .Number = 1, .NumberSubPillar = 1, .SidePostcard = Pillar.SidePillarElement.Right}
-        Dim abutmentAxis = Pillar.getAxisPillar(objects, 1)
+        Dim abutment = Pillar.getAxisPillar(objects, 1).getPillar()
+        Dim abutmentAxis = AsTheFormPlaces(Pillar.getAxisPillar(objects, 1), abutment)
         pb.PlacementLastPillar(abutmentAxis, nozzle, Nothing, wall, leftHand, rightHand, leftPostcard, rightPostcard, Nothing, Nothing, Nothing, Nothing, objects, surface, Nothing, alignment)
-        Dim lastPlan = SupportRelayoutReconciler.BuildLastPlan("bridge-1", 1, New Pillar With {.Number = 1, .NumberPillar = 1}, nozzle, Nothing, wall,
+        Dim lastPlan = SupportRelayoutReconciler.BuildLastPlan("bridge-1", 1, abutment, nozzle, Nothing, wall,
                                                                leftHand, rightHand, leftPostcard, rightPostcard, Nothing, Nothing, Nothing, Nothing)
         Assert.True(lastPlan.IsValid, lastPlan.Failure)
         pb.DrawingLastPillar(abutmentAxis, nozzle, Nothing, wall, leftHand, rightHand, leftPostcard, rightPostcard, Nothing, Nothing, Nothing, Nothing,
                              SupportRelayoutReconciler.CreateWorkingDictionary(objects, lastPlan, SupportRelayoutReconciler.SupportKind.Last),
                              surface, Nothing, Nothing, String.Empty)
+        StoreOptions(axis, abutment)
 
         objects = bridge.getBridgeObjects(axis.DWGEntity)
         Assert.Single(objects(StructureElement.typeObject.modelRigel))
@@ -101,6 +126,47 @@ Public Class BridgeBeamsAndSupportsTests
         Dim beamEnd = DirectCast(CalculationBeams.getAxisBeam(objects, 1, 1).DWGEntity, DwgLine).EndPoint.Z
         Assert.Equal(beamEnd - 0.05, padTop, 6)
         Assert.Equal(padTop - 0.15, rigel._elementBridgePoint.CenterTopPoint.Z, 6)
+
+        ' «Пересчёт» brings every part back as placed: no grillage for the abutment, no preparation.
+        Dim placed = Counts(objects)
+        BridgeRebuildService.RebuildAll(root, axis, alignment, String.Empty)
+
+        Assert.Equal(placed, Counts(bridge.getBridgeObjects(axis.DWGEntity)))
+    End Sub
+
+    Private Shared Function Counts(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))) As Dictionary(Of StructureElement.typeObject, Integer)
+        Return objects.Where(Function(pair) pair.Value.Count > 0).ToDictionary(Function(pair) pair.Key, Function(pair) pair.Value.Count)
+    End Function
+
+    <Fact>
+    Public Sub TheGroundChosenInThePierFormIsKeptInTheBridgeRecordAndReachesTheSupports()
+        If ApplicationHost.Current Is Nothing Then ApplicationHost.Start(New Windows.Forms.Form())
+        Dim project As New Project("Проект", Path.Combine(Path.GetTempPath(), "bridge-ground.json"))
+        Dim ground = FlatSurface()
+        project.Root.Add(New ProjectModel(project, "EG.dtm", "dtm", New Topomatic.Dtm.TerrainModel(ground)))
+        ApplicationHost.Current.ActiveProject = project
+        Try
+            Dim root = NewBridgesModel()
+            Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
+            Dim bridge = axis.getBridge()
+            ' The form lists the project's terrain models and keeps the pick in the bridge; placing saves the record.
+            Using form As New FormCreateMiddlePillars()
+                Dim combo = DirectCast(form.Controls.Find("CB_EarthSurface", True).Single(), Windows.Forms.ComboBox)
+                FuncSurface.ConfigureSurfaceCombo(combo, root.Arrangement, bridge.EarthSurfaceName)
+                combo.SelectedItem = combo.Items.Cast(Of BridgeConeRoadModelChoice)().Single(Function(item) item.ModelName = "EG")
+                bridge.EarthSurfaceName = FuncSurface.getSelectedSurfaceReference(combo)
+            End Using
+            axis.KeyParameter = JsonConvert.SerializeObject(bridge)
+            Assert.True(FuncXRecords.setXRecords(axis.DWGEntity, StructureElement.tableXRecords.PROJECT_STRUCTURES, axis, ""))
+
+            Dim stored = bridge.getBridgeObjects(axis.DWGEntity)(StructureElement.typeObject.axisBridge).Single().getBridge()
+            Dim pb As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing}
+            BridgeRotationService.ConfigureSupportSurfaces(pb, "bridge-1", stored, True)
+
+            Assert.Same(ground, pb.EgSurface)
+        Finally
+            ApplicationHost.Current.ActiveProject = Nothing
+        End Try
     End Sub
 
     <Fact>
