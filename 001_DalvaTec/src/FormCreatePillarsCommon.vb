@@ -47,7 +47,7 @@ Friend NotInheritable Class SupportParameterGrid
             grid.Rows(rowIndex).Tag = spec.Tag
             grid.Rows(rowIndex).Cells(0).Value = spec.Caption
             For column = 1 To grid.ColumnCount - 1
-                grid.Rows(rowIndex).Cells(column).Value = spec.DefaultValue
+                grid.Rows(rowIndex).Cells(column).Value = If(spec.Tag = "number", CObj(column), spec.DefaultValue)
             Next
         Next
         ' Numbers are parsed with either separator, and a wrong value keeps the user in the cell.

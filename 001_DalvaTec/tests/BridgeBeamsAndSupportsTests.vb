@@ -180,4 +180,16 @@ Public Class BridgeBeamsAndSupportsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ThePierFormNumbersItsRacksOneToCount()
+        Using form As New FormCreateMiddlePillars()
+            Dim grid = DirectCast(form.Controls.Find("DGV_Rack", True).Single(), Windows.Forms.DataGridView)
+            Dim numbers As IEnumerable(Of Integer) = Nothing
+            Dim errorText As String = Nothing
+
+            Assert.True(PileLayoutGridAdapter.TryReadRackNumbers(grid, grid.ColumnCount - 1, numbers, errorText), errorText)
+            Assert.Equal({1, 2}, numbers)
+        End Using
+    End Sub
+
 End Class
