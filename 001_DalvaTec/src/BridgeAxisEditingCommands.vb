@@ -154,6 +154,8 @@ Public Class BridgeRotateStructureDialog
 
         modernStyle.ConfigureCombo(targetCombo, False)
         targetCombo.DisplayMember = "DisplayName"
+        ' Its own binding context fills the list now, so a draft target is selected before the dialog shows.
+        targetCombo.BindingContext = New BindingContext()
         targetCombo.DataSource = choices
         targetCombo.Anchor = AnchorStyles.Left Or AnchorStyles.Right
         modernStyle.ConfigureCombo(modeCombo, False)

@@ -151,4 +151,16 @@ Public Class BridgeJobs1to6Tests
         Assert.Equal(before + 0.1, after, 3)
     End Sub
 
+    ''' <summary>«Ввести мышью…» serves the direction pick before the dialog shows, on the target the grip restored.</summary>
+    <Fact>
+    Public Sub TheRotateDialogHoldsTheRestoredGripTargetBeforeItShows()
+        Dim choices = {New BridgeRotationTargetChoice("m", "bridge-1", "Мост 1", True, 0.0, False, 0),
+                       New BridgeRotationTargetChoice("m", "bridge-2", "Мост 2", True, 0.0, False, 2)}
+        Using dialog As New BridgeRotateStructureDialog(choices)
+            dialog.RestoreDraft(choices(1), BridgeStructureTransformMode.Rotate, 0.0, False, Nothing, Nothing)
+
+            Assert.Same(choices(1), dialog.SelectedTarget)
+        End Using
+    End Sub
+
 End Class
