@@ -56,16 +56,24 @@ Public Class CreateDwgObject
     ''' <summary>Shared with SubFermenterModel: the solid between two outlines, or Nothing.</summary>
     Friend Shared Function CreateLoftShell(topPoints As List(Of Vector3D), bottomPoints As List(Of Vector3D)) As Brep.Shell
         If topPoints Is Nothing OrElse bottomPoints Is Nothing OrElse topPoints.Count < 3 OrElse bottomPoints.Count < 3 Then Return Nothing
-        Dim triangles As New List(Of Vector3D())()
+        Dim faces As New List(Of Vector3D())()
 
         ' Caps: the top keeps the outline's winding, the bottom is reversed, and the side
-        ' triangles run each top edge backwards, so every edge is used once in each direction.
-        For Each triangle In TriangulateOutline(topPoints)
-            triangles.Add(triangle)
-        Next
-        For Each triangle In TriangulateOutline(bottomPoints)
-            triangles.Add({triangle(0), triangle(2), triangle(1)})
-        Next
+        ' faces run each top edge backwards, so every edge is used once in each direction.
+        ' A flat cap is one face, so a drawing of the body shows no triangulation edges.
+        If IsPlanar(topPoints) Then
+            faces.Add(topPoints.ToArray())
+        Else
+            faces.AddRange(TriangulateOutline(topPoints))
+        End If
+        If IsPlanar(bottomPoints) Then
+            faces.Add(Enumerable.Reverse(bottomPoints).ToArray())
+        Else
+            For Each triangle In TriangulateOutline(bottomPoints)
+                faces.Add({triangle(0), triangle(2), triangle(1)})
+            Next
+        End If
+        Dim sideStart As Integer = faces.Count
 
         Dim n As Integer = topPoints.Count
         Dim m As Integer = bottomPoints.Count
@@ -90,17 +98,24 @@ Public Class CreateDwgObject
                 advanceTop = (t1 - b0).Length <= (t0 - b1).Length
             End If
             If advanceTop Then
-                triangles.Add({t1, t0, b0})
+                faces.Add({t1, t0, b0})
                 topStep += 1
             Else
-                triangles.Add({t0, b0, b1})
+                ' A flat side made of the last top triangle and this one is one four-sided face.
+                Dim previous = If(faces.Count > sideStart, faces(faces.Count - 1), Nothing)
+                If previous IsNot Nothing AndAlso previous.Length = 3 AndAlso (previous(0) - t0).Length <= Tolerance AndAlso
+                   (previous(2) - b0).Length <= Tolerance AndAlso IsPlanar({t0, previous(1), b0, b1}.ToList()) Then
+                    faces(faces.Count - 1) = {t0, previous(1), b0, b1}
+                Else
+                    faces.Add({t0, b0, b1})
+                End If
                 bottomStep += 1
             End If
         End While
 
         Dim shell As New Brep.Shell()
-        For Each triangle In triangles
-            Brep.Tools.AddFace(shell, triangle.ToList())
+        For Each face In faces
+            Brep.Tools.AddFace(shell, face.ToList())
         Next
         Dim volume As Double
         Dim centroid, inertia, products As Vector3D
@@ -166,6 +181,21 @@ Public Class CreateDwgObject
             Next
         End If
         Return result
+    End Function
+
+    ''' <summary>True when the points span a plane and lie in it within a micrometre.</summary>
+    Private Shared Function IsPlanar(points As List(Of Vector3D)) As Boolean
+        Dim normal As New Vector3D(0, 0, 0)
+        For index As Integer = 0 To points.Count - 1
+            Dim current = points(index)
+            Dim [next] = points((index + 1) Mod points.Count)
+            normal += New Vector3D((current.Y - [next].Y) * (current.Z + [next].Z),
+                                   (current.Z - [next].Z) * (current.X + [next].X),
+                                   (current.X - [next].X) * (current.Y + [next].Y))
+        Next
+        If normal.Length <= Tolerance Then Return False
+        normal = normal / normal.Length
+        Return points.All(Function(point) Math.Abs(Vector3D.Dot(point - points(0), normal)) <= 0.000001)
     End Function
 
     Private Shared Function Cross(a As Vector3D, b As Vector3D, c As Vector3D) As Double
