@@ -159,6 +159,35 @@ Public Class DrawingJobsTests
     End Sub
 
     <Fact>
+    Public Sub ProjectionLabExportsTheFittedPlanSheetAsAnSvgOfThePageSize()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Using view As New CadView()
+            Dim session = NewPlanSession(NewProjectionSource(root, view))
+            ' A new bridge plan shows its axes, the bearing axes with their labels among them.
+            session.SetPlanAnnotationOptions(ProjectionPlanAnnotationOptions.DefaultNewBridgePlan)
+            Using renderer As New ProjectionSheetRenderer()
+                ' «Применить выбор» fits the format, builds the sheet, and «Экспорт SVG…» writes it.
+                Dim fitted = renderer.CreateAutoSizedSettings(session, New SheetRenderSpec(SheetPageFormat.LegacyA3Landscape, SheetTitleProfile.Legacy, 1, 1, Nothing))
+                session.ApplySettings(fitted.Settings)
+                Using result = renderer.Build(session, New SheetRenderSpec(fitted.PageFormat, SheetTitleProfile.Legacy, 1, 1, Nothing))
+                    Assert.Contains(result.Document.TextPaths, Function(text) text.Text = "Ось опирания балок")
+                    Assert.Empty(result.Document.Warnings)
+                    Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "plan-" & Guid.NewGuid().ToString("N") & ".svg")
+                    Try
+                        renderer.ExportSvg(path, session, result)
+                        Dim svg = XDocument.Load(path).Root
+                        Assert.Equal(fitted.PageFormat.WidthMm.ToString(Globalization.CultureInfo.InvariantCulture) & "mm", svg.Attribute("width").Value)
+                        Assert.True(svg.Descendants().Count(Function(item) item.Name.LocalName = "path") > 100)
+                    Finally
+                        File.Delete(path)
+                    End Try
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WorkingDrawingBookOfThePlanIsExportedAsADxfWithThePageInPaperSpace()
         Dim alignment As Alignment = Nothing
         Dim root = NewBridgeWithBeams(alignment)

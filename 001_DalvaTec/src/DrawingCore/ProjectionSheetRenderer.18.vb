@@ -128,6 +128,8 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                         ' Pairs listed in normalTopLevelIds are allowed to overlap that view. Exit
                         ' For limits this to one warning per glyph.
                         If normalTopLevelIds.Contains(TopLevelAnnotationKey(viewBound.ViewId, glyph.DimensionId)) Then Continue For
+                        ' A bearing or grillage axis label is drawn on its axis, inside the plan.
+                        If viewBound.ViewKind = ProjectionKind.Top AndAlso If(glyph.DimensionId, "").StartsWith("pile-axis-label:", StringComparison.Ordinal) Then Continue For
                         If glyph.Bounds.IntersectsWith(viewBound.Bounds) Then
                             AddWarning(document, $"Текст «{glyph.Text}» перекрывает вид «{ProjectionName(viewBound.ViewKind)}».")
                             Exit For
@@ -146,15 +148,16 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
             Next second
         Next first
 
-        ' Captions are padded by TextGapMm. They are then tested against every line and polygon in
-        ' the document, not only the content ranges.
+        ' Captions are padded by TextGapMm. They are then tested against the lines and polygons of
+        ' user annotations anywhere in the document, the ink that caption placement always avoids
+        ' (IsPlanCaptionInkObstacle); their own dimension lines sit one TextGapMm away.
         For index = 0 To contentGlyphEnd - 1
             Dim glyph = document.TextPaths(index)
             If Not IsAutomaticPlanCaptionId(glyph.DimensionId) Then Continue For
             Dim captionBounds = glyph.Bounds
             captionBounds.Inflate(CSng(document.Style.TextGapMm), CSng(document.Style.TextGapMm))
-            If document.Lines.Any(Function(line) LineStrokeIntersectsRectangle(line, captionBounds)) OrElse
-                    document.Polygons.Any(Function(polygon) PolygonIntersectsRectangle(polygon.Points, captionBounds)) Then
+            If document.Lines.Any(Function(line) IsUserAnnotationId(line.DimensionId) AndAlso LineStrokeIntersectsRectangle(line, captionBounds)) OrElse
+                    document.Polygons.Any(Function(polygon) IsUserAnnotationId(polygon.DimensionId) AndAlso PolygonIntersectsRectangle(polygon.Points, captionBounds)) Then
                 AddWarning(document, $"Автоматическая подпись «{glyph.Text}» пересекает пользовательскую аннотацию.")
             End If
         Next index
