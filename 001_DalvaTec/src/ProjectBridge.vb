@@ -762,22 +762,33 @@ Public Class ProjectBridge
         Dim outward As Double = frame.Outward
         Dim low As Double = frame.LowAlong - 0.75
         Dim high As Double = frame.HighAlong + 0.75
-        PlaceBox(nozzle, frame, low, high, -width / 2.0, width / 2.0, capBottom, capBottom - height, frame.Number)
+        ' The cap's right side faces the span; its middle line is where the back wall stands on it.
+        Dim thickness As Double = 0.4
+        PlaceBox(nozzle, frame, low, high, outward * width / 2.0, -outward * width / 2.0, capBottom, capBottom - height, frame.Number,
+                 middleSide:=outward * (width / 2.0 - thickness))
         If cabinet IsNot Nothing Then
-            ' WidthPl is the width of the wall's plate (зуб), not its thickness.
-            Dim thickness As Double = 0.4
+            ' WidthPl is the width of the wall's plate (зуб), not its thickness. The right side faces
+            ' the beam ends; the plate's left side runs along the wall's back face, 0.3 m (an
+            ' approach slab) under its top, and carries the slab.
             Dim wallTop As Double = frame.TopElevation
             Dim inner As Double = outward * (width / 2.0 - thickness)
             Dim outer As Double = outward * (width / 2.0)
-            PlaceBox(cabinet, frame, low, high, Math.Min(inner, outer), Math.Max(inner, outer), wallTop, capBottom, frame.Number)
+            PlaceBox(cabinet, frame, low, high, outer, inner, wallTop, capBottom, frame.Number)
+            If cabinet.WidthPl > 0.0 Then
+                Dim plate As New PillarElement()
+                PlaceBox(plate, frame, low, high, outer, outer + outward * cabinet.WidthPl, wallTop - 0.3, wallTop - 0.6, frame.Number,
+                         middleSide:=outer + outward * cabinet.WidthPl / 2.0)
+                cabinet._elementBridgePoint.ListPointSecondModel = plate._elementBridgePoint.ListPointModel
+            End If
         End If
+        ' A wing wall runs from the cap (its first end) toward the approach; its left side is the
+        ' outer face, flush with the cap's end.
         Dim wingLength As Double = 3.0
         For Each item In {Tuple.Create(CType(leftHand, PillarElement), low, -1.0), Tuple.Create(CType(rightHand, PillarElement), high, 1.0)}
             If item.Item1 Is Nothing Then Continue For
-            Dim across As Double = item.Item2
             Dim near As Double = outward * (width / 2.0)
             Dim far As Double = outward * (width / 2.0 + wingLength)
-            PlaceBox(item.Item1, frame, across - item.Item3 * 0.2 - 0.2, across - item.Item3 * 0.2 + 0.2, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, capBottom - height, frame.Number)
+            PlaceBox(item.Item1, frame, near, far, item.Item2, item.Item2 - item.Item3 * 0.4, frame.TopElevation, capBottom - height, frame.Number, True)
         Next
         For Each item In {Tuple.Create(CType(leftPostcard, PillarElement), low), Tuple.Create(CType(rightPostcard, PillarElement), high)}
             If item.Item1 Is Nothing Then Continue For
@@ -802,8 +813,14 @@ Public Class ProjectBridge
         Dim bridgeId As String = axis.IdStructure
         DrawPart(drawing, objects, nozzle, bridgeId, StructureElement.classStructure.NozzlePillar, StructureElement.typeObject.axisNozzle,
                  StructureElement.typeObject.contourNozzleTop, StructureElement.typeObject.contourNozzleBottom, StructureElement.typeObject.modelNozzle)
+        If nozzle IsNot Nothing AndAlso nozzle._elementBridgePoint IsNot Nothing AndAlso nozzle._elementBridgePoint.ListPointModel.Values.Any(Function(point) point.Code = "middlePt1") Then
+            ReplacePart(drawing, objects, New CreateDwgObject(drawing).createPolyline3D({"middlePt1", "middlePt2", "leftPt2", "leftPt1"}.Select(Function(code) nozzle.getPointByCode(code)).ToList(), True),
+                        StructureElement.typeObject.contourNozzleCabinetWall, StructureElement.classStructure.NozzlePillar, JsonConvert.SerializeObject(nozzle), bridgeId)
+        End If
         DrawPart(drawing, objects, cabinet, bridgeId, StructureElement.classStructure.CabinetWallPillar, StructureElement.typeObject.axisCabinetWall,
                  StructureElement.typeObject.contourCabinetWallTop, StructureElement.typeObject.contourCabinetWallBottom, StructureElement.typeObject.modelCabinetWall)
+        DrawPart(drawing, objects, cabinet, bridgeId, StructureElement.classStructure.CabinetWallPillar, StructureElement.typeObject.lineCabinetWallPlate,
+                 StructureElement.typeObject.contourCabinetWallPlateTop, StructureElement.typeObject.contourCabinetWallPlateBottom, StructureElement.typeObject.modelCabinetWallPlate, True)
         DrawPart(drawing, objects, leftHand, bridgeId, StructureElement.classStructure.HandLeftPillar, StructureElement.typeObject.axisLeftHand,
                  StructureElement.typeObject.counterLeftHandTop, StructureElement.typeObject.counterLeftHandBottom, StructureElement.typeObject.modelLeftHand)
         DrawPart(drawing, objects, rightHand, bridgeId, StructureElement.classStructure.HandRightPillar, StructureElement.typeObject.axisRightHand,
@@ -970,25 +987,36 @@ Public Class ProjectBridge
 
     ''' <summary>
     ''' Fills a part's points as a box in the support frame: the axis along the part's centre
-    ''' line, the centre top and bottom, and the four corners coded pt1..pt4 with their drop to
-    ''' the bottom (bottom point = X - dx, Y - dy, Z + dz).
+    ''' line, the centre top and bottom, and the outline leftPt1, leftPt2, rightPt2, rightPt1 with
+    ''' its drop to the bottom (bottom point = X - dx, Y - dy, Z + dz). The left side runs from the
+    ''' first end to the second at leftSide, the right side at rightSide; the ends lie along the
+    ''' support axis, or across it for a part that runs away from the axis (acrossWise, the wing
+    ''' walls). A middle side adds middlePt2 and middlePt1 to the ends, a line parallel to the sides.
     ''' </summary>
-    Private Shared Sub PlaceBox(part As PillarElement, frame As SupportFrame, alongLow As Double, alongHigh As Double,
-                                acrossLow As Double, acrossHigh As Double, top As Double, bottom As Double, number As Integer)
+    Private Shared Sub PlaceBox(part As PillarElement, frame As SupportFrame, firstEnd As Double, secondEnd As Double,
+                                leftSide As Double, rightSide As Double, top As Double, bottom As Double, number As Integer,
+                                Optional acrossWise As Boolean = False, Optional middleSide As Double = Double.NaN)
         If part Is Nothing Then Return
         If bottom >= top Then bottom = top - 0.1
         part.NumberPillar = number
+        Dim toWorld As Func(Of Double, Double, Double, Vector3D) = Function(atEnd, atSide, z) If(acrossWise, frame.ToWorld(atSide, atEnd, z), frame.ToWorld(atEnd, atSide, z))
         Dim points As New PointsCollections()
-        Dim acrossMiddle As Double = (acrossLow + acrossHigh) / 2.0
-        Dim alongMiddle As Double = (alongLow + alongHigh) / 2.0
-        points.StartAxisPoint = frame.ToWorld(alongLow, acrossMiddle, top)
-        points.EndAxisPoint = frame.ToWorld(alongHigh, acrossMiddle, top)
-        points.CenterTopPoint = frame.ToWorld(alongMiddle, acrossMiddle, top)
-        points.CenterBottomPoint = frame.ToWorld(alongMiddle, acrossMiddle, bottom)
-        Dim corners = {Tuple.Create(alongLow, acrossLow), Tuple.Create(alongHigh, acrossLow), Tuple.Create(alongHigh, acrossHigh), Tuple.Create(alongLow, acrossHigh)}
-        For index As Integer = 0 To 3
-            Dim corner = frame.ToWorld(corners(index).Item1, corners(index).Item2, top)
-            points.ListPointModel.Add(index + 1, New PointStructure(corner.X, corner.Y, top, 0.0, 0.0, bottom - top, 0.0, "pt" & (index + 1).ToString()))
+        Dim sideMiddle As Double = (leftSide + rightSide) / 2.0
+        Dim endMiddle As Double = (firstEnd + secondEnd) / 2.0
+        points.StartAxisPoint = toWorld(firstEnd, sideMiddle, top)
+        points.EndAxisPoint = toWorld(secondEnd, sideMiddle, top)
+        points.CenterTopPoint = toWorld(endMiddle, sideMiddle, top)
+        points.CenterBottomPoint = toWorld(endMiddle, sideMiddle, bottom)
+        Dim corners As New List(Of Tuple(Of Double, Double, String)) From {
+            Tuple.Create(firstEnd, leftSide, "leftPt1"), Tuple.Create(secondEnd, leftSide, "leftPt2"),
+            Tuple.Create(secondEnd, rightSide, "rightPt2"), Tuple.Create(firstEnd, rightSide, "rightPt1")}
+        If Not Double.IsNaN(middleSide) Then
+            corners.Insert(2, Tuple.Create(secondEnd, middleSide, "middlePt2"))
+            corners.Add(Tuple.Create(firstEnd, middleSide, "middlePt1"))
+        End If
+        For index As Integer = 0 To corners.Count - 1
+            Dim corner = toWorld(corners(index).Item1, corners(index).Item2, top)
+            points.ListPointModel.Add(index + 1, New PointStructure(corner.X, corner.Y, top, 0.0, 0.0, bottom - top, 0.0, corners(index).Item3))
         Next
         part._elementBridgePoint = points
     End Sub
@@ -1014,18 +1042,24 @@ Public Class ProjectBridge
         Next
     End Sub
 
-    ''' <summary>A part's axis, top and bottom outlines and body, each tagged with the part's parameters.</summary>
+    ''' <summary>
+    ''' A part's axis, top and bottom outlines and body, each tagged with the part's parameters; with
+    ''' second, those of its second outline (the axis from middlePt1 to middlePt2).
+    ''' </summary>
     Private Shared Sub DrawPart(drawing As Drawing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)), part As PillarElement, bridgeId As String, classObject As StructureElement.classStructure,
                                 axisRole As StructureElement.typeObject, topRole As StructureElement.typeObject,
-                                bottomRole As StructureElement.typeObject, modelRole As StructureElement.typeObject)
-        If part Is Nothing OrElse part._elementBridgePoint Is Nothing OrElse part._elementBridgePoint.ListPointModel Is Nothing OrElse
-           part._elementBridgePoint.ListPointModel.Count < 3 Then Return
-        Dim key As String = JsonConvert.SerializeObject(part)
+                                bottomRole As StructureElement.typeObject, modelRole As StructureElement.typeObject,
+                                Optional second As Boolean = False)
+        If part Is Nothing OrElse part._elementBridgePoint Is Nothing Then Return
         Dim points = part._elementBridgePoint
-        ReplacePart(drawing, objects, New DwgLine() With {.StartPoint = points.StartAxisPoint, .EndPoint = points.EndAxisPoint},
+        Dim outline = If(second, points.ListPointSecondModel, points.ListPointModel)
+        If outline Is Nothing OrElse outline.Count < 3 Then Return
+        Dim key As String = JsonConvert.SerializeObject(part)
+        ReplacePart(drawing, objects, If(second, New DwgLine() With {.StartPoint = part.getPointByCodeSecond("middlePt1"), .EndPoint = part.getPointByCodeSecond("middlePt2")},
+                                         New DwgLine() With {.StartPoint = points.StartAxisPoint, .EndPoint = points.EndAxisPoint}),
                   axisRole, classObject, key, bridgeId)
-        Dim topPoints = points.ListPointModel.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X, pair.Value.Y, pair.Value.Z)).ToList()
-        Dim bottomPoints = points.ListPointModel.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X - pair.Value.dx, pair.Value.Y - pair.Value.dy, pair.Value.Z + pair.Value.dz)).ToList()
+        Dim topPoints = outline.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X, pair.Value.Y, pair.Value.Z)).ToList()
+        Dim bottomPoints = outline.OrderBy(Function(pair) pair.Key).Select(Function(pair) New Vector3D(pair.Value.X - pair.Value.dx, pair.Value.Y - pair.Value.dy, pair.Value.Z + pair.Value.dz)).ToList()
         Dim creator As New CreateDwgObject(drawing)
         ReplacePart(drawing, objects, creator.createPolyline3D(topPoints, True), topRole, classObject, key, bridgeId)
         ReplacePart(drawing, objects, creator.createPolyline3D(bottomPoints, True), bottomRole, classObject, key, bridgeId)
