@@ -573,6 +573,9 @@ Public NotInheritable Class BridgeCustomBeamRuntimeGeometry
             Yield singlePolygon
             Return
         End If
+        If TypeOf shape IsNot GeometryCollection Then
+            Return
+        End If
 
         For index As Integer = 0 To shape.NumGeometries - 1
             For Each nestedPolygon As Polygon In EnumeratePolygons(shape.GetGeometryN(index))

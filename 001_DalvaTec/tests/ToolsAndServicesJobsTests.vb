@@ -6,6 +6,7 @@ Imports System.Threading
 Imports System.Threading.Tasks
 Imports System.Windows.Forms
 Imports DalvaTec.Deployment
+Imports Topomatic.Cad.Foundation
 
 ''' <summary>Jobs 21, 22, 38, 39, 41–45: constructors, voice, updates, settings, licence and help.</summary>
 Public Class ToolsAndServicesJobsTests
@@ -31,6 +32,13 @@ Public Class ToolsAndServicesJobsTests
             Dim read = BridgeCustomBeamAlbumStore.ReadDraft(entry.XmlPath, "B-12")
             Assert.Equal(12.0, read.Length, 6)
             Assert.Equal(0.3, read.A, 6)
+            ' Read as the beam layout reads it and laid level on a span 45° off the X axis, its plan
+            ' outline is one closed contour around the 12 × 1.2 top.
+            Dim beam = New BridgeCustomBeamAlbumCache().ReadAlbum(entry.XmlPath).Single()
+            Dim span = beam.lenght - beam.a - beam.b
+            Dim outline = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, New Vector3D(0, 0, 100), New Vector3D(span * Math.Cos(Math.PI / 4), span * Math.Sin(Math.PI / 4), 100))
+            Assert.Equal(outline(0), outline(outline.Length - 1))
+            Assert.Equal(14.4, Math.Abs(Enumerable.Range(1, outline.Length - 1).Sum(Function(i) outline(i - 1).X * outline(i).Y - outline(i).X * outline(i - 1).Y)) / 2, 6)
             Assert.Throws(Of InvalidOperationException)(Function() BridgeCustomBeamAlbumStore.Save(userRoot, draft, False))
         Finally
             Directory.Delete(userRoot, True)
