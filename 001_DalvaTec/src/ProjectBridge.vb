@@ -724,6 +724,7 @@ Public Class ProjectBridge
         PlaceBox(rigel, frame, frame.LowAlong - 0.75, frame.HighAlong + 0.75, -width / 2.0 + rigel.AxisOffset, width / 2.0 + rigel.AxisOffset, capBottom, capBottom - height, frame.Number)
         KeepStoredFoundation(axis, rigel.Number, grillage, preparation)
         PlaceFoundation(frame, capBottom - height, rigel.OffsetLeftRack, rigel.OffsetRightRack, width, racks, grillage, preparation, piles)
+        PlacePileScheme(axis, rigel, frame, racks, grillage, piles)
     End Sub
 
     ''' <summary>Draws the parts PlacementMiddlePillar computed (replacing the support's old ones).</summary>
@@ -764,15 +765,21 @@ Public Class ProjectBridge
         Dim high As Double = frame.HighAlong + 0.75
         ' The cap's right side faces the span; its middle line is where the back wall stands on it.
         Dim thickness As Double = 0.4
-        PlaceBox(nozzle, frame, low, high, outward * width / 2.0, -outward * width / 2.0, capBottom, capBottom - height, frame.Number,
-                 middleSide:=outward * (width / 2.0 - thickness))
+        ' The back faces of the cap and wall: the wall's near face stands the support's least gap
+        ' beyond the farthest beam-end corner, as the rotation places and measures it
+        ' (BridgeSupportRotationRebuildScope.TryResolveTerminalWallOffset).
+        Dim support As Pillar = axis.getPillar()
+        Dim leastGap As Double = If(support.MinClearence > 0.0, support.MinClearence, Math.Min(support.Clearence, If(support.RightClearence > 0.0, support.RightClearence, support.Clearence)))
+        Dim back As Double = If(Double.IsNaN(frame.EndFace), width / 2.0, frame.EndFace + leastGap + thickness)
+        PlaceBox(nozzle, frame, low, high, outward * back, outward * (back - width), capBottom, capBottom - height, frame.Number,
+                 middleSide:=outward * (back - thickness))
         If cabinet IsNot Nothing Then
             ' WidthPl is the width of the wall's plate (зуб), not its thickness. The right side faces
             ' the beam ends; the plate's left side runs along the wall's back face, 0.3 m (an
             ' approach slab) under its top, and carries the slab.
             Dim wallTop As Double = frame.TopElevation
-            Dim inner As Double = outward * (width / 2.0 - thickness)
-            Dim outer As Double = outward * (width / 2.0)
+            Dim inner As Double = outward * (back - thickness)
+            Dim outer As Double = outward * back
             PlaceBox(cabinet, frame, low, high, outer, inner, wallTop, capBottom, frame.Number)
             If cabinet.WidthPl > 0.0 Then
                 Dim plate As New PillarElement()
@@ -786,18 +793,19 @@ Public Class ProjectBridge
         Dim wingLength As Double = 3.0
         For Each item In {Tuple.Create(CType(leftHand, PillarElement), low, -1.0), Tuple.Create(CType(rightHand, PillarElement), high, 1.0)}
             If item.Item1 Is Nothing Then Continue For
-            Dim near As Double = outward * (width / 2.0)
-            Dim far As Double = outward * (width / 2.0 + wingLength)
+            Dim near As Double = outward * back
+            Dim far As Double = outward * (back + wingLength)
             PlaceBox(item.Item1, frame, near, far, item.Item2, item.Item2 - item.Item3 * 0.4, frame.TopElevation, capBottom - height, frame.Number, True)
         Next
         For Each item In {Tuple.Create(CType(leftPostcard, PillarElement), low), Tuple.Create(CType(rightPostcard, PillarElement), high)}
             If item.Item1 Is Nothing Then Continue For
-            Dim near As Double = outward * (width / 2.0 + wingLength)
-            Dim far As Double = outward * (width / 2.0 + wingLength + 1.5)
+            Dim near As Double = outward * (back + wingLength)
+            Dim far As Double = outward * (back + wingLength + 1.5)
             PlaceBox(item.Item1, frame, item.Item2 - 0.15, item.Item2 + 0.15, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, frame.TopElevation - 1.5, frame.Number)
         Next
         KeepStoredFoundation(axis, nozzle.Number, grillage, preparation)
         PlaceFoundation(frame, capBottom - height, nozzle.OffsetLeftRack, nozzle.OffsetRightRack, width, racks, grillage, preparation, piles)
+        PlacePileScheme(axis, nozzle, frame, racks, grillage, piles)
     End Sub
 
     ''' <summary>Draws the parts PlacementLastPillar computed (replacing the support's old ones).</summary>
@@ -847,6 +855,8 @@ Public Class ProjectBridge
         Friend BearingElevation As Double
         ''' <summary>+1 or -1: the side across the axis that holds no span (abutments).</summary>
         Friend Outward As Double = 1.0
+        ''' <summary>How far outward of the axis the farthest corner of the beam ends lies (NaN without beams).</summary>
+        Friend EndFace As Double = Double.NaN
         Friend Ground As Topomatic.Sfc.Surface
 
         Friend Shared Function Create(axis As StructureElement,
@@ -860,6 +870,7 @@ Public Class ProjectBridge
             result.Across = New Vector2D(-result.Along.Y, result.Along.X)
             Dim sides = Pillar.getBeamsPillarByNumber(result.Number, objects)
             Dim spanSide As Double = 0.0
+            Dim corners As New List(Of Vector3D)()
             For index As Integer = 0 To 1
                 For Each element In sides(index).Values
                     Dim beam = element.getBeamI()
@@ -869,9 +880,12 @@ Public Class ProjectBridge
                     Dim other As Vector3D = If(index = 0, beamLine.StartPoint, beamLine.EndPoint)
                     result.Bearings.Add(Tuple.Create(beam, point, index))
                     spanSide += Vector2D.Dot(other.Pos - point.Pos, result.Across)
+                    Dim starts As List(Of Vector3D) = Nothing, ends As List(Of Vector3D) = Nothing
+                    If CalculationBeams.restoreElementsBeam(beamLine, beam, starts, ends, CalculationBeams.rectoreBeam.fullBeam) Then corners.AddRange(If(index = 0, ends, starts))
                 Next
             Next
             If spanSide > 0.0 Then result.Outward = -1.0
+            If corners.Count > 0 Then result.EndFace = corners.Max(Function(corner) result.Outward * Vector2D.Dot(corner.Pos - result.Origin, result.Across))
             If result.Bearings.Count > 0 Then
                 result.LowAlong = result.Bearings.Min(Function(item) result.AlongOf(item.Item2.Pos))
                 result.HighAlong = result.Bearings.Max(Function(item) result.AlongOf(item.Item2.Pos))
@@ -982,6 +996,30 @@ Public Class ProjectBridge
             If pile.Type = PilePillar.TypePile.Drilling Then pile.Diameter = size Else pile.Width = size
             PlaceBox(pile, frame, along - size / 2.0, along + size / 2.0, across - size / 2.0, across + size / 2.0, pile.TopElevation, pile.BottomElevation, frame.Number)
             pile.Rotation = Math.Atan2(frame.Along.Y, frame.Along.X)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Piles of the support's active scheme (by intervals or under the racks) stand where
+    ''' PileLayoutCalculator puts them on the grillage or the cap, with their offsets from its edges;
+    ''' each pile's outline is laid around its calculated head.
+    ''' </summary>
+    Private Shared Sub PlacePileScheme(axis As StructureElement, cap As PillarElement, frame As SupportFrame, racks() As RackPillar,
+                                       grillage As GrillagePillar, piles() As PilePillar)
+        Dim support As Pillar = axis.getPillar()
+        Dim pileList = If(piles, New PilePillar() {}).Where(Function(item) item IsNot Nothing).ToArray()
+        If support Is Nothing OrElse pileList.Length = 0 OrElse Not PileTemplateResolver.IsActiveV1(support.PileLayout) Then Return
+        Dim rackMap = If(racks, New RackPillar() {}).Where(Function(item) item IsNot Nothing).ToDictionary(Function(item) item.Number)
+        PileLayoutCalculator.Calculate(support.PileLayout, cap._elementBridgePoint, grillage, grillage IsNot Nothing, rackMap, support.PileInRack, pileList)
+        For Each pile In pileList
+            Dim axisPoints = pile._elementBridgePoint
+            Dim along As Double = frame.AlongOf(axisPoints.CenterTopPoint.Pos)
+            Dim across As Double = Vector2D.Dot(axisPoints.CenterTopPoint.Pos - frame.Origin, frame.Across)
+            Dim half As Double = If(pile.Type = PilePillar.TypePile.Drilling, pile.Diameter, pile.Width) / 2.0
+            PlaceBox(pile, frame, along - half, along + half, across - half, across + half, pile.TopElevation, pile.BottomElevation, frame.Number)
+            pile._elementBridgePoint.StartAxisPoint = axisPoints.StartAxisPoint
+            pile._elementBridgePoint.EndAxisPoint = axisPoints.EndAxisPoint
+            pile._elementBridgePoint.CenterBottomPoint = axisPoints.CenterBottomPoint
         Next
     End Sub
 

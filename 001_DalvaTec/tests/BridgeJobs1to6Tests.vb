@@ -124,6 +124,38 @@ Public Class BridgeJobs1to6Tests
         Assert.Equal(4, objects(StructureElement.typeObject.modelBeam).Count)
     End Sub
 
+    ''' <summary>
+    ''' An abutment placed as its form does turns with the bridge, its back wall standing where the
+    ''' rotation puts the wall: the support's least gap beyond the turned beam ends.
+    ''' </summary>
+    <Fact>
+    Public Sub RotatingTheBridgeTurnsItsAbutmentWithTheBackWallTheLeastGapBeyondTheBeamEnds()
+        Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing
+        Dim axis = NewBridgeWithBeams(root, alignment)
+        Dim surface = BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1")
+        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim nozzle As New NozzlePillar With {.NumberPillar = 1, .Number = 1}
+        Dim wall As New CabinetWallPillar With {.NumberPillar = 1, .Number = 1}
+        Dim leftHand As New HandPillar With {.NumberPillar = 1, .Number = 1, .NumberSubPillar = 1, .SideHand = Pillar.SidePillarElement.Left}
+        Dim rightHand As New HandPillar With {.NumberPillar = 1, .Number = 1, .NumberSubPillar = 1, .SideHand = Pillar.SidePillarElement.Right}
+        Dim pb As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment, .ProjectSurface = surface}
+        pb.PlacementLastPillar(Pillar.getAxisPillar(objects, 1), nozzle, Nothing, wall, leftHand, rightHand, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, objects, surface, Nothing, alignment)
+        pb.DrawingLastPillar(Pillar.getAxisPillar(objects, 1), nozzle, Nothing, wall, leftHand, rightHand, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, objects, surface, Nothing, Nothing, String.Empty)
+
+        BridgeRotationService.RotateAndRebuild(root, axis, alignment, 20.0, String.Empty, 1)
+
+        objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim turnedAxis = SupportAxis(axis, 1)
+        Dim face As Double
+        Assert.True(BridgeSupportRotationRebuildScope.TryResolveTerminalWallOffset(turnedAxis, Pillar.getBeamsPillarByNumber(1, objects), 1, Pillar.getAxisPillar(objects, 1).getPillar(), face))
+        ' The first support's outer side lies to the left of its turned axis.
+        Dim along = (turnedAxis.EndPoint.Pos - turnedAxis.StartPoint.Pos) / turnedAxis.Length
+        Dim turnedWall = objects(StructureElement.typeObject.axisCabinetWall).Single().getCabinetWallPillar()
+        For Each code In {"rightPt1", "rightPt2"}
+            Assert.Equal(face, Vector2D.Dot(turnedWall.getPointByCode(code).Pos - turnedAxis.StartPoint.Pos, New Vector2D(-along.Y, along.X)), 3)
+        Next
+    End Sub
+
     <Fact>
     Public Sub ASupportGripSkewTurnsThatSupportAndRebuildsTheBridge()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing

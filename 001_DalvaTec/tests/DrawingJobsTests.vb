@@ -188,6 +188,50 @@ Public Class DrawingJobsTests
     End Sub
 
     <Fact>
+    Public Sub APierPlacedWithAPileSchemeHasItsPileChainsOnThePlanSheet()
+        ' Support 2 with racks on a grillage and 2 × 2 piles by intervals from the grillage's edges, placed as its form does it.
+        Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim root = NewBridgesModel()
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, TwoRows(), New Vector2D(40, 0), New Vector2D(80, 0))
+        Dim pb = PlaceBeams(root, axis, alignment, FlatSurface(), False)
+        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim pier = Pillar.getAxisPillar(objects, 2).getPillar()
+        pier.PresenceRacks = True
+        pier.PresencGrillage = True
+        pier.PileLayout = New PileLayoutDefinition With {.Mode = PileLayoutMode.ByIntervals, .PlanReference = PilePlanReference.Grillage,
+            .AlongAxis = New PileLayoutAxisDefinition With {.DiagramMm = "1000+2000+1000"}, .AcrossAxis = New PileLayoutAxisDefinition With {.DiagramMm = "750+1500+750"}}
+        Dim rigel As New RigelPillar With {.NumberPillar = 2, .Number = 1, .Width = 1.6}
+        Dim racks = {New RackPillar With {.NumberPillar = 2, .Number = 1, .NumberSubPillars = 1, .Diameter = 1.0},
+                     New RackPillar With {.NumberPillar = 2, .Number = 2, .NumberSubPillars = 1, .Diameter = 1.0}}
+        Dim grillage As New GrillagePillar With {.NumberPillar = 2, .Number = 1}
+        Dim piles = (From row In {1, 2} From column In {1, 2} Select New PilePillar With {.NumberPillar = 2, .NumberSubPillars = 1, .NumberRow = row,
+                     .NumberColumn = column, .Height = 12.0, .Diameter = 1.2, .TopSeal = 0.1, .AngleX = 90.0, .AngleY = 90.0}).ToArray()
+        Dim pierAxis = SupportFormState.CloneElementForCalculation(Pillar.getAxisPillar(objects, 2), Newtonsoft.Json.JsonConvert.SerializeObject(pier))
+        pb.PlacementMiddlePillar(pierAxis, rigel, Nothing, racks, grillage, Nothing, piles, objects, FlatSurface(), Nothing, alignment)
+        Dim plan = SupportRelayoutReconciler.BuildMiddlePlan("bridge-1", 2, pier, rigel, Nothing, racks, grillage, Nothing, piles)
+        Assert.True(plan.IsValid, plan.Failure)
+        pb.DrawingMiddlePillar(pierAxis, rigel, Nothing, racks, grillage, Nothing, piles,
+                               SupportRelayoutReconciler.CreateWorkingDictionary(objects, plan, SupportRelayoutReconciler.SupportKind.Middle),
+                               FlatSurface(), Nothing, Nothing, String.Empty)
+
+        Using view As New CadView()
+            Dim session = NewPlanSession(NewProjectionSource(root, view))
+            session.SetPlanAnnotationOptions(ProjectionPlanAnnotationOptions.DefaultNewBridgePlan)
+            Using renderer As New ProjectionSheetRenderer()
+                Dim fitted = renderer.CreateAutoSizedSettings(session, New SheetRenderSpec(SheetPageFormat.LegacyA3Landscape, SheetTitleProfile.Legacy, 1, 1, Nothing))
+                session.ApplySettings(fitted.Settings)
+                Using result = renderer.Build(session, New SheetRenderSpec(fitted.PageFormat, SheetTitleProfile.Legacy, 1, 1, Nothing))
+                    ' Along the support 1 m from the grillage's end, 2 m, 1.5 m to the other end; across 0.75, 1.5, 0.75 m.
+                    Assert.Equal({"1000", "2000", "1500", "750", "1500", "750"},
+                                 result.Document.TextPaths.Where(Function(text) If(text.DimensionId, "").StartsWith("pile-chain:")).Select(Function(text) text.Text).ToArray())
+                    ' The chains stand among the piles, inside the plan, where the sheet check lets them.
+                    Assert.DoesNotContain(result.Document.Warnings, Function(warning) warning.Contains("перекрывает вид"))
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WorkingDrawingBookOfThePlanIsExportedAsADxfWithThePageInPaperSpace()
         Dim alignment As Alignment = Nothing
         Dim root = NewBridgeWithBeams(alignment)

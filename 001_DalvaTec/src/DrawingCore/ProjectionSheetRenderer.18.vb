@@ -128,8 +128,9 @@ Partial Public NotInheritable Class ProjectionSheetRenderer
                         ' Pairs listed in normalTopLevelIds are allowed to overlap that view. Exit
                         ' For limits this to one warning per glyph.
                         If normalTopLevelIds.Contains(TopLevelAnnotationKey(viewBound.ViewId, glyph.DimensionId)) Then Continue For
-                        ' A bearing or grillage axis label is drawn on its axis, inside the plan.
-                        If viewBound.ViewKind = ProjectionKind.Top AndAlso If(glyph.DimensionId, "").StartsWith("pile-axis-label:", StringComparison.Ordinal) Then Continue For
+                        ' A bearing or grillage axis label is drawn on its axis, and a pile chain among the piles, inside the plan.
+                        If viewBound.ViewKind = ProjectionKind.Top AndAlso (If(glyph.DimensionId, "").StartsWith("pile-axis-label:", StringComparison.Ordinal) OrElse
+                                IsPileDimensionInk(glyph.DimensionId)) Then Continue For
                         If glyph.Bounds.IntersectsWith(viewBound.Bounds) Then
                             AddWarning(document, $"Текст «{glyph.Text}» перекрывает вид «{ProjectionName(viewBound.ViewKind)}».")
                             Exit For

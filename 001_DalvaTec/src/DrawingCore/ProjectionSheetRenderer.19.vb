@@ -91,7 +91,7 @@ Namespace DrawingCore
                 ' Each pile must map to exactly one plan feature whose axis is a single line. If
                 ' any pile fails, the whole block gets no dimensions rather than a partial chain.
                 For Each item In group
-                    Dim items = features.Where(Function(feature) feature.OwnerSemanticKeys.Contains(item.Reference.SemanticKey)).ToArray()
+                    Dim items = features.Where(Function(feature) IsPileAxis(feature) AndAlso feature.OwnerSemanticKeys.Contains(item.Reference.SemanticKey)).ToArray()
                     If items.Length <> 1 OrElse Not UsablePileAxis(items(0)) Then
                         complete = False
                         Exit For
@@ -378,7 +378,7 @@ Namespace DrawingCore
             state = 0
             ' The match needs both support and block numbers plus the exact logical kind. More
             ' than one candidate counts as unusable (state -1), not as absent.
-            Dim candidates = models.Where(Function(item) IntegerParameter(item, "NumberPillar") = support AndAlso
+            Dim candidates = models.Where(Function(item) HasFoundationIdentity(item) AndAlso IntegerParameter(item, "NumberPillar") = support AndAlso
                                               IntegerParameter(item, "NumberSubPillar") = block AndAlso
                                               String.Equals(item.Reference.LogicalKind, modelRole, StringComparison.Ordinal)).ToArray()
             If candidates.Length = 0 Then Return Nothing
