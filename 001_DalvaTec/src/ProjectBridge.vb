@@ -723,7 +723,7 @@ Public Class ProjectBridge
         Dim height As Double = 1.0
         PlaceBox(rigel, frame, frame.LowAlong - 0.75, frame.HighAlong + 0.75, -width / 2.0 + rigel.AxisOffset, width / 2.0 + rigel.AxisOffset, capBottom, capBottom - height, frame.Number)
         KeepStoredFoundation(axis, rigel.Number, grillage, preparation)
-        PlaceFoundation(frame, capBottom - height, rigel.OffsetLeftRack, rigel.OffsetRightRack, width, racks, grillage, preparation, piles)
+        PlaceFoundation(frame, capBottom - height, rigel.OffsetLeftRack, rigel.OffsetRightRack, width, 0.0, racks, grillage, preparation, piles)
         PlacePileScheme(axis, rigel, frame, racks, grillage, piles)
     End Sub
 
@@ -804,7 +804,8 @@ Public Class ProjectBridge
             PlaceBox(item.Item1, frame, item.Item2 - 0.15, item.Item2 + 0.15, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, frame.TopElevation - 1.5, frame.Number)
         Next
         KeepStoredFoundation(axis, nozzle.Number, grillage, preparation)
-        PlaceFoundation(frame, capBottom - height, nozzle.OffsetLeftRack, nozzle.OffsetRightRack, width, racks, grillage, preparation, piles)
+        ' Its foundation stands under the cap, not under the support axis.
+        PlaceFoundation(frame, capBottom - height, nozzle.OffsetLeftRack, nozzle.OffsetRightRack, width, outward * (back - width / 2.0), racks, grillage, preparation, piles)
         PlacePileScheme(axis, nozzle, frame, racks, grillage, piles)
     End Sub
 
@@ -844,7 +845,7 @@ Public Class ProjectBridge
     Private NotInheritable Class SupportFrame
         Friend Number As Integer
         Friend Origin As Vector2D
-        ''' <summary>Unit vector along the support axis.</summary>
+        ''' <summary>Unit vector along the support axis, to the right looking along the beams.</summary>
         Friend Along As Vector2D
         ''' <summary>Unit vector across it (Along turned left).</summary>
         Friend Across As Vector2D
@@ -870,6 +871,7 @@ Public Class ProjectBridge
             result.Across = New Vector2D(-result.Along.Y, result.Along.X)
             Dim sides = Pillar.getBeamsPillarByNumber(result.Number, objects)
             Dim spanSide As Double = 0.0
+            Dim run As New Vector2D(0.0, 0.0)
             Dim corners As New List(Of Vector3D)()
             For index As Integer = 0 To 1
                 For Each element In sides(index).Values
@@ -880,10 +882,19 @@ Public Class ProjectBridge
                     Dim other As Vector3D = If(index = 0, beamLine.StartPoint, beamLine.EndPoint)
                     result.Bearings.Add(Tuple.Create(beam, point, index))
                     spanSide += Vector2D.Dot(other.Pos - point.Pos, result.Across)
+                    run += beamLine.EndPoint.Pos - beamLine.StartPoint.Pos
                     Dim starts As List(Of Vector3D) = Nothing, ends As List(Of Vector3D) = Nothing
                     If CalculationBeams.restoreElementsBeam(beamLine, beam, starts, ends, CalculationBeams.rectoreBeam.fullBeam) Then corners.AddRange(If(index = 0, ends, starts))
                 Next
             Next
+            ' Across runs the way the beams do, however the axis line was drawn: the low end of the
+            ' support (its left parts) lies on the left looking along the bridge.
+            If Vector2D.Dot(run, result.Across) < 0.0 Then
+                result.Origin = line.EndPoint.Pos
+                result.Along = -result.Along
+                result.Across = -result.Across
+                spanSide = -spanSide
+            End If
             If spanSide > 0.0 Then result.Outward = -1.0
             If corners.Count > 0 Then result.EndFace = corners.Max(Function(corner) result.Outward * Vector2D.Dot(corner.Pos - result.Origin, result.Across))
             If result.Bearings.Count > 0 Then
@@ -953,30 +964,39 @@ Public Class ProjectBridge
         If Not instance.PresencePreparation.GetValueOrDefault() Then preparation = Nothing
     End Sub
 
-    ''' <summary>Racks under the cap, then the grillage, its preparation and the piles.</summary>
-    Private Shared Sub PlaceFoundation(frame As SupportFrame, capBottom As Double, offsetLeft As Double, offsetRight As Double, capWidth As Double,
+    ''' <summary>
+    ''' Racks under the cap, then the grillage, its preparation and the piles, centred on the cap's
+    ''' middle (middle: its offset across the support axis). The grillage takes the height, width,
+    ''' laying under the ground and overhangs past the outer racks its form gives, else defaults.
+    ''' </summary>
+    Private Shared Sub PlaceFoundation(frame As SupportFrame, capBottom As Double, offsetLeft As Double, offsetRight As Double, capWidth As Double, middle As Double,
                                        racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar, piles() As PilePillar)
         Dim low As Double = frame.LowAlong - 0.75 + Math.Max(0.0, offsetLeft)
         Dim high As Double = frame.HighAlong + 0.75 - Math.Max(0.0, offsetRight)
-        Dim ground As Double = frame.GroundAt((low + high) / 2.0, 0.0)
-        Dim grillageTop As Double = Math.Min(capBottom - 0.5, ground - 0.5)
-        Dim grillageHeight As Double = 1.5
+        Dim ground As Double = frame.GroundAt((low + high) / 2.0, middle)
+        Dim given As GrillagePillar = If(grillage, New GrillagePillar())
+        Dim grillageTop As Double = Math.Min(capBottom - 0.5, ground - If(given.Laying > 0.0, given.Laying, 0.5))
+        Dim grillageHeight As Double = If(given.Height > 0.0, given.Height, 1.5)
+        Dim faces As New List(Of Double)()
         Dim rackList = If(racks, New RackPillar() {}).Where(Function(item) item IsNot Nothing).ToList()
         For index As Integer = 0 To rackList.Count - 1
             Dim rack = rackList(index)
             Dim along As Double = If(rackList.Count = 1, (low + high) / 2.0, low + 0.6 + (high - low - 1.2) * index / (rackList.Count - 1)) + rack.OffsetAxisX
             Dim size As Double = If(rack.RackType = RackPillar.TypeRack.Circle, If(rack.Diameter > 0.0, rack.Diameter, 1.0), If(rack.WidthTop > 0.0, rack.WidthTop, 1.0))
-            Dim bottom As Double = If(grillage IsNot Nothing, grillageTop, frame.GroundAt(along, 0.0) - Math.Max(0.0, rack.TopSeal))
+            Dim bottom As Double = If(grillage IsNot Nothing, grillageTop, frame.GroundAt(along, middle) - Math.Max(0.0, rack.TopSeal))
             If rack.FixedHeight AndAlso rack.Height > 0.0 Then bottom = capBottom - rack.Height
             rack.Height = capBottom - bottom
-            PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, -size / 2.0, size / 2.0, capBottom, bottom, frame.Number)
+            PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, middle - size / 2.0, middle + size / 2.0, capBottom, bottom, frame.Number)
+            faces.AddRange({along - size / 2.0, along + size / 2.0})
         Next
         If grillage Is Nothing Then Return
-        Dim grillageWidth As Double = Math.Max(capWidth + 1.0, 3.0)
-        PlaceBox(grillage, frame, low - 0.5, high + 0.5, -grillageWidth / 2.0, grillageWidth / 2.0, grillageTop, grillageTop - grillageHeight, frame.Number)
+        Dim grillageWidth As Double = If(grillage.Width > 0.0, grillage.Width, Math.Max(capWidth + 1.0, 3.0))
+        Dim firstEnd As Double = If(faces.Count > 0 AndAlso grillage.OffsetLeftRack > 0.0, faces.Min() - grillage.OffsetLeftRack, low - 0.5)
+        Dim secondEnd As Double = If(faces.Count > 0 AndAlso grillage.OffsetRightRack > 0.0, faces.Max() + grillage.OffsetRightRack, high + 0.5)
+        PlaceBox(grillage, frame, firstEnd, secondEnd, middle - grillageWidth / 2.0, middle + grillageWidth / 2.0, grillageTop, grillageTop - grillageHeight, frame.Number)
         grillage.BottomElevation = grillageTop - grillageHeight
         If preparation IsNot Nothing Then
-            PlaceBox(preparation, frame, low - 0.6, high + 0.6, -grillageWidth / 2.0 - 0.1, grillageWidth / 2.0 + 0.1, grillage.BottomElevation, grillage.BottomElevation - 0.1, frame.Number)
+            PlaceBox(preparation, frame, firstEnd - 0.1, secondEnd + 0.1, middle - grillageWidth / 2.0 - 0.1, middle + grillageWidth / 2.0 + 0.1, grillage.BottomElevation, grillage.BottomElevation - 0.1, frame.Number)
         End If
         Dim pileList = If(piles, New PilePillar() {}).Where(Function(item) item IsNot Nothing).ToList()
         If pileList.Count = 0 Then Return
@@ -987,7 +1007,7 @@ Public Class ProjectBridge
             Dim column As Integer = If(pile.NumberColumn > 0, pile.NumberColumn, index + 1)
             Dim row As Integer = If(pile.NumberRow > 0, pile.NumberRow, 1)
             Dim along As Double = If(columns = 1, (low + high) / 2.0, low + (high - low) * (column - 1) / (columns - 1)) + pile.OffsetX
-            Dim across As Double = If(rows = 1, 0.0, -grillageWidth / 2.0 + 0.75 + (grillageWidth - 1.5) * (row - 1) / (rows - 1)) + pile.OffsetY
+            Dim across As Double = middle + If(rows = 1, 0.0, -grillageWidth / 2.0 + 0.75 + (grillageWidth - 1.5) * (row - 1) / (rows - 1)) + pile.OffsetY
             Dim height As Double = If(pile.Height > 0.0, pile.Height, 12.0)
             pile.TopElevation = grillage.BottomElevation + Math.Max(0.0, pile.TopSeal)
             pile.BottomElevation = pile.TopElevation - height
@@ -1020,6 +1040,11 @@ Public Class ProjectBridge
             pile._elementBridgePoint.StartAxisPoint = axisPoints.StartAxisPoint
             pile._elementBridgePoint.EndAxisPoint = axisPoints.EndAxisPoint
             pile._elementBridgePoint.CenterBottomPoint = axisPoints.CenterBottomPoint
+            ' An inclined pile's bottom outline lies around its foot.
+            For Each point In pile._elementBridgePoint.ListPointModel.Values
+                point.dx = axisPoints.CenterTopPoint.X - axisPoints.CenterBottomPoint.X
+                point.dy = axisPoints.CenterTopPoint.Y - axisPoints.CenterBottomPoint.Y
+            Next
         Next
     End Sub
 
@@ -1104,8 +1129,7 @@ Public Class ProjectBridge
         Dim model As DwgModel3DElement
         Dim pile = TryCast(part, PilePillar)
         If pile IsNot Nothing Then
-            pile._elementBridgePoint.CenterTopPoint = New Vector3D(pile._elementBridgePoint.CenterTopPoint.Pos, pile.TopElevation)
-            pile._elementBridgePoint.CenterBottomPoint = New Vector3D(pile._elementBridgePoint.CenterTopPoint.Pos, pile.BottomElevation)
+            ' Along the pile's axis: its head to its (calculated) foot.
             model = PileModel.CreatePreviewModel(pile, Nothing, Nothing)
         Else
             Dim shell = CreateDwgObject.CreateLoftShell(topPoints, bottomPoints)

@@ -192,4 +192,49 @@ Public Class BridgeBeamsAndSupportsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ThePierFormsPileColumnStandsInAnIntervalSchemeAndItsModelsShippedAxisTemplateDrawsThePiles()
+        ' Support 2 on a grillage with 2 × 2 piles by intervals; the form's untouched pile column, spread by
+        ' «Применить к таблице» and read as the form reads it, is placed as the form places it.
+        Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim root = NewBridgesModel()
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, TwoRows(), New Vector2D(40, 0), New Vector2D(80, 0))
+        Dim pb = PlaceBeams(root, axis, alignment, FlatSurface(), False)
+        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim pier = Pillar.getAxisPillar(objects, 2).getPillar()
+        pier.PresenceRacks = True
+        pier.PresencGrillage = True
+        pier.PileLayout = New PileLayoutDefinition With {.Mode = PileLayoutMode.ByIntervals, .PlanReference = PilePlanReference.Grillage,
+            .AlongAxis = New PileLayoutAxisDefinition With {.DiagramMm = "1000+2000+1000"}, .AcrossAxis = New PileLayoutAxisDefinition With {.DiagramMm = "750+1500+750"}}
+        Dim racks = {New RackPillar With {.NumberPillar = 2, .Number = 1, .NumberSubPillars = 1, .Diameter = 1.0},
+                     New RackPillar With {.NumberPillar = 2, .Number = 2, .NumberSubPillars = 1, .Diameter = 1.0}}
+        Using form As New FormCreateMiddlePillars()
+            Dim grid = DirectCast(form.Controls.Find("DGV_Piles", True).Single(), Windows.Forms.DataGridView)
+            Dim errorText As String = Nothing
+            Assert.True(PileLayoutGridAdapter.TryApply(grid, pier.PileLayout, Nothing, errorText), errorText)
+            Dim rows = DirectCast(GetType(SupportPillarFormBase).GetField("PileRows", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), SupportParameterRow())
+            Dim piles = Enumerable.Range(1, grid.ColumnCount - 1).Select(Function(column)
+                                                                             Dim pile As New PilePillar With {.NumberPillar = 2, .Number = column, .NumberSubPillars = 1}
+                                                                             SupportParameterGrid.ReadInto(grid, column, rows, pile)
+                                                                             Return pile
+                                                                         End Function).ToArray()
+            Dim pierAxis = SupportFormState.CloneElementForCalculation(Pillar.getAxisPillar(objects, 2), JsonConvert.SerializeObject(pier))
+            pb.PlacementMiddlePillar(pierAxis, New RigelPillar With {.NumberPillar = 2, .Number = 1, .Width = 1.6}, Nothing, racks,
+                                     New GrillagePillar With {.NumberPillar = 2, .Number = 1}, Nothing, piles, objects, FlatSurface(), Nothing, alignment)
+
+            ' The preview takes the axis template of the model the form offers from the utility folder the build ships.
+            Dim models = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MirobexToolsUtility", "TopomaticRobur", "DesignBridge", "Models")
+            Dim model = DirectCast(form.Controls.Find("CB_ModelPile", True).Single(), Windows.Forms.ComboBox).Text
+            Dim template = PileTemplateResolver.Resolve(pier.PileLayout, model, models, Nothing)
+            Assert.Equal(4, piles.Length)
+            For Each pile In piles
+                Using preview = PileModel.CreatePreviewModel(pile, template, pier.PileLayout)
+                    Dim element = Assert.IsType(Of Topomatic.Visualization.Constructions.ConstructedModel3dElement)(preview.Element)
+                    Assert.Equal(12.0, CDbl(element.GetProperties().Single(Function(item) item.Tag = "bridge_piles_length").Value), 6)
+                    Assert.NotEmpty(BridgeSectionBuilder.GetWorldGeometryStrict(preview, preview.Position, True, True).Triangles)
+                End Using
+            Next
+        End Using
+    End Sub
+
 End Class

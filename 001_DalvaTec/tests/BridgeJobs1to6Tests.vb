@@ -126,7 +126,8 @@ Public Class BridgeJobs1to6Tests
 
     ''' <summary>
     ''' An abutment placed as its form does turns with the bridge, its back wall standing where the
-    ''' rotation puts the wall: the support's least gap beyond the turned beam ends.
+    ''' rotation puts the wall: the support's least gap beyond the turned beam ends, and its left
+    ''' wing wall stays on the left of the road.
     ''' </summary>
     <Fact>
     Public Sub RotatingTheBridgeTurnsItsAbutmentWithTheBackWallTheLeastGapBeyondTheBeamEnds()
@@ -154,6 +155,9 @@ Public Class BridgeJobs1to6Tests
         For Each code In {"rightPt1", "rightPt2"}
             Assert.Equal(face, Vector2D.Dot(turnedWall.getPointByCode(code).Pos - turnedAxis.StartPoint.Pos, New Vector2D(-along.Y, along.X)), 3)
         Next
+        ' Looking along the beams (+X), the left is +Y.
+        Dim wingY = Function(role As StructureElement.typeObject) objects(role).Single().getHandPillar()._elementBridgePoint.CenterTopPoint.Y
+        Assert.True(wingY(StructureElement.typeObject.axisLeftHand) > wingY(StructureElement.typeObject.axisRightHand))
     End Sub
 
     <Fact>
