@@ -8,6 +8,10 @@ Public Class HandPillar
 
     Public Property SideHand As Pillar.SidePillarElement = Pillar.SidePillarElement.None
     Public Property NumberSubPillar As Integer
+    ''' <summary>Length from the cap, thickness and height from the top, metres (0: 3 m, 0.4 m, down to the cap's bottom).</summary>
+    Public Property Length As Double
+    Public Property Width As Double
+    Public Property Height As Double
     Public Property WidthCornice As Double
     Public Property HeightCornice As Double
 

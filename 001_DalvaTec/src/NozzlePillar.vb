@@ -10,6 +10,13 @@ Public Class NozzlePillar
     Public Property BeamFrom As Integer
     Public Property BeamTo As Integer
     Public Property BeamRows As List(Of Integer)
+    ''' <summary>Height, width across the axis and width of the strip the back wall stands on, metres (0: 1, 1.6 and the wall's thickness).</summary>
+    Public Property Height As Double
+    Public Property Width As Double
+    Public Property CabinetWidth As Double
+    ''' <summary>How far it runs past the outer bearings on the left and on the right, metres (0: 0.75 m).</summary>
+    Public Property OutletLeftBeam As Double
+    Public Property OutletRightBeam As Double
     ''' <summary>Least clearance from the left and right faces to the outer racks, metres.</summary>
     Public Property OffsetLeftRack As Double
     Public Property OffsetRightRack As Double

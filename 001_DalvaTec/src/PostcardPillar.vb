@@ -8,6 +8,10 @@ Public Class PostcardPillar
 
     Public Property SidePostcard As Pillar.SidePillarElement = Pillar.SidePillarElement.None
     Public Property NumberSubPillar As Integer
+    ''' <summary>Length past the wing wall, thickness and height at the wall, metres (0: 1.5 m, 0.3 m, 1.5 m).</summary>
+    Public Property Length As Double
+    Public Property Thickness As Double
+    Public Property HeightC As Double
 
     ''' <summary>The side wall axis records of one side of a sub-support (0: every sub-support).</summary>
     Public Shared Function getPoctcardPillar(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),

@@ -6,6 +6,10 @@
 Public Class PreparationPillar
     Inherits PillarElement
 
+    ''' <summary>Thickness, and how far it runs past the grillage, metres (0: 0.1 m).</summary>
+    Public Property Height As Double
+    Public Property Offset As Double
+
     ''' <summary>The preparation axis record of a sub-support, or Nothing (the first when several).</summary>
     Public Shared Function getPreparationPillar(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
                                                 numberPillar As Integer, numberSubPillar As Integer) As StructureElement

@@ -720,10 +720,13 @@ Public Class ProjectBridge
         Dim frame As SupportFrame = SupportFrame.Create(axis, objects, projectSurface, egSurface)
         Dim capBottom As Double = PlaceFermenters(frame, fermenters)
         Dim width As Double = If(rigel.Width > 0.0, rigel.Width, 1.6)
-        Dim height As Double = 1.0
-        PlaceBox(rigel, frame, frame.LowAlong - 0.75, frame.HighAlong + 0.75, -width / 2.0 + rigel.AxisOffset, width / 2.0 + rigel.AxisOffset, capBottom, capBottom - height, frame.Number)
+        Dim height As Double = If(rigel.Height > 0.0, rigel.Height, 1.0)
+        Dim low As Double = frame.LowAlong - If(rigel.OutletLeftBeam > 0.0, rigel.OutletLeftBeam, 0.75)
+        Dim high As Double = frame.HighAlong + If(rigel.OutletRightBeam > 0.0, rigel.OutletRightBeam, 0.75)
+        PlaceBox(rigel, frame, low, high, -width / 2.0 + rigel.AxisOffset, width / 2.0 + rigel.AxisOffset, capBottom, capBottom - height, frame.Number)
         KeepStoredFoundation(axis, rigel.Number, grillage, preparation)
-        PlaceFoundation(frame, capBottom - height, rigel.OffsetLeftRack, rigel.OffsetRightRack, width, 0.0, racks, grillage, preparation, piles)
+        ' Its foundation stands under the rigel, however far that is offset from the support axis.
+        PlaceFoundation(frame, capBottom - height, low + Math.Max(0.0, rigel.OffsetLeftRack), high - Math.Max(0.0, rigel.OffsetRightRack), width, rigel.AxisOffset, racks, grillage, preparation, piles)
         PlacePileScheme(axis, rigel, frame, racks, grillage, piles)
     End Sub
 
@@ -757,14 +760,14 @@ Public Class ProjectBridge
         If nozzle Is Nothing Then Throw New ArgumentNullException(NameOf(nozzle))
         Dim frame As SupportFrame = SupportFrame.Create(axis, objects, projectSurface, egSurface)
         Dim capBottom As Double = PlaceFermenters(frame, fermenters)
-        Dim width As Double = 1.6
-        Dim height As Double = 1.0
+        Dim width As Double = If(nozzle.Width > 0.0, nozzle.Width, 1.6)
+        Dim height As Double = If(nozzle.Height > 0.0, nozzle.Height, 1.0)
         ' The back wall stands on the outer side of the cap: away from the span.
         Dim outward As Double = frame.Outward
-        Dim low As Double = frame.LowAlong - 0.75
-        Dim high As Double = frame.HighAlong + 0.75
+        Dim low As Double = frame.LowAlong - If(nozzle.OutletLeftBeam > 0.0, nozzle.OutletLeftBeam, 0.75)
+        Dim high As Double = frame.HighAlong + If(nozzle.OutletRightBeam > 0.0, nozzle.OutletRightBeam, 0.75)
         ' The cap's right side faces the span; its middle line is where the back wall stands on it.
-        Dim thickness As Double = 0.4
+        Dim thickness As Double = If(cabinet IsNot Nothing AndAlso cabinet.Width > 0.0, cabinet.Width, 0.4)
         ' The back faces of the cap and wall: the wall's near face stands the support's least gap
         ' beyond the farthest beam-end corner, as the rotation places and measures it
         ' (BridgeSupportRotationRebuildScope.TryResolveTerminalWallOffset).
@@ -772,40 +775,44 @@ Public Class ProjectBridge
         Dim leastGap As Double = If(support.MinClearence > 0.0, support.MinClearence, Math.Min(support.Clearence, If(support.RightClearence > 0.0, support.RightClearence, support.Clearence)))
         Dim back As Double = If(Double.IsNaN(frame.EndFace), width / 2.0, frame.EndFace + leastGap + thickness)
         PlaceBox(nozzle, frame, low, high, outward * back, outward * (back - width), capBottom, capBottom - height, frame.Number,
-                 middleSide:=outward * (back - thickness))
+                 middleSide:=outward * (back - If(nozzle.CabinetWidth > 0.0, nozzle.CabinetWidth, thickness)))
         If cabinet IsNot Nothing Then
             ' WidthPl is the width of the wall's plate (зуб), not its thickness. The right side faces
-            ' the beam ends; the plate's left side runs along the wall's back face, 0.3 m (an
-            ' approach slab) under its top, and carries the slab.
-            Dim wallTop As Double = frame.TopElevation
+            ' the beam ends; the plate's left side runs along the wall's back face, HeightTopPl (an
+            ' approach slab, 0.3 m) under its top, and carries the slab.
+            Dim wallTop As Double = If(cabinet.Height > 0.0, capBottom + cabinet.Height, frame.TopElevation - cabinet.OffsetProjectSurface)
             Dim inner As Double = outward * (back - thickness)
             Dim outer As Double = outward * back
             PlaceBox(cabinet, frame, low, high, outer, inner, wallTop, capBottom, frame.Number)
             If cabinet.WidthPl > 0.0 Then
                 Dim plate As New PillarElement()
-                PlaceBox(plate, frame, low, high, outer, outer + outward * cabinet.WidthPl, wallTop - 0.3, wallTop - 0.6, frame.Number,
+                Dim plateTop As Double = wallTop - If(cabinet.HeightTopPl > 0.0, cabinet.HeightTopPl, 0.3)
+                PlaceBox(plate, frame, low, high, outer, outer + outward * cabinet.WidthPl, plateTop, plateTop - If(cabinet.HeightPl > 0.0, cabinet.HeightPl, 0.3), frame.Number,
                          middleSide:=outer + outward * cabinet.WidthPl / 2.0)
                 cabinet._elementBridgePoint.ListPointSecondModel = plate._elementBridgePoint.ListPointModel
             End If
         End If
         ' A wing wall runs from the cap (its first end) toward the approach; its left side is the
-        ' outer face, flush with the cap's end.
-        Dim wingLength As Double = 3.0
-        For Each item In {Tuple.Create(CType(leftHand, PillarElement), low, -1.0), Tuple.Create(CType(rightHand, PillarElement), high, 1.0)}
+        ' outer face, flush with the cap's end. A return wing goes on past its side's wing wall.
+        Dim wingLength As Func(Of HandPillar, Double) = Function(hand) If(hand IsNot Nothing AndAlso hand.Length > 0.0, hand.Length, 3.0)
+        For Each item In {Tuple.Create(leftHand, low, -1.0), Tuple.Create(rightHand, high, 1.0)}
             If item.Item1 Is Nothing Then Continue For
             Dim near As Double = outward * back
-            Dim far As Double = outward * (back + wingLength)
-            PlaceBox(item.Item1, frame, near, far, item.Item2, item.Item2 - item.Item3 * 0.4, frame.TopElevation, capBottom - height, frame.Number, True)
+            Dim far As Double = outward * (back + wingLength(item.Item1))
+            PlaceBox(item.Item1, frame, near, far, item.Item2, item.Item2 - item.Item3 * If(item.Item1.Width > 0.0, item.Item1.Width, 0.4), frame.TopElevation,
+                     If(item.Item1.Height > 0.0, frame.TopElevation - item.Item1.Height, capBottom - height), frame.Number, True)
         Next
-        For Each item In {Tuple.Create(CType(leftPostcard, PillarElement), low), Tuple.Create(CType(rightPostcard, PillarElement), high)}
+        For Each item In {Tuple.Create(leftPostcard, low, leftHand), Tuple.Create(rightPostcard, high, rightHand)}
             If item.Item1 Is Nothing Then Continue For
-            Dim near As Double = outward * (back + wingLength)
-            Dim far As Double = outward * (back + wingLength + 1.5)
-            PlaceBox(item.Item1, frame, item.Item2 - 0.15, item.Item2 + 0.15, Math.Min(near, far), Math.Max(near, far), frame.TopElevation, frame.TopElevation - 1.5, frame.Number)
+            Dim near As Double = outward * (back + wingLength(item.Item3))
+            Dim far As Double = near + outward * If(item.Item1.Length > 0.0, item.Item1.Length, 1.5)
+            Dim half As Double = If(item.Item1.Thickness > 0.0, item.Item1.Thickness, 0.3) / 2.0
+            PlaceBox(item.Item1, frame, item.Item2 - half, item.Item2 + half, Math.Min(near, far), Math.Max(near, far), frame.TopElevation,
+                     frame.TopElevation - If(item.Item1.HeightC > 0.0, item.Item1.HeightC, 1.5), frame.Number)
         Next
         KeepStoredFoundation(axis, nozzle.Number, grillage, preparation)
         ' Its foundation stands under the cap, not under the support axis.
-        PlaceFoundation(frame, capBottom - height, nozzle.OffsetLeftRack, nozzle.OffsetRightRack, width, outward * (back - width / 2.0), racks, grillage, preparation, piles)
+        PlaceFoundation(frame, capBottom - height, low + Math.Max(0.0, nozzle.OffsetLeftRack), high - Math.Max(0.0, nozzle.OffsetRightRack), width, outward * (back - width / 2.0), racks, grillage, preparation, piles)
         PlacePileScheme(axis, nozzle, frame, racks, grillage, piles)
     End Sub
 
@@ -965,14 +972,13 @@ Public Class ProjectBridge
     End Sub
 
     ''' <summary>
-    ''' Racks under the cap, then the grillage, its preparation and the piles, centred on the cap's
-    ''' middle (middle: its offset across the support axis). The grillage takes the height, width,
-    ''' laying under the ground and overhangs past the outer racks its form gives, else defaults.
+    ''' Racks under the cap between low and high along it (its ends less the gaps to the outer racks),
+    ''' then the grillage, its preparation and the piles, centred on the cap's middle (middle: its
+    ''' offset across the support axis). The grillage and the preparation take the sizes their form
+    ''' gives, else defaults.
     ''' </summary>
-    Private Shared Sub PlaceFoundation(frame As SupportFrame, capBottom As Double, offsetLeft As Double, offsetRight As Double, capWidth As Double, middle As Double,
+    Private Shared Sub PlaceFoundation(frame As SupportFrame, capBottom As Double, low As Double, high As Double, capWidth As Double, middle As Double,
                                        racks() As RackPillar, grillage As GrillagePillar, preparation As PreparationPillar, piles() As PilePillar)
-        Dim low As Double = frame.LowAlong - 0.75 + Math.Max(0.0, offsetLeft)
-        Dim high As Double = frame.HighAlong + 0.75 - Math.Max(0.0, offsetRight)
         Dim ground As Double = frame.GroundAt((low + high) / 2.0, middle)
         Dim given As GrillagePillar = If(grillage, New GrillagePillar())
         Dim grillageTop As Double = Math.Min(capBottom - 0.5, ground - If(given.Laying > 0.0, given.Laying, 0.5))
@@ -996,7 +1002,9 @@ Public Class ProjectBridge
         PlaceBox(grillage, frame, firstEnd, secondEnd, middle - grillageWidth / 2.0, middle + grillageWidth / 2.0, grillageTop, grillageTop - grillageHeight, frame.Number)
         grillage.BottomElevation = grillageTop - grillageHeight
         If preparation IsNot Nothing Then
-            PlaceBox(preparation, frame, firstEnd - 0.1, secondEnd + 0.1, middle - grillageWidth / 2.0 - 0.1, middle + grillageWidth / 2.0 + 0.1, grillage.BottomElevation, grillage.BottomElevation - 0.1, frame.Number)
+            Dim margin As Double = If(preparation.Offset > 0.0, preparation.Offset, 0.1)
+            PlaceBox(preparation, frame, firstEnd - margin, secondEnd + margin, middle - grillageWidth / 2.0 - margin, middle + grillageWidth / 2.0 + margin,
+                     grillage.BottomElevation, grillage.BottomElevation - If(preparation.Height > 0.0, preparation.Height, 0.1), frame.Number)
         End If
         Dim pileList = If(piles, New PilePillar() {}).Where(Function(item) item IsNot Nothing).ToList()
         If pileList.Count = 0 Then Return

@@ -237,4 +237,30 @@ Public Class BridgeBeamsAndSupportsTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub AnAbutmentTakesTheCapWidthAndWingLengthItsFormReads()
+        Dim root = NewBridgesModel()
+        Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
+        Dim pb = PlaceBeams(root, axis, alignment, FlatSurface(), False)
+        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim nozzle As New NozzlePillar With {.NumberPillar = 1, .Number = 1}
+        Dim leftHand As New HandPillar With {.NumberPillar = 1, .Number = 1, .NumberSubPillar = 1, .SideHand = Pillar.SidePillarElement.Left}
+        Using form As New FormCreateLastPillars()
+            ' The cells as the user changes them, read into the parts as the form reads them.
+            Dim capGrid = DirectCast(form.Controls.Find("DGV_Nozzle", True).Single(), Windows.Forms.DataGridView)
+            Dim wingGrid = DirectCast(form.Controls.Find("DGV_LeftHand", True).Single(), Windows.Forms.DataGridView)
+            SupportParameterGrid.SetValue(capGrid, "bridge_nozzle_width", 1, 2.2)
+            SupportParameterGrid.SetValue(wingGrid, "bridge_lefthand_length", 1, 4.5)
+            Dim flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static
+            SupportParameterGrid.ReadInto(capGrid, 1, DirectCast(GetType(FormCreateLastPillars).GetField("NozzleRows", flags).GetValue(Nothing), SupportParameterRow()), nozzle)
+            SupportParameterGrid.ReadInto(wingGrid, 1, DirectCast(GetType(FormCreateLastPillars).GetMethod("HandRows", flags).Invoke(Nothing, {"left"}), SupportParameterRow()), leftHand)
+        End Using
+        pb.PlacementLastPillar(Pillar.getAxisPillar(objects, 1), nozzle, Nothing, New CabinetWallPillar With {.NumberPillar = 1, .Number = 1}, leftHand, Nothing,
+                               Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, objects, FlatSurface(), Nothing, alignment)
+
+        Assert.Equal(2.2, (nozzle.getPointByCode("leftPt1") - nozzle.getPointByCode("rightPt1")).Length, 6)
+        Assert.Equal(4.5, (leftHand.getPointByCode("leftPt1") - leftHand.getPointByCode("leftPt2")).Length, 6)
+    End Sub
+
 End Class
