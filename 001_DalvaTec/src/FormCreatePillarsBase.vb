@@ -193,7 +193,7 @@ Friend MustInherit Class SupportPillarFormBase
         PreviewTabs.TabPages.Add(PreviewPage("Вид сбоку", SidePanel))
         PreviewTabs.TabPages.Add(PreviewPage("Раскладка свай", PilePanel))
 
-        Dim split As New SplitContainer() With {.Dock = DockStyle.Fill, .SplitterDistance = 640}
+        Dim split As New SplitContainer() With {.Dock = DockStyle.Fill}
         split.Panel1.Controls.Add(ElementTabs)
         split.Panel2.Controls.Add(PreviewTabs)
 
@@ -219,6 +219,8 @@ Friend MustInherit Class SupportPillarFormBase
         shell.Controls.Add(StatusLabel, 0, 2)
         shell.Controls.Add(buttons, 0, 3)
         Controls.Add(shell)
+        ' Set once docked: on the new 150 px container 640 would be cut to its width and then kept as a share.
+        split.SplitterDistance = 640
 
         AddHandler saveSchemeButton.Click, Sub() SaveScheme()
         AddHandler calculateButton.Click, Sub() RunPreview(False)

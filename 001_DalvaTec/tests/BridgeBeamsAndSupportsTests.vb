@@ -263,4 +263,32 @@ Public Class BridgeBeamsAndSupportsTests
         Assert.Equal(4.5, (leftHand.getPointByCode("leftPt1") - leftHand.getPointByCode("leftPt2")).Length, 6)
     End Sub
 
+    <Fact>
+    Public Sub ThePierFormsFrontViewDrawsTheRigelAcrossItsPane()
+        ' The 10.2 m rigel of support 2, captured and cut as the form's preview does, drawn in the form's «Вид спереди» pane:
+        ' a pane cut to a fifth of the window leaves the section's caption no room and the fit shrinks the rigel to a stub.
+        Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim root = NewBridgesModel()
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
+        Dim pb = PlaceBeams(root, axis, alignment, FlatSurface(), False)
+        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim rigel As New RigelPillar With {.NumberPillar = 2, .Number = 1, .Width = 1.6}
+        pb.PlacementMiddlePillar(Pillar.getAxisPillar(objects, 2), rigel, Nothing, Nothing, Nothing, Nothing, Nothing, objects, FlatSurface(), Nothing, alignment)
+        Dim capStart = rigel._elementBridgePoint.StartAxisPoint, capEnd = rigel._elementBridgePoint.EndAxisPoint
+        Dim source = SupportFrontCaptureBuilder.BuildMiddle(New DrawingCore.SupportScope("bridge-1", "support-2"), 1, SupportFrontCaptureBuilder.CreateFrame(New DwgLine() With {.StartPoint = capStart, .EndPoint = capEnd}), rigel, Nothing, Nothing, Nothing, Nothing)
+        Dim front = SupportSectionPreviewState.Create(source, capStart.Pos, capEnd.Pos, Nothing, Nothing).Snapshot(Nothing).Front
+        Using form As New FormCreateMiddlePillars()
+            ' The panel of the preview tabs as the window lays it out; the front pane fills it.
+            Dim pane = DirectCast(form.Controls.Find("TC_Preview", True).Single(), Windows.Forms.TabControl).Parent
+            Using image As New System.Drawing.Bitmap(pane.Width, pane.Height)
+                Using graphics = System.Drawing.Graphics.FromImage(image)
+                    front.Draw(graphics, New System.Drawing.Rectangle(0, 0, pane.Width, pane.Height), 1.0, System.Drawing.PointF.Empty)
+                End Using
+                Dim outline = System.Drawing.Color.FromArgb(31, 41, 55).ToArgb()
+                Dim columns = Enumerable.Range(0, image.Width).Where(Function(x) Enumerable.Range(0, image.Height).Any(Function(y) image.GetPixel(x, y).ToArgb() = outline)).ToArray()
+                Assert.True(columns.Last() - columns.First() > form.Width / 3, "rigel drawn " & (columns.Last() - columns.First()) & " px wide in a " & image.Width & " px pane")
+            End Using
+        End Using
+    End Sub
+
 End Class
