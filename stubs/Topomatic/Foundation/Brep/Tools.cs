@@ -309,6 +309,8 @@ namespace Topomatic.Cad.Foundation.Brep
                 if (cs.Length < 3) continue;
                 if (!lookup.TryGetValue(cs[0], out var a) || !lookup.TryGetValue(cs[1], out var b) || !lookup.TryGetValue(cs[2], out var c)) continue;
                 var tn = Vector3D.Cross(b.Position - a.Position, c.Position - a.Position);
+                // a face with vertices on a straight edge can give a sliver of no area: a mesh has none
+                if (tn.Length <= 1e-9 * ((b.Position - a.Position).LengthSquared + (c.Position - a.Position).LengthSquared)) continue;
                 result.Add(Vector3D.Dot(tn, normal) >= 0 ? new[] { a, b, c } : new[] { a, c, b });
             }
             return result;
