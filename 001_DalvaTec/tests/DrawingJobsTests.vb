@@ -191,15 +191,8 @@ Public Class DrawingJobsTests
     Public Sub APierPlacedWithAPileSchemeHasItsPileChainsOnThePlanSheet()
         ' Support 2 with racks on a grillage and 2 × 2 piles by intervals from the grillage's edges, placed as its form does it.
         Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
-        Dim root = NewBridgesModel()
-        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, TwoRows(), New Vector2D(40, 0), New Vector2D(80, 0))
-        Dim pb = PlaceBeams(root, axis, alignment, FlatSurface(), False)
-        Dim objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
-        Dim pier = Pillar.getAxisPillar(objects, 2).getPillar()
-        pier.PresenceRacks = True
-        pier.PresencGrillage = True
-        pier.PileLayout = New PileLayoutDefinition With {.Mode = PileLayoutMode.ByIntervals, .PlanReference = PilePlanReference.Grillage,
-            .AlongAxis = New PileLayoutAxisDefinition With {.DiagramMm = "1000+2000+1000"}, .AcrossAxis = New PileLayoutAxisDefinition With {.DiagramMm = "750+1500+750"}}
+        Dim root As MirobexBridgesModel = Nothing, pb As ProjectBridge = Nothing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)) = Nothing
+        Dim pier = PierWithPileScheme(alignment, root, pb, objects)
         Dim rigel As New RigelPillar With {.NumberPillar = 2, .Number = 1, .Width = 1.6}
         Dim racks = {New RackPillar With {.NumberPillar = 2, .Number = 1, .NumberSubPillars = 1, .Diameter = 1.0},
                      New RackPillar With {.NumberPillar = 2, .Number = 2, .NumberSubPillars = 1, .Diameter = 1.0}}

@@ -121,4 +121,22 @@ Friend Module TestFixtures
         Return axis
     End Function
 
+    ''' <summary>
+    ''' Two spans of beams on the road; the pier (support 2) takes racks on a grillage and 2 × 2 piles by
+    ''' intervals from the grillage's edges, as its form reads them. Returns the pier's options.
+    ''' </summary>
+    Friend Function PierWithPileScheme(alignment As Alignment, ByRef root As MirobexBridgesModel, ByRef pb As ProjectBridge,
+                                       ByRef objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))) As Pillar
+        root = NewBridgesModel()
+        Dim axis = AddBridgeAxis(root.Drawing, 6.0, Nothing, TwoRows(), New Vector2D(40, 0), New Vector2D(80, 0))
+        pb = PlaceBeams(root, axis, alignment, FlatSurface(), False)
+        objects = axis.getBridge().getBridgeObjects(axis.DWGEntity)
+        Dim pier = Pillar.getAxisPillar(objects, 2).getPillar()
+        pier.PresenceRacks = True
+        pier.PresencGrillage = True
+        pier.PileLayout = New PileLayoutDefinition With {.Mode = PileLayoutMode.ByIntervals, .PlanReference = PilePlanReference.Grillage,
+            .AlongAxis = New PileLayoutAxisDefinition With {.DiagramMm = "1000+2000+1000"}, .AcrossAxis = New PileLayoutAxisDefinition With {.DiagramMm = "750+1500+750"}}
+        Return pier
+    End Function
+
 End Module
