@@ -84,7 +84,7 @@ Partial Public NotInheritable Class FormPlacementBeams
         ConfigureNumber(leftWidthBox, 0.5, 100, 6, 2)
         ConfigureNumber(rightWidthBox, 0.5, 100, 6, 2)
         ConfigureNumber(rowCountBox, 1, 40, 6, 0)
-        ConfigureNumber(rowStepBox, 100, 10000, 1800, 0)
+        ConfigureNumber(rowStepBox, 100, 10000, 2000, 0)
         ConfigureNumber(transverseOffsetBox, -100000, 100000, 0, 0)
         ConfigureNumber(startOffsetBox, -100000, 1000000, 0, 0)
         ConfigureNumber(spanCountBox, 1, 60, 2, 0)
