@@ -145,15 +145,6 @@ Public Class BridgeConeJobsTests
         End Using
     End Sub
 
-    Private Shared Function FindAll(Of T As Control)(parent As Control) As List(Of T)
-        Dim result As New List(Of T)()
-        For Each child As Control In parent.Controls
-            If TypeOf child Is T Then result.Add(DirectCast(child, T))
-            result.AddRange(FindAll(Of T)(child))
-        Next
-        Return result
-    End Function
-
     ''' <summary>Job 17: a side extension end dragged on the plan lengthens that side of the cone.</summary>
     <Fact>
     Public Sub ASideExtensionEndDraggedOnThePlanLengthensThatSide()

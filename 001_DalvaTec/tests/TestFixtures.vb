@@ -139,4 +139,14 @@ Friend Module TestFixtures
         Return pier
     End Function
 
+    ''' <summary>Every control of type T under the parent, at any depth.</summary>
+    Friend Function FindAll(Of T As Windows.Forms.Control)(parent As Windows.Forms.Control) As List(Of T)
+        Dim result As New List(Of T)()
+        For Each child As Windows.Forms.Control In parent.Controls
+            If TypeOf child Is T Then result.Add(DirectCast(child, T))
+            result.AddRange(FindAll(Of T)(child))
+        Next
+        Return result
+    End Function
+
 End Module

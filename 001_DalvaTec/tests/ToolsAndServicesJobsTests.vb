@@ -158,15 +158,6 @@ Public Class ToolsAndServicesJobsTests
         End Try
     End Sub
 
-    Private Shared Function FindAll(Of T As Control)(parent As Control) As List(Of T)
-        Dim result As New List(Of T)()
-        For Each child As Control In parent.Controls
-            If TypeOf child Is T Then result.Add(DirectCast(child, T))
-            result.AddRange(FindAll(Of T)(child))
-        Next
-        Return result
-    End Function
-
     ''' <summary>
     ''' Brings the form's awaits back through its own message queue, as on the program's UI thread. Mono's
     ''' WindowsFormsSynchronizationContext posts through one control made on the first thread that used
