@@ -33,6 +33,8 @@ namespace Topomatic.Cad.View
         private IGrip _hotGrip;
         private Vector3D _cursor;
         private bool _cursorInside;
+        private Vector3D? _clickPoint;
+        private Point _clickScreen;
 
         public CadView()
         {
@@ -130,7 +132,9 @@ namespace Topomatic.Cad.View
             return new Vector3D(p.X, p.Y, 0.0);
         }
 
-        public Vector3D UnProjectPoint(Point screen) => UnProjectPoint(new Vector3D(screen.X, screen.Y, 0.0));
+        /// <summary>The world point under a pixel; while ClickAt delivers a point, its pixel gives that point exactly.</summary>
+        public Vector3D UnProjectPoint(Point screen)
+            => _clickPoint.HasValue && screen == _clickScreen ? _clickPoint.Value : UnProjectPoint(new Vector3D(screen.X, screen.Y, 0.0));
 
         public Vector3D UnProjectPoint(Vector3D screen)
         {
@@ -580,9 +584,15 @@ namespace Topomatic.Cad.View
             }
             var screen = new Point((int)Math.Round(p.X), (int)Math.Round(p.Y));
             var args = new MouseEventArgs(MouseButtons.Left, 1, screen.X, screen.Y, 0);
-            OnMouseMove(new MouseEventArgs(MouseButtons.None, 0, screen.X, screen.Y, 0));
-            OnMouseDown(args);
-            OnMouseUp(args);
+            _clickPoint = new Vector3D(world.X, world.Y, 0.0);
+            _clickScreen = screen;
+            try
+            {
+                OnMouseMove(new MouseEventArgs(MouseButtons.None, 0, screen.X, screen.Y, 0));
+                OnMouseDown(args);
+                OnMouseUp(args);
+            }
+            finally { _clickPoint = null; }
         }
 
         private void ShowError(Exception ex)
