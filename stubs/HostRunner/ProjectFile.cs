@@ -38,6 +38,7 @@ namespace HostRunner
     {
         [JsonProperty("name")] public string Name { get; set; }
         [JsonProperty("lines")] public List<double[]> Lines { get; set; } = new List<double[]>();
+        /// <summary>Polylines [[x, y], ...]; one whose last point repeats its first is closed.</summary>
         [JsonProperty("polylines")] public List<List<double[]>> Polylines { get; set; } = new List<List<double[]>>();
     }
 

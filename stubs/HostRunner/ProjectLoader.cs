@@ -9,6 +9,7 @@ using Topomatic.Alg;
 using Topomatic.Alg.Runtime;
 using Topomatic.Cad.Foundation;
 using Topomatic.Dwg;
+using Topomatic.Dwg.Entities;
 
 namespace HostRunner
 {
@@ -124,7 +125,12 @@ namespace HostRunner
             foreach (var line in data.Lines.Where(l => l.Length >= 4))
                 drawing.ActiveSpace.AddPolyline(new List<Vector2D> { new Vector2D(line[0], line[1]), new Vector2D(line[2], line[3]) });
             foreach (var polyline in data.Polylines.Where(p => p.Count >= 2))
-                drawing.ActiveSpace.AddPolyline(polyline.Select(p => new Vector2D(p[0], p[1])).ToList());
+            {
+                // A polyline whose last point repeats its first is a closed one.
+                var closed = polyline.Count > 3 && polyline[0][0] == polyline[polyline.Count - 1][0] && polyline[0][1] == polyline[polyline.Count - 1][1];
+                var entity = (DwgPolyline)drawing.ActiveSpace.AddPolyline(polyline.Take(polyline.Count - (closed ? 1 : 0)).Select(p => new Vector2D(p[0], p[1])).ToList());
+                entity.Closed = closed;
+            }
             drawing.UpdateBounds();
             return drawing;
         }
