@@ -160,6 +160,45 @@ Public Class BridgeJobs1to6Tests
         Assert.True(wingY(StructureElement.typeObject.axisLeftHand) > wingY(StructureElement.typeObject.axisRightHand))
     End Sub
 
+    ''' <summary>
+    ''' Without a grip request the command targets a bridge by its defining support (number 0), so
+    ''' the dialog keeps a move mode; a move by two points carries the supports, beams and deck, and
+    ''' the reset brings them back.
+    ''' </summary>
+    <Fact>
+    Public Sub ABridgeChosenWithoutAGripMovesByTwoPointsAndTheResetBringsItBack()
+        Dim project = NewProject()
+        Try
+            Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing
+            Dim axis = NewBridgeWithBeams(root, alignment)
+            project.Root.Add(New ProjectModel(project, "Ось", "alg", alignment))
+            Dim choices = RopExample1.RopExample1Module.RotationChoices(New BridgeModelEntry(Nothing, root), Nothing)
+            Using dialog As New BridgeRotateStructureDialog(choices)
+                dialog.RestoreDraft(choices.Single(), BridgeStructureTransformMode.MoveVector, 0.0, True, New Vector2D(50, 0), New Vector2D(53, 0))
+
+                Assert.Equal(BridgeStructureTransformMode.MoveVector, dialog.TransformMode)
+            End Using
+            ' The first support, the first beam of span 2 and the start of the deck, along the road.
+            Dim positions = Function() New Double() {
+                SupportAxis(axis, 1).StartPoint.X,
+                DirectCast(CalculationBeams.getAxisBeam(axis.getBridge().getBridgeObjects(axis.DWGEntity), 2, 1).DWGEntity, DwgLine).StartPoint.X,
+                root.Surface.Points.Where(Function(point) Not point.IsRemoved).Min(Function(point) point.Vertex.X)}
+            Dim before = positions()
+
+            BridgeRotationService.MoveAndRebuild(root, axis, alignment, New Vector2D(50, 0), New Vector2D(53, 0), String.Empty)
+            Dim moved = positions()
+            BridgeRotationService.ResetAndRebuild(root, axis, alignment, String.Empty)
+            Dim reset = positions()
+
+            For index = 0 To before.Length - 1
+                Assert.Equal(before(index) + 3.0, moved(index), 3)
+                Assert.Equal(before(index), reset(index), 3)
+            Next
+        Finally
+            ApplicationHost.Current.ActiveProject = Nothing
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ASupportGripSkewTurnsThatSupportAndRebuildsTheBridge()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing

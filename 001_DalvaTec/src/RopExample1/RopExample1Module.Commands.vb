@@ -397,7 +397,7 @@ Namespace RopExample1
         End Sub
 
         ''' <summary>The rotation targets: each bridge with its defining (or the requested) support.</summary>
-        Private Shared Function RotationChoices(entry As BridgeModelEntry, request As BridgeSupportRotationRequest) As List(Of BridgeRotationTargetChoice)
+        Friend Shared Function RotationChoices(entry As BridgeModelEntry, request As BridgeSupportRotationRequest) As List(Of BridgeRotationTargetChoice)
             Dim result As New List(Of BridgeRotationTargetChoice)()
             For Each choice In GetStructureChoices(entry.Root.Drawing, False)
                 Dim bridge = choice.AxisData.getBridge()
@@ -417,7 +417,6 @@ Namespace RopExample1
                     If alignment.Plan.CompoundLine.PosToStaOffset(center, station, offset) AndAlso alignment.Plan.CompoundLine.GetTangentPosition(station, position, direction) Then
                         skew = BridgePlanCompoundLayer.SkewDegrees(direction - position, axis)
                     End If
-                    If supportNumber = 0 AndAlso support IsNot Nothing Then supportNumber = Pillar.AxisNumber(support)
                 End If
                 Dim canReset = BridgeTransformBaselineStore.LoadFromAxis(choice.AxisData.DWGEntity) IsNot Nothing
                 result.Add(New BridgeRotationTargetChoice(entry.Id, choice.Id, choice.DisplayName, support IsNot Nothing, skew, canReset, supportNumber))
