@@ -56,14 +56,20 @@ Friend NotInheritable Class SupportParameterGrid
         Return grid
     End Function
 
-    ''' <summary>Sets the number of value columns; new columns copy column 1.</summary>
+    ''' <summary>
+    ''' Sets the number of value columns; new columns copy column 1, each with a header cell and a
+    ''' place of its own (a clone under Mono shares column 1's header cell and display index).
+    ''' </summary>
     Friend Shared Sub SetColumnCount(grid As DataGridView, count As Integer, header As String)
         count = Math.Max(1, count)
         While grid.ColumnCount - 1 > count
             grid.Columns.RemoveAt(grid.ColumnCount - 1)
         End While
         While grid.ColumnCount - 1 < count
-            Dim index = grid.Columns.Add(CType(grid.Columns(1).Clone(), DataGridViewColumn))
+            Dim column = CType(grid.Columns(1).Clone(), DataGridViewColumn)
+            column.HeaderCell = New DataGridViewColumnHeaderCell()
+            Dim index = grid.Columns.Add(column)
+            grid.Columns(index).DisplayIndex = index
             grid.Columns(index).Name = grid.Name & "_Column_" & index
             grid.Columns(index).HeaderText = header & " " & index
             For Each row As DataGridViewRow In grid.Rows

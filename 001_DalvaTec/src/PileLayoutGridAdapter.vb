@@ -160,11 +160,14 @@ Friend NotInheritable Class PileLayoutGridAdapter
       End While
 
       While grid.Columns.Count - 1 < keys.Count
-        ' New columns are cloned from column 1 to keep its cell type and style. With three columns
-        ' present, the new one is named "Pile3".
+        ' New columns are cloned from column 1 to keep its cell type and style, each with a header
+        ' cell and a place of its own (a clone under Mono shares them with column 1). With three
+        ' columns present, the new one is named "Pile3".
         Dim column As DataGridViewColumn = DirectCast(grid.Columns(1).Clone(), DataGridViewColumn)
         column.Name = "Pile" & grid.Columns.Count.ToString(CultureInfo.InvariantCulture)
+        column.HeaderCell = New DataGridViewColumnHeaderCell()
         grid.Columns.Add(column)
+        column.DisplayIndex = column.Index
       End While
 
       For index As Integer = 0 To keys.Count - 1
