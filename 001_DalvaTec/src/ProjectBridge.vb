@@ -148,17 +148,25 @@ Public Class ProjectBridge
                     StructureElement.typeObject.axisPillar)
 
         ' Trajectories that reach placement only through the map are added to the drawing; a row
-        ' whose trajectory the drawing holds already (same element id) keeps it.
+        ' whose trajectory the drawing holds already (same element id) keeps it. One along the
+        ' alignment is drawn from the first support to the last, where the bridge reads it.
         If trajectories IsNot Nothing Then
             Dim drawn As List(Of StructureElement) = Nothing
             If objects Is Nothing OrElse Not objects.TryGetValue(StructureElement.typeObject.axisTrajectoryPlacementBeams, drawn) Then drawn = New List(Of StructureElement)()
             For Each row In rowNumbers
                 Dim trajectory As StructureElement = Nothing
                 If Not trajectories.TryGetValue(row, trajectory) OrElse trajectory Is Nothing OrElse trajectory.DWGEntity Is Nothing Then Continue For
-                If drawn.Any(Function(item) item IsNot Nothing AndAlso item.IdElement = trajectory.IdElement) Then Continue For
-                If Not drawing.ActiveSpace.Entities.Contains(trajectory.DWGEntity) Then
-                    drawing.ActiveSpace.Add(trajectory.DWGEntity)
-                    WriteRecord(trajectory, "траектории ряда №" & row.ToString())
+                Dim shown As StructureElement = drawn.FirstOrDefault(Function(item) item IsNot Nothing AndAlso item.IdElement = trajectory.IdElement)
+                If shown Is Nothing Then
+                    shown = trajectory
+                    If Not drawing.ActiveSpace.Entities.Contains(trajectory.DWGEntity) Then
+                        drawing.ActiveSpace.Add(trajectory.DWGEntity)
+                        WriteRecord(trajectory, "траектории ряда №" & row.ToString())
+                    End If
+                End If
+                Dim parameters As TrajectoryPlacementBeams = trajectory.getAxisPlacementBeams()
+                If parameters IsNot Nothing AndAlso parameters.TypeTrajectory = TrajectoryPlacementBeams.TypeTrajectoryPlacementBeams.ProjectAlignment AndAlso TypeOf shown.DWGEntity Is DwgPolyline Then
+                    paths(row).CopyTo(DirectCast(shown.DWGEntity, DwgPolyline), layout.Crossings(1)(row), layout.Crossings(supportCount)(row))
                 End If
             Next
         End If
@@ -267,6 +275,7 @@ Public Class ProjectBridge
     Private NotInheritable Class Layout
         Friend ReadOnly BeamAxes As New Dictionary(Of Integer, Dictionary(Of Integer, Tuple(Of Vector2D, Vector2D)))()
         Friend ReadOnly SupportAxes As New Dictionary(Of Integer, Tuple(Of Vector2D, Vector2D))()
+        Friend ReadOnly Crossings As New Dictionary(Of Integer, Dictionary(Of Integer, Double))()
     End Class
 
     ''' <summary>
@@ -287,7 +296,7 @@ Public Class ProjectBridge
         Dim result As New Layout()
         Dim supportCount As Integer = spanCount + 1
         Dim floating As Boolean = bridge.TypeBridge = Bridges.typePlacementBeam.float
-        Dim crossings As New Dictionary(Of Integer, Dictionary(Of Integer, Double))()
+        Dim crossings As Dictionary(Of Integer, Dictionary(Of Integer, Double)) = result.Crossings
         Dim gaps As New Dictionary(Of Integer, Dictionary(Of Integer, Double))()
         For number As Integer = 1 To supportCount
             gaps.Add(number, RowGaps(number, ReadPillar(supports(number)), rowNumbers))
@@ -1273,6 +1282,16 @@ Public Class ProjectBridge
             Dim length = direction.Length
             Return _points(segment) + direction * ((measure - _measures(segment)) / length)
         End Function
+
+        ''' <summary>Sets the vertices of polyline to the path between two measures.</summary>
+        Friend Sub CopyTo(polyline As DwgPolyline, low As Double, high As Double)
+            polyline.Clear()
+            polyline.Add(New BugleVector2D(PointAt(low), 0.0))
+            For index As Integer = 0 To _points.Count - 1
+                If _measures(index) > low AndAlso _measures(index) < high Then polyline.Add(New BugleVector2D(_points(index), 0.0))
+            Next
+            polyline.Add(New BugleVector2D(PointAt(high), 0.0))
+        End Sub
 
         ''' <summary>
         ''' Measure where the infinite line through a and b crosses the path (its end segments
