@@ -993,6 +993,16 @@ Public Class ProjectBridge
             If rack.FixedHeight AndAlso rack.Height > 0.0 Then bottom = capBottom - rack.Height
             rack.Height = capBottom - bottom
             PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, middle - size / 2.0, middle + size / 2.0, capBottom, bottom, frame.Number)
+            If rack.RackType = RackPillar.TypeRack.Custom AndAlso rack.CustomGeometry IsNot Nothing Then
+                ' A custom rack's outline is its definition's top ring, dropping to its bottom ring.
+                Dim points = rack._elementBridgePoint
+                Dim rings = {True, False}.Select(Function(useTop) BridgeCustomRackGeometry.EndRing(rack.CustomGeometry, points.CenterBottomPoint, points.CenterTopPoint, rack.Rotation * 180.0 / Math.PI, useTop)).ToArray()
+                points.ListPointModel.Clear()
+                For point As Integer = 0 To rings(0).Count - 1
+                    Dim top = rings(0)(point), foot = rings(1)(point)
+                    points.ListPointModel.Add(point + 1, New PointStructure(top.X, top.Y, top.Z, top.X - foot.X, top.Y - foot.Y, foot.Z - top.Z, 0.0, String.Empty))
+                Next
+            End If
             faces.AddRange({along - size / 2.0, along + size / 2.0})
         Next
         If grillage Is Nothing Then Return
@@ -1136,9 +1146,13 @@ Public Class ProjectBridge
         ReplacePart(drawing, objects, creator.createPolyline3D(bottomPoints, True), bottomRole, classObject, key, bridgeId)
         Dim model As DwgModel3DElement
         Dim pile = TryCast(part, PilePillar)
+        Dim rack = TryCast(part, RackPillar)
         If pile IsNot Nothing Then
             ' Along the pile's axis: its head to its (calculated) foot.
             model = PileModel.CreatePreviewModel(pile, Nothing, Nothing)
+        ElseIf rack IsNot Nothing AndAlso rack.RackType = RackPillar.TypeRack.Custom AndAlso rack.CustomGeometry IsNot Nothing Then
+            model = New DwgModel3DElement()
+            RackModel.ApplyCustomRackGeometry(model, rack.CustomGeometry, points.CenterBottomPoint, points.CenterTopPoint, rack.Rotation * 180.0 / Math.PI)
         Else
             Dim shell = CreateDwgObject.CreateLoftShell(topPoints, bottomPoints)
             If shell Is Nothing Then Throw New InvalidOperationException("Не удалось построить 3D-модель элемента опоры.")

@@ -257,6 +257,32 @@ Public Class BridgeBeamsAndSupportsTests
     End Sub
 
     <Fact>
+    Public Sub APiersCustomRackIsDrawnWithItsOwnOutlineAndBody()
+        ' Support 2 with one rack of the rack designer's octagon (1.1 × 0.9), as the pier form hands it from the library.
+        Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)
+        Dim root As MirobexBridgesModel = Nothing, pb As ProjectBridge = Nothing, objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)) = Nothing
+        PierWithPileScheme(alignment, root, pb, objects)
+        Dim rigel As New RigelPillar With {.NumberPillar = 2, .Number = 1, .Width = 1.6}
+        Dim rack As New RackPillar With {.NumberPillar = 2, .Number = 1, .NumberSubPillars = 1, .RackType = RackPillar.TypeRack.Custom,
+                                         .CustomGeometry = BridgeCustomRackGeometry.CreatePreset(BridgeCustomRackPreset.Octagon, 1.1, 0.9, 5.0)}
+        Dim pierAxis = Pillar.getAxisPillar(objects, 2)
+        pb.PlacementMiddlePillar(pierAxis, rigel, Nothing, {rack}, Nothing, Nothing, Nothing, objects, FlatSurface(), Nothing, alignment)
+        pb.DrawingMiddlePillar(pierAxis, rigel, Nothing, {rack}, Nothing, Nothing, Nothing, objects, FlatSurface(), Nothing, Nothing, String.Empty)
+
+        ' Its plan outline is the octagon's top ring, its body the octagon's solid: 1.1 along X, 0.9 along Y.
+        Dim bridgeAxis = objects(StructureElement.typeObject.axisBridge).Single()
+        objects = bridgeAxis.getBridge().getBridgeObjects(bridgeAxis.DWGEntity)
+        Dim outline = DirectCast(objects(StructureElement.typeObject.counterRackTop).Single().DWGEntity, DwgPolyline3D).ToList()
+        Dim ring = BridgeCustomRackGeometry.EndRing(rack.CustomGeometry, rack._elementBridgePoint.CenterBottomPoint, rack._elementBridgePoint.CenterTopPoint, 0.0, True)
+        Assert.Equal(8, outline.Count)
+        Assert.All(Enumerable.Range(0, 8), Sub(index) Assert.True((outline(index) - ring(index)).Length < 0.000001))
+        Dim model = DirectCast(objects(StructureElement.typeObject.modelRack).Single().DWGEntity, Topomatic.Visualization.Runtime.DwgModel3DElement)
+        Dim body = model.Element.GetBrep().Vertices.Select(Function(vertex) vertex.Position).ToList()
+        Assert.Equal(1.1, body.Max(Function(point) point.X) - body.Min(Function(point) point.X), 6)
+        Assert.Equal(0.9, body.Max(Function(point) point.Y) - body.Min(Function(point) point.Y), 6)
+    End Sub
+
+    <Fact>
     Public Sub ThePierFormsFrontViewDrawsTheRigelAcrossItsPane()
         ' The 10.2 m rigel of support 2, captured and cut as the form's preview does, drawn in the form's «Вид спереди» pane:
         ' a pane cut to a fifth of the window leaves the section's caption no room and the fit shrinks the rigel to a stub.
