@@ -18,7 +18,9 @@ Friend NotInheritable Class BridgeCustomBeamPlacementGeometry
 
   Friend Shared Function CreatePlanOutline(beam As BeamI, startSupport As Vector3D, endSupport As Vector3D) As Vector2D()
 
-    Dim mesh As BridgeCustomBeamMesh = CreateWorldTopMesh(beam, startSupport, endSupport)
+    ' The footprints of the whole beam's faces meet on shared vertices, so their union is the plan
+    ' without the slits that the upper surface's separately clipped pieces leave between them.
+    Dim mesh As BridgeCustomBeamMesh = BridgeCustomBeamRuntimeGeometry.CreateWorldMesh(beam, startSupport, endSupport)
     ' Shift to the mesh's lowest X and Y so the union works on small coordinates; the offset is
     ' added back on return. An empty mesh throws here from Min.
     Dim originX As Double = mesh.Vertices.Min(Function(point) point.X)
@@ -40,9 +42,9 @@ Friend NotInheritable Class BridgeCustomBeamPlacementGeometry
     Next
 
     ' A union falling into separate pieces is not a Polygon, so the cast gives Nothing and it
-    ' throws, as it does for holes.
+    ' throws, as it does for holes; a hole of no more area than a dropped triangle is a rounding slit.
     Dim outline = TryCast(UnaryUnionOp.Union(triangles), Polygon)
-    If outline Is Nothing OrElse outline.NumInteriorRings > 0 Then
+    If outline Is Nothing OrElse outline.Holes.Any(Function(hole) Factory.CreatePolygon(hole).Area > 0.000000000001) Then
       Throw New System.InvalidOperationException("Проекция пользовательской балки должна образовывать один замкнутый контур.")
     End If
 

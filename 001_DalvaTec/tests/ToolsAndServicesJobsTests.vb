@@ -37,8 +37,13 @@ Public Class ToolsAndServicesJobsTests
             Dim beam = New BridgeCustomBeamAlbumCache().ReadAlbum(entry.XmlPath).Single()
             Dim span = beam.lenght - beam.a - beam.b
             Dim outline = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, New Vector3D(0, 0, 100), New Vector3D(span * Math.Cos(Math.PI / 4), span * Math.Sin(Math.PI / 4), 100))
+            Dim area As Func(Of Vector2D(), Double) = Function(ring) Math.Abs(Enumerable.Range(1, ring.Length - 1).Sum(Function(i) ring(i - 1).X * ring(i).Y - ring(i).X * ring(i - 1).Y)) / 2
             Assert.Equal(outline(0), outline(outline.Length - 1))
-            Assert.Equal(14.4, Math.Abs(Enumerable.Range(1, outline.Length - 1).Sum(Function(i) outline(i - 1).X * outline(i).Y - outline(i).X * outline(i - 1).Y)) / 2, 6)
+            Assert.Equal(14.4, area(outline), 6)
+            ' On a 2 % grade its end faces, square to its axis, lean out by their drop; the plan is still one contour.
+            Dim grade = Math.Atan(0.02)
+            Dim rising = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, New Vector3D(40.3, 1, 98.7), New Vector3D(40.3 + span, 1, 98.7 + span * 0.02))
+            Assert.Equal(1.2 * (span + (beam.a + beam.b) * Math.Cos(grade) + 0.9 * Math.Sin(grade)), area(rising), 6)
             Assert.Throws(Of InvalidOperationException)(Function() BridgeCustomBeamAlbumStore.Save(userRoot, draft, False))
         Finally
             Directory.Delete(userRoot, True)
