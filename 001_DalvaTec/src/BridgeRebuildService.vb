@@ -18,12 +18,14 @@ Friend NotInheritable Class BridgeRebuildService
   End Sub
 
   ''' <summary>
-  ''' Runs both actions under a strict rebuild scope against a snapshot. On failure the snapshot is
+  ''' Runs both actions under a strict rebuild scope, inside the appearance scope of the bridge (its
+  ''' main axis given), against a snapshot. On failure the snapshot is
   ''' reloaded and the earlier Modified value is restored even if the reload fails. The exception is
   ''' rethrown carrying the rollback-completed tag.
   ''' </summary>
   Friend Shared Sub ExecuteBeamPlacementTransaction(
       root As MirobexBridgesModel,
+      bridgeAxis As DwgEntity,
       placeBeams As Action,
       refreshSupports As Action)
     If root Is Nothing Then Throw New ArgumentNullException(NameOf(root))
@@ -35,11 +37,13 @@ Friend NotInheritable Class BridgeRebuildService
       Dim previousModified As Boolean = root.Modified
       root.NativeSaveToStream(snapshot)
       Try
-        Using BridgeStrictRebuildScope.Begin()
-          placeBeams()
-          refreshSupports()
+        Using BridgeAppearanceRebuildScope.Begin(bridgeAxis)
+          Using BridgeStrictRebuildScope.Begin()
+            placeBeams()
+            refreshSupports()
+          End Using
         End Using
-        ' Set only after both actions finish and the scope has closed.
+        ' Set only after both actions finish and the scopes have closed.
         root.Modified = True
       Catch ex As Exception
         Try

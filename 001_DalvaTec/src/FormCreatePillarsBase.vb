@@ -998,7 +998,9 @@ Friend MustInherit Class SupportPillarFormBase
                     If Not plan.IsValid Then Throw New InvalidOperationException(plan.Failure)
                     Dim before = objects
                     Dim items = SupportRelayoutReconciler.CreateWorkingDictionary(objects, plan, Kind)
-                    Drawing(pb, models, items)
+                    Using BridgeAppearanceRebuildScope.Begin(bridgeAxis.DWGEntity)
+                        Drawing(pb, models, items)
+                    End Using
                     Dim after = bridge.getBridgeObjects(bridgeAxis.DWGEntity)
                     Dim failure As String = Nothing
                     If Not SupportRelayoutReconciler.Reconcile(root.Drawing, before, after, plan, Kind, failure) Then Throw New InvalidOperationException(failure)

@@ -582,6 +582,7 @@ Partial Public NotInheritable Class FormPlacementBeams
 
         BridgeRebuildService.ExecuteBeamPlacementTransaction(
             root,
+            axis.DWGEntity,
             Sub()
                 bridge.LeftStructureWidth = CDbl(leftWidthBox.Value)
                 bridge.RightStructureWidth = CDbl(rightWidthBox.Value)

@@ -53,6 +53,7 @@ Public Class BridgeModelSnapshotTests
             Sub()
                 BridgeRebuildService.ExecuteBeamPlacementTransaction(
                     root,
+                    Nothing,
                     Sub()
                         drawing.ActiveSpace.Entities.Remove(beam)
                         drawing.ActiveSpace.Add(New DwgLine() With {.StartPoint = New Vector3D(0, 0, 0), .EndPoint = New Vector3D(1, 1, 0)})

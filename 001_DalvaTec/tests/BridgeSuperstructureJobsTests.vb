@@ -197,4 +197,21 @@ Public Class BridgeSuperstructureJobsTests
         Assert.Equal(1, BridgeAppearancePatch.Read(rebuilt).CadColorValue)
     End Sub
 
+    ''' <summary>Job 20 through job 7: the beam layout, run again, lays the beams' styles on the contours it makes in their place.</summary>
+    <Fact>
+    Public Sub Job20ABeamContoursStyleSurvivesLayingTheBeamsAgain()
+        Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
+        Dim axis = NewBridge(root, alignment, deck)
+        PlaceBeams(root, axis, alignment)
+        Dim contour = Objects(axis)(StructureElement.typeObject.beamPlanContour).First().DWGEntity
+        Dim patch = If(BridgeAppearancePatch.Read(contour), New BridgeAppearancePatch()).Merge(New BridgeAppearanceValues() With {.CadColorValue = 1})
+        patch.ApplyAndStore(contour, root.Drawing)
+
+        PlaceBeams(root, axis, alignment)
+
+        Dim relaid = Objects(axis)(StructureElement.typeObject.beamPlanContour).Select(Function(item) item.DWGEntity).ToList()
+        Assert.DoesNotContain(contour, relaid)
+        Assert.Single(relaid, Function(entity) entity.Color.ToCompressValue() = 1)
+    End Sub
+
 End Class

@@ -108,6 +108,7 @@ Friend Module TestFixtures
         End If
         BridgeRebuildService.ExecuteBeamPlacementTransaction(
             root,
+            axis.DWGEntity,
             Sub() projectBridge.PlacementStructureBeams(axis, beams, Nothing, Nothing, trajectories, If(objects, bridge.getBridgeObjects(axis.DWGEntity)), String.Empty, String.Empty),
             Sub() BridgeRotationService.RebuildExistingSupports(projectBridge, bridge, bridge.getBridgeObjects(axis.DWGEntity), String.Empty))
         Return projectBridge

@@ -326,7 +326,9 @@ Namespace RopExample1
             Dim bridge = axis.getBridge()
             Dim alignment = RequireAlignment(If(String.IsNullOrWhiteSpace(deck.AlignmentReference), bridge.AlignmentName, deck.AlignmentReference))
             Dim objects = If(bridge Is Nothing, Nothing, bridge.getBridgeObjects(axis.DWGEntity))
-            BridgeDeckBuilder.Build(entry.Root, axis.DWGEntity, alignment, deck, objects, buildLayers, superstructure)
+            Using BridgeAppearanceRebuildScope.Begin(axis.DWGEntity)
+                BridgeDeckBuilder.Build(entry.Root, axis.DWGEntity, alignment, deck, objects, buildLayers, superstructure)
+            End Using
             entry.Root.Modified = True
         End Sub
 
@@ -711,7 +713,9 @@ Namespace RopExample1
                             Continue Do
                         End If
                         If result <> DialogResult.OK Then Return
-                        BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, dialog.Parameters, dialog.ReplaceLegacyV1)
+                        Using BridgeAppearanceRebuildScope.Begin(axis.DWGEntity)
+                            BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, dialog.Parameters, dialog.ReplaceLegacyV1)
+                        End Using
                         entry.Root.Modified = True
                         RefreshViews()
                         Return
@@ -818,7 +822,9 @@ Namespace RopExample1
                 Dim candidate = createCandidate(parameters, geometries, request)
                 If candidate Is Nothing Then Return
                 BridgeConeDesignParametersStore.SaveToAxis(axis.DWGEntity, candidate)
-                BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, candidate)
+                Using BridgeAppearanceRebuildScope.Begin(axis.DWGEntity)
+                    BridgeConeDesignBuilder.Build(entry.Root, axis, bridge, objects, candidate)
+                End Using
                 entry.Root.Modified = True
                 RefreshViews()
             Catch ex As Exception
