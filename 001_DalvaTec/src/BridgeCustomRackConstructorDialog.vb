@@ -150,6 +150,8 @@ Partial Public NotInheritable Class BridgeCustomRackConstructorDialog
         libraryButtons.Controls.Add(saveButton)
         libraryButtons.Controls.Add(openButton)
         AddWideRow(grid, libraryButtons, 46.0F)
+        ' Mono's table does not scroll to rows below its client area by itself.
+        grid.AutoScrollMinSize = New Size(0, CInt(grid.RowStyles.Cast(Of RowStyle)().Sum(Function(style) style.Height)))
 
         Return grid
     End Function

@@ -182,6 +182,8 @@ Partial Public NotInheritable Class CubeDrawingLabForm
             CommandButton("Печать A3 1:1", AddressOf PrintDrawing)
         })
 
+        ' Mono sizes the table as if no button row wrapped, which cut off the last rows.
+        table.MinimumSize = New Size(0, 860)
         toolsScroll.Controls.Add(table)
         toolsCard.Controls.Add(toolsScroll)
 

@@ -105,7 +105,8 @@ Public NotInheritable Partial Class SectionDrawingLabForm
         controlsHost.RowStyles.Add(New RowStyle(SizeType.Absolute, 50F))
         controlsHost.RowStyles.Add(New RowStyle(SizeType.Absolute, 158F))
         controlsHost.RowStyles.Add(New RowStyle(SizeType.Percent, 100F))
-        controlsHost.RowStyles.Add(New RowStyle(SizeType.Absolute, 50F))
+        ' Room for two rows: with a wider font the four buttons wrap in the 470 px column.
+        controlsHost.RowStyles.Add(New RowStyle(SizeType.Absolute, 88F))
         controlsHost.RowStyles.Add(New RowStyle(SizeType.Absolute, 34F))
 
         controlsHost.Controls.Add(SectionLabel("Файл исследования"), 0, 0)
