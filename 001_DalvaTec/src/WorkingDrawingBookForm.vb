@@ -304,6 +304,9 @@ Partial Friend NotInheritable Class WorkingDrawingBookForm
         Dim content As New FlowLayoutPanel() With {.Dock = DockStyle.Top, .AutoSize = True, .FlowDirection = FlowDirection.TopDown, .WrapContents = False}
         table.Width = 340
         buttons.Width = 340
+        ' Mono sizes the self-sizing wrapping panel to one row; these fixed-width buttons wrap
+        ' into seven rows of 39 px below the 8 px padding.
+        buttons.MinimumSize = New Size(340, 281)
         content.Controls.Add(table)
         content.Controls.Add(buttons)
         scroll.Controls.Add(content)
