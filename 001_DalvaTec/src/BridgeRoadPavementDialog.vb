@@ -333,7 +333,7 @@ Public Partial Class BridgeRoadPavementDialog
             .Padding = New Padding(18, 16, 18, 10),
             .Margin = Padding.Empty,
             .AutoScroll = True,
-            .AutoScrollMinSize = New Size(0, 520)}
+            .AutoScrollMinSize = New Size(0, 760)}
         content.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
         content.RowStyles.Add(New RowStyle(SizeType.Absolute, 64.0F))
         ' The scope row is 250 px for the zone card and 64 px for the single element combo.
@@ -883,7 +883,9 @@ Public Partial Class BridgeRoadPavementDialog
             Case "IsLeveling"
                 layer.IsLeveling = CBool(If(row.Cells(e.ColumnIndex).Value, False))
                 If layer.IsLeveling Then layer.Thickness = 0D
-                RefreshLayers()
+                ' Rebuilt after this handler returns: clearing the rows ends the pending edit,
+                ' which raises this handler again.
+                BeginInvoke(New MethodInvoker(AddressOf RefreshLayers))
         End Select
     End Sub
 
