@@ -150,7 +150,7 @@ Public Class BridgeRotateStructureDialog
 
     Private Sub InitializeDialog(choices As List(Of BridgeRotationTargetChoice))
         Text = "Положение сооружения"
-        modernStyle.ConfigureForm(Me, New Size(640, 600), New Size(580, 580))
+        modernStyle.ConfigureForm(Me, New Size(640, 740), New Size(580, 580))
 
         modernStyle.ConfigureCombo(targetCombo, False)
         targetCombo.DisplayMember = "DisplayName"
@@ -189,11 +189,13 @@ Public Class BridgeRotateStructureDialog
         validationLabel.Text = "Укажите две разные точки на плане."
         validationLabel.Visible = False
         validationLabel.Anchor = AnchorStyles.Left
+        validationLabel.MaximumSize = New Size(360, 0)
 
         resetInfoLabel.AutoSize = True
         resetInfoLabel.ForeColor = Color.FromArgb(86, 102, 125)
         resetInfoLabel.Text = "Исходное положение будет сохранено перед первым новым изменением."
         resetInfoLabel.Visible = False
+        resetInfoLabel.MaximumSize = New Size(360, 0)
         resetInfoLabel.Anchor = AnchorStyles.Left
 
         Dim body = New TableLayoutPanel() With {
@@ -209,15 +211,18 @@ Public Class BridgeRotateStructureDialog
         Dim card = modernStyle.CreateCard(16)
         Dim form = New TableLayoutPanel() With {
             .Dock = DockStyle.Top,
-            .Height = 382,
+            .Height = 480,
             .ColumnCount = 2,
             .RowCount = 7
         }
         form.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 185.0F))
         form.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100.0F))
-        For rowIndex = 0 To 6
+        For rowIndex = 0 To 5
             form.RowStyles.Add(New RowStyle(SizeType.Absolute, 52.0F))
         Next
+        ' The action row holds up to four wrapped lines: the pick button, «Сброс», the
+        ' validation text and the reset note.
+        form.RowStyles.Add(New RowStyle(SizeType.Absolute, 150.0F))
 
         form.Controls.Add(FieldLabel("Сооружение"), 0, 0)
         form.Controls.Add(targetCombo, 1, 0)
@@ -231,7 +236,7 @@ Public Class BridgeRotateStructureDialog
         form.Controls.Add(deltaXText, 1, 4)
         form.Controls.Add(FieldLabel("Смещение Y, м"), 0, 5)
         form.Controls.Add(deltaYText, 1, 5)
-        Dim actions = New FlowLayoutPanel() With {.AutoSize = True, .Anchor = AnchorStyles.Left}
+        Dim actions = New FlowLayoutPanel() With {.Dock = DockStyle.Fill}
         actions.Controls.Add(planButton)
         actions.Controls.Add(resetButton)
         actions.Controls.Add(validationLabel)
