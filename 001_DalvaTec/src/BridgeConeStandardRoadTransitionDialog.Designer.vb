@@ -65,10 +65,11 @@ Partial Public NotInheritable Class BridgeConeStandardRoadTransitionDialog
     }
 
     Protected Overrides Sub Dispose(disposing As Boolean)
+        ' The fonts outlive the grids: disposing the grids still raises RowsRemoved, which lays out the status text.
+        MyBase.Dispose(disposing)
         If disposing Then
             contentToolTip.Dispose()
             modernStyle.Dispose()
         End If
-        MyBase.Dispose(disposing)
     End Sub
 End Class
