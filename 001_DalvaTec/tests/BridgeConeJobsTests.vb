@@ -167,4 +167,31 @@ Public Class BridgeConeJobsTests
         Assert.True(Math.Max(after.LeftExtent, after.RightExtent) > Math.Max(before.LeftExtent, before.RightExtent))
     End Sub
 
+    ''' <summary>
+    ''' Job 17's road transition, applied in its editor with the cone's own preview: the editor
+    ''' closes with the transition switched on and without a GDI+ error (its grids, whose row removal
+    ''' lays out the status text, go before its fonts).
+    ''' </summary>
+    <Fact>
+    Public Sub ARoadTransitionAppliedInItsEditorClosesWithoutAnError()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim bridge = axis.getBridge()
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(bridge, Objects(axis))
+        parameters.Cones(0).StandardSideExtension = Nothing
+        Dim preview As BridgeConeStandardRoadTransitionPreviewBuilder =
+            Function(transition)
+                parameters.Cones(0).StandardRoadTransition = transition
+                Return BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), parameters)(0).Local
+            End Function
+        Dim dialog As New BridgeConeStandardRoadTransitionDialog(BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), parameters)(0).Local, Nothing, preview)
+        AddHandler dialog.Shown, Sub() FindAll(Of Button)(dialog).First(Function(item) item.Text = "Применить и включить").PerformClick()
+
+        dialog.ShowDialog()
+        dialog.Dispose()
+
+        Assert.Equal(DialogResult.OK, dialog.DialogResult)
+        Assert.True(dialog.Parameters.Enabled)
+    End Sub
+
 End Class

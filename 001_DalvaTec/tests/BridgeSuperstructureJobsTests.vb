@@ -100,6 +100,36 @@ Public Class BridgeSuperstructureJobsTests
         Assert.Equal(zone.Id, stored.ZoneLayers.Single().Id)
     End Sub
 
+    ''' <summary>
+    ''' Job 9 in its dialog: a layer ticked as levelling in the layer list stays levelling with no
+    ''' thickness, its thickness cell locked (the list is rebuilt after the tick is committed, not
+    ''' inside the change event that the rebuild raises again).
+    ''' </summary>
+    <Fact>
+    Public Sub Job9ALayerTickedAsLevellingInTheDialogIsShownWithNoThickness()
+        Dim deck = DefaultDeck()
+        Dim superstructure = BridgeSuperstructureParameters.CreateFromLegacy(deck)
+        Dim region = LeftRegion(deck, "Новая зона")
+        Dim zone As New BridgeDeckZoneParameters() With {.Name = region.Name, .RegionId = region.Id, .Support = BridgeDeckLayerSupport.BeamTop}
+        zone.Layers.Add(New BridgeDeckLayer() With {.Name = "Новый слой", .Thickness = 0.05})
+        superstructure.Regions.Add(region)
+        superstructure.ZoneLayers.Add(zone)
+        Using dialog As New BridgeRoadPavementDialog(deck, superstructure, IO.Path.GetTempPath())
+            dialog.Show()
+            Dim grid = FindAll(Of Windows.Forms.DataGridView)(dialog).Single(Function(item) item.Columns.Contains("IsLeveling"))
+            grid.CurrentCell = grid.Rows(0).Cells("IsLeveling")
+            grid.BeginEdit(True)
+            DirectCast(grid.CurrentCell, Windows.Forms.DataGridViewCheckBoxCell).EditingCellFormattedValue = True
+            grid.NotifyCurrentCellDirty(True)
+
+            grid.EndEdit()
+            Windows.Forms.Application.DoEvents()
+
+            Assert.Equal("0", CStr(grid.Rows(0).Cells("Thickness").Value))
+            Assert.True(grid.Rows(0).Cells("Thickness").ReadOnly)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Job10ASlabIsCastUnderTheDeckOfItsRegion()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
