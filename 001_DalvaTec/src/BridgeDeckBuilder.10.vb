@@ -231,9 +231,9 @@ Partial Public NotInheritable Class BridgeDeckBuilder
             End If
         Next
 
-        ' Otherwise only a near miss of at most 1e-12 is accepted; anything farther leaves
-        ' elevation unset and returns False.
-        If bestDistance <= 0.000000000001R Then
+        ' Otherwise a near miss within GeometryTolerance (the footprint's vertices are snapped to
+        ' that grid) is accepted; anything farther leaves elevation unset and returns False.
+        If bestDistance <= GeometryTolerance Then
             elevation = bestElevation
             Return True
         End If

@@ -76,7 +76,8 @@ Public Class BridgeSuperstructureJobsTests
     ''' <summary>
     ''' Job 9 on the actual beam top: the beam tops of neighbouring rows are stitched across the
     ''' joint (the left plate of a beam faces the row on its left), and the zone's vertices, snapped
-    ''' to the 1e-6 grid, still find their elevation on the support surface.
+    ''' to the 1e-6 grid, still find their elevation on the support surface, also for the levelling
+    ''' layer that fills down to the beam top (its zone, the median, lies within the beams).
     ''' </summary>
     <Fact>
     Public Sub Job9PavementLayersAreLaidOnTheBeamTopOfTheZone()
@@ -85,9 +86,11 @@ Public Class BridgeSuperstructureJobsTests
         PlaceBeams(root, axis, alignment)
         Dim superstructure = BridgeSuperstructureParameters.CreateFromLegacy(deck)
         Dim region = LeftRegion(deck, "Новая зона")
+        region.OuterElementId = region.InnerElementId
         Dim zone As New BridgeDeckZoneParameters() With {.Name = region.Name, .RegionId = region.Id, .Support = BridgeDeckLayerSupport.BeamTop,
                                                          .StartStation = 41.0, .EndStation = 55.0}
         zone.Layers.Add(New BridgeDeckLayer() With {.Name = "Новый слой", .Thickness = 0.05})
+        zone.Layers.Add(New BridgeDeckLayer() With {.Name = "Выравнивающий", .IsLeveling = True})
         superstructure.Regions.Add(region)
         superstructure.ZoneLayers.Add(zone)
 
