@@ -139,7 +139,7 @@ Public NotInheritable Class BridgePlanContextResolver
                 arrangement = New Topomatic.Alg.Arrangement(drawing, New Topomatic.Arrangements.ModelFinder(ProjectFolder()))
             End If
             If arrangement.Drawing Is Nothing Then arrangement.Drawing = New DwgModelSpace()
-            root = New MirobexBridgesModel()
+            root = New MirobexBridgesModel() With {.OwnsModel = True}
             root.Arrangement = arrangement
             root.Drawing = arrangement.Drawing
             root.Surface = New Topomatic.Sfc.Surface() With {.Name = PluginCoreOps.GetFileName(model), .Situation = root.Drawing}

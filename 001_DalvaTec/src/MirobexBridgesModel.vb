@@ -23,6 +23,22 @@ Public Class MirobexBridgesModel
     Private Shared _arrangement As Topomatic.Alg.Arrangement
     Private Shared gsCalculMode As Integer = 0
 
+    ''' <summary>
+    ''' Set for a root that stands for one bridges model of the project (BridgePlanContextResolver.GetRoot):
+    ''' whenever it is used, the shared fields are pointed at its own drawing, arrangement and surface.
+    ''' </summary>
+    Friend OwnsModel As Boolean
+    Private _ownDrawing As Topomatic.Dwg.DwgModelSpace
+    Private _ownSurface As Topomatic.Sfc.Surface
+    Private _ownArrangement As Topomatic.Alg.Arrangement
+
+    Private Sub UseOwnModel()
+        If Not OwnsModel Then Return
+        _drawing = _ownDrawing
+        _surface = _ownSurface
+        _arrangement = _ownArrangement
+    End Sub
+
 #End Region
 
     ''' <summary>Проверяет наличие открытого чертежа</summary>
@@ -41,28 +57,34 @@ Public Class MirobexBridgesModel
 
     Public Property Surface As Topomatic.Sfc.Surface
         Get
+            UseOwnModel()
             Return _surface
         End Get
         Set(ByVal Value As Topomatic.Sfc.Surface)
             _surface = Value
+            _ownSurface = Value
         End Set
     End Property
 
     Public Property Drawing As Topomatic.Dwg.DwgModelSpace
         Get
+            UseOwnModel()
             Return _drawing
         End Get
         Set(ByVal Value As Topomatic.Dwg.DwgModelSpace)
             _drawing = Value
+            _ownDrawing = Value
         End Set
     End Property
 
     Public Property Arrangement As Topomatic.Alg.Arrangement
         Get
+            UseOwnModel()
             Return _arrangement
         End Get
         Set(ByVal Value As Topomatic.Alg.Arrangement)
             _arrangement = Value
+            _ownArrangement = Value
         End Set
     End Property
 

@@ -61,6 +61,23 @@ Public Class BridgeJobs1to6Tests
         End Try
     End Sub
 
+    ''' <summary>Two bridges models of one project: each shows only its own bridges, whichever was opened last.</summary>
+    <Fact>
+    Public Sub EachBridgesModelOfAProjectKeepsItsOwnDrawingAndSurface()
+        Dim project = NewProject()
+        Try
+            Dim first = RopExample1.RopExample1Module.OpenBridgesModel(project, "Мосты")
+            AddBridgeAxis(first.Drawing, 1.0, True, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
+            Dim second = RopExample1.RopExample1Module.OpenBridgesModel(project, "Bridges2")
+
+            Assert.Equal({True, False}, BridgePlanContextResolver.GetModels().Select(Function(item) item.Root.Drawing.ActiveSpace.Entities.Count > 0).ToArray())
+            Assert.NotSame(first.Surface, second.Surface)
+            Assert.Same(first.Drawing, first.Arrangement.Drawing)
+        Finally
+            ApplicationHost.Current.ActiveProject = Nothing
+        End Try
+    End Sub
+
     <Fact>
     Public Sub TheParametersDialogBindsAndSelectsTheSurfacesTheModuleLists()
         NewProject()
