@@ -742,6 +742,7 @@ Public Class ProjectBridge
         DrawPart(drawing, objects, rigel, bridgeId, StructureElement.classStructure.RigelPillar, StructureElement.typeObject.axisRigel,
                  StructureElement.typeObject.counterRigelTop, StructureElement.typeObject.counterRigelBottom, StructureElement.typeObject.modelRigel)
         DrawCommonParts(drawing, objects, bridgeId, fermenters, racks, grillage, preparation, piles)
+        ResendPierWindow(axis, projectSurface, egSurface)
     End Sub
 
     ''' <summary>
@@ -846,6 +847,23 @@ Public Class ProjectBridge
         DrawPart(drawing, objects, rightPostcard, bridgeId, StructureElement.classStructure.PostcardRightPillar, StructureElement.typeObject.axisRightPostcard,
                  StructureElement.typeObject.counterRightPostcardTop, StructureElement.typeObject.counterRightPostcardBottom, StructureElement.typeObject.modelRightPostcard)
         DrawCommonParts(drawing, objects, bridgeId, fermenters, racks, grillage, preparation, piles)
+        ResendPierWindow(axis, projectSurface, egSurface)
+    End Sub
+
+    ''' <summary>
+    ''' The support's open pier window («Редактор опоры № N») gets the support's models as drawn now,
+    ''' its old ones having left the drawing, as the palette re-sends its open pier windows.
+    ''' </summary>
+    Private Shared Sub ResendPierWindow(axis As StructureElement, projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface)
+        Dim host = Topomatic.ApplicationPlatform.ApplicationHost.Current
+        Dim number As Integer = Pillar.AxisNumber(axis)
+        Dim pierId As String = number.ToString(Globalization.CultureInfo.InvariantCulture)
+        Dim window As Topomatic.ApplicationPlatform.IDocumentWindow = Nothing
+        If host Is Nothing OrElse host.ActiveProject Is Nothing OrElse Not host.ActiveProject.TryGetWindow(pierId, window) Then Return
+        Dim models = New Bridges().getBridgeObjects(axis.DWGEntity).Values.SelectMany(Function(items) items).
+            Where(Function(item) TypeOf item.DWGEntity Is DwgModel3DElement AndAlso PillarElement.ReadInteger(item.KeyParameter, "NumberPillar") = number).
+            Select(Function(item) DirectCast(item.DWGEntity, DwgModel3DElement))
+        BridgeSectionMenu.Messaging.SectionMessageBus.RaiseShowOnWindowAllSectionModels(pierId, DirectCast(axis.DWGEntity, DwgLine), models, projectSurface, egSurface)
     End Sub
 
     ''' <summary>The support axis in plan with the beams resting on it and the surfaces.</summary>

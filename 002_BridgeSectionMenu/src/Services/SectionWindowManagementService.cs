@@ -74,6 +74,8 @@ namespace BridgeSectionMenu.Services
                 sectionModel.SetCustomEntities(models, sectionLine);
                 sectionModel.SetProjectSurface(projectSurface);
                 sectionModel.SetGroundSurface(groundSurface);
+                // Contours picked among the replaced models leave the selection, so no grip moves a model no longer shown.
+                (existingWindow.CadView[SectionLayer.GUID] as SectionLayer)?.SelectionSet.Clear();
                 existingWindow.Activate();
                 // The view is unlocked before invalidating because the redraw is requested right
                 // after the model data has been replaced.
