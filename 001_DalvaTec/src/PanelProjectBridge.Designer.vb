@@ -3,6 +3,8 @@ Partial Public Class PanelProjectBridge
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
+            RemoveHandler BridgeSectionMenu.Messaging.SectionMessageBus.SectionSelected, AddressOf PierWindowSelected
+            RemoveHandler BridgeHelpSelection.SelectedTargetChanged, AddressOf HelpTargetChanged
             _menu.Dispose()
             _reportsMenu.Dispose()
         End If

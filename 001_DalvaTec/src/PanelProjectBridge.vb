@@ -56,6 +56,8 @@ Partial Public Class PanelProjectBridge
     Public Sub New()
         BuildInterface()
         AddHandler HandleCreated, Sub() RefreshTree()
+        AddHandler SectionMessageBus.SectionSelected, AddressOf PierWindowSelected
+        AddHandler BridgeHelpSelection.SelectedTargetChanged, AddressOf HelpTargetChanged
     End Sub
 
 #Region "Interface"
@@ -122,6 +124,13 @@ Partial Public Class PanelProjectBridge
         Controls.Add(_status)
         Controls.Add(_toolbar)
         Controls.Add(_models)
+    End Sub
+
+    ''' <summary>The palette button of the help topic shown (named by its target) is highlighted; none once help clears it.</summary>
+    Private Sub HelpTargetChanged(sender As Object, e As EventArgs)
+        For Each item As ToolStripItem In _toolbar.Items
+            If Not String.IsNullOrEmpty(item.Name) Then item.BackColor = If(BridgeHelpSelection.IsSelected(item.Name), Color.Gold, Color.Empty)
+        Next
     End Sub
 
     Private Shared Function ToolButton(text As String, iconName As String, action As Action) As ToolStripButton
@@ -410,12 +419,15 @@ Partial Public Class PanelProjectBridge
 
 #Region "Plan: show and select"
 
-    Private Function PlanView() As Topomatic.Cad.View.CadView
+    ''' <summary>The plan, its document window brought in front of a pier window or a sheet (unless bringForward is False).</summary>
+    Private Function PlanView(Optional bringForward As Boolean = True) As Topomatic.Cad.View.CadView
         Dim view = BridgePlanContextResolver.GetPlanView()
         If view Is Nothing Then
             SetStatus("План проекта не открыт.")
             Return Nothing
         End If
+        Dim window As IDocumentWindow = Nothing
+        If bringForward AndAlso ApplicationHost.Current.ActiveProject.TryGetWindow(Consts.PlanWindow, window) AndAlso TypeOf window Is IFramableDocumentWindow Then DirectCast(window, IFramableDocumentWindow).Activate()
         Dim entry = CurrentEntry
         If entry IsNot Nothing Then BridgePlanContextResolver.Attach(view, entry.Root)
         Return view
@@ -459,10 +471,10 @@ Partial Public Class PanelProjectBridge
     End Sub
 
     ''' <summary>Selects the entities of the selected node on the plan.</summary>
-    Private Sub SelectSelected()
+    Private Sub SelectSelected(Optional bringForward As Boolean = True)
         If _tree.SelectedNode Is Nothing Then Return
         Dim entities = EntitiesOf(_tree.SelectedNode)
-        Dim view = PlanView()
+        Dim view = PlanView(bringForward)
         If view Is Nothing OrElse CurrentEntry Is Nothing Then Return
         Dim layer = BridgePlanContextResolver.Attach(view, CurrentEntry.Root)
         If layer Is Nothing Then Return
@@ -473,6 +485,28 @@ Partial Public Class PanelProjectBridge
         view.Invalidate()
         SetStatus("Выбрано объектов: " & entities.Count.ToString(CultureInfo.CurrentCulture))
     End Sub
+
+    ''' <summary>
+    ''' A model picked in a pier window is selected as «Выбрать элемент» selects it: its tree node and
+    ''' its entity on the plan, the pier window staying in front.
+    ''' </summary>
+    Private Sub PierWindowSelected(sender As Object, e As SectionSelectionEventArgs)
+        Dim node = FindEntityNode(_tree.Nodes, e.ModelIds)
+        If node Is Nothing Then Return
+        _tree.SelectedNode = node
+        SelectSelected(False)
+    End Sub
+
+    Private Shared Function FindEntityNode(nodes As TreeNodeCollection, ids As String()) As TreeNode
+        For Each node As TreeNode In nodes
+            Dim info = TryCast(node.Tag, NodeInfo)
+            If info IsNot Nothing AndAlso info.Kind = NodeKind.Element AndAlso info.Entity IsNot Nothing AndAlso
+               ids.Contains(info.Entity.ObjectID.ToString(CultureInfo.InvariantCulture)) Then Return node
+            Dim child = FindEntityNode(node.Nodes, ids)
+            If child IsNot Nothing Then Return child
+        Next
+        Return Nothing
+    End Function
 
 #End Region
 
