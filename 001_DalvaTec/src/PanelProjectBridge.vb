@@ -221,7 +221,8 @@ Partial Public Class PanelProjectBridge
     End Property
 
     Private Sub FillTree()
-        Dim selectedPath = If(_tree.SelectedNode Is Nothing, Nothing, _tree.SelectedNode.FullPath)
+        ' Under Mono a cleared tree keeps its selected node, detached: it has no path.
+        Dim selectedPath = If(_tree.SelectedNode Is Nothing OrElse _tree.SelectedNode.TreeView Is Nothing, Nothing, _tree.SelectedNode.FullPath)
         _tree.BeginUpdate()
         Try
             _tree.Nodes.Clear()
