@@ -2,12 +2,12 @@ Partial Class CubeDrawingLabForm
     Inherits Form
 
     Protected Overrides Sub Dispose(disposing As Boolean)
+        ' The fonts outlive the controls: disposing them still lays out text with the style's fonts.
+        MyBase.Dispose(disposing)
         If disposing Then
             _renderer.Dispose()
             _modernStyle.Dispose()
         End If
-
-        MyBase.Dispose(disposing)
     End Sub
 
     Private ReadOnly _canvas As New CubeDrawingLabCanvas

@@ -2,11 +2,12 @@ Partial Class SectionDrawingLabForm
     Inherits Form
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        ' The fonts outlive the controls: disposing them still lays out text with the style's fonts.
+        MyBase.Dispose(disposing)
         If disposing Then
             _renderer.Dispose()
             _modernStyle.Dispose()
         End If
-        MyBase.Dispose(disposing)
     End Sub
 
     Private ReadOnly _preview As New CubeSectionPreviewControl()
