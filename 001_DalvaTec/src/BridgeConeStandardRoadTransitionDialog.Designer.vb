@@ -54,7 +54,7 @@ Partial Public NotInheritable Class BridgeConeStandardRoadTransitionDialog
     Private ReadOnly pickGuidePointButton As New Button() With {.Name = "pickGuidePointButton", .Text = "Точка бровки", .Width = 124, .Height = 30}
     Private ReadOnly pickExtentButton As New Button() With {.Name = "pickExtentButton", .Text = "Длина по плану", .Width = 138, .Height = 30}
     Private ReadOnly resetGuidesButton As New Button() With {.Name = "resetGuidesButton", .Text = "Сбросить бровки", .Width = 145, .Height = 30}
-    Private ReadOnly applyTransitionButton As New Button() With {.Name = "applyTransitionButton", .Text = "Применить и включить", .Width = 170, .Height = 36}
+    Private ReadOnly applyTransitionButton As New Button() With {.Name = "applyTransitionButton", .Text = "Применить и включить", .Width = 200, .Height = 36}
     Private ReadOnly cancelTransitionButton As New Button() With {.Name = "cancelTransitionButton", .Text = "Отмена", .Width = 100, .Height = 36}
     Private ReadOnly statusLabel As New Label() With {
         .Name = "roadTransitionStatusLabel",
