@@ -1012,6 +1012,8 @@ Friend MustInherit Class SupportPillarFormBase
                     Dim failure As String = Nothing
                     If Not SupportRelayoutReconciler.Reconcile(root.Drawing, objects, objects, retirement, Kind, failure) Then Throw New InvalidOperationException(failure)
                 End If
+                ' The open pier window gets the support's models once the parts the new layout drops have left the drawing.
+                ProjectBridge.ResendPierWindow(pillarAxis, pb.ProjectSurface, pb.EgSurface)
                 StorePillar(lastPillar)
                 BridgeModelSettingsStore.GetSettings(root.Arrangement).EarthSurfaceRelativePath = bridge.EarthSurfaceName
                 root.Modified = True

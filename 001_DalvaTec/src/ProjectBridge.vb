@@ -863,7 +863,7 @@ Public Class ProjectBridge
     ''' The support's open pier window («Редактор опоры № N») gets the support's models as drawn now,
     ''' its old ones having left the drawing, as the palette re-sends its open pier windows.
     ''' </summary>
-    Private Shared Sub ResendPierWindow(axis As StructureElement, projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface)
+    Friend Shared Sub ResendPierWindow(axis As StructureElement, projectSurface As Topomatic.Sfc.Surface, egSurface As Topomatic.Sfc.Surface)
         Dim host = Topomatic.ApplicationPlatform.ApplicationHost.Current
         Dim number As Integer = Pillar.AxisNumber(axis)
         Dim pierId As String = number.ToString(Globalization.CultureInfo.InvariantCulture)
