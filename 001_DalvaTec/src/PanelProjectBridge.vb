@@ -493,6 +493,11 @@ Partial Public Class PanelProjectBridge
     ''' </summary>
     Private Sub PierWindowSelected(sender As Object, e As SectionSelectionEventArgs)
         Dim node = FindEntityNode(_tree.Nodes, e.ModelIds)
+        ' A model drawn by a command since the tree was filled is found once the tree is refreshed.
+        If node Is Nothing Then
+            RefreshTree()
+            node = FindEntityNode(_tree.Nodes, e.ModelIds)
+        End If
         If node Is Nothing Then Return
         _tree.SelectedNode = node
         SelectSelected(False)
