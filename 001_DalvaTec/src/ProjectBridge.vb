@@ -1015,12 +1015,36 @@ Public Class ProjectBridge
         For index As Integer = 0 To rackList.Count - 1
             Dim rack = rackList(index)
             Dim along As Double = If(rackList.Count = 1, (low + high) / 2.0, low + 0.6 + (high - low - 1.2) * index / (rackList.Count - 1)) + rack.OffsetAxisX
-            Dim size As Double = If(rack.RackType = RackPillar.TypeRack.Circle, If(rack.Diameter > 0.0, rack.Diameter, 1.0), If(rack.WidthTop > 0.0, rack.WidthTop, 1.0))
+            ' The section's side or diameter («Диаметр / сторона»); a trapezoid (and a custom rack's box) runs
+            ' WidthTop along the cap at its top, a trapezoid WidthBottom at its foot.
+            Dim width As Double = If(rack.Diameter > 0.0, rack.Diameter, 1.0)
+            Dim size As Double = If(rack.RackType = RackPillar.TypeRack.Trapezoidal OrElse rack.RackType = RackPillar.TypeRack.Custom, If(rack.WidthTop > 0.0, rack.WidthTop, 1.0), width)
+            Dim sizeBottom As Double = If(rack.RackType = RackPillar.TypeRack.Trapezoidal AndAlso rack.WidthBottom > 0.0, rack.WidthBottom, size)
             Dim bottom As Double = If(grillage IsNot Nothing, grillageTop, frame.GroundAt(along, middle) - Math.Max(0.0, rack.TopSeal))
             If rack.FixedHeight AndAlso rack.Height > 0.0 Then bottom = capBottom - rack.Height
             rack.Height = capBottom - bottom
-            PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, middle - size / 2.0, middle + size / 2.0, capBottom, bottom, frame.Number)
-            If rack.RackType = RackPillar.TypeRack.Custom AndAlso rack.CustomGeometry IsNot Nothing Then
+            rack.Diameter = width
+            PlaceBox(rack, frame, along - size / 2.0, along + size / 2.0, middle - width / 2.0, middle + width / 2.0, capBottom, bottom, frame.Number)
+            If rack.RackType = RackPillar.TypeRack.Circle OrElse rack.RackType = RackPillar.TypeRack.Octagonal Then
+                ' A round (20 sides, as the capture's cylinder) or eight-sided rack stands on its upright axis;
+                ' its outline is the ring RackFootprint lays around the axis start.
+                Dim points = rack._elementBridgePoint
+                points.StartAxisPoint = points.CenterTopPoint
+                points.EndAxisPoint = points.CenterBottomPoint
+                Dim ring = BridgeGeometry.calculateVertexPolygon(points.StartAxisPoint, width / 2.0, If(rack.RackType = RackPillar.TypeRack.Octagonal, 8, 20), rack.Rotation)
+                points.ListPointModel.Clear()
+                For point As Integer = 0 To ring.Count - 1
+                    points.ListPointModel.Add(point + 1, New PointStructure(ring(point).X, ring(point).Y, ring(point).Z, 0.0, 0.0, points.CenterBottomPoint.Z - ring(point).Z, 0.0, String.Empty))
+                Next
+            ElseIf rack.RackType = RackPillar.TypeRack.Trapezoidal Then
+                ' The foot narrows or widens to WidthBottom along the cap: each end's corners drop by half the difference.
+                Dim shift = frame.Along * ((size - sizeBottom) / 2.0)
+                For Each point In rack._elementBridgePoint.ListPointModel.Values
+                    Dim sign As Double = If(point.Code.EndsWith("1"), -1.0, 1.0)
+                    point.dx = sign * shift.X
+                    point.dy = sign * shift.Y
+                Next
+            ElseIf rack.RackType = RackPillar.TypeRack.Custom AndAlso rack.CustomGeometry IsNot Nothing Then
                 ' A custom rack's outline is its definition's top ring, dropping to its bottom ring.
                 Dim points = rack._elementBridgePoint
                 Dim rings = {True, False}.Select(Function(useTop) BridgeCustomRackGeometry.EndRing(rack.CustomGeometry, points.CenterBottomPoint, points.CenterTopPoint, rack.Rotation * 180.0 / Math.PI, useTop)).ToArray()
@@ -1030,7 +1054,7 @@ Public Class ProjectBridge
                     points.ListPointModel.Add(point + 1, New PointStructure(top.X, top.Y, top.Z, top.X - foot.X, top.Y - foot.Y, foot.Z - top.Z, 0.0, String.Empty))
                 Next
             End If
-            faces.AddRange({along - size / 2.0, along + size / 2.0})
+            faces.AddRange({along - Math.Max(size, sizeBottom) / 2.0, along + Math.Max(size, sizeBottom) / 2.0})
         Next
         If grillage Is Nothing Then Return
         Dim grillageWidth As Double = If(grillage.Width > 0.0, grillage.Width, Math.Max(capWidth + 1.0, 3.0))
@@ -1180,6 +1204,11 @@ Public Class ProjectBridge
         ElseIf rack IsNot Nothing AndAlso rack.RackType = RackPillar.TypeRack.Custom AndAlso rack.CustomGeometry IsNot Nothing Then
             model = New DwgModel3DElement()
             RackModel.ApplyCustomRackGeometry(model, rack.CustomGeometry, points.CenterBottomPoint, points.CenterTopPoint, rack.Rotation * 180.0 / Math.PI)
+        ElseIf rack IsNot Nothing AndAlso (rack.RackType = RackPillar.TypeRack.Circle OrElse rack.RackType = RackPillar.TypeRack.Octagonal) Then
+            ' Built as the pier form's capture builds it (SupportFrontCaptureBuilder.AddRacks), turned as its ring.
+            model = New DwgModel3DElement() With {.Position = points.CenterBottomPoint, .Rotation = rack.Rotation}
+            model.Element = New StaticSolidElement(modelRole.ToString(), "SmdxElement", New ImProperties(),
+                                                   Brep.Tools.Cylinder(rack.Diameter / 2.0, rack.Diameter / 2.0, rack.Height + rack.TopSeal, outline.Count), New ImDocuments())
         Else
             Dim shell = CreateDwgObject.CreateLoftShell(topPoints, bottomPoints)
             If shell Is Nothing Then Throw New InvalidOperationException("Не удалось построить 3D-модель элемента опоры.")

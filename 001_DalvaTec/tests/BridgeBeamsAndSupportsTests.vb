@@ -126,6 +126,13 @@ Public Class BridgeBeamsAndSupportsTests
         Dim beamEnd = DirectCast(CalculationBeams.getAxisBeam(objects, 1, 1).DWGEntity, DwgLine).EndPoint.Z
         Assert.Equal(beamEnd - 0.05, padTop, 6)
         Assert.Equal(padTop - 0.15, rigel._elementBridgePoint.CenterTopPoint.Z, 6)
+        ' A round rack (section 1, diameter 1.0) stands round: a ring of that diameter around its centre on the plan, a cylinder on its foot.
+        Dim rack = racks(0)._elementBridgePoint
+        Dim ring = objects(StructureElement.typeObject.counterRackTop).Select(Function(item) DirectCast(item.DWGEntity, DwgPolyline3D).ToList()).Single(Function(points) (points(0) - rack.CenterTopPoint).Length < 0.6)
+        Assert.Equal(20, ring.Count)
+        Assert.All(ring, Sub(point) Assert.Equal(0.5, (point - rack.CenterTopPoint).Length, 6))
+        Dim body = objects(StructureElement.typeObject.modelRack).Select(Function(item) DirectCast(item.DWGEntity, Topomatic.Visualization.Runtime.DwgModel3DElement)).Single(Function(model) (model.Position - rack.CenterBottomPoint).Length < 0.000001)
+        Assert.All(body.Element.GetBrep().Vertices, Sub(vertex) Assert.Equal(0.5, vertex.Position.Pos.Length, 6))
 
         ' «Пересчёт» brings every part back as placed: no grillage for the abutment, no preparation.
         Dim placed = Counts(objects)
