@@ -212,7 +212,7 @@ namespace Topomatic.Cad.Foundation.Brep
             }
         }
 
-        /// <summary>A closed prism of 'segments' sides about the Z axis: radius r1 at z = 0, r2 at z = height, faces outward.</summary>
+        /// <summary>A closed prism of 'segments' sides about the Z axis: radius r1 at z = 0, r2 at z = height, faces outward; side seams flagged smooth (16).</summary>
         public static Shell Cylinder(double r1, double r2, double height, int segments)
         {
             if (segments < 3) segments = 3;
@@ -233,6 +233,8 @@ namespace Topomatic.Cad.Foundation.Brep
                 int j = (i + 1) % segments;
                 AddFace(shell, new List<Vector3D> { bottom[i], bottom[j], top[j], top[i] });
             }
+            // the seams between side facets are smooth (flag 16), as a host's faceted cylinder marks them; the rims stay hard
+            foreach (var e in shell.Edges) if (e.Start.Position.Z != e.End.Position.Z) e.Flags |= 16;
             AddFace(shell, top);
             return shell;
         }
