@@ -533,7 +533,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
 
             ' Only the part of the seed's footprint not already covered survives, so whichever
             ' seed reaches Add first keeps a contested area.
-            Dim free = CreatePolygon(seed).Difference(occupied)
+            Dim free = NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Overlay(CreatePolygon(seed), occupied, NetTopologySuite.Operation.Overlay.SpatialFunction.Difference)
             If free.IsEmpty Then
                 Return
             End If
@@ -565,7 +565,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
             Next
             ' The kept area joins the occupied region, so no later seed can overlap what this
             ' call just added.
-            occupied = occupied.Union(free)
+            occupied = NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Overlay(occupied, CreatePolygon(seed), NetTopologySuite.Operation.Overlay.SpatialFunction.Union)
         End Sub
 
         Private Function CreatePolygon(triangle As BeamTopTriangle) As NetTopologySuite.Geometries.Polygon

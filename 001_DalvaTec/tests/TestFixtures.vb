@@ -82,11 +82,13 @@ Friend Module TestFixtures
     End Function
 
     ''' <summary>
-    ''' Two spans of two rows (1 m left and right) of the first stock mark, laid in the placement
-    ''' transaction as the beam form does it; along trajectories resolved and stored first where asked.
+    ''' Two spans of two rows (1 m left and right) of the given mark (the first stock mark by default),
+    ''' laid in the placement transaction as the beam form does it; along trajectories resolved and
+    ''' stored first where asked.
     ''' </summary>
-    Friend Function PlaceBeams(root As MirobexBridgesModel, axis As StructureElement, alignment As Alignment, surface As Surface, alongTrajectories As Boolean) As ProjectBridge
-        Dim mark = JsonConvert.SerializeObject(StockBeam())
+    Friend Function PlaceBeams(root As MirobexBridgesModel, axis As StructureElement, alignment As Alignment, surface As Surface, alongTrajectories As Boolean,
+                               Optional beam As BeamI = Nothing) As ProjectBridge
+        Dim mark = JsonConvert.SerializeObject(If(beam, StockBeam()))
         Dim projectBridge As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment, .ProjectSurface = surface}
         Dim bridge = axis.getBridge()
         bridge.ConditionalRows = TwoRows()

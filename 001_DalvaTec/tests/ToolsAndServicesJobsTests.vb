@@ -9,6 +9,7 @@ Imports DalvaTec.Deployment
 Imports Topomatic.Cad.Foundation
 
 ''' <summary>Jobs 21, 22, 38, 39, 41–45: constructors, voice, updates, settings, licence and help.</summary>
+<Collection("Bridges model")>
 Public Class ToolsAndServicesJobsTests
 
     Private Shared Function TempFolder() As String
@@ -45,6 +46,14 @@ Public Class ToolsAndServicesJobsTests
             Dim rising = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, New Vector3D(40.3, 1, 98.7), New Vector3D(40.3 + span, 1, 98.7 + span * 0.02))
             Assert.Equal(1.2 * (span + (beam.a + beam.b) * Math.Cos(grade) + 0.9 * Math.Sin(grade)), area(rising), 6)
             Assert.Throws(Of InvalidOperationException)(Function() BridgeCustomBeamAlbumStore.Save(userRoot, draft, False))
+
+            ' Laid in two spans on a road falling 0.8 %, the deck is rebuilt over their tops, joined across the pier.
+            Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 98.4)
+            Dim root = NewBridgesModel()
+            Dim axis = AddBridgeAxis(root.Drawing, 6.0, True, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
+            Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), Nothing, True, Nothing))
+            PlaceBeams(root, axis, alignment, BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1"), True, beam)
+            Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), axis.getBridge().getBridgeObjects(axis.DWGEntity), True, Nothing))
         Finally
             Directory.Delete(userRoot, True)
         End Try
