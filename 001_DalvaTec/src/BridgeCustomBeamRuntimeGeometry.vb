@@ -4,6 +4,8 @@ Option Infer Off
 
 Imports NetTopologySuite.Geometries
 Imports NetTopologySuite.Index.Strtree
+Imports NetTopologySuite.Operation.Overlay
+Imports NetTopologySuite.Operation.OverlayNG
 Imports NetTopologySuite.Operation.Union
 Imports NetTopologySuite.Triangulate.Polygon
 Imports Topomatic.Cad.Foundation
@@ -20,6 +22,7 @@ Public NotInheritable Class BridgeCustomBeamRuntimeGeometry
     Private Const MaximumCandidatePairs As Integer = 2000000
 
     Private Shared ReadOnly Factory As New GeometryFactory()
+    Private Shared ReadOnly Grid As New PrecisionModel(1.0R / CoordinateTolerance)
 
     Private NotInheritable Class ProjectedTriangle
 
@@ -182,14 +185,17 @@ Public NotInheritable Class BridgeCustomBeamRuntimeGeometry
                     Throw New InvalidOperationException("Верхняя оболочка балки содержит слишком много пересекающихся граней.")
                 End If
 
-                Dim overlap As Geometry = owner.Footprint.Intersection(candidate.Footprint)
+                ' The overlays snap-round to the CoordinateTolerance grid. On a grade the footprints of
+                ' stacked faces, such as an I-beam's lower flange under its top, share edges that
+                ' nearly but not exactly coincide in plan, which floating overlay cannot node.
+                Dim overlap As Geometry = Polygonal(OverlayNG.Overlay(owner.Footprint, candidate.Footprint, SpatialFunction.Intersection, Grid))
                 If overlap.IsEmpty OrElse overlap.Area <= AreaTolerance Then
                     Continue For
                 End If
 
                 Dim higherRegion As Geometry = CreateHigherRegion(owner, candidate, overlap)
                 If higherRegion IsNot Nothing AndAlso Not higherRegion.IsEmpty Then
-                    visible = visible.Difference(higherRegion)
+                    visible = Polygonal(OverlayNG.Overlay(visible, higherRegion, SpatialFunction.Difference, Grid))
                 End If
             Next
 
@@ -558,6 +564,14 @@ Public NotInheritable Class BridgeCustomBeamRuntimeGeometry
             Throw New ArgumentOutOfRangeException(parameterName, "Значение должно быть конечным.")
         End If
     End Sub
+
+    ''' <summary>
+    ''' The areal part of an overlay result. The overlay keeps lines and points where edges touch
+    ''' or collapse on the grid, and it takes no mixed-dimension input in the next step.
+    ''' </summary>
+    Private Shared Function Polygonal(shape As Geometry) As Geometry
+        Return Factory.BuildGeometry(EnumeratePolygons(shape).Cast(Of Geometry)().ToList())
+    End Function
 
     ''' <summary>
     ''' Nested collections are flattened. Lines and points, which intersection or difference can
