@@ -45,6 +45,11 @@ Public Class ToolsAndServicesJobsTests
             Dim grade = Math.Atan(0.02)
             Dim rising = BridgeCustomBeamPlacementGeometry.CreatePlanOutline(beam, New Vector3D(40.3, 1, 98.7), New Vector3D(40.3 + span, 1, 98.7 + span * 0.02))
             Assert.Equal(1.2 * (span + (beam.a + beam.b) * Math.Cos(grade) + 0.9 * Math.Sin(grade)), area(rising), 6)
+            ' Laid 15° off the X axis on that grade, the lower flange's top lies under the upper one; the deck
+            ' takes the visible top, once over the plan.
+            Dim top = BridgeCustomBeamPlacementGeometry.CreateWorldTopMesh(beam, New Vector3D(0, 0, 100), New Vector3D(span * Math.Cos(Math.PI / 12), span * Math.Sin(Math.PI / 12), 100 + span * 0.02))
+            Assert.Equal(area(rising), top.Triangles.Sum(Function(t) ((top.Vertices(t.B).X - top.Vertices(t.A).X) * (top.Vertices(t.C).Y - top.Vertices(t.A).Y) -
+                                                                     (top.Vertices(t.B).Y - top.Vertices(t.A).Y) * (top.Vertices(t.C).X - top.Vertices(t.A).X)) / 2), 6)
             Assert.Throws(Of InvalidOperationException)(Function() BridgeCustomBeamAlbumStore.Save(userRoot, draft, False))
 
             ' Laid in two spans on a road falling 0.8 %, the deck is rebuilt over their tops, joined across the pier.
@@ -54,24 +59,6 @@ Public Class ToolsAndServicesJobsTests
             Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), Nothing, True, Nothing))
             PlaceBeams(root, axis, alignment, BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1"), True, beam)
             Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), axis.getBridge().getBridgeObjects(axis.DWGEntity), True, Nothing))
-        Finally
-            Directory.Delete(userRoot, True)
-        End Try
-    End Sub
-
-    <Fact>
-    Public Sub TheDefaultUserIBeamOnAGradeGivesTheDeckItsWholeTop()
-        Dim userRoot = TempFolder()
-        Try
-            Dim draft As New BridgeCustomBeamDraft() With {
-                .Definition = BridgeCustomBeamEditorModel.CreatePreset("I", 1.2, 0.9, 0.12), .Length = 12.0, .AlbumName = "UserAlbum", .Model = "I-12"}
-            Dim beam = New BridgeCustomBeamAlbumCache().ReadAlbum(BridgeCustomBeamAlbumStore.Save(userRoot, draft, False)).Single()
-            ' Laid 15° off the X axis on a 2 % grade, the lower flange's top lies under the upper one; what the
-            ' deck takes is the visible top, once over the plan: 1.2 wide, the span plus the end faces' lean.
-            Dim top = BridgeCustomBeamPlacementGeometry.CreateWorldTopMesh(beam, New Vector3D(0, 0, 100), New Vector3D(12 * Math.Cos(Math.PI / 12), 12 * Math.Sin(Math.PI / 12), 100.24))
-            Dim area = top.Triangles.Sum(Function(t) ((top.Vertices(t.B).X - top.Vertices(t.A).X) * (top.Vertices(t.C).Y - top.Vertices(t.A).Y) -
-                                                      (top.Vertices(t.B).Y - top.Vertices(t.A).Y) * (top.Vertices(t.C).X - top.Vertices(t.A).X)) / 2)
-            Assert.Equal(1.2 * (12 + 0.9 * Math.Sin(Math.Atan(0.02))), area, 6)
         Finally
             Directory.Delete(userRoot, True)
         End Try
