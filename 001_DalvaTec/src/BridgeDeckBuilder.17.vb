@@ -564,8 +564,9 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 Next
             Next
             ' The kept area joins the occupied region, so no later seed can overlap what this
-            ' call just added.
-            occupied = NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Overlay(occupied, CreatePolygon(seed), NetTopologySuite.Operation.Overlay.SpatialFunction.Union)
+            ' call just added. Only its polygons are kept: the union may leave lines where an
+            ' edge collapses, and the next overlay takes no mixed-dimension input.
+            occupied = factory.BuildGeometry(GetPolygons(NetTopologySuite.Operation.OverlayNG.OverlayNGRobust.Overlay(occupied, CreatePolygon(seed), NetTopologySuite.Operation.Overlay.SpatialFunction.Union)))
         End Sub
 
         Private Function CreatePolygon(triangle As BeamTopTriangle) As NetTopologySuite.Geometries.Polygon

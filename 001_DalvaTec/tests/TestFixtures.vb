@@ -82,21 +82,21 @@ Friend Module TestFixtures
     End Function
 
     ''' <summary>
-    ''' Two spans of two rows (1 m left and right) of the given mark (the first stock mark by default),
-    ''' laid in the placement transaction as the beam form does it; along trajectories resolved and
-    ''' stored first where asked.
+    ''' Two spans of the given rows (by default two, 1 m left and right) of the given mark (the first
+    ''' stock mark by default), laid in the placement transaction as the beam form does it; along
+    ''' trajectories resolved and stored first where asked.
     ''' </summary>
     Friend Function PlaceBeams(root As MirobexBridgesModel, axis As StructureElement, alignment As Alignment, surface As Surface, alongTrajectories As Boolean,
-                               Optional beam As BeamI = Nothing) As ProjectBridge
+                               Optional beam As BeamI = Nothing, Optional rows As Dictionary(Of Integer, Double()) = Nothing) As ProjectBridge
         Dim mark = JsonConvert.SerializeObject(If(beam, StockBeam()))
         Dim projectBridge As New ProjectBridge With {.BridgeModel = root.Arrangement, .ActivDocument = root.Drawing, .ProjectAlignment = alignment, .ProjectSurface = surface}
         Dim bridge = axis.getBridge()
-        bridge.ConditionalRows = TwoRows()
+        bridge.ConditionalRows = If(rows, TwoRows())
         axis.KeyParameter = JsonConvert.SerializeObject(bridge)
         Dim beams As New Dictionary(Of Integer, Dictionary(Of Integer, StructureElement))()
         For span = 1 To 2
             beams.Add(span, New Dictionary(Of Integer, StructureElement)())
-            For row = 1 To 2
+            For Each row In bridge.ConditionalRows.Keys
                 beams(span).Add(row, New StructureElement With {.Name = StructureElement.typeObject.axisBeam, .IdStructure = "bridge-1",
                                                                  .IdElement = Guid.NewGuid().ToString(), .KeyParameter = mark})
             Next
