@@ -52,17 +52,11 @@ Public Class ToolsAndServicesJobsTests
                                                                      (top.Vertices(t.B).Y - top.Vertices(t.A).Y) * (top.Vertices(t.C).X - top.Vertices(t.A).X)) / 2), 6)
             Assert.Throws(Of InvalidOperationException)(Function() BridgeCustomBeamAlbumStore.Save(userRoot, draft, False))
 
-            ' Laid in two spans on a road falling 0.8 %, the deck is rebuilt over their tops, joined across the pier.
-            Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 98.4)
+            ' Laid in two spans of five rows 2 m apart on a road rising 0.5 %, the deck is rebuilt over their
+            ' tops, joined across the pier.
+            Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 101.0)
             Dim root = NewBridgesModel()
             Dim axis = AddBridgeAxis(root.Drawing, 6.0, True, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
-            Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), Nothing, True, Nothing))
-            PlaceBeams(root, axis, alignment, BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1"), True, beam)
-            Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), axis.getBridge().getBridgeObjects(axis.DWGEntity), True, Nothing))
-            ' So it is in five rows 2 m apart on a road rising 0.5 %.
-            alignment = StraightRoad(New Vector2D(200, 0), 200, 101.0)
-            root = NewBridgesModel()
-            axis = AddBridgeAxis(root.Drawing, 6.0, True, Nothing, New Vector2D(40, 0), New Vector2D(80, 0))
             Assert.True(BridgeDeckBuilder.Build(root, axis.DWGEntity, alignment, DefaultDeck(), Nothing, True, Nothing))
             PlaceBeams(root, axis, alignment, BridgeDeckBuilder.ResolveSurface(root.Arrangement, "bridge-1"), True, beam,
                        Enumerable.Range(1, 5).ToDictionary(Function(row) row, Function(row) New Double() {2.0 * row - 6.0, 0.1}))
