@@ -150,7 +150,7 @@ namespace BridgeSectionMenu.Layers
 
         /// <summary>
         /// The models are cut along the extended line, which is set only by SetCustomEntities; in
-        /// selection mode without it, that line is null.
+        /// selection mode without it, the current line is extended here.
         /// </summary>
         public void OnPaint(CadPen pen, CadView cadView, bool enable, bool visible)
         {
@@ -160,9 +160,10 @@ namespace BridgeSectionMenu.Layers
                 return;
 
             // *POLYLINE3D SADECE 2 NUKTA*
+            var cutLine = m_SectionLine_extended ?? ExtendDwgLine(m_SectionLine, 100);
             var sectionPolyline = new Polyline3D();
-            sectionPolyline.Add(new BugleVector3D(m_SectionLine_extended.StartPoint.Pos, 0.0f));
-            sectionPolyline.Add(new BugleVector3D(m_SectionLine_extended.EndPoint.Pos, 0.0f));
+            sectionPolyline.Add(new BugleVector3D(cutLine.StartPoint.Pos, 0.0f));
+            sectionPolyline.Add(new BugleVector3D(cutLine.EndPoint.Pos, 0.0f));
 
             var allContours = new List<SectionContourInfo>();
             foreach (var entity in entities)
