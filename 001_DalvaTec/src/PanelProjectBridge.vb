@@ -494,7 +494,7 @@ Partial Public Class PanelProjectBridge
     Private Sub PierWindowSelected(sender As Object, e As SectionSelectionEventArgs)
         Dim node = FindEntityNode(_tree.Nodes, e.ModelIds)
         ' A model drawn by a command since the tree was filled is found once the tree is refreshed.
-        If node Is Nothing Then
+        If node Is Nothing AndAlso e.ModelIds.Length > 0 Then
             RefreshTree()
             node = FindEntityNode(_tree.Nodes, e.ModelIds)
         End If

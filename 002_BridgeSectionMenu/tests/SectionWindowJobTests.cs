@@ -78,6 +78,11 @@ namespace BridgeSectionMenu.Tests
                 // A click on the contour selects its model and broadcasts the model's id.
                 view.ClickAt(new Vector3D(before[0], (before[1] + before[3]) / 2, 0));
                 Assert.Equal(new[] { model.ObjectID.ToString() }, broadcast);
+                // A click beside it clears the pick, and picking the model again broadcasts it again.
+                view.ClickAt(new Vector3D(before[0] - 20, before[1], 0));
+                Assert.Empty(broadcast);
+                view.ClickAt(new Vector3D(before[0], (before[1] + before[3]) / 2, 0));
+                Assert.Equal(new[] { model.ObjectID.ToString() }, broadcast);
                 var picked = layer.SelectionSet.Cast<object>().Single();
                 var grip = (Grip)layer.SelectionSet.GetObjectGrips(picked).Single();
                 var menu = new CreateMenuEventArgs(new MenuAction());

@@ -34,11 +34,19 @@ namespace BridgeSectionMenu.Layers
 
         public override int Count => _selectedContours.Count;
 
-        public override void Clear() => _selectedContours.Clear();
+        public override void Clear()
+        {
+            _selectedContours.Clear();
+            if (_lastIds.Length > 0)
+            {
+                _lastIds = new string[0];
+                SectionMessageBus.RaiseSectionSelected(_lastIds);
+            }
+        }
         /// <summary>
         /// Erase and Clear both only drop the selection; no contour is removed from the model.
         /// </summary>
-        public override void Erase() => _selectedContours.Clear();
+        public override void Erase() => Clear();
 
         public override IEnumerator GetEnumerator()
         {
