@@ -271,17 +271,17 @@ Public NotInheritable Class ProjectionDrawingSession
             ' The replacement document is built before any field changes. If anything below
             ' throws, the session keeps its old capture, references and document, and
             ' CreateFailurePlan reports that old document.
-            Dim replacement_Document = CreateDocument(capture, selectionModeValue, replacement, styleValue)
+            Dim replacementDocument = CreateDocument(capture, selectionModeValue, replacement, styleValue)
             captureValue = capture
             referencesValue = replacement
-            documentValue = replacement_Document
+            documentValue = replacementDocument
             effectiveCaptureCache = Nothing
             presentationStateCache = Nothing
             annotationResolutionCache = Nothing
             ' Only a successful refresh clears the stale flag. A scope mismatch, an unresolved
             ' reference or any exception leaves the session stale until a later refresh succeeds.
             forcedStale = False
-            Return New RefreshPlan(True, replacement_Document, Array.Empty(Of RefreshIssue)())
+            Return New RefreshPlan(True, replacementDocument, Array.Empty(Of RefreshIssue)())
         Catch ex As ProjectionResolutionException
             forcedStale = True
             Return CreateFailurePlan(ex.Kind, ex.Message)

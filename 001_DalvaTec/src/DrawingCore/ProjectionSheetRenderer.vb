@@ -481,12 +481,12 @@ Namespace DrawingCore
                 AddProjectionFreeText(document, freeText)
             Next
 
-            Dim message2 As String =
+            Dim hiddenGeometryMessage As String =
                 "Все категории исходной геометрии плана скрыты настройками листа; " &
                 "лист сохранён как непубликуемый черновик."
-            AddWarning(document, message2)
-            If Not qualityNotes.Contains(message2) Then
-                qualityNotes.Add(message2)
+            AddWarning(document, hiddenGeometryMessage)
+            If Not qualityNotes.Contains(hiddenGeometryMessage) Then
+                qualityNotes.Add(hiddenGeometryMessage)
             End If
 
             Dim linesAfterAnnotations As Integer = document.Lines.Count
