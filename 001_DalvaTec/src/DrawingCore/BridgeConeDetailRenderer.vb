@@ -44,7 +44,7 @@ Namespace DrawingCore
                     ' The one geometry sheet comes first, so the quantity pages are numbered from
                     ' 2.
                     Dim totalPages As Integer = 1 + pages.Count
-                    If totalPages > 50 Then Throw New InvalidOperationException("Деталировка конуса превышает ограничение 50 листов.")
+                    If totalPages > BridgeConeDetailDrawingSupport.MaximumPages Then Throw New InvalidOperationException("Деталировка конуса превышает ограничение 50 листов.")
 
                     documents.Add(BuildGeometryPage(renderer, cone, 1, totalPages))
                     For pageIndex = 0 To pages.Count - 1

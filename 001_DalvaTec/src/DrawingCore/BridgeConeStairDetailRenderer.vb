@@ -55,7 +55,7 @@ Namespace DrawingCore
                     ' pages give 50 sheets and pass, while 50 table pages give 51 sheets and
                     ' throw.
                     Dim totalPages = 1 + quantityPages.Count
-                    If totalPages > 50 Then
+                    If totalPages > BridgeConeDetailDrawingSupport.MaximumPages Then
                         Throw New InvalidOperationException("Деталировка лестницы превышает ограничение 50 листов.")
                     End If
                     result.Add(BuildGeometryPage(renderer, stair, quantities, 1, totalPages))
