@@ -1,3 +1,0 @@
-Partial Public NotInheritable Class BridgeConeDesignBuilder
-
-End Class
