@@ -517,11 +517,11 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
 
     End Class
 
-    Private Sub OnPreviewInputChanged1()
+    Private Sub OnStandardTierCellChanged()
         Me.SchedulePreview()
     End Sub
 
-    Private Sub OnPreviewInputChanged2()
+    Private Sub OnStandardTextChanged()
         Me.SchedulePreview()
     End Sub
 
@@ -593,11 +593,11 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         SchedulePreview()
     End Sub
 
-    Private Sub OnPreviewInputChanged4()
+    Private Sub OnTierCellChanged()
         SchedulePreview()
     End Sub
 
-    Private Sub OnPreviewInputChanged5()
+    Private Sub OnToeSideCellChanged()
         SchedulePreview()
     End Sub
 

@@ -244,7 +244,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         tiersGrid.Columns.Add(New DataGridViewTextBoxColumn With {.HeaderText = "Справа 1:m", .DataPropertyName = "RightSlopeRatio", .Width = 88})
         tiersGrid.Columns.Add(New DataGridViewTextBoxColumn With {.HeaderText = "Берма между ярусами, м", .DataPropertyName = "BermWidthAfter", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
         ' A tier edit triggers the tier mode refresh, not a plain preview request.
-        AddHandler tiersGrid.CellValueChanged, Sub() OnPreviewInputChanged4()
+        AddHandler tiersGrid.CellValueChanged, Sub() OnTierCellChanged()
         AddHandler tiersGrid.CellBeginEdit, AddressOf TierCellBeginEdit
         AddHandler tiersGrid.CellFormatting, AddressOf TierCellFormatting
     End Sub
@@ -274,7 +274,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         toeSidesGrid.Columns.Add(New DataGridViewTextBoxColumn With {.Name = "RiprapThickness", .HeaderText = "Толщина, м", .Width = 84})
 
         ' Every committed cell change writes the whole grid back through ApplyToeSidesFromGrid.
-        AddHandler toeSidesGrid.CellValueChanged, Sub() OnPreviewInputChanged5()
+        AddHandler toeSidesGrid.CellValueChanged, Sub() OnToeSideCellChanged()
         ' A combo box cell raises CellValueChanged only once its edit is committed. Committing on
         ' every dirty change applies a new side mode or alignment at once, not when the cell loses
         ' focus.

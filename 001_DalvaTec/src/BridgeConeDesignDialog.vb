@@ -297,7 +297,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         tiersGrid.Columns.Clear()
         tiersGrid.Columns.Add(New DataGridViewTextBoxColumn() With {.HeaderText = "Высота h, м", .DataPropertyName = "StandardTierHeight", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
         tiersGrid.Columns.Add(New DataGridViewTextBoxColumn() With {.HeaderText = "Торцевой откос 1:m", .DataPropertyName = "StandardTierFrontSlope", .AutoSizeMode = DataGridViewAutoSizeColumnMode.Fill})
-        AddHandler tiersGrid.CellValueChanged, AddressOf OnPreviewInputChanged1
+        AddHandler tiersGrid.CellValueChanged, AddressOf OnStandardTierCellChanged
     End Sub
 
     Private Sub AddStandardPreviewHandlers()
@@ -305,7 +305,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         ' keystroke. A new standard text field must be added to that array, or edits in it won't
         ' refresh the preview.
         For Each box As TextBox In StandardTextInputs()
-            AddHandler box.TextChanged, AddressOf OnPreviewInputChanged2
+            AddHandler box.TextChanged, AddressOf OnStandardTextChanged
         Next
         AddHandler standardRoadTransitionEnabledCheck.CheckedChanged, AddressOf StandardRoadTransitionEnabledChanged
         AddHandler standardRoadTransitionEditButton.Click, AddressOf OpenStandardRoadTransitionEditor
