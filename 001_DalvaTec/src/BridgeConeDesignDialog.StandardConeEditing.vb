@@ -177,7 +177,7 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         rounded.UpperEarthCrestElevation = RoundStandardNumber(source.UpperEarthCrestElevation, "Отметка верхней земляной бровки", digits)
         ' The ground elevation is rounded only in ground mode 1 or when terrain fallback is
         ' allowed. In other modes the field is left as typed.
-        If CInt(groundMode.SelectedIndex + 1) = 1 OrElse allowTerrainFallbackCheck.Checked Then
+        If groundMode.SelectedIndex + 1 = 1 OrElse allowTerrainFallbackCheck.Checked Then
             rounded.GroundElevation = RoundStandardNumber(source.GroundElevation, "Постоянная отметка земли", digits)
         End If
         For index = 0 To rounded.LowerTiers.Count - 1

@@ -64,7 +64,7 @@ Friend NotInheritable Class BridgeConeDesignMaterialFactory
         model.Materials.Add("cone", New PhongMaterial() With {
             .Ambient = New Vector3F(color.R / 1020.0F, color.G / 1020.0F, color.B / 1020.0F),
             .Diffuse = New Vector3F(color.R / 255.0F, color.G / 255.0F, color.B / 255.0F),
-            .Specular = New Vector3F(CSng(0.1F), CSng(0.1F), CSng(0.1F)),
+            .Specular = New Vector3F(0.1F, 0.1F, 0.1F),
             .SpecularLevel = 0.12F,
             .Shininess = 0.08F,
             .Transparency = 0.0F,
