@@ -41,7 +41,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         Dim basePath = BridgeConeCrestPathGeometry.CrestPath(coneGeometry, stair.CrestSide)
         Dim totalLength = BridgeConeCrestPathGeometry.Length(basePath)
         ' Offsets up to 1e-8 past either end are accepted and then clamped to the crest length.
-        If stair.OffsetAlongCrest < -0.00000001 OrElse stair.OffsetAlongCrest > totalLength + 0.00000001 Then
+        If stair.OffsetAlongCrest < -Tolerance OrElse stair.OffsetAlongCrest > totalLength + Tolerance Then
             Throw New InvalidDataException("Положение лестницы выходит за выбранную сторону бровки.")
         End If
         Dim startDistance = Math.Max(0.0, Math.Min(totalLength, stair.OffsetAlongCrest))
@@ -118,7 +118,7 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         Dim flightIndex = 0
         For Each segment In segments
             If segment.IsLanding Then
-                If segment.Length + 0.00000001 < stair.MinimumLandingLength Then
+                If segment.Length + Tolerance < stair.MinimumLandingLength Then
                     Throw New InvalidDataException("Фактическая площадка короче заданной минимальной длины.")
                 End If
                 Dim landing = New BridgeConeStairLandingGeometry() With {
@@ -209,11 +209,11 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         ' the surface by more than 1e-8 is an error. A positive residue is reported as an end drop
         ' that needs a connection.
         Dim terminalWave = result.WalkingProfile(result.WalkingProfile.Count - 1).Z - finalElevation
-        If terminalWave < -0.00000001 Then
+        If terminalWave < -Tolerance Then
             Throw New InvalidOperationException("Конец лестницы оказался ниже готовой поверхности.")
         End If
         result.TerminalDrop = Math.Max(0.0, terminalWave)
-        result.RequiresEndConnection = result.TerminalDrop > 0.00000001
+        result.RequiresEndConnection = result.TerminalDrop > Tolerance
         If result.RequiresEndConnection Then
             result.Warning = "Внешний конец лестницы требует отдельного сопряжения; остаточный перепад " &
                              result.TerminalDrop.ToString("0.###", CultureInfo.InvariantCulture) & " м." &
