@@ -199,7 +199,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
         Dim projectedHandle = MapPlanPoint(mathematicalHandle, bounds, plotArea)
         Dim projectedDeltaX As Double = projectedHandle.X - anchor.X
         Dim projectedDeltaY As Double = projectedHandle.Y - anchor.Y
-        If Math.Sqrt(projectedDeltaX * projectedDeltaX + projectedDeltaY * projectedDeltaY) >= 28.0 Then Return projectedHandle
+        If Math.Sqrt(projectedDeltaX * projectedDeltaX + projectedDeltaY * projectedDeltaY) >= DesignedDirectionMinimumScreenSeparation Then Return projectedHandle
         Dim radians = BridgeConeStairHandleGeometry.DirectionRadians(upper, lower)
         Dim screenDeltaX = Math.Cos(radians)
         ' Negated because MapPlanPoint flips Y, so plan north points up on screen.
@@ -209,7 +209,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
         ' producing an unplaceable point.
         If Double.IsNaN(screenDeltaLength) OrElse Double.IsInfinity(screenDeltaLength) OrElse screenDeltaLength <= 0.000001 Then _
             Throw New InvalidDataException("Направление лестницы не отображается в плане.")
-        Return New PointF(CSng(anchor.X + screenDeltaX / screenDeltaLength * 28.0), CSng(anchor.Y + screenDeltaY / screenDeltaLength * 28.0))
+        Return New PointF(CSng(anchor.X + screenDeltaX / screenDeltaLength * DesignedDirectionMinimumScreenSeparation), CSng(anchor.Y + screenDeltaY / screenDeltaLength * DesignedDirectionMinimumScreenSeparation))
     End Function
 
     ''' <summary>
