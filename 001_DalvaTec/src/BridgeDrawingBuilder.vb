@@ -9,7 +9,7 @@ Imports Topomatic.Visualization.Runtime
 ''' </summary>
 Friend NotInheritable Class BridgeDrawingBuilder
     ''' <summary>
-    ''' Sheet margin in paper millimetres. CreateFixedSheetSpec uses the same 18 as a literal.
+    ''' Sheet margin in paper millimetres.
     ''' </summary>
     Private Const Margin As Double = 18.0
     Private Const Gap As Double = 10.0
@@ -1425,19 +1425,19 @@ Friend NotInheritable Class BridgeDrawingBuilder
         Dim viewCount = viewSizes.Length \ 2
         Dim areas As Double()
         ' 36 is twice the 18 mm sheet margin.
-        Dim contentWidth = options.SheetWidth - 36.0
-        Dim contentHeight = options.SheetHeight - 36.0
+        Dim contentWidth = options.SheetWidth - 2.0 * Margin
+        Dim contentHeight = options.SheetHeight - 2.0 * Margin
         ' Fixed scale supports only one view or three stacked views. Any other count throws.
         If viewCount = 1 Then
-            areas = {18.0, 18.0, contentWidth, contentHeight}
+            areas = {Margin, Margin, contentWidth, contentHeight}
         ElseIf viewCount = 3 Then
             ' Three equal rows are separated by two 10 mm gaps. The first view goes to the top row
             ' and the last to the bottom. Example: a 297 mm high sheet leaves 261 mm, so each row
             ' is (261 − 20) / 3 ≈ 80.33 mm.
-            Dim rowHeight = (contentHeight - 20.0) / 3.0
-            areas = {18.0, 18.0 + 2.0 * (rowHeight + Gap), contentWidth, rowHeight,
-                18.0, 18.0 + rowHeight + Gap, contentWidth, rowHeight,
-                18.0, 18.0, contentWidth, rowHeight}
+            Dim rowHeight = (contentHeight - 2.0 * Gap) / 3.0
+            areas = {Margin, Margin + 2.0 * (rowHeight + Gap), contentWidth, rowHeight,
+                Margin, Margin + rowHeight + Gap, contentWidth, rowHeight,
+                Margin, Margin, contentWidth, rowHeight}
         Else
             Throw New InvalidOperationException("Фиксированный масштаб не поддерживает эту компоновку.")
         End If
