@@ -333,7 +333,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         End If
         Dim factory As New GeometryFactory()
         ' Scale 1e6 snaps union nodes to a 1e-6 grid, the same size as GeometryTolerance.
-        Dim unionPrecision As New PrecisionModel(1000000.0R)
+        Dim unionPrecision As New PrecisionModel(FixedPrecisionScale)
         Dim allTriangles As List(Of Polygon) = source.Select(Function(sourceTriangle As BeamTopTriangle) CreateTrianglePolygon(factory, sourceTriangle)) _
             .ToList()
         Dim allBoundaries As List(Of Geometry) = allTriangles.Select(Function(trianglePolygon As Polygon) trianglePolygon.Boundary).ToList()

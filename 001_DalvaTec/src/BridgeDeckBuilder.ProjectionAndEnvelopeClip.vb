@@ -24,7 +24,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         Else
             Dim factory As New NetTopologySuite.Geometries.GeometryFactory()
             ' The scale of 1e6 snaps to a 1e-6 grid, the same size as GeometryTolerance.
-            Dim precision As New PrecisionModel(1000000.0)
+            Dim precision As New PrecisionModel(FixedPrecisionScale)
             Dim footprintPolygons = footprintTriangles.Select(Function(triangle) CreateTrianglePolygon(factory, triangle)).ToList()
             Dim surfacePolygons = surfaceTriangles.Select(Function(triangle) CreateTrianglePolygon(factory, triangle)).ToList()
             Dim footprintGeometry = FixedPrecisionUnion(footprintPolygons.Cast(Of Geometry)(), precision)
