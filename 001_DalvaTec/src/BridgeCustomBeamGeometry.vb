@@ -117,7 +117,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
             ' Subdivision 0 is the station itself, so each interior station enters once, as the
             ' start of the next interval. The final station is added after the loop.
             For subdivision As Integer = 0 To intervalSubdivisions(stationIndex) - 1
-                Dim localFraction As Double = CType(subdivision, Double) / CType(intervalSubdivisions(stationIndex), Double)
+                Dim localFraction As Double = subdivision / intervalSubdivisions(stationIndex)
                 Dim position As Double = firstStation.Position + (secondStation.Position - firstStation.Position) * localFraction
                 Dim interpolated As BridgeCustomBeamStation = InterpolateStations(firstStation, secondStation, localFraction, position)
                 ValidateStationGeometry(interpolated)
@@ -415,7 +415,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
         Dim result As New List(Of Double) From {0.0R, 1.0R}
         For index As Integer = 1 To 16
             ' Index 16 adds 1 a second time; the sort and merge below drop the repeat.
-            result.Add(CType(index, Double) / 16.0R)
+            result.Add(index / 16.0R)
         Next
         Dim firstRings As List(Of List(Of BridgeCustomBeamPoint)) = GetRings(first)
         Dim secondRings As List(Of List(Of BridgeCustomBeamPoint)) = GetRings(second)
@@ -688,7 +688,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
         For index As Integer = 0 To ring.Count - 1
             Dim nextIndex As Integer = (index + 1) Mod ring.Count
             For subdivision As Integer = 0 To subdivisions(index) - 1
-                Dim fraction As Double = CType(subdivision, Double) / CType(subdivisions(index), Double)
+                Dim fraction As Double = subdivision / subdivisions(index)
                 result.Add(New BridgeCustomBeamPoint(ring(index).Y + (ring(nextIndex).Y - ring(index).Y) * fraction, ring(index).Z + (ring(nextIndex).Z - ring(index).Z) * fraction))
             Next
         Next
