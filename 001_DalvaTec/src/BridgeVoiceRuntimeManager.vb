@@ -176,7 +176,7 @@ Friend NotInheritable Class BridgeVoiceRuntimeManager
         ' 6.4 GB is shown as "7.0".
         Dim requiredSpace As Long = manifest.Assets.Sum(Function(item) item.Bytes) * 2
         If New DriveInfo(Path.GetPathRoot(root)).AvailableFreeSpace < requiredSpace Then
-            Throw New IOException("Для установки требуется не менее " & Math.Ceiling(requiredSpace / CDbl(1073741824)).ToString("0.0") & " ГБ свободного места.")
+            Throw New IOException("Для установки требуется не менее " & Math.Ceiling(requiredSpace / 1073741824.0).ToString("0.0") & " ГБ свободного места.")
         End If
 
         Using client As New WebClient()
