@@ -328,7 +328,7 @@ Friend NotInheritable Class BridgeDrawingBuilder
                         .Closed = True,
                         .Layer = contourLayer,
                         .Color = PrimaryColor,
-                        .Lineweight = CType(35, Lineweight)
+                        .Lineweight = Lineweight.Weight035
                     }
                     ' The loop stops before the last coordinate pair. ContourKey skips the same
                     ' pair, so the key describes exactly the vertices drawn here.
