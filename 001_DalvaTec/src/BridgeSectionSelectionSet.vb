@@ -164,8 +164,7 @@ Friend NotInheritable Class BridgeSectionSelectionSet
         ' Protected items cause a throw here instead of being skipped, so the caller should
         ' check SupportTransform first.
         If HasProtectedSelection() Then Throw New NotSupportedException()
-        Dim data = _inner.GetTransformData()
-        Return data
+        Return _inner.GetTransformData()
     End Function
 
     Public Overrides Sub PaintTransformData(ByVal data As Object, ByVal pen As Topomatic.Cad.Foundation.CadPen)
