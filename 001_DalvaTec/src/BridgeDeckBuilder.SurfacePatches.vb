@@ -98,7 +98,7 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 If extensionDictionary IsNot Nothing Then
                     For Each entry As KeyValuePair(Of String, Object) In extensionDictionary
                         ' Only the key's presence is checked. Its contents are not read.
-                        If String.Equals(entry.Key, "INFRA_BRIDGE_DECK_V1", StringComparison.Ordinal) Then
+                        If String.Equals(entry.Key, BridgeDeckParametersStore.DictionaryName, StringComparison.Ordinal) Then
                             Return True
                         End If
                     Next
