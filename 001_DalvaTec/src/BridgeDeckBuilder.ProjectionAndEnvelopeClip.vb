@@ -291,14 +291,14 @@ Partial Public NotInheritable Class BridgeDeckBuilder
                 Dim knots = New SortedSet(Of Double)() From {startStation, endStation}
                 ' Knots are placed every 2 stations. A range of 100000 gives 50000 knots and is
                 ' still allowed, while anything longer is rejected.
-                If (endStation - startStation) / 2.0 > 50000.0 Then
+                If (endStation - startStation) / SampleStep > MaximumSampleCount Then
                     Throw New InvalidOperationException("Диапазон пикетов слишком велик для построения границ балок.")
                 End If
 
-                Dim currentStation = startStation + 2.0
+                Dim currentStation = startStation + SampleStep
                 Do While currentStation < endStation - GeometryTolerance
                     knots.Add(currentStation)
-                    currentStation += 2.0
+                    currentStation += SampleStep
                 Loop
 
                 For Each sampleStation In sampleStations
