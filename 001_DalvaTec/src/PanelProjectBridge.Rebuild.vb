@@ -1,5 +1,5 @@
 ''' <summary>
-''' The palette's calls into BridgeRebuildService and BridgeDeletionPolicy (jobs 24, 25). Kept apart:
+''' The palette's calls into BridgeRebuildService and BridgeDeletionPolicy. Kept apart:
 ''' the rebuild chain reaches every builder, and the tree works without it.
 ''' </summary>
 Partial Public Class PanelProjectBridge

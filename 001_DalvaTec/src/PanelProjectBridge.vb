@@ -516,7 +516,7 @@ Partial Public Class PanelProjectBridge
 
 #End Region
 
-#Region "Recalculation and deletion (jobs 24, 25)"
+#Region "Recalculation and deletion"
 
     Private Shared ReadOnly Property TemplateXml As String
         Get
@@ -612,7 +612,7 @@ Partial Public Class PanelProjectBridge
 
 #End Region
 
-#Region "Pier cross-section window (job 27)"
+#Region "Pier cross-section window"
 
     ''' <summary>The support nodes of a bridge in the current tree, by support number.</summary>
     Private Function PierNodes(bridgeKey As String) As Dictionary(Of Integer, TreeNode)
@@ -744,7 +744,7 @@ Partial Public Class PanelProjectBridge
 
 #End Region
 
-#Region "Reports (job 26)"
+#Region "Reports"
 
     ''' <summary>The bridge of the selected root node and its objects, or Nothing with a message.</summary>
     Private Function SelectedBridgeObjects(ByRef bridge As Bridges) As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))

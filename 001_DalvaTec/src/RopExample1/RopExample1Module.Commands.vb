@@ -11,7 +11,7 @@ Imports Topomatic.Dwg.Entities
 Namespace RopExample1
     Partial Public Class RopExample1Module
 
-#Region "Job 1: bridges model"
+#Region "Bridges model"
 
         ''' <summary>Opens the bridges model of the named sub-object, made when missing, and shows it on the plan.</summary>
         Public Sub CreateBridgeStructure()
@@ -53,7 +53,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 2, 3, 9, 10: deck, clip, pavement, slab"
+#Region "Deck, clip, pavement, slab"
 
         Private Enum DeckCommand
             Parameters
@@ -271,7 +271,7 @@ Namespace RopExample1
         End Function
 
         ''' <summary>
-        ''' Job 2 on OK: a new structure gets its main axis (the alignment between the deck's
+        ''' On OK: a new structure gets its main axis (the alignment between the deck's
         ''' stations, tagged axisBridge with the bridge parameters); then the deck is built.
         ''' </summary>
         Private Shared Sub ApplyStructureParameters(entry As BridgeModelEntry, axis As StructureElement, deck As BridgeDeckParameters,
@@ -334,7 +334,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 4, 5, 6: position, skew and gaps"
+#Region "Position, skew and gaps"
 
         ''' <summary>
         ''' Rotate, move or reset a bridge. A request queued by a support grip is taken first: its
@@ -459,7 +459,7 @@ Namespace RopExample1
             End Select
         End Sub
 
-        ''' <summary>Edits the gap a support grip asked for (job 6).</summary>
+        ''' <summary>Edits the gap a support grip asked for.</summary>
         Public Sub BridgeEditSupportGap()
             Try
                 Dim entries = BridgePlanContextResolver.GetModels()
@@ -486,7 +486,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 8, 11, 12: monolith joints, transition slabs, fences"
+#Region "Monolith joints, transition slabs, fences"
 
         Public Sub CreateMonolitSetesBeams()
             RunBridgeCommand(
@@ -628,7 +628,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 15, 17: cones"
+#Region "Cones"
 
         Public Sub CreateConesPillars()
             Try
@@ -833,7 +833,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Job 19: edge consoles"
+#Region "Edge consoles"
 
         ''' <summary>The edge consoles of a bridge («Крайние консоли»).</summary>
         Public Sub BridgeEdgeConsoles()
@@ -880,7 +880,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Job 20: appearance"
+#Region "Appearance"
 
         Public Sub EditMirobexBridgeAppearance()
             Try
@@ -943,7 +943,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 21, 22: constructors"
+#Region "Constructors"
 
         Public Sub BridgeElementDesigner()
             Try
@@ -1001,7 +1001,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 28, 29, 33, 30, 32, 36: drawings and sections"
+#Region "Drawings and sections"
 
         Private _drawingMenu As ContextMenuStrip
 
@@ -1134,7 +1134,7 @@ Namespace RopExample1
 
 #End Region
 
-#Region "Jobs 41, 43, 45: updates, settings, help"
+#Region "Updates, settings, help"
 
         Public Sub BridgeHelp()
             Try

@@ -5,22 +5,22 @@ Namespace RopExample1
     ''' </summary>
     Partial Public Class RopExample1Module
 
-        ''' <summary>Beam layout (job 7).</summary>
+        ''' <summary>Beam layout.</summary>
         Public Sub PlacementFixedBeams()
             ShowCommandForm(Function() New FormPlacementBeams())
         End Sub
 
-        ''' <summary>Intermediate piers (job 13).</summary>
+        ''' <summary>Intermediate piers.</summary>
         Public Sub CreateMiddlePillarsBridge()
             ShowCommandForm(Function() New FormCreateMiddlePillars())
         End Sub
 
-        ''' <summary>Abutments (job 14).</summary>
+        ''' <summary>Abutments.</summary>
         Public Sub CreateLastPillarsBridge()
             ShowCommandForm(Function() New FormCreateLastPillars())
         End Sub
 
-        ''' <summary>Licence activation (job 44).</summary>
+        ''' <summary>Licence activation.</summary>
         Public Sub ActivateModule()
             ShowCommandForm(Function() New FormRegistration())
         End Sub
