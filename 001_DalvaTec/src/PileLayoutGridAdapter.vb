@@ -204,7 +204,7 @@ Friend NotInheritable Class PileLayoutGridAdapter
       Dim columnCount As Integer = PileLayoutDiagramParser.Parse(layout.AlongAxis).PositionsM.Length
       ' The multiplication is done in Long so a huge grid cannot overflow before the check. For
       ' example, 200 rows by 60 columns gives 12000, which is rejected.
-      If CLng(rowCount) * CLng(columnCount) > 10000 Then Throw New InvalidOperationException("Схема содержит более 10000 свай.")
+      If CLng(rowCount) * CLng(columnCount) > MaximumCount Then Throw New InvalidOperationException("Схема содержит более 10000 свай.")
       ' Keys are produced row by row, which fixes the table's column order. Two rows by three
       ' columns give (1,1), (1,2), (1,3), (2,1), (2,2), (2,3).
       For rowIndex As Integer = 1 To rowCount

@@ -322,7 +322,7 @@ Friend NotInheritable Class SupportFrontCaptureBuilder
                 ' Left and right wings get separate object type values, so they remain
                 ' distinguishable in the reference.
                 AddShell(If(leftSide, "left-hand", "right-hand"),
-                         CType(If(leftSide, 171, 173), StructureElement.typeObject),
+                         If(leftSide, StructureElement.typeObject.modelLeftHand, StructureElement.typeObject.modelRightHand),
                          SupportPreviewElementKind.Wing,
                          New CreateDwgObject(Nothing).createSolid3DByTwoPolylines3d(contours.Top, contours.Bottom, Nothing),
                          Middle(value._elementBridgePoint.StartAxisPoint, value._elementBridgePoint.EndAxisPoint))
@@ -332,7 +332,7 @@ Friend NotInheritable Class SupportFrontCaptureBuilder
                     ' The cornice comes from the second point model and uses separate left and
                     ' right type values.
                     AddShell(If(leftSide, "left-hand-cornice", "right-hand-cornice"),
-                             CType(If(leftSide, 172, 174), StructureElement.typeObject),
+                             If(leftSide, StructureElement.typeObject.modelLeftHandCornice, StructureElement.typeObject.modelRightHandCornice),
                              SupportPreviewElementKind.Wing,
                              New CreateDwgObject(Nothing).createSolid3DByTwoPolylines3d(secondContours.Top, secondContours.Bottom, Nothing),
                              secondContours.Top(0))
@@ -342,7 +342,7 @@ Friend NotInheritable Class SupportFrontCaptureBuilder
 
         Friend Sub AddPostcard(value As PostcardPillar, leftSide As Boolean)
             AddPointBody(If(leftSide, "left-postcard", "right-postcard"),
-                         CType(If(leftSide, 175, 176), StructureElement.typeObject),
+                         If(leftSide, StructureElement.typeObject.modelLeftPostcard, StructureElement.typeObject.modelRightPostcard),
                          SupportPreviewElementKind.Wing,
                          value._elementBridgePoint.ListPointModel,
                          Middle(value._elementBridgePoint.StartAxisPoint, value._elementBridgePoint.EndAxisPoint))
