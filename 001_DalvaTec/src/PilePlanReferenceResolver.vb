@@ -10,8 +10,7 @@ Friend NotInheritable Class PilePlanReferenceResolver
     Friend Shared Function ResolveEffective(layout As PileLayoutDefinition,
                                             hasPhysicalGrillage As Boolean) As PilePlanReference
         If IsNothing(layout) Then
-            ' IIf evaluates both arguments and returns Object, hence the CType back to the enum.
-            Return CType(IIf(hasPhysicalGrillage, PilePlanReference.Grillage, PilePlanReference.SupportHead), PilePlanReference)
+            Return If(hasPhysicalGrillage, PilePlanReference.Grillage, PilePlanReference.SupportHead)
         End If
 
         If layout.ExplicitPlanReference.HasValue Then
@@ -24,7 +23,7 @@ Friend NotInheritable Class PilePlanReferenceResolver
             Return layout.PlanReference
         End If
 
-        Return CType(IIf(hasPhysicalGrillage, PilePlanReference.Grillage, PilePlanReference.SupportHead), PilePlanReference)
+        Return If(hasPhysicalGrillage, PilePlanReference.Grillage, PilePlanReference.SupportHead)
     End Function
 
     Friend Shared Function ResolveFrame(reference As PilePlanReference,

@@ -325,7 +325,7 @@ Friend NotInheritable Class SupportSectionPreviewState
         scene.AddLine(p.X, p.Y, tip.X, tip.Y, SupportPreviewElementKind.SectionCut, owner)
         AddArrow(scene, tip, nx, ny, Nothing, owner)
         ' A horizontal component within ±0.1 counts as vertical and centers the label.
-        Dim alignment = CType(If(ux < -0.1, StringAlignment.Far, If(ux > 0.1, StringAlignment.Near, StringAlignment.Center)), StringAlignment)
+        Dim alignment = If(ux < -0.1, StringAlignment.Far, If(ux > 0.1, StringAlignment.Near, StringAlignment.Center))
         scene.AddAnchoredLabel(tip.X + ux * 0.2 - nx * 0.75, tip.Y + uy * 0.2 - ny * 0.75, "А–А / " & CStr(owner), owner, alignment)
     End Sub
 
