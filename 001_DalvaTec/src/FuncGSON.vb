@@ -23,12 +23,12 @@ Public Class FuncGSON
     ''' <summary>
     ''' Извлекает значение из JSON строки по указанному имени поля.
     ''' </summary>
-    ''' <param name="strGSON">JSON строка</param>
+    ''' <param name="strJson">JSON строка</param>
     ''' <param name="nameField">Имя поля для извлечения</param>
     ''' <returns>Значение поля или пустая строка, если поле не найдено</returns>
-    Public Shared Function getValue(ByVal strGSON As String, ByVal nameField As String) As String
+    Public Shared Function getValue(ByVal strJson As String, ByVal nameField As String) As String
         ' Проверка входных данных
-        If String.IsNullOrEmpty(strGSON) OrElse String.IsNullOrEmpty(nameField) Then
+        If String.IsNullOrEmpty(strJson) OrElse String.IsNullOrEmpty(nameField) Then
             ' Empty text is returned for bad input, a missing field and a null value alike, so
             ' callers cannot tell these apart from a real empty string.
             Return ""
@@ -36,12 +36,12 @@ Public Class FuncGSON
 
         Try
             ' Проверка на валидность JSON
-            If Not IsValidJson(strGSON) Then
+            If Not IsValidJson(strJson) Then
                 Return ""
             End If
 
             ' Парсим JSON
-            Dim jsonObject As JObject = JObject.Parse(strGSON)
+            Dim jsonObject As JObject = JObject.Parse(strJson)
 
             ' Ищем поле без учета регистра
             Dim matchingProperty = jsonObject.Properties() _
@@ -72,24 +72,24 @@ Public Class FuncGSON
     ''' <summary>
     ''' Устанавливает значение в JSON строке по указанному имени поля.
     ''' </summary>
-    ''' <param name="strGSON">JSON строка</param>
+    ''' <param name="strJson">JSON строка</param>
     ''' <param name="nameField">Имя поля для установки</param>
     ''' <param name="valueToSet">Значение для установки</param>
     ''' <returns>True, если значение успешно установлено, иначе False</returns>
-    Public Shared Function setValue(ByRef strGSON As String, ByVal nameField As String, ByVal valueToSet As String) As Boolean
-        If String.IsNullOrEmpty(strGSON) OrElse String.IsNullOrEmpty(nameField) Then
+    Public Shared Function setValue(ByRef strJson As String, ByVal nameField As String, ByVal valueToSet As String) As Boolean
+        If String.IsNullOrEmpty(strJson) OrElse String.IsNullOrEmpty(nameField) Then
             Return False
         End If
 
         Try
             ' IsValidJson also accepts arrays and scalars; for those JObject.Parse throws and the
             ' catch returns False.
-            If Not IsValidJson(strGSON) Then
+            If Not IsValidJson(strJson) Then
                 Return False
             End If
 
             ' Парсим JSON
-            Dim jsonObject As JObject = JObject.Parse(strGSON)
+            Dim jsonObject As JObject = JObject.Parse(strJson)
 
             ' Ищем поле без учета регистра
             Dim matchingProperty = jsonObject.Properties() _
@@ -107,7 +107,7 @@ Public Class FuncGSON
 
             ' JToken.ToString writes indented JSON, so the returned text is reformatted even when
             ' only one value changed.
-            strGSON = jsonObject.ToString()
+            strJson = jsonObject.ToString()
 
             Return True
 
@@ -118,18 +118,18 @@ Public Class FuncGSON
     ''' <summary>
     ''' Set nameField module or Serie with type check. Return status (bool) set value
     ''' </summary>
-    ''' <param name="strGSON">Module</param>
+    ''' <param name="strJson">Module</param>
     ''' <param name="nameField">Serie</param>
     ''' <param name="valueToSet">Value</param>
     ''' <returns>Bool</returns>
-    Public Shared Function setTypedValue(ByRef strGSON As String, ByVal nameField As String, ByVal valueToSet As String) As Boolean
-        If String.IsNullOrWhiteSpace(strGSON) OrElse String.IsNullOrEmpty(nameField) OrElse valueToSet Is Nothing Then
+    Public Shared Function setTypedValue(ByRef strJson As String, ByVal nameField As String, ByVal valueToSet As String) As Boolean
+        If String.IsNullOrWhiteSpace(strJson) OrElse String.IsNullOrEmpty(nameField) OrElse valueToSet Is Nothing Then
             Return False
         End If
 
         Try
             ' Парсим JSON
-            Dim jsonObject As JObject = JObject.Parse(strGSON)
+            Dim jsonObject As JObject = JObject.Parse(strJson)
 
             ' Ищем поле
             Dim targetProperty = jsonObject.Properties().
@@ -188,7 +188,7 @@ Public Class FuncGSON
             targetProperty.Value = typedValue
 
             ' Сериализация обратно
-            strGSON = jsonObject.ToString()
+            strJson = jsonObject.ToString()
             Return True
 
         Catch
