@@ -23,7 +23,7 @@ Friend NotInheritable Class SupportSectionGeometry
             If sideStation.HasValue AndAlso Not SupportRackLayoutCalculator.Finite(sideStation.Value) Then Throw New ArgumentException("Станция сечения должна быть конечной.")
             ' The key holds revision, frame, budget and either the side station or every
             ' strip. F uses round-trip format, so distinct doubles give distinct keys.
-            Dim cacheKey() As String = {source.Revision, "|", FrameKey(frame), "|", budget.ToString(CultureInfo.InvariantCulture), "|", If(sideStation.HasValue, "side:" & F(sideStation.Value), String.Join(";", layout.Strips.Select(Function(s) F(s.MinimumStationM) & "," & F(s.MaximumStationM) & "," & F(s.OffsetM))))}
+            Dim cacheKey() As String = {source.Revision, "|", FrameKey(frame), "|", budget.ToString(CultureInfo.InvariantCulture), "|", If(sideStation.HasValue, "side:" & ExactText(sideStation.Value), String.Join(";", layout.Strips.Select(Function(s) ExactText(s.MinimumStationM) & "," & ExactText(s.MaximumStationM) & "," & ExactText(s.OffsetM))))}
             Dim key = String.Concat(cacheKey)
             ' The lookup and the store take the lock separately and the work runs unlocked.
             ' Two callers may compute the same key, and the last store wins.
@@ -266,7 +266,7 @@ Friend NotInheritable Class SupportSectionGeometry
             If dx < -0.0000001 OrElse (Math.Abs(dx) <= 0.0000001 AndAlso dy < 0) Then
                 dx = -dx : dy = -dy
             End If
-            Dim key = Q(dx) & "," & Q(dy) & "," & Q(-dy * edge.StartX + dx * edge.StartY)
+            Dim key = RoundedText(dx) & "," & RoundedText(dy) & "," & RoundedText(-dy * edge.StartX + dx * edge.StartY)
             If Not groups.ContainsKey(key) Then groups(key) = New List(Of BridgeSectionSegment)()
             groups(key).Add(edge)
         Next
@@ -307,14 +307,14 @@ Friend NotInheritable Class SupportSectionGeometry
     ''' The key uses the origin and the X and Y of XAxis.
     ''' </summary>
     Friend Shared Function FrameKey(frame As DrawingCore.SourceFrame) As String
-        Return String.Join(",", {frame.Origin.X, frame.Origin.Y, frame.Origin.Z, frame.XAxis.X, frame.XAxis.Y}.Select(Function(v) F(v)))
+        Return String.Join(",", {frame.Origin.X, frame.Origin.Y, frame.Origin.Z, frame.XAxis.X, frame.XAxis.Y}.Select(Function(v) ExactText(v)))
     End Function
 
-    Private Shared Function F(v As Double) As String
+    Private Shared Function ExactText(v As Double) As String
         Return v.ToString("R", CultureInfo.InvariantCulture)
     End Function
 
-    Private Shared Function Q(v As Double) As String
+    Private Shared Function RoundedText(v As Double) As String
         Return Math.Round(v, 6).ToString("0.######", CultureInfo.InvariantCulture)
     End Function
 End Class
