@@ -160,7 +160,7 @@ namespace BridgeSectionMenu.Services
             // A selection change in the matching plan view refreshes selection in this pier's
             // window. The key is resolved again on each event, so nothing happens once the window
             // is gone. If no such view exists, no handler is attached.
-            var planView = CadViewDesignUtils.OnCadViewSelect("{2EFEDF5E-3A88-45e9-AC16-B39EBFA24B0F}");
+            var planView = CadViewDesignUtils.OnCadViewSelect(Consts.PlanWindow);
             EventHandler selectedChanged = (s, e) => InvalidateSelection(pierId);
             if (planView != null) planView.SelectedChanged += selectedChanged;
 
