@@ -104,8 +104,7 @@ namespace BridgeSectionMenu.Services
             if (sectionWindow == null) return null;
 
             sectionWindow.CloseButton = true;
-            var text = $"Редактор опоры № {pierId}";
-            sectionWindow.Text = text;
+            sectionWindow.Text = $"Редактор опоры № {pierId}";
 
             var modelFrame = sectionWindow.AddCadViewFrame(Consts.ModelFrame, pierId);
             modelFrame.Control.SuspendLayout();
