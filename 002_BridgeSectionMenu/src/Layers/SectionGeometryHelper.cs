@@ -88,7 +88,6 @@ namespace BridgeSectionMenu.Layers
                             Tools.Copy(ShellsForIntersecting[eleNum], shell);
                             var origin = (referenceList[eleNum] as StaticSolidElement)?.Origin ?? Vector3D.Empty;
                             Tools.Multmatrix(Matrix.CreateTranslation(-origin.X, -origin.Y, -origin.Z) * entity.Matrix, shell);
-                            var element = referenceList[eleNum];
 
                             // The cut face extends 1 unit beyond the entity's depth bounds so it
                             // fully spans the solid.
