@@ -143,7 +143,7 @@ namespace BridgeSectionMenu.Layers
                     }
                     else if (entity.Cache != null)
                     {
-                        var jsback = new List<Vector2F>();
+                        var meshContour = new List<Vector2F>();
 
                         GeometryModelsCache cache = entity.Cache;
 
@@ -199,13 +199,13 @@ namespace BridgeSectionMenu.Layers
 
                                 if (polyline.PosToStaOffset(nodeList[i * 2].Pos, out start, out sectionOffset) && polyline.PosToStaOffset(nodeList[i * 2 + 1].Pos, out end, out sectionOffset))
                                 {
-                                    if (jsback.Count == 0)
+                                    if (meshContour.Count == 0)
                                     {
                                         pivot = new Vector2D(start, nodeList[i * 2].Z);
                                     }
 
-                                    jsback.Add(new Vector2F(start, nodeList[i * 2].Z));
-                                    jsback.Add(new Vector2F(end, nodeList[i * 2 + 1].Z));
+                                    meshContour.Add(new Vector2F(start, nodeList[i * 2].Z));
+                                    meshContour.Add(new Vector2F(end, nodeList[i * 2 + 1].Z));
                                 }
                                 else
                                 {
@@ -214,9 +214,9 @@ namespace BridgeSectionMenu.Layers
                             }
                         }
 
-                        if (jsback.Count > 0)
+                        if (meshContour.Count > 0)
                         {
-                            ret.Add(jsback);
+                            ret.Add(meshContour);
                         }
                     }
                 }
