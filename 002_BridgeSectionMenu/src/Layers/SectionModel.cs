@@ -84,7 +84,7 @@ namespace BridgeSectionMenu.Layers
         {
             if (m_ManualEntities != null) return m_ManualEntities;
 
-            var cadView = CadViewDesignUtils.OnCadViewSelect("{2EFEDF5E-3A88-45e9-AC16-B39EBFA24B0F}");
+            var cadView = CadViewDesignUtils.OnCadViewSelect(Topomatic.ApplicationPlatform.Consts.PlanWindow);
             if (cadView != null)
             {
                 var drawingLayer = DrawingLayer.GetDrawingLayer(cadView);

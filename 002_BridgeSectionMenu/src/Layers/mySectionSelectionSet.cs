@@ -57,7 +57,7 @@ namespace BridgeSectionMenu.Layers
         {
             // Pick tolerance in view units: a contour is hit only if some segment lies closer than
             // 4 units to the point.
-            double threshold = 4;
+            double threshold = MySectionConfig.HitTestThresholdModel;
             SectionContourInfo nearest = null;
             double minDistance = double.MaxValue;
 
@@ -182,16 +182,16 @@ namespace BridgeSectionMenu.Layers
                 clickGrip1.Click += (s, e) => MessageDlg.Show("Model ID: " + _contourInfo.ModelId);
                 this.AddGrip("Id        ", "menu1", clickGrip1);
                 ClickGrip clickGrip2 = new ClickGrip();
-                clickGrip2.Click += (s, e) => MoveByDelta(new Vector3D(0, 0.1, 0));
+                clickGrip2.Click += (s, e) => MoveByDelta(new Vector3D(0, MySectionConfig.GripStepYSmall, 0));
                 AddGrip("           10   ", "raise10", clickGrip2);
                 ClickGrip clickGrip3 = new ClickGrip();
-                clickGrip3.Click += (s, e) => MoveByDelta(new Vector3D(0, -0.1, 0));
+                clickGrip3.Click += (s, e) => MoveByDelta(new Vector3D(0, -MySectionConfig.GripStepYSmall, 0));
                 AddGrip("            10   ", "lower10", clickGrip3);
                 ClickGrip clickGrip4 = new ClickGrip();
-                clickGrip4.Click += (s, e) => MoveByDelta(new Vector3D(-0.01, 0, 0));
+                clickGrip4.Click += (s, e) => MoveByDelta(new Vector3D(-MySectionConfig.GripStepXSmall, 0, 0));
                 this.AddGrip("         1   ", "left1", clickGrip4);
                 ClickGrip clickGrip5 = new ClickGrip();
-                clickGrip5.Click += (s, e) => MoveByDelta(new Vector3D(0.01, 0, 0));
+                clickGrip5.Click += (s, e) => MoveByDelta(new Vector3D(MySectionConfig.GripStepXSmall, 0, 0));
                 this.AddGrip("          1   ", "right1", clickGrip5);
             }
 
