@@ -10,9 +10,9 @@ using Xunit;
 namespace BridgeSectionMenu.Tests
 {
     /// <summary>
-    /// Jobs 48 and 49: the palette's messages open the pier window, and its grips nudge a model.
+    /// The palette's messages open the pier window, and its grips nudge a model.
     /// </summary>
-    public class SectionWindowJobTests
+    public class SectionWindowTests
     {
         private static void AssertExtents(double minX, double minY, double maxX, double maxY, SectionModel.SectionContourInfo cut)
         {
@@ -24,7 +24,7 @@ namespace BridgeSectionMenu.Tests
         }
 
         [Fact]
-        public void Job48_MessagesOpenOneWindowPerPierWithTheCutModelAndBothSurfaces()
+        public void MessagesOpenOneWindowPerPierWithTheCutModelAndBothSurfaces()
         {
             var project = TestHost.NewProject();
             var model = TestHost.Box(new Vector3D(10, 0, 100), 2, 1, 5);
@@ -59,7 +59,7 @@ namespace BridgeSectionMenu.Tests
         }
 
         [Fact]
-        public void Job49_GripRaisesAndShiftsThePickedModelAlongTheLineAndTheWindowRecutsIt()
+        public void GripRaisesAndShiftsThePickedModelAlongTheLineAndTheWindowRecutsIt()
         {
             var project = TestHost.NewProject();
             var model = TestHost.Box(new Vector3D(10, 10, 100), 2, 1, 5);
