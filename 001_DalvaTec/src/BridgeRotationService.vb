@@ -1801,15 +1801,15 @@ Public NotInheritable Class BridgeRotationService
             Return 1
         End If
         Dim value As Integer
-        If Integer.TryParse(FuncGSON.getValue(
+        If Integer.TryParse(FuncJson.getValue(
             data.KeyParameter, "NumberSubPillars"), value) AndAlso value > 0 Then
             Return value
         End If
-        If Integer.TryParse(FuncGSON.getValue(
+        If Integer.TryParse(FuncJson.getValue(
             data.KeyParameter, "NumberSubPillar"), value) AndAlso value > 0 Then
             Return value
         End If
-        If Integer.TryParse(FuncGSON.getValue(
+        If Integer.TryParse(FuncJson.getValue(
             data.KeyParameter, "Number"), value) AndAlso value > 0 Then
             Return value
         End If
@@ -1826,11 +1826,11 @@ Public NotInheritable Class BridgeRotationService
             Return 0
         End If
         Dim value As Integer
-        If Integer.TryParse(FuncGSON.getValue(
+        If Integer.TryParse(FuncJson.getValue(
             data.KeyParameter, "NumberPillar"), value) Then
             Return value
         End If
-        If Integer.TryParse(FuncGSON.getValue(
+        If Integer.TryParse(FuncJson.getValue(
             data.KeyParameter, "Number"), value) Then
             Return value
         End If
@@ -2122,7 +2122,7 @@ Public NotInheritable Class BridgeRotationService
                 StructureElement.typeObject.axisNozzle).ToList()
                 ' Unlike GetSupportNumber, only NumberPillar is read here, without the Number
                 ' fallback.
-                Dim number As Integer = CInt(FuncGSON.getValue(
+                Dim number As Integer = CInt(FuncJson.getValue(
                     root.KeyParameter, "NumberPillar"))
                 If number <= 0 Then Continue For
                 Dim subNumber As Integer = GetSupportSubNumber(root)
@@ -2216,7 +2216,7 @@ Public NotInheritable Class BridgeRotationService
         If objects.ContainsKey(StructureElement.typeObject.axisRigel) Then
             For Each root As StructureElement In objects(
                 StructureElement.typeObject.axisRigel).ToList()
-                Dim number As Integer = CInt(FuncGSON.getValue(
+                Dim number As Integer = CInt(FuncJson.getValue(
                     root.KeyParameter, "NumberPillar"))
                 If number <= 0 Then Continue For
                 Dim subNumber As Integer = GetSupportSubNumber(root)

@@ -86,9 +86,9 @@ Friend NotInheritable Class BridgeSectionSourceIdentity
         If data Is Nothing Then Return String.Empty
         Dim parameters As IDictionary(Of String, Object) =
             New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
-        If FuncGSON.IsValidJson(data.KeyParameter) Then
+        If FuncJson.IsValidJson(data.KeyParameter) Then
             Try
-                Dim raw = FuncGSON.ParseJsonToDictionary(data.KeyParameter)
+                Dim raw = FuncJson.ParseJsonToDictionary(data.KeyParameter)
                 If raw IsNot Nothing Then parameters = raw
             Catch
             End Try

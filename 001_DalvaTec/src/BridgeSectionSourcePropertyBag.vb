@@ -120,11 +120,11 @@ Friend NotInheritable Class BridgeSectionSourcePropertyBag
                 ' Only text that passes the JSON check is parsed. If parsing throws
                 ' ArgumentException, rows already added from it are kept and the rest are
                 ' dropped.
-                If FuncGSON.IsValidJson(source.Data.KeyParameter) Then
+                If FuncJson.IsValidJson(source.Data.KeyParameter) Then
 
                     Try
 
-                        Dim parameters As Dictionary(Of String, Object) = FuncGSON.ParseJsonToDictionary(source.Data.KeyParameter)
+                        Dim parameters As Dictionary(Of String, Object) = FuncJson.ParseJsonToDictionary(source.Data.KeyParameter)
 
                         If parameters IsNot Nothing Then
 

@@ -72,7 +72,7 @@ Public Class PillarElement
 
     Friend Shared Function ReadInteger(json As String, key As String) As Integer
         Dim value As Integer
-        If Integer.TryParse(FuncGSON.getValue(json, key), Globalization.NumberStyles.Integer,
+        If Integer.TryParse(FuncJson.getValue(json, key), Globalization.NumberStyles.Integer,
                             Globalization.CultureInfo.InvariantCulture, value) Then Return value
         Return 0
     End Function

@@ -342,7 +342,7 @@ Public Class StructureElement
         If elements Is Nothing Then Return Nothing
         Dim found As List(Of StructureElement) = elements.Where(Function(item) item IsNot Nothing).ToList()
         If found.Count <> 1 Then Return Nothing
-        If Not FuncGSON.IsValidJson(found(0).KeyParameter) Then Return Nothing
+        If Not FuncJson.IsValidJson(found(0).KeyParameter) Then Return Nothing
         Return found(0)
     End Function
 

@@ -177,7 +177,7 @@ Friend NotInheritable Class SupportDrawingSourceAdapter
     ''' </summary>
     Friend Shared Function ReadSupportNumber(data As StructureElement, axisRecord As Boolean) As Integer
         If data Is Nothing Then Throw New ArgumentNullException(NameOf(data))
-        If Not FuncGSON.IsValidJson(data.KeyParameter) Then Throw InvalidRecord(
+        If Not FuncJson.IsValidJson(data.KeyParameter) Then Throw InvalidRecord(
             data,
             "Параметры элемента не являются корректным JSON.")
 
@@ -190,7 +190,7 @@ Friend NotInheritable Class SupportDrawingSourceAdapter
         For Each key As String In keys
             Dim number As Integer
             If Integer.TryParse(
-                    FuncGSON.getValue(data.KeyParameter, key),
+                    FuncJson.getValue(data.KeyParameter, key),
                     NumberStyles.Integer,
                     CultureInfo.InvariantCulture,
                     number) AndAlso number > 0 Then

@@ -115,9 +115,9 @@ Friend NotInheritable Class SupportFormState
         Dim parsedPillar As Integer
         Dim parsedSubPillar As Integer
         If data Is Nothing OrElse data.Name <> rootType OrElse String.IsNullOrWhiteSpace(data.KeyParameter) Then Return False
-        Return Integer.TryParse(FuncGSON.getValue(data.KeyParameter, "NumberPillar"), parsedPillar) AndAlso
+        Return Integer.TryParse(FuncJson.getValue(data.KeyParameter, "NumberPillar"), parsedPillar) AndAlso
                parsedPillar = numberPillar AndAlso
-               Integer.TryParse(FuncGSON.getValue(data.KeyParameter, "Number"), parsedSubPillar) AndAlso
+               Integer.TryParse(FuncJson.getValue(data.KeyParameter, "Number"), parsedSubPillar) AndAlso
                parsedSubPillar = Math.Max(1, numberSubPillar)
     End Function
 

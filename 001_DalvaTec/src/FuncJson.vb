@@ -1,7 +1,7 @@
 Imports System.Globalization
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
-Public Class FuncGSON
+Public Class FuncJson
     ''' <summary>
     ''' Проверяет, является ли строка валидным JSON.
     ''' </summary>
