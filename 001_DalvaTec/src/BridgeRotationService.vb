@@ -1906,11 +1906,11 @@ Public NotInheritable Class BridgeRotationService
                         subNumber),
                     "правого откосного крыла", number, subNumber, True)
                 ValidateOptionalSupportData(
-                    PostcardPillar.getPoctcardPillar(
+                    PostcardPillar.getPostcardPillar(
                         objects, number, Pillar.SidePillarElement.Left, subNumber),
                     "левого открылка", number, subNumber, False)
                 ValidateOptionalSupportData(
-                    PostcardPillar.getPoctcardPillar(
+                    PostcardPillar.getPostcardPillar(
                         objects, number, Pillar.SidePillarElement.Right, subNumber),
                     "правого открылка", number, subNumber, False)
                 ValidateSupportArrays(objects, number, subNumber)
@@ -2155,13 +2155,13 @@ Public NotInheritable Class BridgeRotationService
                         number, subNumber, False)
                 Dim leftPostcardData As StructureElement =
                     RequireSingleSupportData(
-                        PostcardPillar.getPoctcardPillar(
+                        PostcardPillar.getPostcardPillar(
                             objects, number,
                             Pillar.SidePillarElement.Left, subNumber),
                         "левого открылка", number, subNumber, False)
                 Dim rightPostcardData As StructureElement =
                     RequireSingleSupportData(
-                        PostcardPillar.getPoctcardPillar(
+                        PostcardPillar.getPostcardPillar(
                             objects, number,
                             Pillar.SidePillarElement.Right, subNumber),
                         "правого открылка", number, subNumber, False)

@@ -117,9 +117,9 @@ Friend NotInheritable Class FormCreateLastPillars
         If leftHand IsNot Nothing Then SupportParameterGrid.WriteFrom(DGV_LeftHand, 1, HandRows("left"), leftHand.getHandPillar())
         Dim rightHand = HandPillar.getHandPillar(objects, numberPillar, Pillar.SidePillarElement.Right, subNumber).FirstOrDefault()
         If rightHand IsNot Nothing Then SupportParameterGrid.WriteFrom(DGV_RightHand, 1, HandRows("right"), rightHand.getHandPillar())
-        Dim leftPostcard = PostcardPillar.getPoctcardPillar(objects, numberPillar, Pillar.SidePillarElement.Left, subNumber).FirstOrDefault()
+        Dim leftPostcard = PostcardPillar.getPostcardPillar(objects, numberPillar, Pillar.SidePillarElement.Left, subNumber).FirstOrDefault()
         If leftPostcard IsNot Nothing Then SupportParameterGrid.WriteFrom(DGV_LeftPostcard, 1, PostcardRows("left"), leftPostcard.getPostcardPillar())
-        Dim rightPostcard = PostcardPillar.getPoctcardPillar(objects, numberPillar, Pillar.SidePillarElement.Right, subNumber).FirstOrDefault()
+        Dim rightPostcard = PostcardPillar.getPostcardPillar(objects, numberPillar, Pillar.SidePillarElement.Right, subNumber).FirstOrDefault()
         If rightPostcard IsNot Nothing Then SupportParameterGrid.WriteFrom(DGV_RightPostcard, 1, PostcardRows("right"), rightPostcard.getPostcardPillar())
     End Sub
 

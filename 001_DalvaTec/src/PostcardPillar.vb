@@ -14,7 +14,7 @@ Public Class PostcardPillar
     Public Property HeightC As Double
 
     ''' <summary>The side wall axis records of one side of a sub-support (0: every sub-support).</summary>
-    Public Shared Function getPoctcardPillar(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
+    Public Shared Function getPostcardPillar(objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement)),
                                              numberPillar As Integer, side As Pillar.SidePillarElement,
                                              numberSubPillar As Integer) As List(Of StructureElement)
         Return FindSideElements(objects, numberPillar, side, numberSubPillar, StructureElement.typeObject.axisLeftPostcard, StructureElement.typeObject.axisRightPostcard)
