@@ -314,7 +314,7 @@ Friend NotInheritable Class BridgeRibbonStatusRuntime
             Dim paletteWindow As ICommonWindow = Nothing
             If ApplicationHost.Current IsNot Nothing AndAlso
                ApplicationHost.Current.MainForm IsNot Nothing AndAlso
-               ApplicationHost.Current.MainForm.CommonWindows.TryGetValue("PanelProjectBridge_uid", paletteWindow) AndAlso
+               ApplicationHost.Current.MainForm.CommonWindows.TryGetValue(RopExample1.RopExample1Module.PaletteWindowId, paletteWindow) AndAlso
                paletteWindow IsNot Nothing Then
                 palette = TryCast(paletteWindow.UserControl, PanelProjectBridge)
             End If
