@@ -10,7 +10,7 @@ Imports Topomatic.Dwg.Entities
 ''' builder or service its command calls.
 ''' </summary>
 <Collection("Bridges model")>
-Public Class BridgeJobs1to6Tests
+Public Class BridgeStructureAndDeckTests
 
     ''' <summary>An active host project with the bridges model type the host knows, and a terrain model.</summary>
     Private Shared Function NewProject() As Project

@@ -6,7 +6,7 @@ Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>The palette «Искусственные сооружения» (jobs 23, 25, 26) over tagged records.</summary>
-Public Class BridgePaletteJobsTests
+Public Class BridgePaletteTests
 
     Private Shared Function Tag(drawing As DwgModelSpace, entity As DwgEntity, role As StructureElement.typeObject,
                                 classObject As StructureElement.classStructure, keyParameter As String) As DwgEntity

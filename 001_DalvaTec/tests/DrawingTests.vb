@@ -13,7 +13,7 @@ Imports Topomatic.Dwg.Entities
 ''' window with its DWG export, each through the code its command or window runs.
 ''' </summary>
 <Collection("Bridges model")>
-Public Class DrawingJobsTests
+Public Class DrawingTests
 
     ''' <summary>
     ''' A bridges model over a straight road (x = station, red profile at 100 m) with its axis

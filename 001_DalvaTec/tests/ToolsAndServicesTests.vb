@@ -10,7 +10,7 @@ Imports Topomatic.Cad.Foundation
 
 ''' <summary>Jobs 21, 22, 38, 39, 41–45: constructors, voice, updates, settings, licence and help.</summary>
 <Collection("Bridges model")>
-Public Class ToolsAndServicesJobsTests
+Public Class ToolsAndServicesTests
 
     Private Shared Function TempFolder() As String
         Dim folder = Path.Combine(Path.GetTempPath(), "dalvatec-tools-" & Guid.NewGuid().ToString("N"))

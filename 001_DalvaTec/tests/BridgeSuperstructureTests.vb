@@ -8,7 +8,7 @@ Imports Topomatic.Dwg.Entities
 ''' calls, on a bridge whose deck is built and (where the job needs them) beams are laid.
 ''' </summary>
 <Collection("Bridges model")>
-Public Class BridgeSuperstructureJobsTests
+Public Class BridgeSuperstructureTests
 
     ''' <summary>
     ''' A bridges model over a straight road whose red profile climbs at 0.5 % from 100 m; the road

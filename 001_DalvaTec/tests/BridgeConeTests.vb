@@ -63,7 +63,7 @@ Friend Module ConeBridgeFixture
 
 End Module
 
-Public Class BridgeConeJobsTests
+Public Class BridgeConeTests
 
     Private Shared Function NewRoot() As MirobexBridgesModel
         Dim drawing As New DwgModelSpace()
