@@ -33,7 +33,7 @@ Public Class BridgePaletteTests
     End Function
 
     <Fact>
-    Public Sub Job23_ASupportElementIsListedUnderTheSupportItNames()
+    Public Sub ASupportElementIsListedUnderTheSupportItNames()
         Dim drawing As New DwgModelSpace()
         Dim rigel As DwgEntity = Nothing
         NewBridge(drawing, rigel)
@@ -50,7 +50,7 @@ Public Class BridgePaletteTests
     End Sub
 
     <Fact>
-    Public Sub Job25_DeletingTheSupportsKeepsTheirAxesAndTheBridge()
+    Public Sub DeletingTheSupportsKeepsTheirAxesAndTheBridge()
         Dim drawing As New DwgModelSpace()
         Dim arrangement As New Topomatic.Alg.Arrangement(drawing, New Topomatic.Arrangements.ModelFinder(IO.Path.GetTempPath()))
         drawing.Arrangement = arrangement
@@ -68,7 +68,7 @@ Public Class BridgePaletteTests
     End Sub
 
     <Fact>
-    Public Sub Job26_TheSupportAxesReportListsEachSupportWithItsLength()
+    Public Sub TheSupportAxesReportListsEachSupportWithItsLength()
         Dim drawing As New DwgModelSpace()
         Dim rigel As DwgEntity = Nothing
         Dim axis = NewBridge(drawing, rigel)

@@ -50,7 +50,7 @@ Public Class BridgeSuperstructureTests
     End Function
 
     <Fact>
-    Public Sub Job8JointsBetweenTheRowsOfEachSpanAreBuiltAndStored()
+    Public Sub JointsBetweenTheRowsOfEachSpanAreBuiltAndStored()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
@@ -80,7 +80,7 @@ Public Class BridgeSuperstructureTests
     ''' layer that fills down to the beam top (its zone, the median, lies within the beams).
     ''' </summary>
     <Fact>
-    Public Sub Job9PavementLayersAreLaidOnTheBeamTopOfTheZone()
+    Public Sub PavementLayersAreLaidOnTheBeamTopOfTheZone()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
@@ -109,7 +109,7 @@ Public Class BridgeSuperstructureTests
     ''' inside the change event that the rebuild raises again).
     ''' </summary>
     <Fact>
-    Public Sub Job9ALayerTickedAsLevellingInTheDialogIsShownWithNoThickness()
+    Public Sub ALayerTickedAsLevellingInTheDialogIsShownWithNoThickness()
         Dim deck = DefaultDeck()
         Dim superstructure = BridgeSuperstructureParameters.CreateFromLegacy(deck)
         Dim region = LeftRegion(deck, "Новая зона")
@@ -134,7 +134,7 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     <Fact>
-    Public Sub Job10ASlabIsCastUnderTheDeckOfItsRegion()
+    Public Sub ASlabIsCastUnderTheDeckOfItsRegion()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim superstructure = BridgeSuperstructureParameters.CreateFromLegacy(deck)
@@ -149,7 +149,7 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     <Fact>
-    Public Sub Job11AnApproachSlabAnchoredToTheAxisEndGetsItsBodyAndPlan()
+    Public Sub AnApproachSlabAnchoredToTheAxisEndGetsItsBodyAndPlan()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim parameters As New BridgeTransitionSlabParameters()
@@ -170,7 +170,7 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     <Fact>
-    Public Sub Job12AFenceAlongTheDeckEdgeGetsItsPlanAndBodies()
+    Public Sub AFenceAlongTheDeckEdgeGetsItsPlanAndBodies()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim parameters = BridgeFenceParameters.CreateDefault(deck)
@@ -186,7 +186,7 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     <Fact>
-    Public Sub Job19AnEdgeConsoleHangsOffTheOuterBeamOfTheSpan()
+    Public Sub AnEdgeConsoleHangsOffTheOuterBeamOfTheSpan()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
@@ -209,7 +209,7 @@ Public Class BridgeSuperstructureTests
 
     ''' <summary>Job 20: a style laid on an element stays on it, and on the element a rebuild makes in its place.</summary>
     <Fact>
-    Public Sub Job20AStyleLaidOnAnElementSurvivesItsRebuild()
+    Public Sub AStyleLaidOnAnElementSurvivesItsRebuild()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim parameters As New BridgeTransitionSlabParameters()
@@ -232,7 +232,7 @@ Public Class BridgeSuperstructureTests
 
     ''' <summary>Job 20 through job 7: the beam layout, run again, lays the beams' styles on the contours it makes in their place.</summary>
     <Fact>
-    Public Sub Job20ABeamContoursStyleSurvivesLayingTheBeamsAgain()
+    Public Sub ABeamContoursStyleSurvivesLayingTheBeamsAgain()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
