@@ -8,7 +8,7 @@ Imports Topomatic.Dwg.Entities
 Imports Topomatic.Sfc
 
 ''' <summary>
-''' Jobs 7, 13 and 14: beams laid out from the stock album by ProjectBridge in the placement
+''' Beams laid out from the stock album by ProjectBridge in the placement
 ''' transaction, then a pier and an abutment placed on them the way their forms do it.
 ''' </summary>
 <Collection("Bridges model")>

@@ -78,7 +78,7 @@ Public Class BridgeConeTests
         Return axis.getBridge().getBridgeObjects(axis.DWGEntity)
     End Function
 
-    ''' <summary>Job 15: standard cones drafted from the abutment caps are built, tagged and saved on the axis.</summary>
+    ''' <summary>Standard cones drafted from the abutment caps are built, tagged and saved on the axis.</summary>
     <Fact>
     Public Sub StandardConesDraftedFromTheCapsAreBuiltAndSavedOnTheAxis()
         Dim root = NewRoot()
@@ -98,7 +98,7 @@ Public Class BridgeConeTests
     End Sub
 
     ''' <summary>
-    ''' Job 16 and the fault under it: a monolithic stair made as the designer makes it, placed by a
+    ''' A monolithic stair made as the designer makes it, placed by a
     ''' plan point on the crest as the command places it, is built with its concrete body.
     ''' </summary>
     <Fact>
@@ -123,7 +123,7 @@ Public Class BridgeConeTests
     End Sub
 
     ''' <summary>
-    ''' Job 16 in its designer, shown: a stair added there is listed by its name (the list keeps its
+    ''' The stair designer, shown: a stair added there is listed by its name (the list keeps its
     ''' display member when rebound), its designed editor loads (its tab pages are laid out before
     ''' their windows are made) and «Применить лестницы» commits it.
     ''' </summary>
@@ -145,7 +145,7 @@ Public Class BridgeConeTests
         End Using
     End Sub
 
-    ''' <summary>Job 17: a side extension end dragged on the plan lengthens that side of the cone.</summary>
+    ''' <summary>A side extension end dragged on the plan lengthens that side of the cone.</summary>
     <Fact>
     Public Sub ASideExtensionEndDraggedOnThePlanLengthensThatSide()
         Dim root = NewRoot()
@@ -168,7 +168,7 @@ Public Class BridgeConeTests
     End Sub
 
     ''' <summary>
-    ''' Job 17's road transition, applied in its editor with the cone's own preview: the editor
+    ''' A road transition, applied in its editor with the cone's own preview: the editor
     ''' closes with the transition switched on and without a GDI+ error (its grids, whose row removal
     ''' lays out the status text, go before its fonts).
     ''' </summary>

@@ -5,7 +5,7 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
 
-''' <summary>The palette «Искусственные сооружения» (jobs 23, 25, 26) over tagged records.</summary>
+''' <summary>The palette «Искусственные сооружения» over tagged records.</summary>
 Public Class BridgePaletteTests
 
     Private Shared Function Tag(drawing As DwgModelSpace, entity As DwgEntity, role As StructureElement.typeObject,

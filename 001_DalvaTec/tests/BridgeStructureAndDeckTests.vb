@@ -5,7 +5,7 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>
-''' Jobs 1–6: the bridges model, the structure parameters and deck, the clip contour, the
+''' The bridges model, the structure parameters and deck, the clip contour, the
 ''' rotation of the bridge, the skew of one support and a support gap, each through the store,
 ''' builder or service its command calls.
 ''' </summary>

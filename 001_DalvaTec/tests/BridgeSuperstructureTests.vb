@@ -3,9 +3,9 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>
-''' Jobs 8–12, 19 and 20: the joints between beams, pavement, deck slab, approach slabs, fences,
+''' The joints between beams, pavement, deck slab, approach slabs, fences,
 ''' edge consoles and the appearance of a bridge, each through the store and builder its command
-''' calls, on a bridge whose deck is built and (where the job needs them) beams are laid.
+''' calls, on a bridge whose deck is built and (where the test needs them) beams are laid.
 ''' </summary>
 <Collection("Bridges model")>
 Public Class BridgeSuperstructureTests
@@ -74,7 +74,7 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     ''' <summary>
-    ''' Job 9 on the actual beam top: the beam tops of neighbouring rows are stitched across the
+    ''' Pavement on the actual beam top: the beam tops of neighbouring rows are stitched across the
     ''' joint (the left plate of a beam faces the row on its left), and the zone's vertices, snapped
     ''' to the 1e-6 grid, still find their elevation on the support surface, also for the levelling
     ''' layer that fills down to the beam top (its zone, the median, lies within the beams).
@@ -104,7 +104,7 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     ''' <summary>
-    ''' Job 9 in its dialog: a layer ticked as levelling in the layer list stays levelling with no
+    ''' Pavement in its dialog: a layer ticked as levelling in the layer list stays levelling with no
     ''' thickness, its thickness cell locked (the list is rebuilt after the tick is committed, not
     ''' inside the change event that the rebuild raises again).
     ''' </summary>
@@ -207,7 +207,7 @@ Public Class BridgeSuperstructureTests
         Assert.InRange(offset, -1.0 - 0.9 - 0.92, -1.0 - 0.9)
     End Sub
 
-    ''' <summary>Job 20: a style laid on an element stays on it, and on the element a rebuild makes in its place.</summary>
+    ''' <summary>A style laid on an element stays on it, and on the element a rebuild makes in its place.</summary>
     <Fact>
     Public Sub AStyleLaidOnAnElementSurvivesItsRebuild()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
@@ -230,7 +230,7 @@ Public Class BridgeSuperstructureTests
         Assert.Equal(1, BridgeAppearancePatch.Read(rebuilt).CadColorValue)
     End Sub
 
-    ''' <summary>Job 20 through job 7: the beam layout, run again, lays the beams' styles on the contours it makes in their place.</summary>
+    ''' <summary>The beam layout, run again, lays the beams' styles on the contours it makes in their place.</summary>
     <Fact>
     Public Sub ABeamContoursStyleSurvivesLayingTheBeamsAgain()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing

@@ -6,7 +6,7 @@ Imports DalvaTec.DrawingCore
 Public Class ConeDetailSheetTests
 
     ''' <summary>
-    ''' Job 18: the sheets of a cone drafted from the abutment caps, built and handed to the detail
+    ''' The sheets of a cone drafted from the abutment caps, built and handed to the detail
     ''' dialog as «Чертёж выбранного конуса…» does, pass the page checks and export: the SVG of the
     ''' drawing holds the outlines of its texts, the CSV the cone's quantities, the DWG every sheet.
     ''' </summary>

@@ -8,7 +8,7 @@ Imports Topomatic.Cad.View
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>
-''' Jobs 28–31 and 33–37: the drawing menu, the standard bridge sheets, the projection lab and the
+''' The drawing menu, the standard bridge sheets, the projection lab and the
 ''' working-drawing book, the cube and section labs with their style, and the bridge cross-section
 ''' window with its DWG export, each through the code its command or window runs.
 ''' </summary>

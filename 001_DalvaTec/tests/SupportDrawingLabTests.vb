@@ -6,7 +6,7 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Cad.View
 
 ''' <summary>
-''' Job 32: the support-linked drawing lab («Опора — связанный чертёж») over a bridge with a pier,
+''' The support-linked drawing lab («Опора — связанный чертёж») over a bridge with a pier,
 ''' through the code the lab joins: the plan's source lists the supports, the controller captures
 ''' the pier into its study, the settings go through an .ibsupport file and the sheet is published
 ''' as SVG.

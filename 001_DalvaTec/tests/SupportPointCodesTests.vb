@@ -1,7 +1,7 @@
 Imports Topomatic.Cad.Foundation
 
 ''' <summary>
-''' Jobs 14, 15 and 11: the abutments ProjectBridge places carry the point codes their readers ask
+''' The abutments ProjectBridge places carry the point codes their readers ask
 ''' for, so the cones are drafted from their caps and wing walls and the approach slab finds the tooth.
 ''' </summary>
 <Collection("Bridges model")>

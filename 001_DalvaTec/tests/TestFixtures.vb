@@ -6,7 +6,7 @@ Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
 Imports Topomatic.Sfc
 
-''' <summary>The road, bridges model, bridge axis, deck and beams the bridge job tests build on.</summary>
+''' <summary>The road, bridges model, bridge axis, deck and beams the bridge tests build on.</summary>
 Friend Module TestFixtures
 
     ''' <summary>A straight road «Ось» from the origin to its end point, its red profile from 100 m at station 0.</summary>

@@ -8,7 +8,7 @@ Imports System.Windows.Forms
 Imports DalvaTec.Deployment
 Imports Topomatic.Cad.Foundation
 
-''' <summary>Jobs 21, 22, 38, 39, 41–45: constructors, voice, updates, settings, licence and help.</summary>
+''' <summary>Constructors, voice, updates, settings, licence and help.</summary>
 <Collection("Bridges model")>
 Public Class ToolsAndServicesTests
 
