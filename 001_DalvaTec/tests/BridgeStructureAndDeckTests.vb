@@ -16,7 +16,7 @@ Public Class BridgeStructureAndDeckTests
     Private Shared Function NewProject() As Project
         If ApplicationHost.Current Is Nothing Then ApplicationHost.Start(New Windows.Forms.Form())
         ProjectModel.RegisterFactory(BridgePlanContextResolver.ModelType, Function(model) New Arrangement())
-        Dim project As New Project("Проект", Path.Combine(Path.GetTempPath(), "bridge-jobs.json"))
+        Dim project As New Project("Проект", Path.Combine(Path.GetTempPath(), "bridge-structure.json"))
         Dim surfaces = project.Root.Add(New ProjectModel(project, "Поверхности", ProjectModel.FolderType))
         surfaces.Add(New ProjectModel(project, "EG.dtm", "dtm", New Topomatic.Dtm.TerrainModel()))
         ApplicationHost.Current.ActiveProject = project
