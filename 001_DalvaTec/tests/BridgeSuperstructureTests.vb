@@ -3,12 +3,12 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>
-''' Jobs 8–12, 19 and 20: the joints between beams, pavement, deck slab, approach slabs, fences,
+''' The joints between beams, pavement, deck slab, approach slabs, fences,
 ''' edge consoles and the appearance of a bridge, each through the store and builder its command
-''' calls, on a bridge whose deck is built and (where the job needs them) beams are laid.
+''' calls, on a bridge whose deck is built and (where the test needs them) beams are laid.
 ''' </summary>
 <Collection("Bridges model")>
-Public Class BridgeSuperstructureJobsTests
+Public Class BridgeSuperstructureTests
 
     ''' <summary>
     ''' A bridges model over a straight road whose red profile climbs at 0.5 % from 100 m; the road
@@ -50,7 +50,7 @@ Public Class BridgeSuperstructureJobsTests
     End Function
 
     <Fact>
-    Public Sub Job8JointsBetweenTheRowsOfEachSpanAreBuiltAndStored()
+    Public Sub JointsBetweenTheRowsOfEachSpanAreBuiltAndStored()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
@@ -74,13 +74,13 @@ Public Class BridgeSuperstructureJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 9 on the actual beam top: the beam tops of neighbouring rows are stitched across the
+    ''' Pavement on the actual beam top: the beam tops of neighbouring rows are stitched across the
     ''' joint (the left plate of a beam faces the row on its left), and the zone's vertices, snapped
     ''' to the 1e-6 grid, still find their elevation on the support surface, also for the levelling
     ''' layer that fills down to the beam top (its zone, the median, lies within the beams).
     ''' </summary>
     <Fact>
-    Public Sub Job9PavementLayersAreLaidOnTheBeamTopOfTheZone()
+    Public Sub PavementLayersAreLaidOnTheBeamTopOfTheZone()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
@@ -104,12 +104,12 @@ Public Class BridgeSuperstructureJobsTests
     End Sub
 
     ''' <summary>
-    ''' Job 9 in its dialog: a layer ticked as levelling in the layer list stays levelling with no
+    ''' Pavement in its dialog: a layer ticked as levelling in the layer list stays levelling with no
     ''' thickness, its thickness cell locked (the list is rebuilt after the tick is committed, not
     ''' inside the change event that the rebuild raises again).
     ''' </summary>
     <Fact>
-    Public Sub Job9ALayerTickedAsLevellingInTheDialogIsShownWithNoThickness()
+    Public Sub ALayerTickedAsLevellingInTheDialogIsShownWithNoThickness()
         Dim deck = DefaultDeck()
         Dim superstructure = BridgeSuperstructureParameters.CreateFromLegacy(deck)
         Dim region = LeftRegion(deck, "Новая зона")
@@ -134,7 +134,7 @@ Public Class BridgeSuperstructureJobsTests
     End Sub
 
     <Fact>
-    Public Sub Job10ASlabIsCastUnderTheDeckOfItsRegion()
+    Public Sub ASlabIsCastUnderTheDeckOfItsRegion()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim superstructure = BridgeSuperstructureParameters.CreateFromLegacy(deck)
@@ -149,7 +149,7 @@ Public Class BridgeSuperstructureJobsTests
     End Sub
 
     <Fact>
-    Public Sub Job11AnApproachSlabAnchoredToTheAxisEndGetsItsBodyAndPlan()
+    Public Sub AnApproachSlabAnchoredToTheAxisEndGetsItsBodyAndPlan()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim parameters As New BridgeTransitionSlabParameters()
@@ -170,7 +170,7 @@ Public Class BridgeSuperstructureJobsTests
     End Sub
 
     <Fact>
-    Public Sub Job12AFenceAlongTheDeckEdgeGetsItsPlanAndBodies()
+    Public Sub AFenceAlongTheDeckEdgeGetsItsPlanAndBodies()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim parameters = BridgeFenceParameters.CreateDefault(deck)
@@ -186,7 +186,7 @@ Public Class BridgeSuperstructureJobsTests
     End Sub
 
     <Fact>
-    Public Sub Job19AnEdgeConsoleHangsOffTheOuterBeamOfTheSpan()
+    Public Sub AnEdgeConsoleHangsOffTheOuterBeamOfTheSpan()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)
@@ -207,9 +207,9 @@ Public Class BridgeSuperstructureJobsTests
         Assert.InRange(offset, -1.0 - 0.9 - 0.92, -1.0 - 0.9)
     End Sub
 
-    ''' <summary>Job 20: a style laid on an element stays on it, and on the element a rebuild makes in its place.</summary>
+    ''' <summary>A style laid on an element stays on it, and on the element a rebuild makes in its place.</summary>
     <Fact>
-    Public Sub Job20AStyleLaidOnAnElementSurvivesItsRebuild()
+    Public Sub AStyleLaidOnAnElementSurvivesItsRebuild()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         Dim parameters As New BridgeTransitionSlabParameters()
@@ -230,9 +230,9 @@ Public Class BridgeSuperstructureJobsTests
         Assert.Equal(1, BridgeAppearancePatch.Read(rebuilt).CadColorValue)
     End Sub
 
-    ''' <summary>Job 20 through job 7: the beam layout, run again, lays the beams' styles on the contours it makes in their place.</summary>
+    ''' <summary>The beam layout, run again, lays the beams' styles on the contours it makes in their place.</summary>
     <Fact>
-    Public Sub Job20ABeamContoursStyleSurvivesLayingTheBeamsAgain()
+    Public Sub ABeamContoursStyleSurvivesLayingTheBeamsAgain()
         Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
         Dim axis = NewBridge(root, alignment, deck)
         PlaceBeams(root, axis, alignment)

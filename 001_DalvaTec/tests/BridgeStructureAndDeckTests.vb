@@ -5,18 +5,18 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg.Entities
 
 ''' <summary>
-''' Jobs 1–6: the bridges model, the structure parameters and deck, the clip contour, the
+''' The bridges model, the structure parameters and deck, the clip contour, the
 ''' rotation of the bridge, the skew of one support and a support gap, each through the store,
 ''' builder or service its command calls.
 ''' </summary>
 <Collection("Bridges model")>
-Public Class BridgeJobs1to6Tests
+Public Class BridgeStructureAndDeckTests
 
     ''' <summary>An active host project with the bridges model type the host knows, and a terrain model.</summary>
     Private Shared Function NewProject() As Project
         If ApplicationHost.Current Is Nothing Then ApplicationHost.Start(New Windows.Forms.Form())
         ProjectModel.RegisterFactory(BridgePlanContextResolver.ModelType, Function(model) New Arrangement())
-        Dim project As New Project("Проект", Path.Combine(Path.GetTempPath(), "bridge-jobs.json"))
+        Dim project As New Project("Проект", Path.Combine(Path.GetTempPath(), "bridge-structure.json"))
         Dim surfaces = project.Root.Add(New ProjectModel(project, "Поверхности", ProjectModel.FolderType))
         surfaces.Add(New ProjectModel(project, "EG.dtm", "dtm", New Topomatic.Dtm.TerrainModel()))
         ApplicationHost.Current.ActiveProject = project

@@ -5,8 +5,8 @@ Imports Topomatic.Cad.Foundation
 Imports Topomatic.Dwg
 Imports Topomatic.Dwg.Entities
 
-''' <summary>The palette «Искусственные сооружения» (jobs 23, 25, 26) over tagged records.</summary>
-Public Class BridgePaletteJobsTests
+''' <summary>The palette «Искусственные сооружения» over tagged records.</summary>
+Public Class BridgePaletteTests
 
     Private Shared Function Tag(drawing As DwgModelSpace, entity As DwgEntity, role As StructureElement.typeObject,
                                 classObject As StructureElement.classStructure, keyParameter As String) As DwgEntity
@@ -33,7 +33,7 @@ Public Class BridgePaletteJobsTests
     End Function
 
     <Fact>
-    Public Sub Job23_ASupportElementIsListedUnderTheSupportItNames()
+    Public Sub ASupportElementIsListedUnderTheSupportItNames()
         Dim drawing As New DwgModelSpace()
         Dim rigel As DwgEntity = Nothing
         NewBridge(drawing, rigel)
@@ -50,7 +50,7 @@ Public Class BridgePaletteJobsTests
     End Sub
 
     <Fact>
-    Public Sub Job25_DeletingTheSupportsKeepsTheirAxesAndTheBridge()
+    Public Sub DeletingTheSupportsKeepsTheirAxesAndTheBridge()
         Dim drawing As New DwgModelSpace()
         Dim arrangement As New Topomatic.Alg.Arrangement(drawing, New Topomatic.Arrangements.ModelFinder(IO.Path.GetTempPath()))
         drawing.Arrangement = arrangement
@@ -68,7 +68,7 @@ Public Class BridgePaletteJobsTests
     End Sub
 
     <Fact>
-    Public Sub Job26_TheSupportAxesReportListsEachSupportWithItsLength()
+    Public Sub TheSupportAxesReportListsEachSupportWithItsLength()
         Dim drawing As New DwgModelSpace()
         Dim rigel As DwgEntity = Nothing
         Dim axis = NewBridge(drawing, rigel)
