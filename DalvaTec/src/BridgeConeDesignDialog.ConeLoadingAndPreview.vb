@@ -21,6 +21,12 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
         loadingControls = True
         Try
             Dim cone = working.Cones(index)
+            Dim elevationModeIndex = CInt(cone.CrestElevationMode) - 1
+            ' The combo can hold fewer items than the enum has values. An unavailable source is
+            ' refused rather than shown as another one.
+            If elevationModeIndex < 0 OrElse elevationModeIndex >= crestElevationMode.Items.Count Then
+                Throw New InvalidOperationException("Выбранный источник отметок бровки недоступен в этом режиме окна.")
+            End If
             ' Applied before anything is shown. The same call runs again after a commit, so the
             ' grid and fields show the normalized tiers.
             NormalizeLastTierBerm(cone)
@@ -28,12 +34,6 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
             ' These combos hold enum value minus one. Item order must match the enum order, and
             ' CommitControls adds the one back.
             crestMode.SelectedIndex = CInt(cone.CrestMode) - 1
-            Dim elevationModeIndex = CInt(cone.CrestElevationMode) - 1
-            ' The combo can hold fewer items than the enum has values. An unavailable source is
-            ' refused rather than shown as another one.
-            If elevationModeIndex < 0 OrElse elevationModeIndex >= crestElevationMode.Items.Count Then
-                Throw New InvalidOperationException("Выбранный источник отметок бровки недоступен в этом режиме окна.")
-            End If
             crestElevationMode.SelectedIndex = elevationModeIndex
             SetValue(approachLength, cone.ApproachLength)
             SetValue(leftWidth, cone.LeftCrestWidth)
