@@ -468,7 +468,12 @@ Partial Public NotInheritable Class BridgeConeDesignDialog
                 Next
             Next
             ' UTF-8 with a byte-order mark, so the Cyrillic header and names are read as UTF-8.
-            System.IO.File.WriteAllText(dialog.FileName, csv.ToString(), New UTF8Encoding(True))
+            Try
+                System.IO.File.WriteAllText(dialog.FileName, csv.ToString(), New UTF8Encoding(True))
+            Catch ex As Exception When TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                statusLabel.ForeColor = Color.FromArgb(185, 28, 28)
+                statusLabel.Text = ex.Message
+            End Try
         End Using
     End Sub
 
