@@ -469,10 +469,17 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         If rows.Count >= StandardMaximumBoundaryRows Then _
             Throw New InvalidOperationException(
                       "Граница типового конуса с точкой схода превышает 4096 строк.")
-        Dim insertIndex As Integer = rows.FindIndex(Function(row As StandardBoundaryRow) _
-                                                        row.Kind <> kind OrElse row.Theta >= targetTheta)
-        ' -1 means every row is of this kind with Theta below the target, so no insertion point
-        ' was found.
+        Dim firstOfKind As Integer = Math.Max(0, rows.FindIndex(Function(row As StandardBoundaryRow) _
+                                                                    row.Kind = kind))
+        ' The left arc rows run up in Theta and the right arc rows run down, so the row goes before
+        ' the first one that reaches the target in its own arc's direction.
+        Dim insertIndex As Integer = rows.FindIndex(firstOfKind, Function(row As StandardBoundaryRow) _
+                                                        row.Kind <> kind OrElse
+                                                        If(kind = StandardBoundaryKind.RightArc,
+                                                           row.Theta <= targetTheta,
+                                                           row.Theta >= targetTheta))
+        ' -1 means every row from the first of this kind onward is of this kind and short of the
+        ' target, so no insertion point was found.
         If insertIndex < 0 Then _
             Throw New InvalidOperationException(
                       "Не удалось вставить точную строку схода полки.")
