@@ -262,7 +262,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
         Dim y = point.X * sinYaw + point.Y * cosYaw
         Dim cosPitch = Math.Cos(pitchValue)
         Dim sinPitch = Math.Sin(pitchValue)
-        Dim screenY = (-point.Z * cosPitch) + y * sinPitch
+        Dim screenY = (point.Z * cosPitch) + y * sinPitch
         Return New PointF(CSng(x), CSng(screenY))
     End Function
 
