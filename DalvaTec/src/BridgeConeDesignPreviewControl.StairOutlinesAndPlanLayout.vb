@@ -317,7 +317,7 @@ Partial Public NotInheritable Class BridgeConeDesignPreviewControl
         ' The title width leaves 14 px on each side (28 in total) and is never below 1. The title
         ' is measured with word wrap, so a narrow control makes it taller and pushes the legend
         ' down.
-        Dim titleWidth As Integer = Math.Max(1, CInt(Math.Floor(Width - DesignedDirectionMinimumScreenSeparation)))
+        Dim titleWidth As Integer = Math.Max(1, CInt(Math.Floor(Width - 28.0)))
         Dim titleSize As Size = TextRenderer.MeasureText(PlanTitle, Font,
             New Size(titleWidth, Integer.MaxValue),
             TextFormatFlags.NoPrefix Or TextFormatFlags.WordBreak)
