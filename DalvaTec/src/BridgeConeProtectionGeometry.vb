@@ -92,7 +92,8 @@ Public NotInheritable Class BridgeConeProtectionGeometry
         If layers.Count > 0 Then
             ValidateStandardDirections(sourceGrid, directions)
         End If
-        ValidateStandardInactiveCells(sourceGrid, directions, inactiveCells)
+        ValidateStandardInactiveCells(
+            sourceGrid, If(layers.Count = 0, Nothing, directions), inactiveCells)
 
         Dim totalThickness As Double
         Dim layerIds As New HashSet(Of String)(StringComparer.Ordinal)
