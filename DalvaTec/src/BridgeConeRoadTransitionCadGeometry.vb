@@ -23,7 +23,8 @@ Friend NotInheritable Class BridgeConeRoadTransitionCadGeometry
     ' Coordinates are checked before cloning, so a non-finite pick fails before any copy is made.
     ValidateFinitePlanPoint(x, y)
     Dim result = CloneTransition(source)
-    If result.TargetSection Is Nothing OrElse targetIndex < 0 OrElse targetIndex >= result.TargetSection.Count Then
+    If result.TargetSection Is Nothing OrElse targetIndex < 0 OrElse targetIndex >= result.TargetSection.Count OrElse
+       result.TargetSection(targetIndex) Is Nothing Then
       Throw New InvalidDataException("Выбрана несуществующая точка профиля дороги.")
     End If
 
