@@ -229,6 +229,9 @@ Friend NotInheritable Class BridgeConeStairAssemblyEditor
         AddTextColumn(profileGrid, "Width", "Ширина, м")
         AddTextColumn(profileGrid, "Height", "Высота, м")
         AddTextColumn(profileGrid, "Wall", "Стенка, м")
+        For Each column As DataGridViewColumn In profileGrid.Columns
+            column.SortMode = DataGridViewColumnSortMode.NotSortable
+        Next
         ' The six rows follow the property order stringer, support, platform frame, post,
         ' handrail, infill. LoadProfiles and ReadProfiles index them in that order.
         For Each profileName In {"Косоур", "Стойка опоры", "Рама площадки", "Стойка ограждения", "Поручень", "Заполнение"}
