@@ -546,7 +546,8 @@ Friend NotInheritable Partial Class BridgeConeStairDesignedSupportEditor
         ' Stored values of the support being edited. Fields that are disabled or hidden keep
         ' these values instead of being reset.
         Dim existing = supportsValue.FirstOrDefault(
-                             Function(item) String.Equals(item.Id, If(selectedSupportIdValue, draftId),
+                             Function(item) item IsNot Nothing AndAlso
+                                            String.Equals(item.Id, If(selectedSupportIdValue, draftId),
                                                              StringComparison.Ordinal))
 
         Dim referenceElevation As Double
@@ -909,7 +910,10 @@ Friend NotInheritable Partial Class BridgeConeStairDesignedSupportEditor
             SelectGridSupport(selectedSupportIdValue)
 
             ' An initial id that has no grid row is treated as no selection.
-            If selectedSupportIdValue IsNot Nothing AndAlso supportGrid.CurrentRow Is Nothing Then
+            If selectedSupportIdValue IsNot Nothing AndAlso
+               (supportGrid.CurrentRow Is Nothing OrElse
+                Not String.Equals(TryCast(supportGrid.CurrentRow.Tag, String), selectedSupportIdValue,
+                                  StringComparison.Ordinal)) Then
                 selectedSupportIdValue = Nothing
             End If
 
@@ -935,7 +939,8 @@ Friend NotInheritable Partial Class BridgeConeStairDesignedSupportEditor
         If newDraft OrElse rawDirty Then
             Dim draft = ReadDraft()
             Dim index = result.FindIndex(
-                            Function(item) String.Equals(item.Id, draft.Id, StringComparison.Ordinal))
+                            Function(item) item IsNot Nothing AndAlso
+                                           String.Equals(item.Id, draft.Id, StringComparison.Ordinal))
             If index >= 0 Then
                 result(index) = draft
             Else
@@ -964,7 +969,8 @@ Friend NotInheritable Partial Class BridgeConeStairDesignedSupportEditor
         Dim result As List(Of BridgeConeStairDesignedSupportParameters) = CloneSupports(supportsValue)
         ' With no selection, String.Equals(Nothing, Nothing) is True, so only items whose Id
         ' is Nothing are removed.
-        result.RemoveAll(Function(item) String.Equals(item.Id, selectedSupportIdValue, StringComparison.Ordinal))
+        result.RemoveAll(Function(item) item IsNot Nothing AndAlso
+                                        String.Equals(item.Id, selectedSupportIdValue, StringComparison.Ordinal))
         Return result
     End Function
 
