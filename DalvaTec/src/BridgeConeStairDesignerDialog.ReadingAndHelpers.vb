@@ -208,7 +208,9 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
                 Throw New InvalidDataException("Идентификаторы лестниц повторяются.")
             End If
             If stair.Enabled AndAlso (index <> currentIndex OrElse previewStale OrElse currentDetailGeometry Is Nothing) Then
-                BuildPreview(stair)
+                If BuildPreview(stair) Is Nothing Then
+                    Throw New InvalidDataException("Не удалось построить геометрию лестницы.")
+                End If
             End If
         Next
     End Sub
