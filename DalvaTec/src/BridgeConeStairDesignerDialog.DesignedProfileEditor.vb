@@ -202,9 +202,11 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         AddHandler designedApplySegmentButton.Click, AddressOf ApplyDesignedSegment
         AddHandler designedSplitButton.Click, AddressOf SplitDesignedFlight
         AddHandler designedInsertLandingButton.Click, AddressOf InsertDesignedLanding
-        ' Any text change sets the flag, including programmatic assignments. Only
-        ' ClearDesignedProfileFields resets it.
-        AddHandler designedLandingThicknessText.TextChanged, Sub() designedLandingThicknessAuthored = True
+        ' Text changes made while the profile is loading or while the construction settings
+        ' refill the field do not set the flag. Only ClearDesignedProfileFields resets it.
+        AddHandler designedLandingThicknessText.TextChanged, Sub()
+                                                                 If Not designedProfileLoading AndAlso Not designedLandingThicknessUpdating Then designedLandingThicknessAuthored = True
+                                                             End Sub
         AddHandler designedMergeButton.Click, AddressOf MergeDesignedSegments
         AddHandler designedDeleteButton.Click, AddressOf DeleteDesignedLanding
         AddHandler designedLandingMaterialPiecesButton.Click, AddressOf EditDesignedLandingMaterialPieces
@@ -394,7 +396,7 @@ Partial Public NotInheritable Class BridgeConeStairDesignerDialog
         designedStartWalkingElevationBaseline = String.Empty
         designedEndWalkingElevationBaseline = String.Empty
         ' This must stay after the text clears. Clearing designedLandingThicknessText raises its
-        ' TextChanged handler, which sets this flag to True.
+        ' TextChanged handler, which may set this flag to True.
         designedLandingThicknessAuthored = False
     End Sub
 
