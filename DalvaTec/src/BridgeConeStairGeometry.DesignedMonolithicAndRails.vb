@@ -271,6 +271,8 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
         Dim nextFlightIndex As Integer
         Dim nextRailLandingIndex As Integer
         For Each railSign In railSigns
+            nextFlightIndex = 0
+            nextRailLandingIndex = 0
             For Each segment In compiled.Segments
                 ' (-DirectionY, DirectionX) is the run direction turned a quarter turn
                 ' counterclockwise; railSign picks which side of the axis the rail sits on.
