@@ -131,7 +131,6 @@ Partial Public NotInheritable Class BridgeConeStairGeometry
 
             Dim hasEqual = values.Any(Function(value) same(value, 0.0, elevationTolerance))
             Dim hasStrictlyHigher = values.Any(Function(value) value > elevationTolerance)
-            If Not hasEqual AndAlso hasStrictlyHigher Then Continue For
             If hasEqual AndAlso Not hasStrictlyHigher Then
                 result.Add(polygon)
                 Continue For
