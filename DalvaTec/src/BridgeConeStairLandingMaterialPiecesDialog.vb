@@ -179,6 +179,9 @@ Friend NotInheritable Partial Class BridgeConeStairLandingMaterialPiecesDialog
         piecesGrid.Rows.Clear()
         If draft IsNot Nothing Then
             For Each piece In draft
+                If piece Is Nothing Then
+                    Continue For
+                End If
                 Dim endOffset = piece.StartOffset + piece.Length
                 Dim rowIndex = piecesGrid.Rows.Add(
                     piece.Mark,
@@ -516,7 +519,7 @@ Friend NotInheritable Partial Class BridgeConeStairLandingMaterialPiecesDialog
             Return -1
         End If
         Dim pieceId = TryCast(piecesGrid.CurrentRow.Tag, String)
-        Return draft.FindIndex(Function(item) String.Equals(item.Id, pieceId, StringComparison.Ordinal))
+        Return draft.FindIndex(Function(item) item IsNot Nothing AndAlso String.Equals(item.Id, pieceId, StringComparison.Ordinal))
     End Function
 
     Private Sub ShowError(message As String)
