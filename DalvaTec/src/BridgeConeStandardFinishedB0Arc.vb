@@ -264,9 +264,9 @@ Friend NotInheritable Class BridgeConeStandardFinishedB0Arc
 
                 ' maximumNodes bounds the number of distinct theta samples taken while
                 ' building (see ArcBuilder.Speed).
-                If maximumNodes < 5 OrElse maximumNodes > 16385 Then
+                If maximumNodes < 9 OrElse maximumNodes > 16385 Then
 
-                    Throw New InvalidDataException("Допустимое число узлов дуги B0 — от 5 до 16385.")
+                    Throw New InvalidDataException("Допустимое число узлов дуги B0 — от 9 до 16385.")
 
                 End If
 
