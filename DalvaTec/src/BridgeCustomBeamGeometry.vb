@@ -613,7 +613,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
             Dim secondStation As BridgeCustomBeamStation = definition.Stations(intervalIndex + 1)
             Dim firstRings As List(Of List(Of BridgeCustomBeamPoint)) = GetRings(firstStation)
             Dim secondRings As List(Of List(Of BridgeCustomBeamPoint)) = GetRings(secondStation)
-            Dim maximumError As Double
+            Dim maximumError As Double = 0.0R
             For ringIndex As Integer = 0 To firstRings.Count - 1
                 For index As Integer = 0 To firstRings(ringIndex).Count - 1
                     Dim nextIndex As Integer = (index + 1) Mod firstRings(ringIndex).Count
@@ -629,7 +629,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
             If maximumError <= AreaTolerance Then
                 Continue For
             End If
-            Dim maximumSpeed As Double
+            Dim maximumSpeed As Double = 0.0R
             For ringIndex As Integer = 0 To firstRings.Count - 1
                 For index As Integer = 0 To firstRings(ringIndex).Count - 1
                     ' Interpolation is linear, so the whole travel of a vertex between the
@@ -639,7 +639,7 @@ Public NotInheritable Class BridgeCustomBeamGeometry
                     maximumSpeed = Math.Max(maximumSpeed, Math.Sqrt(dy * dy + dz * dz))
                 Next
             Next
-            Dim evaluations As Integer
+            Dim evaluations As Integer = 0
             ProveLoftClearance(firstStation, secondStation, maximumError, maximumSpeed, 0.0R, 1.0R, evaluations, 0)
         Next
     End Sub
