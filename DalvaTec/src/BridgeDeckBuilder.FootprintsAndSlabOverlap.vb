@@ -257,7 +257,8 @@ Partial Public NotInheritable Class BridgeDeckBuilder
         ' Because of the station tolerance, the station may lie just outside the edge. The
         ' parameter is clamped to 0..1 so the offset is never extrapolated. For example, an edge
         ' from station 10 / offset -2 to station 20 / offset 4 gives offset 1 at station 15.
-        If parameter >= -0.000001 AndAlso parameter <= 1.000001 Then
+        If parameter >= -GeometryTolerance / Math.Abs(stationSpan) AndAlso
+            parameter <= 1.0 + GeometryTolerance / Math.Abs(stationSpan) Then
 
             offsets.Add(first.Offset + (second.Offset - first.Offset) *
                 Math.Max(0.0, Math.Min(1.0, parameter)))
