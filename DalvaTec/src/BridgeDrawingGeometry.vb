@@ -58,7 +58,7 @@ Friend NotInheritable Class BridgeDrawingGeometry
         Dim vy As Double = ux
 
         ' Two outputs per input point; the world Z value is dropped.
-        Dim result As Double() = New Double(worldXyz.Length \ 3 * 2 - 1) {}
+        Dim result As Double() = New Double((worldXyz.Length \ 3) * 2 - 1) {}
         Dim resultIndex As Integer
         For i As Integer = 0 To worldXyz.Length - 1 Step 3
             Dim dx As Double = worldXyz(i) - originX
@@ -87,7 +87,7 @@ Friend NotInheritable Class BridgeDrawingGeometry
         EnsureFinite(axisStartStation, "axisStartStation")
         ValidateAxis(axisXy)
 
-        Dim result As Double() = New Double(worldXyz.Length \ 3 * 2 - 1) {}
+        Dim result As Double() = New Double((worldXyz.Length \ 3) * 2 - 1) {}
         Dim resultIndex As Integer
         For i As Integer = 0 To worldXyz.Length - 1 Step 3
             ' Station is shifted by axisStartStation; elevation is the world Z unchanged.
