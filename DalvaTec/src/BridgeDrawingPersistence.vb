@@ -201,7 +201,11 @@ Friend NotInheritable Class BridgeDrawingPersistence
         ' requested once more.
         If children Is Nothing Then
             folder.LockRead()
-            children = folder.GetChilds()
+            Try
+                children = folder.GetChilds()
+            Finally
+                folder.UnlockRead()
+            End Try
         End If
         If children Is Nothing Then
             Throw New InvalidOperationException("Среда проекта не предоставила список дочерних моделей папки.")
