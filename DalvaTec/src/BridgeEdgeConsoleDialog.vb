@@ -232,6 +232,9 @@ Partial Friend Class BridgeEdgeConsoleDialog
             ' The item being left is saved first. If that fails, currentId is still the old item,
             ' and the list selection is put back on it.
             SaveSelected()
+            loading = True
+            items.SelectedItem = selected
+            loading = False
             currentId = If(selected Is Nothing, Nothing, selected.Id)
             LoadSelected()
         Catch failure As Exception
