@@ -608,8 +608,7 @@ Public NotInheritable Partial Class BridgeFenceDialog
             item.ReferenceLine = CType(referenceCombo.SelectedValue, BridgeFenceReferenceLine)
             item.DetailLevel = CType(detailCombo.SelectedValue, BridgeFenceDetailLevel)
             ' The material is taken from the combo only when the user changed it since the last
-            ' bind. MaterialPreset can also change from the property grid without the combo being
-            ' rebound, and an unconditional write would put the old combo value back.
+            ' bind.
             If materialEdited Then item.MaterialPreset = CType(materialCombo.SelectedValue, BridgeFenceMaterialPreset)
             item.PlacementMode = CType(placementModeCombo.SelectedValue, BridgeFencePlacementMode)
             item.StartOffset = ParseNumber(startText.Text, "Начало")
@@ -930,15 +929,9 @@ Public NotInheritable Partial Class BridgeFenceDialog
                     e.ChangedItem.PropertyDescriptor.Name = "RailThickness") _
             Then RebuildAutomaticRailProfile(selected)
         If selected IsNot Nothing Then
-            ' The barrier editors are reloaded under binding so their ValueChanged handlers do not
-            ' write the old editor values back.
-            binding = True
-            Try
-                BindBarrierEditors(selected)
-            Finally
-                binding = False
-            End Try
-            UpdateBarrierEditorState()
+            ' All editors are reloaded from the element under binding, so their change handlers
+            ' and the preview timer do not write the old editor values back.
+            BindElement(selected)
         End If
         SchedulePreview()
     End Sub
