@@ -9,6 +9,7 @@ Public NotInheritable Class BridgeFenceSectionPreviewControl
 
     Public Sub New()
         DoubleBuffered = True
+        ResizeRedraw = True
         BackColor = Color.White
         Dock = DockStyle.Fill
     End Sub
