@@ -83,7 +83,7 @@ Friend NotInheritable Class BridgeFixedBeamLengthPreservationScope
         For Each beam As StructureElement In EnumerateBeams(beams)
             Dim snapshot As BridgeFixedBeamLengthSnapshot = Nothing
             ' Beams not captured in the snapshot are left untouched.
-            If beam Is Nothing OrElse Not BridgeFixedBeamLengthPreservationScope.ActiveSnapshots.TryGetValue(beam.IdElement, snapshot) Then Continue For
+            If beam Is Nothing OrElse beam.IdElement Is Nothing OrElse Not BridgeFixedBeamLengthPreservationScope.ActiveSnapshots.TryGetValue(beam.IdElement, snapshot) Then Continue For
             Dim line = TryCast(beam.DWGEntity, Topomatic.Dwg.Entities.DwgLine)
             Dim data As BeamI = beam.getBeamI()
             ' The 1e-9 floor keeps the division in the scale factor away from zero.
@@ -152,7 +152,7 @@ Friend NotInheritable Class BridgeFixedBeamLengthPreservationScope
         If BridgeFixedBeamLengthPreservationScope.ActiveSnapshots Is Nothing Then Return
         If surface Is Nothing Then Throw New InvalidOperationException("Проектная поверхность не найдена.")
         For Each beam As StructureElement In EnumerateBeams(beams)
-            If beam Is Nothing OrElse Not BridgeFixedBeamLengthPreservationScope.ActiveSnapshots.ContainsKey(beam.IdElement) Then Continue For
+            If beam Is Nothing OrElse beam.IdElement Is Nothing OrElse Not BridgeFixedBeamLengthPreservationScope.ActiveSnapshots.ContainsKey(beam.IdElement) Then Continue For
             Dim line = TryCast(beam.DWGEntity, Topomatic.Dwg.Entities.DwgLine)
             Dim data As BeamI = beam.getBeamI()
             If line Is Nothing OrElse data Is Nothing Then Throw New IO.InvalidDataException("Балка повреждена после восстановления фиксированной длины.")
