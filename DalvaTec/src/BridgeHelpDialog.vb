@@ -268,6 +268,10 @@ Public NotInheritable Partial Class BridgeHelpDialog
         ' A whitespace-only query counts as empty and restores the full tree.
         Dim query As String = SearchBox.Text.Trim()
         If query.Length = 0 Then
+            ' Without an active search the full tree and its selection are already shown.
+            If Not _searchActive Then
+                Return
+            End If
             ' Copy and reset the saved id before PopulateTree. The rebuild clears the nodes, so
             ' SelectedTopicId could no longer give the old topic after it.
             Dim previousSelection As String = _selectionBeforeSearch
