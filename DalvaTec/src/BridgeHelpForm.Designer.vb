@@ -36,6 +36,7 @@ Partial Class BridgeHelpForm
         listView.MultiSelect = False
         listView.Alignment = ListViewAlignment.Top
         Me.Controls.Add(listView)
+        listView.BringToFront()
 
 
         ' Label
