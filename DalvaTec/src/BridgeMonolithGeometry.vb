@@ -67,12 +67,10 @@ Public NotInheritable Class BridgeMonolithGeometry
     ''' </summary>
     Public Shared Function CreateFromLegacy(beams As Dictionary(Of Integer, Dictionary(Of Integer, StructureElement)),
                                             objects As Dictionary(Of StructureElement.typeObject, List(Of StructureElement))) As BridgeMonolithParameters
-        Dim result = CreateDefault(beams)
+        Dim result As New BridgeMonolithParameters()
 
-        For Each interval In result.Intervals
-            interval.Type1Enabled = False
-            interval.StartEnabled = False
-            interval.EndEnabled = False
+        For Each interval In GetIntervals(beams)
+            result.Intervals.Add(CreateDisabledInterval(interval))
         Next
 
         ' Without legacy records, every interval is returned disabled.
