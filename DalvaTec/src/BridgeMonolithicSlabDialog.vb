@@ -385,10 +385,13 @@ Public Partial Class BridgeMonolithicSlabDialog
         Dim currentRegion = SelectedRegion(SelectedSlab())
         Dim side = If(currentRegion Is Nothing, BridgeDeckSide.Left, currentRegion.Side)
         Dim elements = DefaultSlabElements(side)
-        ' If the current side has no usable element, the other side is tried. The exception is
-        ' thrown only when neither side has one.
+        ' If the current side has no usable element, the other side is tried. A warning is
+        ' shown only when neither side has one.
         If elements.Count = 0 Then elements = DefaultSlabElements(If(side = BridgeDeckSide.Left, BridgeDeckSide.Right, BridgeDeckSide.Left))
-        If elements.Count = 0 Then Throw New InvalidOperationException("Нет элементов полотна для монолитной плиты.")
+        If elements.Count = 0 Then
+            MessageBox.Show("Нет элементов полотна для монолитной плиты.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Exit Sub
+        End If
         Dim region As New BridgeDeckRegionParameters() With {
             .Name = "Монолитная плита",
             .Side = elements.First().Side,
@@ -430,7 +433,8 @@ Public Partial Class BridgeMonolithicSlabDialog
         ' Removal is refused while any zone layer is supported on this slab's top, so no layer is
         ' left pointing at a missing slab.
         If working.ZoneLayers.Any(Function(zone) zone.Support = BridgeDeckLayerSupport.SlabTop AndAlso zone.SlabId = slab.Id) Then
-            Throw New InvalidOperationException("Сначала переназначьте или удалите зоны слоев, связанные с этой плитой.")
+            MessageBox.Show("Сначала переназначьте или удалите зоны слоев, связанные с этой плитой.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Exit Sub
         End If
         Dim regionId = slab.RegionId
         working.Slabs.Remove(slab)
