@@ -427,7 +427,7 @@ Friend NotInheritable Class BridgeProjectionSourceAdapter
         End If
         ' A station order that cannot be trusted disables only the span chain; support axis labels
         ' and elevations stay available.
-        If (supports.Count > 0 AndAlso Not HasUsableStationOrder(supports, frame)) Then
+        If (supports.Count > 1 AndAlso Not HasUsableStationOrder(supports, frame)) Then
             issues.Add(New BridgePlanAnnotationIssue(
                 BridgePlanAnnotationGroup.SpanChain, "ambiguous-station-order",
                 "Порядок осей опор вдоль главной оси неоднозначен."))
