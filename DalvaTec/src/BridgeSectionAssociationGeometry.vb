@@ -652,9 +652,9 @@ Friend NotInheritable Class BridgeSectionAssociationGeometry
     End Function
 
     ''' <summary>
-    ''' Key match is ordinal and case-sensitive; role match ignores case. A blank role disables the
-    ''' role filter, a null segment key is compared as empty, and a null sequence gives an empty
-    ''' list.
+    ''' Key match is ordinal and case-sensitive on trimmed keys; role match ignores case. A blank
+    ''' role disables the role filter, a null key is compared as empty, and a null sequence gives
+    ''' an empty list.
     ''' </summary>
     Private Shared Function SourceSegments(ByVal sourceKey As String,
                                            ByVal segments As IEnumerable(Of BridgeSectionSegment),
@@ -667,8 +667,8 @@ Friend NotInheritable Class BridgeSectionAssociationGeometry
         Return segments.
             Where(Function(item)
                       Return item IsNot Nothing AndAlso
-                             String.Equals(If(item.SourceKey, String.Empty),
-                                           sourceKey,
+                             String.Equals(If(item.SourceKey, String.Empty).Trim(),
+                                           If(sourceKey, String.Empty).Trim(),
                                            StringComparison.Ordinal) AndAlso
                              (String.IsNullOrWhiteSpace(geometryRole) OrElse
                               String.Equals(If(item.GeometryRole, String.Empty),
@@ -819,7 +819,7 @@ Friend NotInheritable Class BridgeSectionAssociationGeometry
     ''' </summary>
     Private Shared Function LexicallyAfter(ByVal first As Double(),
                                            ByVal second As Double()) As Boolean
-        Return first(0) > second(0) OrElse
+        Return first(0) > second(0) + Tolerance OrElse
                (Math.Abs(first(0) - second(0)) <= Tolerance AndAlso
                 first(1) > second(1))
     End Function
