@@ -62,6 +62,7 @@ Friend NotInheritable Class BridgeSectionContextResolver
     ''' </summary>
     Friend Shared Sub Refresh(ByVal context As BridgeSectionContext)
         Dim refreshed = CreateRefreshed(context)
+        If refreshed.Record Is Nothing Then Return
         context.Arrangement = refreshed.Arrangement
         context.Drawing = refreshed.Drawing
         context.Record = refreshed.Record
