@@ -371,8 +371,8 @@ Friend NotInheritable Class BridgeSectionGeometry
             ' lie only in the same cell or one of the eight around it. Each endpoint is
             ' compared only with earlier ones. With tolerance 0.01, x = 0.0149 falls in cell
             ' 1.
-            Dim cellX As Double = Math.Floor(endpoint.X / tolerance)
-            Dim cellY As Double = Math.Floor(endpoint.Y / tolerance)
+            Dim cellX As Double = Math.Floor(endpoint.X / tolerance) + 0.0
+            Dim cellY As Double = Math.Floor(endpoint.Y / tolerance) + 0.0
             For offsetX As Integer = -1 To 1
                 For offsetY As Integer = -1 To 1
                     Dim neighbours As List(Of Integer) = Nothing
