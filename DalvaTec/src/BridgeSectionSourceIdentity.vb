@@ -162,7 +162,8 @@ Friend NotInheritable Class BridgeSectionSourceIdentity
         If parameters Is Nothing Then Return False
         For Each item In parameters
             If String.Equals(item.Key, name, StringComparison.OrdinalIgnoreCase) Then
-                Return String.Equals(CanonicalValue(item.Value), expected, StringComparison.Ordinal)
+                Return item.Value IsNot Nothing AndAlso
+                       String.Equals(CanonicalValue(item.Value), expected, StringComparison.Ordinal)
             End If
         Next
         Return False
