@@ -56,7 +56,7 @@ Public NotInheritable Class BridgeTransformBaselineStore
     Public Shared Sub AccumulateMove(axisEntity As DwgEntity, stationDelta As Double, planDelta As Vector2D)
         ' Deltas are checked before loading, so a bad delta never reaches storage.
         If Not IsFinite(stationDelta) OrElse Not IsFinite(planDelta.X) OrElse Not IsFinite(planDelta.Y) Then
-            Throw New ArgumentOutOfRangeException("Смещение сооружения должно быть конечным.")
+            Throw New ArgumentOutOfRangeException(If(IsFinite(stationDelta), NameOf(planDelta), NameOf(stationDelta)), "Смещение сооружения должно быть конечным.")
         End If
         Dim baseline = LoadRequired(axisEntity)
         ' Each sum must stay finite or the call throws before Save. Example: station deltas 12.5
@@ -163,7 +163,7 @@ Public NotInheritable Class BridgeTransformBaselineStore
 
     Private Shared Function AddFinite(value As Double, delta As Double) As Double
         Dim result = value + delta
-        If Not IsFinite(result) Then Throw New ArgumentOutOfRangeException("Суммарное смещение сооружения вышло за допустимый диапазон.")
+        If Not IsFinite(result) Then Throw New ArgumentOutOfRangeException(NameOf(delta), "Суммарное смещение сооружения вышло за допустимый диапазон.")
         Return result
     End Function
 
