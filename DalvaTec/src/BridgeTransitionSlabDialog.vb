@@ -504,7 +504,12 @@ Partial Public NotInheritable Class BridgeTransitionSlabDialog
         If source Is Nothing Then Return
         ' Capturing first writes pending edits into source, which is the selected panel itself, so
         ' the copy includes them.
-        CaptureSelectedPanel()
+        Try
+            CaptureSelectedPanel()
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         Dim item = ClonePanel(source)
         ' The JSON copy also copies Id, so the copy gets a new one. It starts disabled and is
         ' inserted right after its source.
@@ -534,11 +539,16 @@ Partial Public NotInheritable Class BridgeTransitionSlabDialog
         If profileGrid.Rows.Count < 2 Then Return
         index = Math.Max(0, Math.Min(index, profileGrid.Rows.Count - 2))
         Dim values(4) As String
-        For column = 0 To 4
-            Dim first = ParseCell(profileGrid.Rows(index).Cells(column))
-            Dim second = ParseCell(profileGrid.Rows(index + 1).Cells(column))
-            values(column) = FormatNumber((first + second) / 2.0#)
-        Next
+        Try
+            For column = 0 To 4
+                Dim first = ParseCell(profileGrid.Rows(index).Cells(column))
+                Dim second = ParseCell(profileGrid.Rows(index + 1).Cells(column))
+                values(column) = FormatNumber((first + second) / 2.0#)
+            Next
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
+        End Try
         profileGrid.Rows.Insert(index + 1, values)
         CaptureAndPreview()
     End Sub
