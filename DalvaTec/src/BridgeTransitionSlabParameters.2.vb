@@ -243,7 +243,11 @@ Public NotInheritable Class BridgeTransitionSlabParametersStore
     Public Shared Sub ValidateSerializedContract(payload As String)
         Dim root As JObject
         Try
-            root = JObject.Parse(payload)
+            Using reader As New JsonTextReader(New StringReader(payload)) With {.DateParseHandling = DateParseHandling.None}
+                root = JObject.Load(reader)
+                While reader.Read()
+                End While
+            End Using
         Catch ex As Exception
             Throw New InvalidDataException("Параметры переходных плит не являются корректным JSON.", ex)
         End Try
