@@ -105,7 +105,7 @@ Public Class BridgeTransitionSlabPanelParameters
   <JsonProperty("profilePoints")>
   Public Property ProfilePoints As New List(Of BridgeTransitionSlabProfilePoint) From {
     New BridgeTransitionSlabProfilePoint() With {.Offset = 0.0R, .TopNear = 0.12R, .TopFar = 0.37R, .BottomNear = 0.0R, .BottomFar = 0.25R},
-    New BridgeTransitionSlabProfilePoint() With {.Offset = 4.0R, .TopNear = 0.12R, .TopFar = 0.37R, .BottomNear = 0.0R, .BottomFar = 0.25R}
+    New BridgeTransitionSlabProfilePoint() With {.Offset = 1.0R, .TopNear = 0.12R, .TopFar = 0.37R, .BottomNear = 0.0R, .BottomFar = 0.25R}
   }
   <JsonProperty("beddingEnabled")>
   Public Property BeddingEnabled As Boolean
