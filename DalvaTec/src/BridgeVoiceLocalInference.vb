@@ -184,7 +184,7 @@ Friend NotInheritable Class BridgeVoiceLocalInference
                 ' Only the first choice is used; if it has no content, an InvalidDataException is
                 ' thrown.
                 Dim contentToken = JObject.Parse(json).SelectToken("choices[0].message.content")
-                If contentToken Is Nothing Then
+                If contentToken Is Nothing OrElse contentToken.Type = JTokenType.Null Then
                     Throw New InvalidDataException("Локальная модель не вернула ответ.")
                 End If
 
