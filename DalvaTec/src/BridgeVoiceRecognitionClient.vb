@@ -152,20 +152,27 @@ Friend NotInheritable Class BridgeVoiceRecognitionClient
             Me.RaiseReady()
             Return
         End If
+        Dim messageText As String = Nothing
         Try
-            Dim messageText As String = JObject.Parse(e.Data).Value(Of String)("text")
+            messageText = JObject.Parse(e.Data).Value(Of String)("text")
             SyncLock Me._syncRoot
                 ' Once any result has arrived, the exit is never reported as a failure, even after
                 ' a timeout or stderr output.
                 Me._resultReceived = True
             End SyncLock
-            Me.RaiseRecognized(If(messageText, String.Empty))
         Catch ex As Exception
             SyncLock Me._syncRoot
                 ' Unparseable lines land in the error text, which becomes the failure message if
                 ' no result ever arrives.
                 Me._errorOutput.AppendLine("Некорректный ответ распознавателя: " & e.Data)
             End SyncLock
+            Return
+        End Try
+        ' A handler that throws is reported through Failed, not taken for a bad reply.
+        Try
+            Me.RaiseRecognized(If(messageText, String.Empty))
+        Catch ex As Exception
+            Me.RaiseFailure(ex.Message)
         End Try
     End Sub
 
