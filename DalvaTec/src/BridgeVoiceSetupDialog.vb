@@ -69,9 +69,15 @@ Friend NotInheritable Partial Class BridgeVoiceSetupDialog
             Dim reason As String = Nothing
             ' A folder that already reports ready is still verified before it is accepted.
             If _manager.IsReady(rootPath, reason) Then
-                Await _manager.VerifyPreparedRuntimeAsync(rootPath, New Progress(Of String)(AddressOf SetStatus), cancellationToken)
-                _status.Text = "Готовая папка локального runtime подключена."
-                Return
+                Try
+                    Await _manager.VerifyPreparedRuntimeAsync(rootPath, New Progress(Of String)(AddressOf SetStatus), cancellationToken)
+                    _status.Text = "Готовая папка локального runtime подключена."
+                    Return
+                Catch ex As OperationCanceledException
+                    Throw
+                Catch ex As Exception
+                    SetStatus("Готовая папка не прошла проверку; восстановление компонентов…")
+                End Try
             ElseIf Directory.Exists(rootPath) Then
                 Try
                     Await _manager.VerifyPreparedRuntimeAsync(rootPath, New Progress(Of String)(AddressOf SetStatus), cancellationToken)
