@@ -23,7 +23,7 @@ Partial Public NotInheritable Class CubeSectionPreviewControl
     Public Sub SetDocument(renderer As SectionSheetRenderer, document As SectionSheetDocument)
         If renderer Is Nothing Then Throw New ArgumentNullException(NameOf(renderer))
         If document Is Nothing Then Throw New ArgumentNullException(NameOf(document))
-        If _document IsNot Nothing Then _document.Dispose()
+        If _document IsNot Nothing AndAlso _document IsNot document Then _document.Dispose()
         _renderer = renderer
         _document = document
         Invalidate()
