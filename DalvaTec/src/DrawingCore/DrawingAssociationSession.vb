@@ -81,8 +81,9 @@ Public NotInheritable Class DrawingAssociationSession
             forcedStale = True
             Return
         End If
-        observedGenerationValue = ContractValidation.RequiredText(snapshotGeneration, NameOf(snapshotGeneration))
+        Dim generation As String = ContractValidation.RequiredText(snapshotGeneration, NameOf(snapshotGeneration))
         observedRevisionValue = ContractValidation.RequiredText(sourceRevision, NameOf(sourceRevision))
+        observedGenerationValue = generation
         forcedStale = False
     End Sub
 
