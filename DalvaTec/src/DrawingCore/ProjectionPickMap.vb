@@ -1039,9 +1039,12 @@ Friend NotInheritable Class ProjectionPickMap
                                            segmentDeltaY * segmentDeltaY
                 ' This is the foot of the perpendicular, clamped to the segment. Example: A (0,0),
                 ' B (10,0), cursor (3,2) gives 0.3, and cursor (-4,1) gives -0.4, clamped to 0.
-                Dim parameter = ((paperPoint.X - sectionValue.PaperA.X) * segmentDeltaX +
+                Dim parameter As Double = 0.0
+                If segmentLengthSquared > 0.0 Then
+                    parameter = ((paperPoint.X - sectionValue.PaperA.X) * segmentDeltaX +
                                  (paperPoint.Y - sectionValue.PaperA.Y) * segmentDeltaY) /
                                 segmentLengthSquared
+                End If
                 parameter = Math.Max(0.0, Math.Min(1.0, parameter))
                 AddSectionSnapCandidate(
                     candidates,
