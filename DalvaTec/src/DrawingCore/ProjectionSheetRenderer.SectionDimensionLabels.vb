@@ -547,7 +547,7 @@ Namespace DrawingCore
                         Dim contourDepth = candidate
                         Dim containingCount =
                             candidates.AsEnumerable().Count(Function(item) item.Polygon.Contains(contourDepth.Polygon))
-                        If containingCount Mod 2 = 0 Then
+                        If containingCount Mod 2 = 1 Then
                             components.Add(New SectionComponentInterval(
                                 contourDepth.Minimum,
                                 contourDepth.Maximum,
