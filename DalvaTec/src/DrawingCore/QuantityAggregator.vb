@@ -311,11 +311,13 @@ Public NotInheritable Class QuantityAggregator
                 provenance,
                 revisions)
         End If
-        Return ResolvedMetric.Known(
+        Dim derived As ResolvedMetric = ResolvedMetric.Known(
             massValue,
             volume.Provenance,
             "density:" & density.MaterialKey,
             revisions)
+        If directValue IsNot Nothing Then derived.Provenance.Insert(0, directValue.Provenance)
+        Return derived
     End Function
 
     Private Shared Function BuildFailureReason(
