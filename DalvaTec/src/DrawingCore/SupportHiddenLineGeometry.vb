@@ -191,8 +191,8 @@ Namespace DrawingCore
             ' never matches a face of another element, and coincident faces of neighbouring
             ' elements are tested against each other's edges as occluders.
             For Each input As ElementInput In inputs
-                Dim collapsedFaces As Integer
-                Dim orphanEdges As Integer
+                Dim collapsedFaces As Integer = 0
+                Dim orphanEdges As Integer = 0
                 ' Collapse handling applies only to Unknown topology. CompleteBrep and every other
                 ' kind go through ValidateTriangle and throw on a degenerate face.
                 Dim allowElementCollapse = allowCollapsedUnknownFaces AndAlso
