@@ -107,7 +107,8 @@ Public NotInheritable Class WorkingDrawingPdfExporter
         Next
 
         Using output As New MemoryStream()
-            Write(output, "%PDF-1.4" & vbLf & "%âãÏÓ" & vbLf)
+            Write(output, "%PDF-1.4" & vbLf & "%")
+            output.Write(New Byte() {&HE2, &HE3, &HCF, &HD3, &HA}, 0, 5)
             Dim offsets(objectCount) As Long
             For objectNumber = 1 To objectCount
                 offsets(objectNumber) = output.Position
