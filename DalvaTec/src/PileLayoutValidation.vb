@@ -70,7 +70,7 @@ Friend NotInheritable Class PileLayoutXmlCodec
         writer.WriteAttributeString("Version", value.Version.ToString(Globalization.CultureInfo.InvariantCulture)) : writer.WriteAttributeString("Mode", value.Mode.ToString())
         writer.WriteAttributeString("PlanReference", value.PlanReference.ToString()) : If value.ExplicitPlanReference.HasValue Then writer.WriteAttributeString("ExplicitPlanReference", value.ExplicitPlanReference.Value.ToString())
         ' Invariant culture writes "." as the decimal separator, which ParseNumber expects.
-        If value.FixedTopElevationM.HasValue Then writer.WriteAttributeString("FixedTopElevationM", value.FixedTopElevationM.Value.ToString("R", Globalization.CultureInfo.InvariantCulture))
+        If value.FixedTopElevationM.HasValue Then writer.WriteAttributeString("FixedTopElevationM", FormatPlainNumber(value.FixedTopElevationM.Value))
         WriteAxis(writer, "AlongAxis", value.AlongAxis)
         WriteAxis(writer, "AcrossAxis", value.AcrossAxis)
         writer.WriteEndElement()
@@ -84,9 +84,33 @@ Friend NotInheritable Class PileLayoutXmlCodec
         writer.WriteAttributeString("Mode", item.Mode.ToString())
         ' Omitted when Nothing, so reading back restores Nothing rather than an empty string.
         If item.DiagramMm IsNot Nothing Then writer.WriteAttributeString("DiagramMm", item.DiagramMm)
-        writer.WriteAttributeString("SingleOffsetMm", item.SingleOffsetMm.ToString("R", Globalization.CultureInfo.InvariantCulture))
+        writer.WriteAttributeString("SingleOffsetMm", FormatPlainNumber(item.SingleOffsetMm))
         writer.WriteEndElement()
     End Sub
+
+    Friend Shared Function FormatPlainNumber(ByVal value As Double) As String
+        ' Round-trip digits, expanded to a plain decimal without an exponent.
+        Dim text As String = value.ToString("R", Globalization.CultureInfo.InvariantCulture)
+        Dim e As Integer = text.IndexOf("E"c)
+        If e < 0 Then Return text
+        Dim exponent As Integer = Integer.Parse(text.Substring(e + 1), Globalization.NumberStyles.AllowLeadingSign, Globalization.CultureInfo.InvariantCulture)
+        Dim mantissa As String = text.Substring(0, e)
+        Dim negative As Boolean = mantissa.StartsWith("-", StringComparison.Ordinal)
+        If negative Then mantissa = mantissa.Substring(1)
+        Dim point As Integer = mantissa.IndexOf("."c)
+        If point < 0 Then point = mantissa.Length
+        Dim digits As String = mantissa.Replace(".", String.Empty)
+        Dim position As Integer = point + exponent
+        Dim result As String
+        If position <= 0 Then
+            result = "0." & New String("0"c, -position) & digits
+        ElseIf position >= digits.Length Then
+            result = digits & New String("0"c, position - digits.Length)
+        Else
+            result = digits.Substring(0, position) & "." & digits.Substring(position)
+        End If
+        Return If(negative, "-", String.Empty) & result
+    End Function
 
     Friend Shared Function TryRead(ByVal root As XmlElement, ByRef value As PileLayoutDefinition, ByRef errorText As String) As Boolean
         Try
