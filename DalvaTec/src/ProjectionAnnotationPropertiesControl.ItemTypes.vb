@@ -45,9 +45,8 @@ Partial Friend NotInheritable Class ProjectionAnnotationPropertiesControl
         End Function
 
         Public Overrides Function GetHashCode() As Integer
-            ' Hashes by Value so that a choice and a matching boxed ProjectionKind land in the
-            ' same hash bucket.
-            Return Value.GetHashCode()
+            ' Hashes by ViewId, matching the choice-to-choice equality above.
+            Return If(ViewId Is Nothing, 0, StringComparer.Ordinal.GetHashCode(ViewId))
         End Function
     End Class
 
