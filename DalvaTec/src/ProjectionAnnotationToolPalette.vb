@@ -164,6 +164,10 @@ Friend NotInheritable Class ProjectionAnnotationToolPalette
         Inherits ToolStripProfessionalRenderer
 
 		Protected Overrides Sub OnRenderToolStripBackground(ByVal e As ToolStripRenderEventArgs)
+			If TypeOf e.ToolStrip Is ToolStripDropDown Then
+				MyBase.OnRenderToolStripBackground(e)
+				Return
+			End If
 			e.Graphics.Clear(BridgeModernDialogStyle.CardColor)
 			' Guards the fixed indexes 1 and 5 below against a strip with fewer items.
 			If e.ToolStrip.Items.Count < 6 Then Return
@@ -180,9 +184,13 @@ Friend NotInheritable Class ProjectionAnnotationToolPalette
 		End Sub
 
 		''' <summary>
-		''' Only a bottom rule is drawn; the other three edges stay borderless.
+		''' On the palette only a bottom rule is drawn; the other three edges stay borderless.
 		''' </summary>
 		Protected Overrides Sub OnRenderToolStripBorder(ByVal e As ToolStripRenderEventArgs)
+			If TypeOf e.ToolStrip Is ToolStripDropDown Then
+				MyBase.OnRenderToolStripBorder(e)
+				Return
+			End If
 			Using pen As New Pen(BridgeModernDialogStyle.BorderColor)
 				e.Graphics.DrawLine(pen, 0, e.AffectedBounds.Bottom - 1,
 					e.AffectedBounds.Right, e.AffectedBounds.Bottom - 1)
