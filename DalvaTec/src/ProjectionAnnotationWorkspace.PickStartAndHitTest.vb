@@ -511,6 +511,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
             host.ValidateBasis(Basis)
             Dim preview = PreviewCandidate
             If preview Is Nothing OrElse preview.IsDisposed OrElse
+                preview.Result Is Nothing OrElse preview.Result.IsDisposed OrElse
                 preview.Result.PickMap Is Nothing Then
                 Throw New InvalidOperationException("Предварительный просмотр недоступен.")
             End If
@@ -603,6 +604,7 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
             host.ValidateBasis(Basis)
             Dim preview = PreviewCandidate
             If preview Is Nothing OrElse preview.IsDisposed OrElse
+                preview.Result Is Nothing OrElse preview.Result.IsDisposed OrElse
                 preview.Result.PickMap Is Nothing Then
                 Throw New InvalidOperationException("Предварительный просмотр недоступен.")
             End If
