@@ -34,6 +34,9 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
                 End If
                 Return AcceptLeaderAnchor(candidate)
             End If
+            If pickOperationValue = ProjectionAnnotationPickOperation.ExactDimensionTerminal Then
+                Return AcceptDimensionTerminalRepick(candidate)
+            End If
         Catch
             ' A failed physical-height check leaves the level pick active so another point can
             ' be tried. Any other failure of a leader, level or exact-terminal pick ends the
@@ -43,9 +46,6 @@ Partial Friend NotInheritable Class ProjectionAnnotationWorkspace
             End If
             Throw
         End Try
-        If pickOperationValue = ProjectionAnnotationPickOperation.ExactDimensionTerminal Then
-            Return AcceptDimensionTerminalRepick(candidate)
-        End If
         ' First dimension pick: remember it and wait for the second. A False first argument,
         ' as in every step that records nothing, means no annotation is stored yet.
         If pickStageValue = ProjectionElementPickStage.DimensionFirst Then
