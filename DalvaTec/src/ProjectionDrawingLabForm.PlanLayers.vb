@@ -531,6 +531,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
         End If
 
         If RejectAnnotationBasisMutation(True) Then
+            e.NewValue = e.CurrentValue
             Return
         End If
 
