@@ -216,8 +216,9 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
     End Sub
 
     ''' <summary>
-    ''' The candidate result is disposed on any failure in validation, revision check or commit, and
-    ''' the exception is rethrown. Otherwise the form takes ownership through ReplaceResult.
+    ''' The candidate result is disposed on any failure in validation, revision check or commit,
+    ''' unless ReplaceResult has already installed it, and the exception is rethrown. Otherwise the
+    ''' form takes ownership through ReplaceResult.
     ''' </summary>
     Private Sub CommitAfterGenerationCheck(ByVal candidate As ProjectionDrawingSession,
                                            ByVal candidateResult As ProjectionSheetBuildResult,
@@ -229,7 +230,7 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
             EnsureStableCapture(expectedRevision)
             Commit(candidate, candidateResult, pending, preserveViewport)
         Catch
-            candidateResult.Dispose()
+            If result IsNot candidateResult Then candidateResult.Dispose()
             Throw
         End Try
     End Sub
@@ -289,15 +290,15 @@ Partial Friend NotInheritable Class ProjectionDrawingLabForm
     End Sub
 
     ''' <summary>
-    ''' A drag rebuild keeps the preview viewport. It also clears the pending-selection and stale
-    ''' flags instead of carrying them over.
+    ''' A drag rebuild keeps the preview viewport. It carries the pending-selection and stale
+    ''' flags over to the rebuilt session.
     ''' </summary>
     Private Sub BuildAndCommitDraggedViewSettings(ByVal settings As ProjectionDrawingSettings,
                                                   ByVal expectedRevision As Long)
         ValidateSettingsForUi(settings)
-        Dim candidate = CreateSessionCandidate(session.SourceCapture, settings, session.Annotations, False)
+        Dim candidate = CreateSessionCandidate(session.SourceCapture, settings, session.Annotations, session.Freshness = AssociationFreshness.Stale)
         Dim built = renderer.Build(candidate, RenderSpecForFormat(pageFormatValue))
-        CommitAfterGenerationCheck(candidate, built, expectedRevision, False, True)
+        CommitAfterGenerationCheck(candidate, built, expectedRevision, pendingSelection, True)
         viewsWereAutoPreset = False
         viewsWereLoadedExplicitly = False
         pendingSettings = False
