@@ -1529,6 +1529,12 @@ Friend NotInheritable Class ProjectionViewsEditorControl
             ToArray()
         ValidateSectionMetadata(replacement)
         StoreDraft(replacement)
+        updateDepth += 1
+        Try
+            RebuildViewSelector()
+        Finally
+            updateDepth -= 1
+        End Try
         collectionErrorLabelValue.Text = String.Empty
         UpdateSectionMetadataSummary()
         RaiseEvent DraftChanged(Me, EventArgs.Empty)
