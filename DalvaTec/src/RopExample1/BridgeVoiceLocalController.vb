@@ -178,7 +178,9 @@ Namespace RopExample1
 
         Private Sub ResetChoiceWhenContextChanges(snapshot As BridgeVoiceContextSnapshot)
             ' On the first snapshot there is no stamp to compare, so this only records the stamp.
-            If _contextStamp IsNot Nothing AndAlso Not String.Equals(_contextStamp, snapshot.ContextStamp, StringComparison.Ordinal) Then ResetBridgeChoice()
+            ' A pending choice is left for HandleTextAsync, which compares its own stamp and tells
+            ' the user the list changed.
+            If _pendingBridgeQuestion Is Nothing AndAlso _contextStamp IsNot Nothing AndAlso Not String.Equals(_contextStamp, snapshot.ContextStamp, StringComparison.Ordinal) Then ResetBridgeChoice()
             _contextStamp = snapshot.ContextStamp
         End Sub
 
