@@ -54,7 +54,9 @@ Friend NotInheritable Class SupportBearingGrid
     ''' <summary>Clones a grid together with every semantic row and cell.</summary>
     Friend Shared Function CloneWithRows(grid As DataGridView) As DataGridView
         Dim clone As New DataGridView() With {.AllowUserToAddRows = False}
-        clone.Columns.Add(CType(grid.Columns(0).Clone(), DataGridViewColumn))
+        For Each sourceColumn As DataGridViewColumn In grid.Columns
+            clone.Columns.Add(CType(sourceColumn.Clone(), DataGridViewColumn))
+        Next
         For Each sourceRow As DataGridViewRow In grid.Rows
             ' The placeholder new row is skipped so the clone holds only real rows, each keeping
             ' its tag for Row lookups.
