@@ -220,6 +220,7 @@ Friend NotInheritable Class SupportFormState
                             ' Only existing rows are filled. Extra saved rows are dropped and
                             ' extra grid rows are blanked below.
                             For rowIndex = 0 To Math.Min(rows.Count, grid.Rows.Count) - 1
+                                If grid.Rows(rowIndex).IsNewRow Then Continue For
                                 For columnIndex = 0 To Math.Min(rows(rowIndex).Length, grid.Columns.Count) - 1
                                     grid.Rows(rowIndex).Cells(columnIndex).Value = rows(rowIndex)(columnIndex)
                                 Next
