@@ -732,9 +732,9 @@ Friend NotInheritable Class SupportPreviewBuilder
             Dim projectedSecond = projector.Project(second)
             scene.AddLine(projectedFirst.X, projectedFirst.Y, projectedSecond.X, projectedSecond.Y, kind, owner)
         ElseIf view = ProjectionPoint.projectView.Front OrElse view = ProjectionPoint.projectView.Back Then
-            scene.AddLine(first.X, first.Z, second.X, second.Z, kind, 0)
+            scene.AddLine(first.X, first.Z, second.X, second.Z, kind, owner)
         Else
-            scene.AddLine(first.Y, first.Z, second.Y, second.Z, kind, 0)
+            scene.AddLine(first.Y, first.Z, second.Y, second.Z, kind, owner)
         End If
     End Sub
 
