@@ -315,6 +315,6 @@ Friend NotInheritable Class SupportSectionGeometry
     End Function
 
     Private Shared Function RoundedText(v As Double) As String
-        Return Math.Round(v, 6).ToString("0.######", CultureInfo.InvariantCulture)
+        Return (Math.Round(v, 6) + 0.0).ToString("0.######", CultureInfo.InvariantCulture)
     End Function
 End Class
