@@ -938,13 +938,17 @@ Partial Friend NotInheritable Class WorkingDrawingBookForm
         ' Example: index 2 with offset -1 gives target 1. Moves past either end are ignored.
         Dim target = index + offset
         If index < 0 OrElse target < 0 OrElse target >= pageList.Items.Count Then Return
-        Dim pages = book.CaptureDefinition().Pages.ToList()
-        Dim page = pages(index)
-        pages.RemoveAt(index)
-        pages.Insert(target, page)
-        book.ApplyDefinition(New WorkingDrawingBookDefinition(pages))
-        ReloadPageList(page.Id)
-        SetStatus("Порядок листов изменён.", False)
+        Try
+            Dim pages = book.CaptureDefinition().Pages.ToList()
+            Dim page = pages(index)
+            pages.RemoveAt(index)
+            pages.Insert(target, page)
+            book.ApplyDefinition(New WorkingDrawingBookDefinition(pages))
+            ReloadPageList(page.Id)
+            SetStatus("Порядок листов изменён.", False)
+        Catch ex As Exception
+            SetStatus(ex.Message, True)
+        End Try
     End Sub
 
     Private Sub RefreshAll()
