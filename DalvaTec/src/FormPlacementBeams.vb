@@ -445,7 +445,11 @@ Partial Public NotInheritable Class FormPlacementBeams
                     scheme.Cells.Add({CInt(beamGrid.Columns(cell.ColumnIndex).Tag).ToString(), CInt(row.Tag).ToString(), If(payload Is Nothing, "", payload(0)), Convert.ToString(cell.Value)})
                 Next
             Next
-            File.WriteAllText(dialog.FileName, JsonConvert.SerializeObject(scheme, Formatting.Indented))
+            Try
+                File.WriteAllText(dialog.FileName, JsonConvert.SerializeObject(scheme, Formatting.Indented))
+            Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                MessageBox.Show(Me, "Схема не сохранена: " & ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            End Try
         End Using
     End Sub
 
