@@ -295,8 +295,8 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         If finishedDrop < 0.0 Then Throw New InvalidDataException("Вертикальное понижение готовой поверхности не может быть отрицательным.")
         StandardRequireSafeCoordinate(tolerance, "Точность привязки фактической насадки")
         If tolerance <= 0.0 Then Throw New InvalidDataException("Точность привязки фактической насадки должна быть положительной.")
-        If maximumNodes < 10 OrElse maximumNodes > 16385 Then _
-   Throw New InvalidDataException("Допустимое суммарное число узлов привязки — от 10 до 16385.")
+        If maximumNodes < 18 OrElse maximumNodes > 16385 Then _
+   Throw New InvalidDataException("Допустимое суммарное число узлов привязки — от 18 до 16385.")
         ' Half of the tolerance goes to the profile arcs. A tolerance at the smallest subnormal
         ' halves to zero and is rejected.
         Dim profileTolerance = tolerance * 0.5
@@ -352,7 +352,7 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
     (midpointX = sourceRight.X AndAlso midpointY = sourceRight.Y) Then _
      Throw New InvalidDataException("Середина фронта фактической насадки не представима отдельно от её краёв.")
         ' The node budget is split with the extra node going right. 4097 gives 2048 left and 2049
-        ' right, and the minimum of 10 gives 5 and 5.
+        ' right, and the minimum of 18 gives 9 and 9.
         Dim leftNodes = maximumNodes \ 2
         Dim rightNodes = maximumNodes - leftNodes
         Dim leftArc = CreateStandardFinishedB0Arc(context, finishedHeight, BridgeConeDesignSectionRole.Left, profileTolerance, leftNodes)
