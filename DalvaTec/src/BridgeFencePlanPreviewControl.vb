@@ -8,6 +8,7 @@ Public NotInheritable Class BridgeFencePlanPreviewControl
 
     Public Sub New()
         DoubleBuffered = True
+        ResizeRedraw = True
         BackColor = Color.White
         Dock = DockStyle.Fill
     End Sub
