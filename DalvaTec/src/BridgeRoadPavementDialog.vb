@@ -1221,7 +1221,7 @@ Public Partial Class BridgeRoadPavementDialog
 
     ''' <summary>
     ''' The new zone goes on the current zone's side, or on the opposite side when the current
-    ''' side has no usable elements. With none on either side it throws. The new zone starts
+    ''' side has no usable elements. With none on either side it warns. The new zone starts
     ''' with BeamTop support, the deck's station range and no layers.
     ''' </summary>
     Private Sub AddZone(ByVal sender As Object, ByVal e As EventArgs)
@@ -1245,8 +1245,9 @@ Public Partial Class BridgeRoadPavementDialog
                 zoneName)
         End If
         If defaultElements.Count = 0 Then
-            Throw New InvalidOperationException(
-                "Нет элементов полотна для новой зоны.")
+            MessageBox.Show(
+                "Нет элементов полотна для новой зоны.", Text, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return
         End If
         Dim region As New BridgeDeckRegionParameters() With {
             .Name = zoneName,
