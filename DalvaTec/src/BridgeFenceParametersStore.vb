@@ -161,7 +161,11 @@ Public NotInheritable Class BridgeFenceParametersStore
     Public Shared Sub ValidateSerializedContract(payload As String)
         Dim root As JObject
         Try
-            root = JObject.Parse(payload)
+            Using reader As New JsonTextReader(New StringReader(payload)) With {.DateParseHandling = DateParseHandling.None}
+                root = JObject.Load(reader)
+                While reader.Read()
+                End While
+            End Using
         Catch ex As Exception
             Throw New InvalidDataException("Параметры ограждений не являются корректным JSON.", ex)
         End Try
