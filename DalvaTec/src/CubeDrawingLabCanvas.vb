@@ -41,7 +41,7 @@ Public NotInheritable Class CubeDrawingLabCanvas
             Throw New ArgumentNullException(NameOf(document))
         End If
         ' The canvas owns the document and disposes the one it replaces.
-        If _document IsNot Nothing Then
+        If _document IsNot Nothing AndAlso _document IsNot document Then
             _document.Dispose()
         End If
         _renderer = renderer
