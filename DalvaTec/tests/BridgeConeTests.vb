@@ -98,6 +98,27 @@ Public Class BridgeConeTests
     End Sub
 
     ''' <summary>
+    ''' A standard cone joined to its cap (the shelf connection on, tapers of 2 m on both sides) is
+    ''' built, and its crest edge runs the same way on the left and the right arc.
+    ''' </summary>
+    <Fact>
+    Public Sub AStandardConeJoinedToItsCapIsBuiltWithBothTapers()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim bridge = axis.getBridge()
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(bridge, Objects(axis))
+        Dim cone = parameters.Cones(0)
+        cone.NasadkaConnection = New BridgeConeNasadkaConnectionParameters() With {.Enabled = True, .FinishedDrop = 0.2, .ShelfWidth = cone.AbutmentBermWidth,
+                                                                                 .LeftTaperLength = 2.0, .RightTaperLength = 2.0}
+
+        Dim grid = BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), parameters)(0).Local.DesignGrid
+
+        For index = 0 To grid.Count - 1
+            Assert.Equal(-grid(index)(0).Y, grid(grid.Count - 1 - index)(0).Y, 6)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' A monolithic stair made as the designer makes it, placed by a
     ''' plan point on the crest as the command places it, is built with its concrete body.
     ''' </summary>
