@@ -166,6 +166,56 @@ Public Class BridgeConeTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A precast stair opened in the designer, its initial step thickness then typed twice in the
+    ''' construction tab: the landing thickness of the profile tab, which nobody typed, follows it.
+    ''' </summary>
+    <Fact>
+    Public Sub TheLandingThicknessNobodyTypedFollowsTheStepThicknessOfAPrecastStair()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(axis.getBridge(), Objects(axis))
+        Dim geometry = BridgeConeDesignBuilder.Calculate(root, axis.getBridge(), Objects(axis), parameters)(0)
+        Dim stair As New BridgeConeStairDesignParameters() With {.Name = "Лестница 1", .Assembly = Nothing, .ConstructionType = BridgeConeStairConstructionType.PrecastConcrete,
+            .DesignedProfile = New BridgeConeStairDesignedProfileParameters() With {.GenerationMode = BridgeConeStairDesignedGenerationMode.FollowFinishedSurface}}
+        Dim front = geometry.Local.FinishedSurfaceGrid(geometry.Local.SectionRowIndices(BridgeConeDesignSectionRole.Front))(0)
+        Dim picked = geometry.Frame.ToWorld(front.X, front.Y, 0.0)
+        parameters.Cones(0).Stairs.Add(BridgeConeStairCadPlacement.Apply(stair, geometry.Local, geometry.Frame.ToLocal(New Vector3D(picked.X, picked.Y, 0.0)), Nothing))
+        Using dialog As New BridgeConeStairDesignerDialog(parameters.Cones(0), geometry.Local, True)
+            dialog.Show()
+            Dim stepThickness = FindAll(Of TextBox)(dialog).Single(Function(item) item.Name = "BridgeConeStairConstructionStepThicknessText")
+            Dim landingThickness = FindAll(Of TextBox)(dialog).Single(Function(item) item.Name = "BridgeConeStairDesignedLandingThicknessText")
+
+            stepThickness.Text = "0.15"
+            Assert.Equal("0.15", landingThickness.Text)
+            stepThickness.Text = "0.18"
+            Assert.Equal("0.18", landingThickness.Text)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A monolithic stair railed on both sides and placed on the crest: the quantity rows of its
+    ''' flights and landings hold the handrails of both sides.
+    ''' </summary>
+    <Fact>
+    Public Sub TheQuantityRowsOfAStairRailedOnBothSidesHoldTheHandrailsOfBothSides()
+        Dim root = NewRoot()
+        Dim axis = ConeBridgeFixture.AddBridge(root.Drawing)
+        Dim bridge = axis.getBridge()
+        Dim parameters = BridgeConeDesignBuilder.CreateStandardDraft(bridge, Objects(axis))
+        Dim geometry = BridgeConeDesignBuilder.Calculate(root, bridge, Objects(axis), parameters)(0)
+        Dim stair As New BridgeConeStairDesignParameters() With {.Name = "Лестница 1", .Assembly = Nothing, .HandrailSide = BridgeConeStairHandrailSide.Both,
+            .DesignedProfile = New BridgeConeStairDesignedProfileParameters() With {.GenerationMode = BridgeConeStairDesignedGenerationMode.FollowFinishedSurface}}
+        Dim front = geometry.Local.FinishedSurfaceGrid(geometry.Local.SectionRowIndices(BridgeConeDesignSectionRole.Front))(0)
+        Dim picked = geometry.Frame.ToWorld(front.X, front.Y, 0.0)
+        stair = BridgeConeStairCadPlacement.Apply(stair, geometry.Local, geometry.Frame.ToLocal(New Vector3D(picked.X, picked.Y, 0.0)), Nothing)
+
+        Dim quantities = BridgeConeStairQuantities.Calculate(BridgeConeStairGeometry.Build(stair, geometry.Local, Nothing))
+
+        Assert.True(quantities.HandrailLength > 0)
+        Assert.Equal(quantities.HandrailLength, quantities.Rows.Sum(Function(row) row.HandrailLength), 6)
+    End Sub
+
     ''' <summary>A side extension end dragged on the plan lengthens that side of the cone.</summary>
     <Fact>
     Public Sub ASideExtensionEndDraggedOnThePlanLengthensThatSide()
