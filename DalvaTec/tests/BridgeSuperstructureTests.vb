@@ -74,6 +74,27 @@ Public Class BridgeSuperstructureTests
     End Sub
 
     ''' <summary>
+    ''' Joints taken over from the old records of a bridge one of whose beams has a user section:
+    ''' with no old joint record, every interval comes back switched off.
+    ''' </summary>
+    <Fact>
+    Public Sub JointsTakenOverBesideAUserSectionBeamComeBackSwitchedOff()
+        Dim root As MirobexBridgesModel = Nothing, alignment As Alignment = Nothing, deck As BridgeDeckParameters = Nothing
+        Dim axis = NewBridge(root, alignment, deck)
+        PlaceBeams(root, axis, alignment)
+        Dim beams = axis.getBridge().getBeams(Objects(axis))
+        Dim beam = beams.Values.First().Values.First()
+        Dim data = beam.getBeamI()
+        data.CustomGeometry = BridgeCustomBeamEditorModel.CreatePreset("I", 1.2, 0.9, 0.12)
+        beam.KeyParameter = Newtonsoft.Json.JsonConvert.SerializeObject(data)
+
+        Dim parameters = BridgeMonolithGeometry.CreateFromLegacy(beams, Objects(axis))
+
+        Assert.Equal(2, parameters.Intervals.Count)
+        Assert.All(parameters.Intervals, Sub(interval) Assert.False(interval.Type1Enabled OrElse interval.StartEnabled OrElse interval.EndEnabled))
+    End Sub
+
+    ''' <summary>
     ''' Pavement on the actual beam top: the beam tops of neighbouring rows are stitched across the
     ''' joint (the left plate of a beam faces the row on its left), and the zone's vertices, snapped
     ''' to the 1e-6 grid, still find their elevation on the support surface, also for the levelling
@@ -167,6 +188,21 @@ Public Class BridgeSuperstructureTests
                                        Return station
                                    End Function).ToList()
         Assert.Equal(8.0, stations.Max() - stations.Min(), 3)
+    End Sub
+
+    ''' <summary>An approach slab whose name reads as a date and time is stored and read back under that name.</summary>
+    <Fact>
+    Public Sub AnApproachSlabNamedLikeADateIsStoredAndReadBack()
+        Dim axis = NewAxis()
+        Dim parameters As New BridgeTransitionSlabParameters()
+        parameters.Panels.Add(New BridgeTransitionSlabPanelParameters() With {.Name = "2024-05-17T09:30:00"})
+
+        BridgeTransitionSlabParametersStore.SaveToAxis(axis, parameters)
+
+        Dim stored As BridgeTransitionSlabParameters = Nothing
+        Dim message As String = Nothing
+        Assert.True(BridgeTransitionSlabParametersStore.TryLoadFromAxis(axis, stored, message), message)
+        Assert.Equal("2024-05-17T09:30:00", stored.Panels.Single().Name)
     End Sub
 
     <Fact>
