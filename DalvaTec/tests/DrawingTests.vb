@@ -263,6 +263,54 @@ Public Class DrawingTests
     End Sub
 
     <Fact>
+    Public Sub WorkingDrawingBookOfThePlanIsExportedAsAPdfMarkedAsBinary()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Using view As New CadView()
+            Dim settings = NewPlanSession(NewProjectionSource(root, view)).CaptureSettings()
+            Using book As New WorkingDrawingBookSession(NewProjectionSource(root, view), WorkingDrawingBookForm.CreateSeedDefinition(settings))
+                book.RefreshAll()
+                Dim path = IO.Path.Combine(IO.Path.GetTempPath(), "book-" & Guid.NewGuid().ToString("N") & ".pdf")
+                Try
+                    Using snapshot = book.CaptureExportSnapshot()
+                        WorkingDrawingPdfExporter.Export(path, snapshot)
+                    End Using
+                    ' The header's comment line holds four bytes above 127, so readers take the file as binary.
+                    Dim header = File.ReadAllBytes(path).Take(15).ToArray()
+                    Assert.Equal(New Byte() {&H25, &H50, &H44, &H46, &H2D, &H31, &H2E, &H34, &HA, &H25, &HE2, &HE3, &HCF, &HD3, &HA}, header)
+                Finally
+                    File.Delete(path)
+                End Try
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub BeamRowSheetOfTheChosenBeamsDimensionsEachBeamAndTheGapOnTheCrossSection()
+        Dim alignment As Alignment = Nothing
+        Dim root = NewBridgeWithBeams(alignment)
+        Using view As New CadView()
+            Dim source = NewProjectionSource(root, view)
+            Dim scope = source.GetBridges().Single().Scope
+            Dim beams = source.GetElements(scope).Where(Function(item) item.GroupCaption = "Балки и омоноличивание").Select(Function(item) item.Reference).ToArray()
+            Dim session As New ProjectionDrawingSession(source.Capture(scope, Nothing, ProjectionDrawingKind.ElementOrthographic, beams), ProjectionDrawingKind.ElementOrthographic,
+                                                        ProjectionSelectionMode.Selected, beams, CubeDrawingStyle.CreateDefault())
+            Using renderer As New ProjectionSheetRenderer()
+                ' Two or more beams get the plan, the section along row 1 and the cross-section, fitted to a format.
+                Dim spec As New SheetRenderSpec(SheetPageFormat.LegacyA3Landscape, SheetTitleProfile.Legacy, 1, 1, Nothing)
+                session.ApplySettings(renderer.CreateBeamRowAndSectionsSettings(session, 1, spec))
+                Dim fitted = renderer.CreateAutoSizedSettings(session, spec)
+                session.ApplySettings(fitted.Settings)
+                Using result = renderer.Build(session, New SheetRenderSpec(fitted.PageFormat, SheetTitleProfile.Legacy, 1, 1, Nothing))
+                    ' The cross-section cuts the two 1.8 m beams of span 1, 0.2 m apart: each beam's width and the gap between them.
+                    Assert.Equal({"1800", "200", "1800"},
+                                 result.Document.TextPaths.Where(Function(text) If(text.DimensionId, "").StartsWith("section-left-component-")).Select(Function(text) text.Text).ToArray())
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CubeSheetWithMovedDimensionAndAppliedStyleComesBackFromItsIbsheetAndIbstyleFiles()
         Dim session As New CubeDrawingSession(New CuboidModel(1.0, 0.8, 1.2))
         session.SetScales(20, 25)
