@@ -354,4 +354,25 @@ Public Class DrawingTests
         Assert.DoesNotContain(OrthogonalSectionBuilder.Build(session.Document).Regions, Function(region) region.Role = SectionElementRole.CutSurface)
     End Sub
 
+    <Fact>
+    Public Sub ASectionDimensionEndAtABeamEdgeFindsItsPointAgainAfterTheContourIsDrawnTheOtherWay()
+        ' A beam contour 1 × 2 m whose right edge leans by 1e-12 m, as rounding leaves it, and the
+        ' next beam's bottom edge crossing it at mid-height.
+        Dim beam = "bridge-1|beami|beam|1|1"
+        Dim neighbour As New BridgeSectionSegment(0.5, 1.0, 2.0, 1.0, "bridge-1|beami|beam|1|2")
+        Dim rightEdge As New BridgeSectionSegment(1.0, 0.0, 1.0 - 0.000000000001, 2.0, beam)
+        Dim drawn = {New BridgeSectionSegment(0.0, 0.0, 1.0, 0.0, beam), rightEdge,
+                     New BridgeSectionSegment(1.0 - 0.000000000001, 2.0, 0.0, 2.0, beam), New BridgeSectionSegment(0.0, 2.0, 0.0, 0.0, beam), neighbour}
+        Dim anchor = BridgeSectionAssociationGeometry.CreateIntersectionAnchor({1.0, 1.0}, rightEdge, neighbour, drawn)
+
+        ' The rebuilt section walks the same contour the other way round.
+        Dim redrawn = {New BridgeSectionSegment(0.0, 0.0, 0.0, 2.0, beam), New BridgeSectionSegment(0.0, 2.0, 1.0 - 0.000000000001, 2.0, beam),
+                       New BridgeSectionSegment(1.0 - 0.000000000001, 2.0, 1.0, 0.0, beam), New BridgeSectionSegment(1.0, 0.0, 0.0, 0.0, beam), neighbour}
+        Dim resolution = BridgeSectionAssociationGeometry.Resolve(anchor, redrawn)
+
+        Assert.Equal(BridgeSectionAnchorResolutionStatus.Resolved, resolution.Status)
+        Assert.Equal(1.0, resolution.Point(0), 6)
+        Assert.Equal(1.0, resolution.Point(1), 6)
+    End Sub
+
 End Class
