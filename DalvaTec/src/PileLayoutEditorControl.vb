@@ -187,12 +187,11 @@ Friend Partial Class PileLayoutEditorControl
                      acrossModeCombo,
                      acrossDiagramText,
                      acrossSingleText)
-            ' Written in invariant culture so the value reads back through
-            ' TryParsePlainNumber, which expects a dot separator.
+            ' Written as a plain invariant decimal so the value reads back through
+            ' TryParsePlainNumber, which expects a dot separator and no exponent.
             fixedTopText.Text = If(
                 normalized.FixedTopElevationM.HasValue,
-                normalized.FixedTopElevationM.Value.ToString("R",
-                                                             CultureInfo.InvariantCulture),
+                PileLayoutXmlCodec.FormatPlainNumber(normalized.FixedTopElevationM.Value),
                 String.Empty)
         Finally
             loadingDefinition = False
@@ -212,8 +211,7 @@ Friend Partial Class PileLayoutEditorControl
         Dim axis = If(value, New PileLayoutAxisDefinition())
         mode.SelectedIndex = CInt(axis.Mode)
         diagram.Text = If(axis.DiagramMm, String.Empty)
-        singleOffset.Text = axis.SingleOffsetMm.ToString(
-            "R", CultureInfo.InvariantCulture)
+        singleOffset.Text = PileLayoutXmlCodec.FormatPlainNumber(axis.SingleOffsetMm)
     End Sub
 
     Friend Function CaptureDefinition() As PileLayoutDefinition
