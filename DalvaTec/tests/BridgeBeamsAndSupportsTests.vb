@@ -238,6 +238,26 @@ Public Class BridgeBeamsAndSupportsTests
     End Sub
 
     <Fact>
+    Public Sub APierSchemeWithASmallPileTopElevationIsSavedLoadedAndShownAgain()
+        ' Piles by intervals, one pile on each axis, their top at 0.00005 m.
+        Dim layout As New PileLayoutDefinition() With {
+            .Mode = PileLayoutMode.ByIntervals, .FixedTopElevationM = 0.00005,
+            .AlongAxis = New PileLayoutAxisDefinition() With {.Mode = PileLayoutAxisMode.Single},
+            .AcrossAxis = New PileLayoutAxisDefinition() With {.Mode = PileLayoutAxisMode.Single}}
+        Dim file = Path.Combine(Path.GetTempPath(), "pier-scheme-" & Guid.NewGuid().ToString("N") & ".xml")
+        Try
+            Using tabs As New Windows.Forms.Panel(), editor As New PileLayoutEditorControl("Насадка")
+                SupportSchemeFile.Save(file, tabs, layout)
+                editor.LoadDefinition(SupportSchemeFile.Load(file, tabs))
+
+                Assert.Equal(0.00005, editor.CaptureDefinition().FixedTopElevationM.Value)
+            End Using
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AnAbutmentTakesTheCapWidthAndWingLengthItsFormReads()
         Dim root = NewBridgesModel()
         Dim alignment = StraightRoad(New Vector2D(200, 0), 200, 100)

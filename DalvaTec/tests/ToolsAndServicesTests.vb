@@ -260,4 +260,16 @@ Public Class ToolsAndServicesTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub TypingOnlySpacesIntoTheEmptyHelpSearchKeepsTheTopicBeingRead()
+        Dim nested = BridgeHelpCatalog.CreateTopics().First(Function(item) item.Children.Count > 0).Children(0)
+        Using dialog As New BridgeHelpDialog()
+            Assert.True(dialog.SelectTopic(nested.Id))
+
+            FindAll(Of TextBox)(dialog).Single().Text = "  "
+
+            Assert.Equal(nested.Id, dialog.SelectedTopicId)
+        End Using
+    End Sub
+
 End Class
