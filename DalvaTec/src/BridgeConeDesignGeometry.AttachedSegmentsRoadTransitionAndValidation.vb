@@ -256,8 +256,9 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         If Math.Max(Math.Abs(cx), Math.Max(Math.Abs(cy), Math.Abs(cz))) <= StandardTiny Then
             Return
         End If
-        ' A triangle that is vertical in plan has cz = 0 and is also skipped.
-        Dim sign = Math.Sign(cz)
+        ' A triangle that is vertical in plan has cz = 0, or within StandardTiny of it after
+        ' rounding, and is also skipped.
+        Dim sign = If(Math.Abs(cz) <= StandardTiny, 0, Math.Sign(cz))
         If sign = 0 Then
             Return
         End If

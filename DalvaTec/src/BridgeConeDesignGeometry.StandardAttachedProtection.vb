@@ -63,10 +63,11 @@ Partial Public NotInheritable Class BridgeConeDesignGeometry
         ' Parallel derivatives give a zero cross product and are reported as having no normal.
         If Not StandardIsFinite(scale) OrElse scale = 0.0R Then _
             Throw New InvalidDataException(caption & " не имеет определимой нормали.")
-        ' The normal must point upward. When horizontal normals are allowed, up = 0 passes;
-        ' otherwise it must be strictly positive. A downward normal means the surface folds
-        ' inward.
-        If (allowHorizontalNormal AndAlso up < 0.0R) OrElse
+        ' The normal must point upward. When horizontal normals are allowed, up = 0 passes, and so
+        ' does an up within StandardTiny below 0, which is what rounding leaves of a vertical
+        ' surface; otherwise it must be strictly positive. A downward normal means the surface
+        ' folds inward.
+        If (allowHorizontalNormal AndAlso up < -StandardTiny) OrElse
            (Not allowHorizontalNormal AndAlso up <= 0.0R) Then _
             Throw New InvalidDataException(caption & " складывается внутрь типового конуса.")
         ' Dividing by the largest component first keeps the squared sum between 1 and 3, so the
