@@ -24,12 +24,7 @@ Friend NotInheritable Class BridgeEdgeConsoleParametersStore
 
     Public Shared Sub ValidateSerializedContract(ByVal payload As String)
         Try
-            Dim token As JObject
-            Using reader As New JsonTextReader(New StringReader(payload)) With {.DateParseHandling = DateParseHandling.None}
-                token = JObject.Load(reader)
-                While reader.Read()
-                End While
-            End Using
+            Dim token = FuncJson.ParseObjectKeepingStrings(payload)
             ' Version must be the JSON integer 1, so "1" or 1.0 is rejected even though they would
             ' deserialize.
             If token("Version") Is Nothing OrElse token("Version").Type <> JTokenType.Integer OrElse CInt(token("Version")) <> 1 Then Throw New InvalidDataException("Неизвестная версия крайних консолей.")

@@ -161,11 +161,7 @@ Public NotInheritable Class BridgeFenceParametersStore
     Public Shared Sub ValidateSerializedContract(payload As String)
         Dim root As JObject
         Try
-            Using reader As New JsonTextReader(New StringReader(payload)) With {.DateParseHandling = DateParseHandling.None}
-                root = JObject.Load(reader)
-                While reader.Read()
-                End While
-            End Using
+            root = FuncJson.ParseObjectKeepingStrings(payload)
         Catch ex As Exception
             Throw New InvalidDataException("Параметры ограждений не являются корректным JSON.", ex)
         End Try

@@ -243,11 +243,7 @@ Public NotInheritable Class BridgeTransitionSlabParametersStore
     Public Shared Sub ValidateSerializedContract(payload As String)
         Dim root As JObject
         Try
-            Using reader As New JsonTextReader(New StringReader(payload)) With {.DateParseHandling = DateParseHandling.None}
-                root = JObject.Load(reader)
-                While reader.Read()
-                End While
-            End Using
+            root = FuncJson.ParseObjectKeepingStrings(payload)
         Catch ex As Exception
             Throw New InvalidDataException("Параметры переходных плит не являются корректным JSON.", ex)
         End Try

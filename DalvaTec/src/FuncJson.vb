@@ -252,4 +252,17 @@ Public Class FuncJson
         Return dict
     End Function
 
+    ''' <summary>
+    ''' Reads a JSON object as JObject.Parse does, but keeps date-like strings as strings.
+    ''' </summary>
+    Friend Shared Function ParseObjectKeepingStrings(ByVal payload As String) As JObject
+        Using reader As New JsonTextReader(New IO.StringReader(payload)) With {.DateParseHandling = DateParseHandling.None}
+            Dim result = JObject.Load(reader)
+            ' Reading on to the end refuses trailing content, as JObject.Parse does.
+            While reader.Read()
+            End While
+            Return result
+        End Using
+    End Function
+
 End Class

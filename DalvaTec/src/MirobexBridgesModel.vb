@@ -48,7 +48,7 @@ Public Class MirobexBridgesModel
         _surface = Nothing
         ' The surface was just cleared, so callers must assign Surface again after every check.
         _drawing = Topomatic.Alg.Runtime.ApplicationEngine.Current.Drawing
-        _arrangement = If(_drawing Is Nothing, Nothing, Topomatic.Alg.Runtime.ApplicationEngine.Current.Drawing.Arrangement)
+        _arrangement = If(_drawing Is Nothing, Nothing, _drawing.Arrangement)
 
         Return _drawing Is Nothing = False
     End Function
