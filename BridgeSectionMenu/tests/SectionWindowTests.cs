@@ -5,6 +5,7 @@ using BridgeSectionMenu.Messaging;
 using Topomatic.ApplicationPlatform;
 using Topomatic.Cad.Foundation;
 using Topomatic.Cad.View;
+using Topomatic.Cad.View.Hints;
 using Xunit;
 
 namespace BridgeSectionMenu.Tests
@@ -75,6 +76,11 @@ namespace BridgeSectionMenu.Tests
                 TestHost.Paint(view);
                 var before = TestHost.Extents(layer.Model.ContourInfos.Single().Contour);
 
+                // A window frame around the contour selects its model as the host's frame pick does.
+                var frame = new RectangleD(before[0] - 1, before[1] - 1, before[2] - before[0] + 2, before[3] - before[1] + 2);
+                layer.SelectionSet.GetObjectsByFrame(FrameSelectType.Window, frame, null, o => layer.SelectionSet.Select(o, true));
+                Assert.Equal(new[] { model.ObjectID.ToString() }, broadcast);
+                layer.SelectionSet.Clear();
                 // A click on the contour selects its model and broadcasts the model's id.
                 view.ClickAt(new Vector3D(before[0], (before[1] + before[3]) / 2, 0));
                 Assert.Equal(new[] { model.ObjectID.ToString() }, broadcast);

@@ -129,13 +129,10 @@ namespace BridgeSectionMenu.Layers
                     var imViewElement = element.Element as ImViewElement;
                     if (imViewElement != null)
                     {
-                        var drawing = new Topomatic.Dwg.Drawing();
-                        // The front view is drawn into a scratch drawing only to measure its
-                        // bounds.
-                        imViewElement.GetView(Model3DView.Front, drawing.Blocks.ModelSpace, Matrix.Identity, 1);
-                        // The front view lacks the element's elevation, so the bounds are shifted
-                        // up by Position.Z before testing against the frame.
-                        var objextends = Topomatic.Cad.Foundation.BoundingBox2D.Transform(drawing.Blocks.ModelSpace.Bounds, Matrix.CreateTranslation(0, element.Position.Z, 0));
+                        // The frame is in section coordinates, so it is tested against the
+                        // element's section contours, which are also what the selection holds.
+                        var contours = _layer.Model.ContourInfos.Where(c => c.SourceModel == element).ToList();
+                        var objextends = Topomatic.Cad.Foundation.BoundingBox2D.CreateFromPoints(contours.SelectMany(c => c.Contour).Select(p => new Vector2D(p.X, p.Y)));
                         var viewExtends = rect.ToBoundingBox();
 
                         // Window mode needs the object fully inside the frame; any other mode
@@ -144,7 +141,7 @@ namespace BridgeSectionMenu.Layers
                             ? viewExtends.Contains(objextends) == ContainmentType.Contains
                             : viewExtends.Contains(objextends) != ContainmentType.Disjoint;
 
-                        if (addToSelection) action(element);
+                        if (addToSelection) foreach (var contour in contours) action(contour);
                     }
                 }
             }
